@@ -1,0 +1,52 @@
+Imports NCDataTypes
+Imports System.Data.SqlClient
+Module modTxnFunctions
+    Public RunningSyncQ As Boolean
+    Public DoNotDeleteFromQB As Boolean
+
+
+    Public Function DeleteTrans(ByRef pTranType As NC_TranType _
+                                    , ByRef pvDocNos As Object _
+                                    , ByVal Ticket As String _
+                                    , Optional ByRef pbResumeOnQBError As Boolean = True) As ResponseMessage
+        Return Nothing
+    End Function
+
+    Public Function ResetItemAvail(Optional ByRef ItemID As Integer = 0 _
+                                        , Optional ByRef Conn As SqlConnection = Nothing _
+                                        , Optional ByRef Tran As SqlTransaction = Nothing) As Boolean
+        Dim DB As SQLHelper
+        Dim SQL As String
+        If Conn Is Nothing Then
+            DB = New SQLHelper(True)
+        Else
+            DB = New SQLHelper(False)
+        End If
+        ' The three statements run as one batch in this order: clear the old rows, copy fresh
+        ' totals from the summary, then drop rows whose totals are all zero.
+        SQL = "  delete from tblItemAvailable "
+        ' ItemID 0 means all items; each statement gets the same filter, so a single-item reset
+        ' leaves other items' rows alone.
+        If ItemID <> 0 Then
+            SQL &= " WHERE ItemID =  " & ItemID
+        End If
+        SQL &= ";"
+        SQL &= " insert into tblItemAvailable (ItemID,BinID,LotSer,SumQty,[Committed],Allocated,InTransit,RMA,WIP) " & _
+               " select ItemID, BinID, isnull(LotSer,'') , Qty,[Committed],Allocated,InTransit,RMA,WIP  From dBO.qryItemAvailableSummaryByBin "
+        If ItemID <> 0 Then
+            SQL &= " WHERE ItemID =  " & ItemID
+        End If
+        SQL &= ";"
+        SQL &= " delete from tblItemAvailable  where SumQty=0 and [Committed]=0 and [Allocated]=0 and InTransit=0 " & _
+                " and RMA=0 and WIP=0 "
+        If ItemID <> 0 Then
+            SQL = SQL & " and ItemID =  " & ItemID
+        End If
+        SQL &= ";"
+        If Conn Is Nothing Then
+            DB.ExecNonQuery(SQL, Conn, Tran, Nothing)
+        End If
+        Return True
+    End Function
+
+End Module
