@@ -21,6 +21,7 @@ Imports System.Web
         ncOutString
         ncOutList
         ncOutRecordset
+        ncOutProperties
     End Enum
     <Serializable()> Public Enum DesktopOptions
         SaveOnClose
@@ -167,6 +168,9 @@ Imports System.Web
         ncLike = 12
         ncAsOfWithPeriod = 13
         ncAsOf = 14
+        ncMonthToDate = 15
+        ncYesterdayTo = 16
+        ncToday = 17
     End Enum
 
     <Serializable()> Public Enum ncQtyMode
@@ -228,6 +232,7 @@ Imports System.Web
     <Serializable()> Public Enum ItemRelationTypes
         Replacement = 1
         UpSell = 2
+        Backward_Replacement = 3
     End Enum
     <Serializable()> Public Enum NC_CheckQtyType
         NC_AvailableToSell
@@ -250,6 +255,8 @@ Imports System.Web
         Lesser = 5
     End Enum
     <Serializable()> Public Enum NC_Status
+        NC_Status_Unreleased = 0
+        NC_Status_Proc_NotProduce = 0
         NC_Status_OutOfStock = 1
         NC_Status_OnOrder = 2
         NC_Status_InStock = 3
@@ -289,6 +296,10 @@ Imports System.Web
         NC_ItemType_SalesTaxGroup = 80
         NC_ItemType_SalesTaxItem = 85
         NC_ItemType_SubTotal = 90
+        NC_ItemType_Component = 11
+        NC_ItemType_NonStockLotted = 31
+        NC_ItemType_NonStockSerialized = 32
+        NC_ItemType_Rental = 35
     End Enum
 
     <Serializable()> Public Structure NC_DecimalFormat
@@ -1002,10 +1013,10 @@ End Class
     Public Sub New(ByVal Ticket As String)
         Class_Initialize_Renamed()
 
-        With App
+        With App.Sessions
             ' The ticket is checked against the open sessions before it is stored. An unknown or
             ' expired ticket throws, and no instance is returned.
-            If Not .Sessions.Contains(Ticket) Then
+            If Not .Contains(Ticket) Then
                 Throw New Exception("Session expired.")
             End If
         End With

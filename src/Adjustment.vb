@@ -346,7 +346,7 @@ Public Class Adjustment
                     Nav.LastDocNo = m_DocNo
                     ' The save stops if the stored record was modified after this copy was loaded.
                     ' This keeps one user from silently overwriting another's changes.
-                    If m_RecInfo.ModifiedDate < Nav(DBConnection, DBTran) Then
+                    If m_RecInfo.ModifiedDate < Nav.LastModified(DBConnection, DBTran) Then
                         Throw New System.Exception("This record has been updated at the same time by another user. This save is aborted.")
                     End If
                 End If
@@ -474,7 +474,7 @@ Public Class Adjustment
                     tmpDBA = New SQLHelper
 
                     DBCommand = UpdateItemAvailSQL()
-                    If DBCommand <> "" Then tmpDBA.ExecNonQuery(DBCommand, Nothing, Nothing, Nothing)
+                    If DBCommand <> "" Then tmpDBA.ExecNonQuery(DBCommand)
 
                 Catch ex As Exception
                     Logging.WriteToEventLog(ex.Message, "aoweb", EventLogEntryType.Information, "Application")

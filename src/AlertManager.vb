@@ -472,9 +472,9 @@ Public Class AlertManager
         Select Case datatype
             ' All numeric field types become Double. A datatype that is not listed converts to
             ' Nothing.
-            Case NCDataTypes.NCFieldType.NCCurrency, NCDataTypes.NCFieldType.ncInt32, NCDataTypes.NCFieldType.ncInt, NCDataTypes.NCFieldType.ncFloat, NCDataTypes.NCFieldType.ncDouble
+            Case NCDataTypes.NCFieldType.ncAmount, NCDataTypes.NCFieldType.ncQuantity, NCDataTypes.NCFieldType.ncInt, NCDataTypes.NCFieldType.ncCost, NCDataTypes.NCFieldType.ncPrice
                 nval = CDbl(value)
-            Case NCDataTypes.NCFieldType.ncBoolean
+            Case NCDataTypes.NCFieldType.ncYesNo
                 nval = CBool(value)
             Case NCDataTypes.NCFieldType.ncDatetime
                 nval = CDate(value)
@@ -492,17 +492,17 @@ Public Class AlertManager
         criteria = ConvertValue(criteria, datatype)
 
         Select Case op
-            Case NCDataTypes.NCFilterOp.NCEqual
+            Case NCDataTypes.NCFilterOp.ncEqualTo
                 result = (value = criteria)
             Case NCDataTypes.NCFilterOp.NCGreaterThan
                 result = (value > criteria)
-            Case NCDataTypes.NCFilterOp.NCGreaterOrEqual
+            Case NCDataTypes.NCFilterOp.ncGreaterThanOrEqualTo
                 result = (value >= criteria)
-            Case NCDataTypes.NCFilterOp.NCLesThan
+            Case NCDataTypes.NCFilterOp.ncLessThan
                 result = (value < criteria)
-            Case NCDataTypes.NCFilterOp.NCLesOrEqual
+            Case NCDataTypes.NCFilterOp.ncLessThanOrEqualTo
                 result = (value <= criteria)
-            Case NCDataTypes.NCFilterOp.NCNotEqual
+            Case NCDataTypes.NCFilterOp.ncNotEqualTo
                 result = (value <> criteria)
         End Select
 

@@ -191,24 +191,24 @@ Public Class App
                             newRow("Password") = DBNull.Value
                             ' Every right starts at None or 0, and each role below raises only the
                             ' columns it needs.
-                            newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("BOMAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("POAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("BillAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("WOAccess") = AccessLevel.NC_AccessLevel_None
+                            newRow("InventoryAccess") = AccessLevel.none
+                            newRow("BOMAccess") = AccessLevel.none
+                            newRow("POAccess") = AccessLevel.none
+                            newRow("BillAccess") = AccessLevel.none
+                            newRow("WOAccess") = AccessLevel.none
                             newRow("CanInvoice") = 0
                             newRow("ViewCostPrices") = 0
                             newRow("ActivityCounter") = 0
                             newRow("Admin") = 0
                             newRow("QBConnected") = 0
                             newRow("CanSync") = 0
-                            newRow("SOAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("ShipAccess") = AccessLevel.NC_AccessLevel_None
-                            newRow("ProfileListsAccess") = AccessLevel.NC_AccessLevel_None
+                            newRow("SOAccess") = AccessLevel.none
+                            newRow("ShipAccess") = AccessLevel.none
+                            newRow("ProfileListsAccess") = AccessLevel.none
                             newRow("DeleteRecords") = 0
                             newRow("SalesRepID") = DBNull.Value
                             newRow("SOCanApprove") = 0
-                            newRow("PRAccess") = AccessLevel.NC_AccessLevel_None
+                            newRow("PRAccess") = AccessLevel.none
                             newRow("POApprovalLimit") = DBNull.Value
                             newRow("LocID") = DBNull.Value
                             newRow("Prefs") = DBNull.Value
@@ -230,43 +230,43 @@ Public Class App
                             ' Length is treated as a Boolean here, so any matching role row
                             ' counts.
                             If Not IsNothing(drUserExists) AndAlso drUserExists.Length Then
-                                newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("SOAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("ShipAccess") = AccessLevel.NC_AccessLevel_Full
+                                newRow("InventoryAccess") = AccessLevel.View
+                                newRow("SOAccess") = AccessLevel.View
+                                newRow("ShipAccess") = AccessLevel.FULL
                                 newRow("CanEditDefault") = 1
                                 productCode = LicenseManager.NC_ProductCode.NC_Product_AOMWEB
                             End If
                             drUserExists = dsNew.Tables(0).Select("RoleName = 'receiving'")
                             If Not IsNothing(drUserExists) AndAlso drUserExists.Length Then
-                                newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("POAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("BillAccess") = AccessLevel.NC_AccessLevel_Full
+                                newRow("InventoryAccess") = AccessLevel.View
+                                newRow("POAccess") = AccessLevel.View
+                                newRow("BillAccess") = AccessLevel.FULL
                                 productCode = LicenseManager.NC_ProductCode.NC_Product_AOMWEB
                             End If
 
                             drUserExists = dsNew.Tables(0).Select("RoleName = 'Vendor'")
                             If Not IsNothing(drUserExists) AndAlso drUserExists.Length Then
-                                newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("POAccess") = AccessLevel.NC_AccessLevel_View
-                                newRow("BillAccess") = AccessLevel.NC_AccessLevel_Full
-                                newRow("VendorAccess") = AccessLevel.NC_AccessLevel_View
+                                newRow("InventoryAccess") = AccessLevel.View
+                                newRow("POAccess") = AccessLevel.View
+                                newRow("BillAccess") = AccessLevel.FULL
+                                newRow("VendorAccess") = AccessLevel.View
                                 productCode = LicenseManager.NC_ProductCode.NC_Product_AOWEB
                             End If
                             drUserExists = dsNew.Tables(0).Select("RoleName = 'warehouse'")
                             If Not IsNothing(drUserExists) AndAlso drUserExists.Length Then
-                                newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_Full
+                                newRow("InventoryAccess") = AccessLevel.FULL
                                 newRow("CanViewQtyCount") = 1
-                                newRow("CountAccess") = AccessLevel.NC_AccessLevel_Full
-                                newRow("AdjAccess") = AccessLevel.NC_AccessLevel_Full
-                                newRow("TransferAccess") = AccessLevel.NC_AccessLevel_Full
+                                newRow("CountAccess") = AccessLevel.FULL
+                                newRow("AdjAccess") = AccessLevel.FULL
+                                newRow("TransferAccess") = AccessLevel.FULL
                                 productCode = LicenseManager.NC_ProductCode.NC_Product_AOMWEB
                             End If
                             drUserExists = dsNew.Tables(0).Select("RoleName = 'salesrep'")
                             If Not IsNothing(drUserExists) AndAlso drUserExists.Length Then
-                                newRow("InventoryAccess") = AccessLevel.NC_AccessLevel_View
+                                newRow("InventoryAccess") = AccessLevel.View
                                 newRow("ViewCostPrices") = 0
-                                newRow("SOAccess") = AccessLevel.NC_AccessLevel_Full
-                                newRow("ShipAccess") = AccessLevel.NC_AccessLevel_Full
+                                newRow("SOAccess") = AccessLevel.FULL
+                                newRow("ShipAccess") = AccessLevel.FULL
                                 ' Any exception from GetRepId is rethrown by the Catch below and
                                 ' ends the sign-in.
                                 newRow("SalesRepID") = GetRepId(email.ToString, True)
@@ -312,7 +312,7 @@ Public Class App
             Dim strSQL As String = " UPDATE asp_NCLink SET NCID = " & RepId.ToString & _
             " FROM  asp_NCLink INNER JOIN  aspnet_Users ON asp_NCLink.aspUserId = aspnet_Users.UserId" & _
             " WHERE (asp_NCLink.TranID = 370) AND (aspnet_Users.UserName = " & FixField(UserName.ToString, NCFieldType.ncString).ToString & ")"
-            db.ExecNonQuery(strSQL, Nothing, Nothing, Nothing)
+            db.ExecNonQuery(strSQL)
         Catch ex As Exception
             Log.Error(ex)
             Throw
@@ -357,7 +357,7 @@ Public Class App
                 " FROM  asp_NCLink INNER JOIN" & _
                 "  aspnet_Users ON asp_NCLink.aspUserId = aspnet_Users.UserId" & _
                 " WHERE (asp_NCLink.TranID = 370) AND (aspnet_Users.UserName = " & FixField(UserName.ToString, NCFieldType.ncString).ToString & ")"
-                iRepID = Integer.Parse(db.ExecScalar(strSQL, Nothing, Nothing, Nothing).ToString())
+                iRepID = Integer.Parse(db.ExecScalar(strSQL).ToString())
             Catch ex As Exception
                 Log.Error(ex)
                 Throw
@@ -410,10 +410,10 @@ Public Class App
             Else
                 strSQL = " SELECT NCID FROM asp_NCLink " & _
                   " INNER JOIN aspnet_Users ON aspUserId = aspnet_Users.UserId " & _
-                  " WHERE TranID =" & NC_TranType.NC_TranType_Company & " AND aspnet_Users.UserName =" & username.FixString(0)
+                  " WHERE TranID =" & NC_TranType.NC_TranType_User & " AND aspnet_Users.UserName =" & FixString(username, 0)
             End If
             db = New SQLHelper
-            Dim userId As Object = db.ExecScalar(strSQL, Nothing, Nothing, Nothing)
+            Dim userId As Object = db.ExecScalar(strSQL)
             If userId IsNot Nothing Then
                 Return Convert.ToInt32(userId)
             Else
@@ -465,7 +465,7 @@ Public Class App
         Try
             strSQL = "SELECT WebPrefs FROM Company"
             Dim webPrefs As Object
-            webPrefs = db.ExecScalar(strSQL, Nothing, Nothing, Nothing)
+            webPrefs = db.ExecScalar(strSQL)
             Return If(webPrefs Is Nothing, String.Empty, webPrefs).ToString
         Catch ex As Exception
             Log.Error(ex)
@@ -505,7 +505,7 @@ Public Class App
                     domWebPrefs = value
                     ' There is no WHERE clause, so every Company row receives the same
                     ' preferences.
-                    db.ExecNonQuery("UPDATE Company SET WebPrefs =" & FixField(domWebPrefs.InnerXml.ToString, NCFieldType.ncString).ToString, Nothing, Nothing, Nothing)
+                    db.ExecNonQuery("UPDATE Company SET WebPrefs =" & FixField(domWebPrefs.InnerXml.ToString, NCFieldType.ncString).ToString)
                 Catch ex As Exception
                     Log.Error(ex)
                     Throw
@@ -536,7 +536,7 @@ Public Class App
             strSQL = " INSERT INTO asp_NCLink (TranID, NCID, aspUserId) " & _
              "SELECT " & TranType & ", " & ID.ToString & ", UserId from aspnet_users " & _
              "WHERE UserName = " & FixField(username.ToString, NCFieldType.ncString).ToString
-            db.ExecNonQuery(strSQL, Nothing, Nothing, Nothing)
+            db.ExecNonQuery(strSQL)
 
         Catch ex As Exception
             ' If the link cannot be written, the membership account is deleted before the error is
@@ -559,7 +559,7 @@ Public Class App
             strSQL = " INSERT INTO asp_NCLink (TranID, NCID, aspUserId) " & _
             "SELECT 370, " & ID.ToString & ", UserId from aspnet_users " & _
             "WHERE UserName = " & FixField(UserName, NCFieldType.ncString).ToString
-            db.ExecNonQuery(strSQL, Nothing, Nothing, Nothing)
+            db.ExecNonQuery(strSQL)
         Catch ex As Exception
             System.Web.Security.Membership.DeleteUser(UserName)
             Log.Error(ex)
@@ -578,7 +578,7 @@ Public Class App
             Try
                 db = New SQLHelper
                 Dim count As Integer
-                count = Integer.Parse(db.ExecScalar(" SELECT COUNT(*) FROM tblalerts ta, aspnet_users au WHERE ta.CreatedBy = au.UserId AND au.UserName = " & FixField(strUserName.ToString, NCFieldType.ncString).ToString, Nothing, Nothing, Nothing).ToString)
+                count = Integer.Parse(db.ExecScalar(" SELECT COUNT(*) FROM tblalerts ta, aspnet_users au WHERE ta.CreatedBy = au.UserId AND au.UserName = " & FixField(strUserName.ToString, NCFieldType.ncString).ToString).ToString)
                 If count > 0 Then
                     Return True
                 Else
@@ -606,7 +606,7 @@ Public Class App
             " aspnet_UsersInRoles ON aspnet_Users.UserId = aspnet_UsersInRoles.UserId INNER JOIN " & _
             " aspnet_Roles ON aspnet_UsersInRoles.RoleId = aspnet_Roles.RoleId " & _
             " WHERE (aspnet_Roles.RoleName = N'admin') "
-            Return db.ExecScalar(strSQL, Nothing, Nothing, Nothing).ToString
+            Return db.ExecScalar(strSQL).ToString
         Catch ex As Exception
             Log.Error(ex)
             Throw
@@ -642,7 +642,7 @@ Public Class App
             " FROM aspnet_Membership INNER JOIN " & _
             " aspnet_Users ON aspnet_Membership.UserId = aspnet_Users.UserId" & _
             " WHERE aspnet_Users.UserName = " & FixField(username.ToString, NCFieldType.ncString).ToString
-            Return db.ExecScalar(strSQL, Nothing, Nothing, Nothing).ToString
+            Return db.ExecScalar(strSQL).ToString
         Catch ex As Exception
             Log.Error(ex)
             Throw
@@ -659,7 +659,7 @@ Public Class App
                  " FROM aspnet_Membership INNER JOIN " & _
                  " aspnet_Users ON aspnet_Membership.UserId = aspnet_Users.UserId" & _
                  " WHERE aspnet_Users.UserName = " & FixField(username.ToString, NCFieldType.ncString)
-            Return db.ExecScalar(strSQL, Nothing, Nothing, Nothing)
+            Return db.ExecScalar(strSQL)
         Catch ex As Exception
             Log.Error(ex)
             Throw

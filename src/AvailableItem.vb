@@ -66,6 +66,7 @@ Public Class AvailableItem
 
     Private Sub Class_Initialize_Renamed()
         mLocations = New AvailableLocations
+        mLocations.Parent = Me
     End Sub
     Public Sub New()
         MyBase.New()

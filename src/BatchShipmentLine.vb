@@ -89,11 +89,11 @@ Public Class BatchShipmentLine
             ' Any code not listed below yields an empty string.
             Status = ""
             Select Case StatusCode
-                Case BatchLineStatusCode.BatchFailurBackOrder : Status = "Failure - Back Order"
-                Case BatchLineStatusCode.BatchFailurOther : Status = "Failure - Other"
-                Case BatchLineStatusCode.BatchFailurePayment : Status = "Failure - Payment"
-                Case BatchLineStatusCode.BatchSuccess : Status = "Success"
-                Case BatchLineStatusCode.BatchSuccessBackOrder : Status = "Success - Back Order"
+                Case BatchLineStatusCode.FailureBackOrder : Status = "Failure - Back Order"
+                Case BatchLineStatusCode.FailureOther : Status = "Failure - Other"
+                Case BatchLineStatusCode.FailurePayment : Status = "Failure - Payment"
+                Case BatchLineStatusCode.Success : Status = "Success"
+                Case BatchLineStatusCode.SuccessBackOrder : Status = "Success - Back Order"
             End Select
         End Get
 

@@ -569,7 +569,7 @@ Public Class Count
           ' Header conflict check. Save aborts only when this header was edited and the stored
           ' count was modified after it was loaded. Line conflicts were already handled in
           ' Validate.
-          If m_RecInfo.ModifiedDate < Nav.LastModDate(m_Conn, m_Trans) And m_HeaderChanged Then
+          If m_RecInfo.ModifiedDate < Nav.LastModified(m_Conn, m_Trans) And m_HeaderChanged Then
             Throw New Exception("This record is being modified by another user. Save aborted - Count:Save")
           End If
         End If
@@ -707,7 +707,7 @@ Public Class Count
           ' Links the adjustment to the count. GetAcitiveCount treats a count with a linked
           ' adjustment as closed.
           m_SQL = "Update tblAdj set AdjCntID =" & DocNo & " where AdjID=" & m_AdjID
-          oSQLHelper.ExecNonQuery(m_SQL, Nothing, Nothing, Nothing)
+          oSQLHelper.ExecNonQuery(m_SQL)
         End If
 
       End If

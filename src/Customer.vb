@@ -1107,8 +1107,8 @@ Public Class Customer
             If ID <= 0 Then
                 ' An unsaved object adopts the ID of an existing row with the same FullName and
                 ' Name. Later steps then treat that row as this customer's record.
-                mID = saveHelper.ExecScalar("SELECT [NCCustomerID] FROM [dbo].[Customer] WHERE [FullName] = @FullName AND [Name] = @Name", , ,
-                                      New SqlParameter("@FullName", FullName), New SqlParameter("@Name", Name))
+                mID = saveHelper.ExecScalar("SELECT [NCCustomerID] FROM [dbo].[Customer] WHERE [FullName] = @FullName AND [Name] = @Name", , , {
+                                      New SqlParameter("@FullName", FullName), New SqlParameter("@Name", Name)})
             End If
 
             ' Nothing changed on a record that already has an ID, so the save is skipped and

@@ -91,7 +91,7 @@ Public Class FillBin
                 Dim tmpLot As Lot
                 Dim tL As Integer
                 For tL = 1 To Me.Lots.Count
-                    tmpLot = Me.Lots.Item(tL)
+                    tmpLot = Me.Lots.Lot(tL)
                     Quantity = Quantity + tmpLot.Quantity
                 Next
             Else

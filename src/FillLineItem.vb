@@ -268,7 +268,7 @@ Public Class FillLineItem
             If objShare.TranType <> NC_TranType.NC_TranType_Adjustment Then Exit Property
             If objAvItems.Contains(ItemID) Then
                 If objAvItems.Item(ItemID).Locations.Contains(objShare.Location) Then
-                    Return objAvItems.Item(ItemID).Locations.Item(objShare.Location).Qty + (Quantity - OriginalQty)
+                    Return objAvItems.Item(ItemID).Locations.Location(objShare.Location).Qty + (Quantity - OriginalQty)
                 Else
                     Return Quantity - OriginalQty
                 End If
@@ -455,14 +455,14 @@ Public Class FillLineItem
                     End If
                     ' For shipments and returns with sales tax on, the tax code starts from the
                     ' item's and is then adjusted for the customer.
-                    If (CBool(lPrefs.Item("EnableSalesTax", False)) And ((lObjShare.TranType = NC_TranType.NC_TranType_CustReturn) Or (lObjShare.TranType = NC_TranType.NC_TranType_Shipping))) Then
+                    If (CBool(lPrefs.GetValue("EnableSalesTax", False)) And ((lObjShare.TranType = NC_TranType.NC_TranType_CustReturn) Or (lObjShare.TranType = NC_TranType.NC_TranType_Shipping))) Then
                         Dim lCustomer As Customer = lObjShare.CustomerObject
                         Me.SalesTaxCodeObject.ID = 0
                         Me.SalesTaxCodeObject.ID = Me.m_Item.SalesTaxCodeID
                         Me.IsTaxable = Me.SalesTaxCodeObject.IsTaxable
                         Me.IsTaxable = SetTaxCode(Me.SalesTaxCodeObject, lCustomer, Me.IsTaxable, lPrefs)
                     End If
-                    If CBool(lPrefs.Item("ShipClass", False)) And ((lObjShare.TranType = NC_TranType.NC_TranType_CustReturn) Or (lObjShare.TranType = NC_TranType.NC_TranType_Shipping)) Then
+                    If CBool(lPrefs.GetValue("ShipClass", False)) And ((lObjShare.TranType = NC_TranType.NC_TranType_CustReturn) Or (lObjShare.TranType = NC_TranType.NC_TranType_Shipping)) Then
                         ' For these types the session object must be a ShipDoc. The document class
                         ' is used only when the item supplies none.
                         Dim lShipDoc As ShipDoc = lObjShare
@@ -1049,7 +1049,7 @@ Public Class FillLineItem
             If Not AL.Bins.Contains(Bin.BinID) Then
                 ALBin = AL.Bins.AddBin(Bin.BinID)
             Else
-                ALBin = AL.Bins.Item(Bin.BinID)
+                ALBin = AL.Bins.Bin(Bin.BinID)
             End If
 
             If Bin.Lots.Count > 0 Then
@@ -1058,7 +1058,7 @@ Public Class FillLineItem
                     If Not ALBin.Lots.Contains(Lot.ItemLot.LotSer) Then
                         ALLot = ALBin.Lots.AddLot(Lot.ItemLot.LotSer)
                     Else
-                        ALLot = ALBin.Lots.Item(Lot.ItemLot.LotSer)
+                        ALLot = ALBin.Lots.Lot(Lot.ItemLot.LotSer)
                     End If
                     ALLot.Qty = ALLot.Qty + (-1 * LineFactor * GetSaveQty(ConversionRate, Lot.OriginalQty))
                 Next
@@ -1073,14 +1073,14 @@ Public Class FillLineItem
             If Not AL.Bins.Contains(Bin.BinID) Then
                 ALBin = AL.Bins.AddBin(Bin.BinID)
             Else
-                ALBin = AL.Bins.Item(Bin.BinID)
+                ALBin = AL.Bins.Bin(Bin.BinID)
             End If
             For iLotToDeleteCount = 1 To Bin.Lots.DeletedItems.Count
                 Lot = Bin.Lots.DeletedItems(iLotToDeleteCount)
                 If Not ALBin.Lots.Contains(Lot.ItemLot.LotSer) Then
                     ALLot = ALBin.Lots.AddLot(Lot.ItemLot.LotSer)
                 Else
-                    ALLot = ALBin.Lots.Item(Lot.ItemLot.LotSer)
+                    ALLot = ALBin.Lots.Lot(Lot.ItemLot.LotSer)
                 End If
                 ALLot.Qty = ALLot.Qty + (-1 * LineFactor * GetSaveQty(ConversionRate, Lot.OriginalQty))
             Next iLotToDeleteCount
@@ -1129,18 +1129,18 @@ Public Class FillLineItem
                 ALBin = AL.Bins.AddBin(Bin.BinID)
                 ALBin.IsAvailable = Loc_Renamed.Bins.BinByID(Bin.BinID).IsAvailable
             Else
-                ALBin = AL.Bins.Item(Bin.BinID)
+                ALBin = AL.Bins.Bin(Bin.BinID)
             End If
 
             If Bin.Lots.Count > 0 Then
                 'get the lots up top so we don't get duplicates
                 Dim light_lot_index As Integer
                 For light_lot_index = 1 To Bin.Lots.Count
-                    Lot = Bin.Lots.Item(light_lot_index)
+                    Lot = Bin.Lots.Lot(light_lot_index)
                     If Not ALBin.Lots.Contains(Lot.ItemLot.LotSer) Then
                         ALLot = ALBin.Lots.AddLot(Lot.ItemLot.LotSer)
                     Else
-                        ALLot = ALBin.Lots.Item(Lot.ItemLot.LotSer)
+                        ALLot = ALBin.Lots.Lot(Lot.ItemLot.LotSer)
                     End If
                     ' QtyInLot is the change since load, signed by LineFactor and converted with
                     ' ConversionRate. Example at rate 1: original 2, now 5, LineFactor -1 gives
@@ -1216,7 +1216,7 @@ Public Class FillLineItem
             If Bin.Lots.Count > 0 Then
                 Dim light_lot_index As Integer
                 For light_lot_index = 1 To Bin.Lots.Count
-                    Lot = Bin.Lots.Item(light_lot_index)
+                    Lot = Bin.Lots.Lot(light_lot_index)
                     If Not Lot.OriginalQty = Lot.Quantity Then
                         QtyHasChanged = True
                         Exit Function
@@ -1274,7 +1274,7 @@ Public Class FillLineItem
             If Not AI.Locations.Contains(Loc_Renamed.ID) Then
                 AL = AI.Locations.AddLocation(Loc_Renamed.ID)
             Else
-                AL = AI.Locations.Item(Loc_Renamed.ID)
+                AL = AI.Locations.Location(Loc_Renamed.ID)
             End If
             ' This line's deleted and changed quantities are applied to AL before allocating, so
             ' stock this line already holds is not counted twice.
@@ -1284,7 +1284,7 @@ Public Class FillLineItem
                     ALBin = AL.Bins.AddBin(Bin.BinID)
                     ALBin.IsAvailable = Loc_Renamed.Bins.BinByID(Bin.BinID).IsAvailable
                 Else
-                    ALBin = AL.Bins.Item(Bin.BinID)
+                    ALBin = AL.Bins.Bin(Bin.BinID)
                 End If
 
                 If Bin.Lots.Count > 0 Then
@@ -1292,7 +1292,7 @@ Public Class FillLineItem
                         If Not ALBin.Lots.Contains(Lot.ItemLot.LotSer) Then
                             ALLot = ALBin.Lots.AddLot(Lot.ItemLot.LotSer)
                         Else
-                            ALLot = ALBin.Lots.Item(Lot.ItemLot.LotSer)
+                            ALLot = ALBin.Lots.Lot(Lot.ItemLot.LotSer)
                         End If
                         'Find Out How much to allocate
 
@@ -1333,7 +1333,7 @@ Public Class FillLineItem
                                 If LotNo = "" Or (LotNo <> "" And ALLot.LotNum = LotNo) Then
                                     If ALLot.Qty > 0 Then
                                         If Bin.Lots.Exists(ALLot.LotNum) Then
-                                            Lot = Bin.Lots.Item(ALLot.LotNum)
+                                            Lot = Bin.Lots.Lot(ALLot.LotNum)
                                         Else
                                             Lot = Bin.Lots.AddLot(ALLot.LotNum, ALLot.Descrip, ALLot.Expiry)
                                         End If
@@ -1433,6 +1433,14 @@ Public Class FillLineItem
     End Function
 
     ''' <summary>
+    ''' What the dependencies still allow a line without bins: their quantity in the line's units less
+    ''' what the line already holds.
+    ''' </summary>
+    Private Function GetDepNonInv() As Double
+        Return GetDisplayQty(ConversionRate, Dependency.Quantity) - Quantity
+    End Function
+
+    ''' <summary>
     ''' Component lines look up dependencies through the work order (document, process ID, due
     ''' date). Other lines use their order reference line and ship date.
     ''' </summary>
@@ -1475,7 +1483,7 @@ Public Class FillLineItem
         Dim q As Double
         If Not LotSer = "" Then
             If B.Lots.Contains(LotSer) Then
-                q = GetDisplayQty(ConversionRate, B.Lots.Item(LotSer).Qty) + PrevQty
+                q = GetDisplayQty(ConversionRate, B.Lots.Lot(LotSer).Qty) + PrevQty
                 If HasDeps Then
                     If q > Avail Then
                         Return Avail
@@ -1557,10 +1565,10 @@ Public Class FillLineItem
             If Not OrderRef.DocNo = 0 Then
                 If objShare.TranType = NC_TranType.NC_TranType_Shipping Then
                     DocType = "shipped"
-                    Deny = CBool(Parent.objprefs.Item("DenyMoreThanOrdered", False))
+                    Deny = CBool(Parent.objprefs.GetValue("DenyMoreThanOrdered", False))
                 ElseIf objShare.TranType = NC_TranType.NC_TranType_Bill Then
                     DocType = "received"
-                    Deny = CBool(Parent.objprefs.Item("DenyReceivingMoreThanOrdered", False))
+                    Deny = CBool(Parent.objprefs.GetValue("DenyReceivingMoreThanOrdered", False))
                 Else
                     Deny = False
                 End If
@@ -1670,7 +1678,7 @@ Public Class FillLineItem
             For Each Bin In Bins
                 For Each Lot In Bin.Lots
                     If BinTo.Lots.Exists(Lot.ItemLot.LotSer) Then
-                        BinTo.Lots.Item(Lot.ItemLot.LotSer).Quantity = BinTo.Lots.Item(Lot.ItemLot.LotSer).Quantity + Lot.Quantity
+                        BinTo.Lots.Lot(Lot.ItemLot.LotSer).Quantity = BinTo.Lots.Lot(Lot.ItemLot.LotSer).Quantity + Lot.Quantity
                     Else
                         BinTo.Lots.AddLot(Lot.ItemLot.LotSer, Lot.Comment, Lot.ItemLot.Expiry, Lot.Quantity, Lot.PartOf)
                     End If
@@ -1719,7 +1727,7 @@ Public Class FillLineItem
                 CurLots.Parent = Bin
                 For Each Lot In Bin.Lots
                     If CurLots.Exists(Lot.ItemLot.LotSer) Then
-                        Lot_To = CurLots.Item(Lot.ItemLot.LotSer)
+                        Lot_To = CurLots.Lot(Lot.ItemLot.LotSer)
                         Lot_To.Quantity = Lot_To.Quantity + Lot.Quantity
                     Else
                         Lot_To = CurLots.AddLot(Lot.ItemLot.LotSer, , , Lot.Quantity, , , , , , , False)
@@ -1739,7 +1747,7 @@ Public Class FillLineItem
             For Each Lot In CurLots
                 index = Lot.ItemLot.LotSer
                 If OtherLots.Exists(index) Then
-                    Lot_To = OtherLots.Item(index)
+                    Lot_To = OtherLots.Lot(index)
                     If Lot_To.Quantity = Lot.Quantity Then
                         OtherLots.Remove(index)
                         CurLots.Remove(index)
@@ -1816,7 +1824,7 @@ Public Class FillLineItem
             AI = AIs.Item(ItemID)
             'get the location of this iteration
             If AI.Locations.Contains(locationID) Then
-                AL = AI.Locations.Item(locationID)
+                AL = AI.Locations.Location(locationID)
             Else
                 AL = AI.Locations.AddLocation(locationID)
             End If
@@ -1828,7 +1836,7 @@ Public Class FillLineItem
             For Each bin In Me.FillBins
                 'get the Bin this iteration
                 If AL.Bins.Contains(bin.BinID) Then
-                    AB = AL.Bins.Item(bin.BinID)
+                    AB = AL.Bins.Bin(bin.BinID)
                 Else
                     AB = AL.Bins.AddBin(bin.BinID)
                 End If
@@ -1838,7 +1846,7 @@ Public Class FillLineItem
                 Else
                     For Each fillLot In bin.Lots
                         If AB.Lots.Contains(fillLot.ItemLot.LotSer) Then
-                            ALLot = AB.Lots.Item(fillLot.ItemLot.LotSer)
+                            ALLot = AB.Lots.Lot(fillLot.ItemLot.LotSer)
                         Else
                             ALLot = AB.Lots.AddLot(fillLot.ItemLot.LotSer)
                             ALLot.Descrip = fillLot.ItemLot.Descrip

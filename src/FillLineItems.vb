@@ -199,7 +199,7 @@ Imports System.Runtime.InteropServices
 
                 ' The package count is rebuilt from the quantity left after the removal, so it
                 ' must run after the line is taken out of m_Items.
-                If CBool(objprefs.Item("CountPckgOnShip", True)) And (.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Or .TranType = NCDataTypes.NC_TranType.NC_TranType_Transfer) Then
+                If CBool(objprefs.GetValue("CountPckgOnShip", True)) And (.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Or .TranType = NCDataTypes.NC_TranType.NC_TranType_Transfer) Then
 
                     If .TranType = NCDataTypes.NC_TranType.NC_TranType_Transfer Then
                         .NumOfPackages = .LineItems.TotalQuantity
@@ -270,9 +270,9 @@ Imports System.Runtime.InteropServices
 
                     ' With DenyMoreThanOrdered, a shipment that already has a line from a sales
                     ' order accepts no new lines unless IgnoreAddToOrder is True.
-                    If (Not IgnoreAddToOrder And CBool(objprefs.Item("DenyMoreThanOrdered", False))) And ObjShare.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping And Me.ItemsHaveSalesOrders Then
+                    If (Not IgnoreAddToOrder And CBool(objprefs.GetValue("DenyMoreThanOrdered", False))) And ObjShare.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping And Me.ItemsHaveSalesOrders Then
                         Call modErrorHandler.RaiseError(527, MODNAME & ":AddLine", "Can only add items that were ordered")
-                    ElseIf (CBool(objprefs.Item("DenyReceivingMoreThanOrdered", False))) And ObjShare.TranType = NCDataTypes.NC_TranType.NC_TranType_Bill And Me.ItemsHaveSalesOrders Then
+                    ElseIf (CBool(objprefs.GetValue("DenyReceivingMoreThanOrdered", False))) And ObjShare.TranType = NCDataTypes.NC_TranType.NC_TranType_Bill And Me.ItemsHaveSalesOrders Then
                         ' The receiving rule applies only when this list is the document's main
                         ' LineItems.
                         If ObjShare.LineItems Is Me Then
@@ -406,6 +406,34 @@ NOBother:
         Next
 
     End Function
+    ''' <summary>
+    ''' Checks every line against the stock at LocationID measured as CheckWhat, each line's change
+    ''' since load signed by LineFactor (FillLineItem.VerifyQuantity). The messages of all lines come
+    ''' back in ErrorText when ReturnError is set; otherwise they raise error 551.
+    ''' </summary>
+    Public Sub VerifyQuantity(ByVal LocationID As Integer, ByVal LineFactor As Short, ByVal CheckWhat As NCDataTypes.NC_CheckQtyType,
+                              ByVal CheckLocOrBinIsAvailable As Boolean, ByVal CheckHasChanged As Boolean,
+                              Optional ByVal ReturnError As Boolean = False, Optional ByRef ErrorText As String = "")
+        Dim Loc As New Location(TicketField, objprefs, objflds)
+        Loc.Load(LocationID)
+        Dim AIs As New AvailableItems(TicketField, objflds, objprefs)
+        AIs.Load_CheckQty(GetItemString(Me), CStr(LocationID), CheckWhat, GetTranSensitiveDate(App.Sessions.Item(TicketField).ObjShare, objprefs), False, 1)
+        Dim sMsg As String = ""
+        For Each li As FillLineItem In Me
+            If Not AIs.Contains(CStr(li.ItemID)) Then AIs.AddItem(CStr(li.ItemID))
+            With AIs.Item(li.ItemID).Locations
+                Dim AL As AvailableLocation = If(.Contains(LocationID), .Location(LocationID), .AddLocation(LocationID))
+                sMsg &= li.VerifyQuantity(AL, Loc, LineFactor, CheckWhat, CheckLocOrBinIsAvailable, CheckHasChanged)
+            End With
+        Next
+        If sMsg = "" Then Exit Sub
+        If ReturnError Then
+            ErrorText = sMsg
+        Else
+            RaiseError(ERR_QTY_NOT_ENOUGH, "FillLineItems:VerifyQuantity", sMsg)
+        End If
+    End Sub
+
     Friend Sub Load(ByRef i As FillLineItem)
         Me.Add(i)
     End Sub

@@ -286,7 +286,7 @@ Public Class ItemToFill
             For Each ItemLoc In ItemLocations
                 ' Locations unknown to Availability are neither reset nor shaved.
                 If Item.Locations.Contains(CInt(ItemLoc.LocationID)) Then
-                    Loc = Item.Locations.Item(ItemLoc.LocationID)
+                    Loc = Item.Locations.Location(ItemLoc.LocationID)
 
                     'Now, if we are in this part of allocate because of a function call to allocateByLocation
                     'we should be allowed to reach into other locations alread marked, and shave off some amount

@@ -121,7 +121,7 @@ Option Explicit On
             mIsNCItem = CBool(ds.Tables(0).Rows(0)("IsNCItem"))
             dr = ds.Tables(0).Rows(0)
 
-            mQBReqTag = modShared.Nlz(dr("RequestTag"), "ItemInventoryQueryRq")
+            mQBReqTag = Nlz(dr("RequestTag"), "ItemInventoryQueryRq")
 
             mHasQty = CBool(ds.Tables(0).Rows(0)("HasQty"))
             ds = Nothing

@@ -188,7 +188,7 @@ Public Class Kit
 			' have no component for its selection.
 			If dt.Rows(i)("KitComponentID") <> KitComponentID Then
 				'load when new component arises
-				objComponent = Components.Add(dt.Rows(i)("DisplayOrder"), dt.Rows(i)("ComponentName"), modShared.Nlz(dt.Rows(i)("Description"), ""), dt.Rows(i)("ComponentType"), dt.Rows(i)("KitComponentID"))
+				objComponent = Components.Add(dt.Rows(i)("DisplayOrder"), dt.Rows(i)("ComponentName"), Nlz(dt.Rows(i)("Description"), ""), dt.Rows(i)("ComponentType"), dt.Rows(i)("KitComponentID"))
 				with objcomponent
 					.IsActive = dt.Rows(i)("IsActive")
 					.IsPrintable = dt.Rows(i)("IsPrintable")
@@ -197,8 +197,8 @@ Public Class Kit
 			End If
 			objSelection = objComponent.Selections.Add(dt.Rows(i)("KitSelectionItemID"), dt.Rows(i)("FullName"), dt.Rows(i)("Price"), dt.Rows(i)("QtyPerUnit"), dt.Rows(i)("IsDefault"), 0, "", False, 0, 0)
 			objSelection.KitSelectionID = dt.Rows(i)("KitSelectionID")
-			objSelection.BOMComponentID = modShared.Nlz(dt.Rows(i)("BOMCompID"), 0)
-			objSelection.SalesDescription = modShared.Nlz(dt.Rows(i)("SalesDesc"), "")
+			objSelection.BOMComponentID = Nlz(dt.Rows(i)("BOMCompID"), 0)
+			objSelection.SalesDescription = Nlz(dt.Rows(i)("SalesDesc"), "")
 			If dt.Rows(i)("ComponentType") = NCDataTypes.KitType.YesNo Then
 				' For Yes/No components, inclusion is the inverse of IsOptional. The loaded state
 				' is also kept in OriginalIsIncluded.

@@ -295,7 +295,7 @@ Public Class KitSelection
             If Value <> mPrice Then
                 ' While the owner is loaded with UpdateKitPrice on, price edits are refused.
                 ' Before loading, prices can be set freely.
-                If CBool(Parent.Parent.Parent.Parent.Parent.objPrefs.Item("UpdateKitPrice", False)) And Parent.Parent.Parent.Parent.Parent.IsLoaded Then
+                If CBool(Parent.Parent.Parent.Parent.Parent.objPrefs.GetValue("UpdateKitPrice", False)) And Parent.Parent.Parent.Parent.Parent.IsLoaded Then
                     RaiseError(527, "KitSelection:Price_let", _
                         "To edit a Kit Selections Price you must shut off the preference that requires Kit Selections to have the same price as its item's.")
                 Else
@@ -327,7 +327,7 @@ Public Class KitSelection
                     If objShare IsNot Nothing Then
                         ' objShare is late-bound, so IsLoaded, Customer and FX are resolved at run
                         ' time on whatever CurrentObj supplied.
-                        If CBool(Parent.Parent.Parent.Parent.Parent.objPrefs.Item("KitPricing", False)) And objShare.IsLoaded Then
+                        If CBool(Parent.Parent.Parent.Parent.Parent.objPrefs.GetValue("KitPricing", False)) And objShare.IsLoaded Then
                             ' kit is a pricing group so we need to get a price for the item based on the qty
                             strSQLstmt = "exec sp_GetPrice @ItemID,@QtyPerUnit,@Customer,@FXID,@ExchangeRate,NULL,@KitSelectionID"
                             Params = New SqlParameter() { _

@@ -282,7 +282,7 @@ Public Class LicenseManager
             sql = "USE NCKEYS; DELETE NCKeys WHERE LicKey=" & _
                                     FixField(lk.Key.ToString, NCDataTypes.NCFieldType.ncString)
 
-            sqlHelp.ExecNonQuery(sql, Nothing, Nothing, Nothing)
+            sqlHelp.ExecNonQuery(sql)
             mKeys.Remove(key)
 
         Catch ex As Exception

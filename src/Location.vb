@@ -261,4 +261,43 @@ Public Class Location
 
 #End Region
 
+    ''' <summary>
+    ''' Loads the location from tblLocations with its bins from tblBin (BinID as the bin's Index) and
+    ''' its custom fields, and leaves it unchanged. An unknown ID raises 532. The two flags are the
+    ''' callers' read-only and calendar switches; no calendars are kept here, so they change nothing.
+    ''' </summary>
+    Public Sub Load(ByVal ID As Integer, Optional ByVal IsReadOnly As Boolean = False, Optional ByVal LoadCalendars As Boolean = False)
+        Dim sql As New SQLHelper
+        Try
+            Dim ds As DataSet = sql.GetDataSet("SELECT * FROM tblLocations WHERE LocID = @LocID;" & _
+                " SELECT BinID, BinName, IsAvailable, IsDefault FROM tblBin WHERE LocID = @LocID ORDER BY BinID", , , _
+                {New SqlClient.SqlParameter("@LocID", ID)})
+            If Not DsTableHasRows(ds, 0) Then RaiseError(ERR_NO_RECORD, "Location:Load", "Location " & ID & " does not exist.")
+            Clear()
+            With ds.Tables(0).Rows(0)
+                mID = ID
+                mName = Nlz(.Item("LocLocation"), "")
+                mIsActive = Nlz(.Item("LocActive"), True)
+                mIsAvailable = Nlz(.Item("LocIsAvailable"), True)
+                mIsFixed = Nlz(.Item("LocIsFixed"), False)
+                mNotes = Nlz(.Item("LocNotes"), "")
+                mAddr.Addr1 = Nlz(.Item("LocAddr1"), "")
+                mAddr.Addr2 = Nlz(.Item("LocAddr2"), "")
+                mAddr.Addr3 = Nlz(.Item("LocAddr3"), "")
+                mAddr.City = Nlz(.Item("LocCity"), "")
+                mAddr.State = Nlz(.Item("LocState"), "")
+                mAddr.Zip = Nlz(.Item("LocZip"), "")
+                mAddr.Country = Nlz(.Item("LocCountry"), "")
+            End With
+            If objFlds IsNot Nothing Then objFlds.LoadValues(ds, CustomFieldTable, Me)
+            For Each dr As DataRow In ds.Tables(1).Rows
+                mBins.Add(dr("BinName"), Abs(CShort(dr("IsDefault"))), dr("BinID"), dr("IsAvailable"))
+            Next
+            mIsLoaded = True
+            mIsNew = False
+            ResetHasChanged(False)
+        Finally
+            sql.CloseConnection()
+        End Try
+    End Sub
 End Class

@@ -79,12 +79,12 @@ Public Class Lot
                     m_dblQtySave = Value
                     ' On shipments, the package count follows the total line quantity when
                     ' CountPckgOnShip is on.
-                    If CBool(App.CompanyPrefs.Item("CountPckgOnShip", True)) And objParent.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Then
+                    If CBool(App.CompanyPrefs.GetValue("CountPckgOnShip", True)) And objParent.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Then
                         objParent.Packages = objParent.LineItems.TotalQuantity
                     End If
                     ' On shipments, the weight follows the total line weight when TotalWeight is
                     ' on.
-                    If CBool(App.CompanyPrefs.Item("TotalWeight", False)) And objParent.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Then
+                    If CBool(App.CompanyPrefs.GetValue("TotalWeight", False)) And objParent.TranType = NCDataTypes.NC_TranType.NC_TranType_Shipping Then
                         objParent.Weight = objParent.LineItems.TotalWeight
                     End If
                     'Price might be affected

@@ -156,9 +156,9 @@ Public Class Lots
                     DS = sql.GetDataSet("select * from tblItem_LotSer where ItemID = " & .ItemID & " and LotSer=" & modShared.FixField(.LotSer, NCDataTypes.NCFieldType.ncString), Conn, Tran, Nothing, True)
                     ' No stored row leaves the description blank and gives the default expiry.
                     If DS.Tables(0).Rows.Count > 0 Then
-                        .Descrip = modShared.Nlz(DS.Tables(0).Rows(0)("Description"), "")
+                        .Descrip = Nlz(DS.Tables(0).Rows(0)("Description"), "")
                         ' A null expiry falls back to today.
-                        .Expiry = modShared.Nlz(DS.Tables(0).Rows(0)("Expiry"), Date.Now)
+                        .Expiry = Nlz(DS.Tables(0).Rows(0)("Expiry"), Date.Now)
                         Call App.CustomFields.LoadValues(DS, .CustomFieldTable, oLot.ItemLot)
                     Else
                         ' For example, DefaultExpiryDays = 30 gives an expiry 30 days from now; a
@@ -171,11 +171,11 @@ Public Class Lots
                     .Expiry = Date.Now.AddDays(CDbl(App.CompanyPrefs("DefaultExpiryDays", 0)))
 
                     'from UI
-                    .Item("LotSerCust1") = Cust1
-                    .Item("LotSerCust2") = Cust2
-                    .Item("LotSerCust3") = Cust3
-                    .Item("LotSerCust4") = Cust4
-                    .Item("LotSerCust5") = Cust5
+                    .CustomField("LotSerCust1") = Cust1
+                    .CustomField("LotSerCust2") = Cust2
+                    .CustomField("LotSerCust3") = Cust3
+                    .CustomField("LotSerCust4") = Cust4
+                    .CustomField("LotSerCust5") = Cust5
                 End If
                 .IsLotEntry = True
             End With

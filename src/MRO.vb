@@ -279,7 +279,7 @@ Public Property Customer() As Integer
 
         ' A user with a SalesRepID may pick only customers whose default sales rep matches that
         ' ID.
-        If cDAL.Nlz(Me.objUser.Item("SalesRepID"), 0) <> 0 And cDAL.Nlz(Me.objUser.Item("SalesRepID"), 0) <> cDAL.Nlz(ds.Tables(0).Rows(0)("SalesRep"), 0) Then
+        If cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> 0 And cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> cDAL.Nlz(ds.Tables(0).Rows(0)("SalesRep"), 0) Then
             RaiseError(AOErrors.AO_INVALID_CUST_FOR_SALESREP, "Customer_Let", "Sales reps can only select their own customers. Please set the default Sales Rep in the Customer List.")
         End If
 
@@ -579,28 +579,28 @@ Public Function Load(ByVal TranType As NC_TranType, ByVal DocNo As Integer, Opti
                 Me.TranType = TranType
                 m_DocNo = DocNo
                 m_Customer = rs("MROCustomerID")
-                m_Class = modShared.Nlz(rs("MROClassID"), 0)
-                m_FOB = modShared.Nlz(rs("MROFOB"), "")
+                m_Class = Nlz(rs("MROClassID"), 0)
+                m_FOB = Nlz(rs("MROFOB"), "")
                 m_Location = rs("MROShipFromID")
                 m_ShipTo = rs("MROShipToID")
-                m_CustomerPO = modShared.Nlz(rs("MROCustomerPO"), "")
+                m_CustomerPO = Nlz(rs("MROCustomerPO"), "")
                 m_DocDate = rs("MROOrderDate")
                 m_ShipDate = rs("MRODueDate")
-                m_PriceLevel = modShared.Nlz(rs("PriceNameID"), 0)
-                m_Terms = modShared.Nlz(rs("MROTermID"), 0)
-                m_SalesRep = modShared.Nlz(rs("MROSalesRepID"), 0)
-                m_ShipMethod = modShared.Nlz(rs("MROShipMethodID"), 0)
-                m_Memo = modShared.Nlz(rs("MRODescription"), "")
-                m_PreparedBy = modShared.Nlz(rs("MROCreatedBy"), "")
+                m_PriceLevel = Nlz(rs("PriceNameID"), 0)
+                m_Terms = Nlz(rs("MROTermID"), 0)
+                m_SalesRep = Nlz(rs("MROSalesRepID"), 0)
+                m_ShipMethod = Nlz(rs("MROShipMethodID"), 0)
+                m_Memo = Nlz(rs("MRODescription"), "")
+                m_PreparedBy = Nlz(rs("MROCreatedBy"), "")
                 m_IsApproved = rs("MROIsApproved")
                 m_Vendor = rs("MROVendorID")
-                m_FactoryOrderNum = modShared.Nlz(rs("MROFactoryOrderNum"), "")
+                m_FactoryOrderNum = Nlz(rs("MROFactoryOrderNum"), "")
                 ' When the stored value is null, the modified and created stamps fall back to the
                 ' current time and "N/A".
-                mRecInfo.ModifiedDate = modShared.Nlz(rs("MROLastModified"), Now)
-                mRecInfo.CreatedDate = modShared.Nlz(rs("MRODateCreated"), Now)
-                mRecInfo.ModifiedBy = modShared.Nlz(rs("MROUserLastModified"), "N/A")
-                mRecInfo.CreatedBy = modShared.Nlz(rs("MROUserCreated"), "N/A")
+                mRecInfo.ModifiedDate = Nlz(rs("MROLastModified"), Now)
+                mRecInfo.CreatedDate = Nlz(rs("MRODateCreated"), Now)
+                mRecInfo.ModifiedBy = Nlz(rs("MROUserLastModified"), "N/A")
+                mRecInfo.CreatedBy = Nlz(rs("MROUserCreated"), "N/A")
 
                 'custom fields
                 mobjFlds.LoadValues(ds, CustomFieldTable, Me)
@@ -616,12 +616,12 @@ Public Function Load(ByVal TranType As NC_TranType, ByVal DocNo As Integer, Opti
                 li = LineItems.AddLine(0, "", 0, 0, "", 0)
 
                 li.ItemType = rs("NCItemTypeID")
-                li.Comment = modShared.Nlz(rs("MROIComment"), "")
-                li.Description = modShared.Nlz(rs("MROIDescription"), "")
+                li.Comment = Nlz(rs("MROIComment"), "")
+                li.Description = Nlz(rs("MROIDescription"), "")
                 li.PriceSave = rs("MROIPrice")
                 li.UOM = rs("MROIUOMID")
                 li.CostSave = rs("AverageCost")
-                li.SetStandards(rs("Price"), li.CostSave, modShared.Nlz(rs("PriceLevelID"), 0))
+                li.SetStandards(rs("Price"), li.CostSave, Nlz(rs("PriceLevelID"), 0))
                 li.ConversionRate = rs("MROIConversionRate")
                 li.IsCleared = rs("MROIIsCleared")
                 li.Index = rs("MROICntr")
@@ -629,7 +629,7 @@ Public Function Load(ByVal TranType As NC_TranType, ByVal DocNo As Integer, Opti
                 li.NameNumber = rs("FullName")
                 li.PrevLineNo = rs("MROIDisplayOrder")
                 li.QtyOrderedSave = rs("MROIQuantity")
-                li.QtyShippedSave = modShared.Nlz(rs("MROIShipped"), 0)
+                li.QtyShippedSave = Nlz(rs("MROIShipped"), 0)
                 li.CommissionPercent = rs("MROICommissionPercent")
                 li.Margin = rs("MROIMargin")
                 mobjFlds.LoadValues(rs, li.CustomFieldTable, li)
@@ -708,7 +708,7 @@ Public Function Save() As Boolean
             Nav.LastDocNo = m_DocNo
 
             'compare UserLastModified
-            If mRecInfo.ModifiedDate < Nav.Max Then
+            If mRecInfo.ModifiedDate < Nav.LastModified Then
                 Throw New Exception("Invalid modified date!")
             End If
         End If

@@ -214,7 +214,7 @@ Imports PriteNex.NCDataTypes
                             Dim DSAlias As DataSet = SQLHelper.GetDataSet(sSQL, Nothing, Nothing, Nothing, True)
                             If DSAlias.Tables(0).Rows.Count > 0 Then
                                 'ItemDescription
-                                If objPrefs.Item("EnableSampleTracking", False) Then
+                                If objPrefs.GetValue("EnableSampleTracking", False) Then
                                     objInfo.Desc = CStr(Nlz(DSAlias.Tables(0).Rows(0)("customerdescription"), ""))
                                 End If
                                 objInfo.AliasPartNoID = DSAlias.Tables(0).Rows(0)("icid")
@@ -238,7 +238,7 @@ Imports PriteNex.NCDataTypes
 
                     ' Purchase-side types need Is Purchased, reject groups and jobs, and take
                     ' the purchase unit and cost.
-                    Case NC_TranType.NC_TranType_PO, NC_TranType.NC_TranType_WO_Assy, NC_TranType.NC_TranType_RFP, NC_TranType.NC_TranType_VendReturn
+                    Case NC_TranType.NC_TranType_PO, NC_TranType.NC_TranType_WO, NC_TranType.NC_TranType_RFP, NC_TranType.NC_TranType_CreditMemo
                         If Not Nlz(DSInventroy.Tables(0).Rows(0)("IsPurchased"), False) Then
                             RaiseError(548, MODNAME & ":" & "GetItemInfo", "The group this item belongs to is not marked as 'Is Purchased'")
                         End If
@@ -259,7 +259,7 @@ Imports PriteNex.NCDataTypes
                             ' The preferred-vendor restriction applies to purchase orders
                             ' only. RFP, assembly and vendor return lines fall back to the
                             ' item's purchase cost.
-                            If CBool(objPrefs.Item("LimitItemsByVendor", False)) And TranType = NC_TranType.NC_TranType_PO Then
+                            If CBool(objPrefs.GetValue("LimitItemsByVendor", False)) And TranType = NC_TranType.NC_TranType_PO Then
                                 RaiseError(548, MODNAME & ":" & "GetItemInfo", "Item " & objInfo.NameNumber & " does not have the current vendor listed as one of its preferred vendors.")
                             End If
                         End If
@@ -285,7 +285,7 @@ Imports PriteNex.NCDataTypes
 
                 ' Work order picks check availability only when CheckAvailableOnWOPick is on;
                 ' sales, quote and shipping lines always check.
-                Dim bCheckAvailOnWoPick As Boolean = IIf(TranType = NC_TranType.NC_TranType_WO, CBool(objPrefs.Item("CheckAvailableOnWOPick", False)), True)
+                Dim bCheckAvailOnWoPick As Boolean = IIf(TranType = NC_TranType.NC_TranType_WO, CBool(objPrefs.GetValue("CheckAvailableOnWOPick", False)), True)
 
                 ' The available quantity is converted into the line's unit with the same
                 ' ConvRate as price and cost.

@@ -87,10 +87,10 @@ Imports NCDataTypes
             ' date or address is rejected.
             If Value <> Me.KitQuantity Then
                 'Change of kit quantity is allowed only if there is only one ship date present
-                If (Me.ShipDates.Count > 1) Or (Me.ShipDates.Item(1).ShipToAddr.Count > 1) Then
+                If (Me.ShipDates.Count > 1) Or (Me.ShipDates.ItemByIndex(1).ShipToAddr.Count > 1) Then
                     RaiseError(527, "OrderLineItem:KitQuantity", "The quantity for lines with multiple ship dates/ship to locations must be edited through the ship dates ot ship to locations forms.")
                 Else
-                    Me.ShipDates.Item(1).ShipToAddr.Item(1).KitQty = CInt(Value)
+                    Me.ShipDates.ItemByIndex(1).ShipToAddr.Item(1).KitQty = CInt(Value)
                 End If
             End If
         End Set
@@ -296,7 +296,7 @@ Imports NCDataTypes
                     'Don't delete the dependencies if this is a new item
                     If Not Me.m_Item.ItemID = 0 Then
                         For i = 1 To Me.ShipDates.Count
-                            idShipDate = Me.ShipDates.Item(i)
+                            idShipDate = Me.ShipDates.ItemByIndex(i)
                             Me.ShipDates.DeleteLine(idShipDate.ShipDate)
                         Next
                     End If
@@ -447,12 +447,12 @@ Imports NCDataTypes
             Dim i2 As Short
             If CheckAll And Not m_HasChanged Then
                 For i1 = 1 To Me.ShipDates.Count
-                    If Me.ShipDates.Item(i1).HasChanged Then
+                    If Me.ShipDates.ItemByIndex(i1).HasChanged Then
                         m_HasChanged = True
                         Exit For
                     End If
-                    For i2 = 1 To Me.ShipDates.Item(i1).ShipToAddr.Count
-                        If Me.ShipDates.Item(i1).ShipToAddr.Item(i2).HasChanged Then
+                    For i2 = 1 To Me.ShipDates.ItemByIndex(i1).ShipToAddr.Count
+                        If Me.ShipDates.ItemByIndex(i1).ShipToAddr.Item(i2).HasChanged Then
                             m_HasChanged = True
                             Exit For
                         End If
@@ -546,7 +546,7 @@ Imports NCDataTypes
             m_QtyOriginal = 0
             For j = 1 To Me.ShipDates.Count
 
-                idShipDate = Me.ShipDates.Item(j)
+                idShipDate = Me.ShipDates.ItemByIndex(j)
                 For k = 1 To idShipDate.ShipToAddr.Count
                     itsLoc = idShipDate.ShipToAddr.Item(k)
                     m_QtyOriginal += itsLoc.QtyOrdered
@@ -585,7 +585,7 @@ Imports NCDataTypes
                 m_QtyOriginal = Value
                 'Change qty ordered for whole object type. Sync the qty with the actual dates.
                 For i = 1 To Me.m_Dates.Count
-                    idshipDate = Me.m_Dates.Item(i)
+                    idshipDate = Me.m_Dates.ItemByIndex(i)
                     idshipDate.QtyOrdered = Value
                 Next
             End If
@@ -649,7 +649,7 @@ Imports NCDataTypes
             m_QtyShip = 0
 
             For j = 1 To Me.ShipDates.Count
-                idShipDate = Me.ShipDates.Item(j)
+                idShipDate = Me.ShipDates.ItemByIndex(j)
                 For k = 1 To idShipDate.ShipToAddr.Count
                     itsLoc = idShipDate.ShipToAddr.Item(k)
                     m_QtyShip += itsLoc.QtyShipped
@@ -728,7 +728,7 @@ Imports NCDataTypes
                 'Sum qty ordered - qty shipped
                 With Me
                     For j = 1 To Me.ShipDates.Count
-                        idshipDate = Me.ShipDates.Item(j)
+                        idshipDate = Me.ShipDates.ItemByIndex(j)
                         cBackOrder = idshipDate.QtyOrdered - idshipDate.QtyShipped
 
                         If cBackOrder < 0 Then cBackOrder = 0 'for case when shipped more than ordered.

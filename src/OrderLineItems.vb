@@ -191,7 +191,7 @@ Public Class OrderLineItems
                                     ks = KitObject.Components.Item(m).Selections.Item(CStr(oli.ItemID))
                                     ' The kit qty per is read from the first ship-to of the first
                                     ' ship date, where AddKit and UpdateKit keep it.
-                                    ks.QtyPerUnit = oli.ShipDates.Item(1).ShipToAddr.Item2(1).KitQtyPer
+                                    ks.QtyPerUnit = oli.ShipDates.ItemByIndex(1).ShipToAddr.Item2(1).KitQtyPer
                                     ks.Price = oli.Price
                                     ks.IsShippedOrCleared = oli.IsCleared Or oli.QtyShipped > 0
                                     If KitObject.Components.Item(m).ComponentType = NCDataTypes.KitType.YesNo Then
@@ -1094,7 +1094,7 @@ E_Handle:
 
             For Each oline In Me
                 If oline.KitGroupID = KitGroupID Then
-                    KitPrice += (oline.Price * oline.ShipDates.Item(1).ShipToAddr.Item2(1).KitQtyPer)
+                    KitPrice += (oline.Price * oline.ShipDates.ItemByIndex(1).ShipToAddr.Item2(1).KitQtyPer)
                 End If
             Next
         End Get
@@ -1147,7 +1147,7 @@ E_Handle:
                 Else
                     'go backwards to delete fine
                     For dids = oline.ShipDates.Count To 1 Step -1
-                        shipdt = oline.ShipDates.Item(dids)
+                        shipdt = oline.ShipDates.ItemByIndex(dids)
                         ' The first ship-to's qty per is kept for the ship-tos and ship dates
                         ' added below.
                         kitqtyper = shipdt.ShipToAddr.Item2(1).KitQtyPer
@@ -1245,13 +1245,13 @@ E_Handle:
             'if not one date then it would cascade into multiple dates
             If oline.ShipDates.Count > 1 Then
                 Exit Function
-            ElseIf oline.ShipDates.Item(1).ShipDate <> NewDate And oline.ShipDates.Item(1).ShipDate <> Parent.ShipDate Then
+            ElseIf oline.ShipDates.ItemByIndex(1).ShipDate <> NewDate And oline.ShipDates.ItemByIndex(1).ShipDate <> Parent.ShipDate Then
                 'make sure if the first line is a different date
                 DoWarn = True
             ElseIf date1 = "" Then
                 'remembers first date
-                date1 = oline.ShipDates.Item(1).ShipDate
-            ElseIf oline.ShipDates.Item(1).ShipDate <> CDate(date1) Then
+                date1 = oline.ShipDates.ItemByIndex(1).ShipDate
+            ElseIf oline.ShipDates.ItemByIndex(1).ShipDate <> CDate(date1) Then
                 'make sure rest or lines have the ame ship date as first line
                 DoWarn = True
             End If
@@ -1278,10 +1278,10 @@ E_Handle:
         'the per line per vendor information is still correct
 
         For Each oi In Me
-            shipto = oi.ShipDates.Item(1).ShipToAddr
+            shipto = oi.ShipDates.ItemByIndex(1).ShipToAddr
             ' The first ship date is replaced by the new date, and its existing ship-tos are
             ' passed along.
-            oi.ShipDates.ReAdd(NewShipDate, oi.ShipDates.Item(1), shipto, True, Nothing)
+            oi.ShipDates.ReAdd(NewShipDate, oi.ShipDates.ItemByIndex(1), shipto, True, Nothing)
         Next
 
     End Sub

@@ -217,7 +217,7 @@ Public Class OrdersToFillList
                         End If
                         For i = 1 To lnCnt
                             With so
-                                .Load(EnumTransType.Shipping, CInt(currOrd.ID), True) 'sonar 324959
+                                .Load(NC_TranType.NC_TranType_Shipping, CInt(currOrd.ID), True) 'sonar 324959
                             End With
                             If colItemLoc.Count <> 0 Then
                                 lLocID = CInt(colItemLoc.Item(i))
@@ -233,7 +233,7 @@ Public Class OrdersToFillList
                                 ' equals strExistingDoc, the ship doc prepared earlier in this
                                 ' call is reused. For example, order 1001, ship-to 2, customer 55
                                 ' at location 10 gives "1001-<type>-<date>-2-55-10".
-                                strTempSource = CStr(currOrd.ID) & "-" & CLng(EnumTransType.Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID)
+                                strTempSource = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID)
                                 If CBool(m_objPrefs("AllowNegInv", False)) Then
                                     oDep.DocNo = CInt(currOrd.ID)
                                     oDep.TranType = NCDataTypes.NC_TranType.NC_TranType_SalesOrder
@@ -242,7 +242,7 @@ Public Class OrdersToFillList
                                     oDep.ShipDate = currOrd.ShipDate
                                     oDep.ShiptoID = currOrd.ShiptoID
 
-                                    sql = " exec sp_GetExistingShipDocNo " & currOrd.ID & "," & (EnumTransType.Shipping) & "," & _
+                                    sql = " exec sp_GetExistingShipDocNo " & currOrd.ID & "," & (NC_TranType.NC_TranType_Shipping) & "," & _
                                              FixField(currOrd.ShipDate, NCDataTypes.NCFieldType.ncDate) & "," & currOrd.ShiptoID & "," & so.Customer & "," & lLocID & "," & oDep.ItemID & "," & oDep.LineNo
 
                                     rs = SQ.GetDataSet(sql, Nothing, Nothing, Nothing, True)
@@ -262,7 +262,7 @@ Public Class OrdersToFillList
                                         ' the same doc then keep working on the already open
                                         ' object.
                                         If lPrevDoc <> lExistingDoc Then
-                                            ship = ShipDocEdit(EnumTransType.Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
+                                            ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
                                         End If
                                         ship.Activate()
                                         ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
@@ -303,7 +303,7 @@ Public Class OrdersToFillList
                                             ' items with the same order, date, ship-to, customer
                                             ' and location are added to it instead of starting
                                             ' another doc.
-                                            strExistingDoc = CStr(currOrd.ID) & "-" & CLng(EnumTransType.Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
+                                            strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
                                             ship.Activate()
                                             ' When a doc has just been prepared, no line is added
                                             ' if none matches. ItemLine can then be Nothing and
@@ -319,9 +319,9 @@ Public Class OrdersToFillList
                                         ' availability list at this location. Other items take
                                         ' their quantity directly.
                                         If Not ItemLine.IsSerialized Then
-                                            ItemLine.Quantity = ItemLine(False)
+                                            ItemLine.Quantity = ItemLine.OpenQuantity(False)
                                         Else
-                                            ItemLine.Allocate(AIS, orderLoc, True, NCDataTypes.NC_CheckQtyType.NC_AvailableToSell, True, True, ItemLine(False), "")
+                                            ItemLine.Allocate(AIS, orderLoc, True, NCDataTypes.NC_CheckQtyType.NC_AvailableToSell, True, True, ItemLine.OpenQuantity(False), "")
                                         End If
                                     End If
 
@@ -341,7 +341,7 @@ Public Class OrdersToFillList
                                             oDep.ShipDate = currOrd.ShipDate
                                             oDep.ShiptoID = currOrd.ShiptoID
 
-                                            sql = " exec sp_GetExistingShipDocNo " & currOrd.ID & "," & (EnumTransType.Shipping) & "," & _
+                                            sql = " exec sp_GetExistingShipDocNo " & currOrd.ID & "," & (NC_TranType.NC_TranType_Shipping) & "," & _
                                                      FixField(currOrd.ShipDate, NCDataTypes.NCFieldType.ncDate) & "," & currOrd.ShiptoID & "," & so.Customer & "," & lLocID & "," & oDep.ItemID & "," & oDep.LineNo
 
                                             rs = SQ.GetDataSet(sql, Nothing, Nothing, Nothing, True)
@@ -357,7 +357,7 @@ Public Class OrdersToFillList
                                             myShipDate = so.LineItems(oDep.LineNo).ShipDates(oDep.ShipDate) 'sonar 324959
                                             If lExistingDoc Then
                                                 If lPrevDoc <> lExistingDoc Then
-                                                    ship = ShipDocEdit(EnumTransType.Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
+                                                    ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
                                                 End If
                                                 ship.Activate()
                                                 ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
@@ -389,7 +389,7 @@ Public Class OrdersToFillList
                                                     'make sure to reset the cached ship doc and start from scratch
                                                     ship = Nothing
                                                     ship = so.PrepareShipDoc(myShipDate.ShipDate, QShipTo.ShipToAddr, lLocID) 'sonar 324959
-                                                    strExistingDoc = CStr(currOrd.ID) & "-" & CLng(EnumTransType.Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
+                                                    strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
                                                     ship.Activate()
                                                     ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
 
@@ -587,6 +587,20 @@ Public Class OrdersToFillList
             sq.CloseConnection()
         End Try
     End Sub
+    ''' <summary>
+    ''' Loads the open lines of one sales order that ship on ShipDate from the order's location,
+    ''' through LoadOrders.
+    ''' </summary>
+    Public Sub LoadFromSalesOrders(ByVal SO As SalesOrder, ByVal ShipDate As Date)
+        orderFilter.DocNo = SO.DocNo
+        orderFilter.CustomerID = SO.Customer
+        orderFilter.LocationID = SO.Location
+        orderFilter.FilterShipDate = True
+        orderFilter.ShipDateFrom = ShipDate
+        orderFilter.ShipDateTo = ShipDate
+        LoadOrders()
+    End Sub
+
     ''' <summary>
     ''' Builds the positional argument list for sp_LoadOrdersToFill: DocNo, order date from/to, ship
     ''' date from/to, LocationID, CustomerID and an ORDER BY clause. Any zero or False filter

@@ -157,7 +157,7 @@ Public Class PriceLevelDetails
         End If
 
         objNewMember.Parent = Me
-        objNewMember.Load(ItemOrInterval, Rate_Renamed)
+        objNewMember.Load(ItemOrInterval, Rate_Renamed, 0)
 
         'put the first item in even if we have to force it
         On Error Resume Next

@@ -526,7 +526,7 @@ Public Class ResponseMessage
             ' The type text comes from refTranType. Any failure, including a missing database or a
             ' value CStr cannot convert, leaves TranText empty, and the message is still added.
             sSQL = "SELECT TxnTypeName FROM refTranType WHERE TxnTypeID = " & CStr(pTranType)
-            sTranText = CStr(objDb.ExecScalar(sSQL, Nothing, Nothing, Nothing))
+            sTranText = CStr(objDb.ExecScalar(sSQL))
 
         Catch ex As Exception
             'squash error for not in use database

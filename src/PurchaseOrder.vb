@@ -863,7 +863,7 @@ Imports System.Data.SqlClient
                 Nav.LastDocNo = m_DocNo
                 ' Optimistic concurrency check: if the stored record was modified after this copy
                 ' was loaded or last saved, the save is refused with error 546.
-                If mRecInfo.ModifiedDate < Nav.RecordStamp(oConn, oTran) Then
+                If mRecInfo.ModifiedDate < Nav.LastModified(oConn, oTran) Then
                     Throw New Exception(GetErrorTextFromResource(546))
                 End If
             End If

@@ -459,12 +459,12 @@ Public Class ReceiveItems
                 errNum = 549
                 errDesc = "ReceiveItems:NCOnly"
                 RaiseError(errNum, errDesc, "This transaction is already recorded in QuickBooks.")
-            ElseIf m_objPrefs.Item("NCOnly", EnableFeature.Enable) = EnableFeature.Disable And iVal <> 0 Then
+            ElseIf m_objPrefs.GetValue("NCOnly", EnableFeature.Enable) = EnableFeature.Disable And iVal <> 0 Then
                 errNum = 549
                 errDesc = "ReceiveItems:NCOnly"
 
                 RaiseError(errNum, errDesc, "The current company preference does not allow 'NC Only' transactions to be created.")
-            ElseIf m_objPrefs.Item("NCOnly", EnableFeature.Enable) = EnableFeature.Force And iVal = 0 Then
+            ElseIf m_objPrefs.GetValue("NCOnly", EnableFeature.Enable) = EnableFeature.Force And iVal = 0 Then
                 errNum = 549
                 errDesc = "ReceiveItems:NCOnly"
 
@@ -593,7 +593,7 @@ Public Class ReceiveItems
         CheckHasLots(LineItems)
 
         ' Unless POShowBackOrder is on, lines with zero quantity are dropped before saving.
-        If Not CBool(objprefs.Item("POShowBackOrder", False)) Then
+        If Not CBool(objprefs.GetValue("POShowBackOrder", False)) Then
             Dim iterator As Integer
             For Each sd In LineItems
                 ' iterator tracks the 1-based position of sd. It is stepped back after a delete so
@@ -618,7 +618,7 @@ Public Class ReceiveItems
         Next sd
 
         'check negative inventory unless overriden in the company preferences.
-        If Not CBool(m_objPrefs.Item("AllowNegInv", False)) And ((Not m_IsNew And m_TranType = NC_TranType.NC_TranType_Bill) Or m_TranType = NC_TranType.NC_TranType_CreditMemo) Then
+        If Not CBool(m_objPrefs.GetValue("AllowNegInv", False)) And ((Not m_IsNew And m_TranType = NC_TranType.NC_TranType_Bill) Or m_TranType = NC_TranType.NC_TranType_CreditMemo) Then
             LineItems.VerifyQuantity(Location, m_Factor, IIf(m_TranType = NC_TranType.NC_TranType_Bill, NC_CheckQtyType.NC_Owned, NC_CheckQtyType.NC_AvailableToShip), False, True, False, "")
         End If
         ' Amount is rebuilt from the lines plus charges. For example, 3 × 5 + 10 = 25. It must not
@@ -927,7 +927,7 @@ Public Class ReceiveItems
         ResetConvRate()
 
         ' Under the Force preference new records start as NC Only.
-        If m_objPrefs.Item("NCOnly", EnableFeature.Enable) = EnableFeature.Force Then
+        If m_objPrefs.GetValue("NCOnly", EnableFeature.Enable) = EnableFeature.Force Then
             NCOnly = 1
         End If
 
@@ -1145,7 +1145,7 @@ Public Class ReceiveItems
                         ' Nav.LastDocNo must be set first. If the stored record is newer than the
                         ' ModifiedDate held here, another user saved it after this load, and the
                         ' save stops before anything is written.
-                        If mRecInfo.ModifiedDate < Nav(Conn, Tran) Then
+                        If mRecInfo.ModifiedDate < Nav.LastModified(Conn, Tran) Then
                             Throw New Exception("Save aborted. This record is currently being updated by another user!")
                         End If
                     End If
@@ -1268,7 +1268,7 @@ Public Class ReceiveItems
                     Try
                         oAvail = New SQLHelper()
                         sSQL = UpdateItemAvailSQL((IsShipped))
-                        If sSQL <> "" Then oAvail.ExecNonQuery(sSQL, Nothing, Nothing, Nothing)
+                        If sSQL <> "" Then oAvail.ExecNonQuery(sSQL)
                     Catch exAvail As Exception
                         Logging.WriteToEventLog(exAvail.Message, "aoweb", EventLogEntryType.Information, "Application")
                     Finally
@@ -1284,8 +1284,8 @@ Public Class ReceiveItems
                     ' Auto-allocation and purchase cost updates run after the commit and only for
                     ' bills. An error from AllocateDeps reaches the caller with the record already
                     ' saved. bInTrans is False by then, so nothing is rolled back.
-                    If CBool(objprefs.Item("AutoAllocateDep", False)) And TranType = NC_TranType.NC_TranType_Bill Then AllocateDeps(TicketField)
-                    If CBool(objprefs.Item("UpdatePurchaseCost", False)) And TranType = NC_TranType.NC_TranType_Bill Then UpdatePurchaseCost(Me, TicketField)
+                    If CBool(objprefs.GetValue("AutoAllocateDep", False)) And TranType = NC_TranType.NC_TranType_Bill Then AllocateDeps(TicketField)
+                    If CBool(objprefs.GetValue("UpdatePurchaseCost", False)) And TranType = NC_TranType.NC_TranType_Bill Then UpdatePurchaseCost(Me, TicketField)
                 End If
             End If
         Catch ex As Exception
@@ -1450,7 +1450,7 @@ Public Class ReceiveItems
             Throw New Exception("The receiver was saved but one or more errors occured while trying to auto-allocate the quantity received to sales order or work orders - ReceiveItem:AllocateDeps")
         End If
         If bPartOf Then
-            If CBool(objprefs.Item("PartOfOnImport", False)) Then
+            If CBool(objprefs.GetValue("PartOfOnImport", False)) Then
                 AllocatePartOf(DocNo, TranType, Ticket)
             End If
         End If

@@ -204,7 +204,7 @@ Public Class Req
 
             Activate()
             m_IsLoaded = False
-            iDec = PriteNex.modShared.Nlz(mobjPrefs("QtyDecimal", 0), 0)
+            iDec = Nlz(mobjPrefs("QtyDecimal", 0), 0)
             DS = SH.GetDataSet(ssql, Nothing, Nothing, Nothing, True)
 
             ' Replaced rather than cleared, so a reload keeps no items, Done flags or dependencies
@@ -219,20 +219,20 @@ Public Class Req
                     ' Work orders use rate 1. Purchase quantities and costs are converted by the
                     ' item's purchase factor.
                     If m_TranType = NCDataTypes.NC_TranType.NC_TranType_WO Then Itm.ConversionRate = 1 Else Itm.ConversionRate = PriteNex.modShared.GetConvRate(DR("PurchaseFactor"))
-                    Itm.Available = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("Available"), ""), 1)
-                    Itm.Cost = PriteNex.modShared.GetDisplayAmount(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("Cost"), 0), -1, 1)
-                    Itm.Description = PriteNex.modShared.Nlz(DR("PurchaseDesc"), "")
+                    Itm.Available = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("Available"), ""), 1)
+                    Itm.Cost = PriteNex.modShared.GetDisplayAmount(Itm.ConversionRate, Nlz(DR("Cost"), 0), -1, 1)
+                    Itm.Description = Nlz(DR("PurchaseDesc"), "")
                     Itm.ItemID = DR("NCItemInventoryID")
                     Itm.ItemName = DR("FullName")
                     Itm.ItemType = DR("NCItemTypeID")
-                    Itm.Leadtime = PriteNex.modShared.Nlz(DR("Leadtime"), 0)
-                    Itm.OnOrder = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("OnOrder"), 0), 1)
-                    Itm.ReorderAmount = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("ReorderAmount"), 0), 1)
-                    Itm.ReorderPoint = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("ReorderPoint"), 0), 1)
-                    Itm.Required = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("Required"), 0), 1)
-                    Itm.Reserved = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("Reserved"), 0), 1)
-                    Itm.MaxQty = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, PriteNex.modShared.Nlz(DR("MaxQty"), 0), 1)
-                    Itm.ManufacturerName = PriteNex.modShared.Nlz(DR("Manufacturer"), 0)
+                    Itm.Leadtime = Nlz(DR("Leadtime"), 0)
+                    Itm.OnOrder = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("OnOrder"), 0), 1)
+                    Itm.ReorderAmount = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("ReorderAmount"), 0), 1)
+                    Itm.ReorderPoint = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("ReorderPoint"), 0), 1)
+                    Itm.Required = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("Required"), 0), 1)
+                    Itm.Reserved = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("Reserved"), 0), 1)
+                    Itm.MaxQty = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("MaxQty"), 0), 1)
+                    Itm.ManufacturerName = Nlz(DR("Manufacturer"), 0)
 
                     If ReorderAmount = NCDataTypes.NC_ReorderAmountType.NC_ReorderAmount Then
                         ' With no MaxQty, the full reorder amount is ordered. Otherwise the room
@@ -281,10 +281,10 @@ Public Class Req
                     Itm.UOM = PriteNex.modShared.GetUOM(DR("NCUnitOfMeasureID"), DR("PurchasesUOMID"))
 
                     'Vendor used is set here
-                    Itm.VendorID = PriteNex.modShared.Nlz(DR("NCVendorID"), 0)
-                    Itm.VendorName = PriteNex.modShared.Nlz(DR("VendorName"), "")
-                    Itm.VendorContact = PriteNex.modShared.Nlz(DR("Contact"), "")
-                    Itm.VendorPhone = PriteNex.modShared.Nlz(DR("Phone"), "")
+                    Itm.VendorID = Nlz(DR("NCVendorID"), 0)
+                    Itm.VendorName = Nlz(DR("VendorName"), "")
+                    Itm.VendorContact = Nlz(DR("Contact"), "")
+                    Itm.VendorPhone = Nlz(DR("Phone"), "")
 
                     Itm.Include = True
                     Items.Add(Itm)
@@ -387,7 +387,7 @@ Public Class Req
 
             For Each row In ds.Tables(0).Rows
                 dep = Nothing
-                target = Items.Item(row("ItemID"))
+                target = Items.Items(row("ItemID"))
                 dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, Today, 1, row("ItemID"), row("TargetDocNo"), CType(row("TargetTranType"), NCDataTypes.NC_TranType), row("TargetShipDate"), row("TargetLineNo"), PriteNex.modShared.GetDisplayQty(target.ConversionRate, row("Required"), 1), True, PriteNex.modShared.GetDisplayQty(target.ConversionRate, row("Required"), 1), False, Nothing)
                 target.Dependency.Add(dep)
             Next row
@@ -407,10 +407,10 @@ Public Class Req
         If PriteNex.modShared.DsTableHasRows(DS, 0) Then
             For Each DR As DataRow In DS.Tables(0).Rows
                 If TranType = NCDataTypes.NC_TranType.NC_TranType_PO Then
-                    Items.Item(DR("ItemID")).VendorID = DR("VendorID")
-                    Items.Item(DR("ItemID")).OrderNo = DR("pONo")
+                    Items.Items(DR("ItemID")).VendorID = DR("VendorID")
+                    Items.Items(DR("ItemID")).OrderNo = DR("pONo")
                 Else
-                    Items.Item(DR("WOItemID")).OrderNo = DR("wONo")
+                    Items.Items(DR("WOItemID")).OrderNo = DR("wONo")
                 End If
             Next DR
         End If
@@ -472,7 +472,7 @@ Public Class Req
             ' Index of the last item column.
             iArrayCount = UBound(arrItems, 2)
             For iLineID = 0 To iArrayCount
-                I = Items.Item(arrItems(0, iLineID))
+                I = Items.Items(arrItems(0, iLineID))
                 qty = 0
 
                 If (lLastOrderID = I.OrderNo Or I.OrderNo = 0) And lLastVendorID = I.VendorID Then
@@ -645,7 +645,7 @@ Public Class Req
                 iArrayCount = UBound(arrItems, 2)
                 For iLineID = 0 To iArrayCount
                     qty = 0
-                    I = Items.Item(arrItems(0, iLineID))
+                    I = Items.Items(arrItems(0, iLineID))
 
                     ' The previous item's work order is saved before this item's order is loaded
                     ' or created.
@@ -868,7 +868,7 @@ Public Class Req
                 End If
 
                 If Items.Exists(fiLine.ItemID) And Qty > 0 Then
-                    I = Items.Item(fiLine.ItemID) : dep = Nothing
+                    I = Items.Items(fiLine.ItemID) : dep = Nothing
                     dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, Today, 1, fiLine.ItemID, m_CreatedFrom.DocNo, m_CreatedFrom.TranType, m_CreatedFrom.DueDate, wop.ProcessID, 0, True, PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(fiLine.ConversionRate, Qty, 1), 1), False, Nothing)
                     I.Dependency.Add(dep)
                     dep.Quantity = PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(fiLine.ConversionRate, Qty, 1), 1)
@@ -965,7 +965,7 @@ Public Class Req
                     End If
 
                     If IsOK Then
-                        I = Items.Item(Line.ItemID)
+                        I = Items.Items(Line.ItemID)
                         dep = Nothing
                         dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, System.DateTime.Today, 1, Line.ItemID, m_CreatedFrom.DocNo, m_CreatedFrom.TranType, ship.ShipDate, iCount, 0, True, PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(Line.ConversionRate, Qty, 1), 1), False, Nothing)
                         I.Dependency.Add(dep)

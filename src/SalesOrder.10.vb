@@ -2,18 +2,6 @@
 Imports System.Data.OleDb
 #End If
 Partial Public Class SalesOrder
-    Private mHasChanged As Boolean
-	Private mIsApproved As Boolean
-	Private mIsCreditHold As Boolean
-    Private mDiscount As Discount
-    Private mShipMethod As ShipMethod
-	Private mobjPrefs As CompanyPreference
-	Private mobjFlds As CustomFields
-
-	Private mShipIsTaxable As Boolean
-	Private mDiscountIsTaxable As Boolean
-    Private objUser As ValraRen
-    Public TicketField As String
 
     ''' <summary>
     ''' Saves the order first. If that save fails, the function returns 0 without raising. Items,
@@ -32,7 +20,7 @@ Partial Public Class SalesOrder
             If ((IsNothing(Items) And Me.Location <> 0) Or (Not IsNothing(Items))) And Not HasDifferingDatesTos Then
                 'We are good to do the fill
 
-                If Not CBool(mobjPrefs.Item("AutoFillBOShip", True)) Then
+                If Not CBool(mobjPrefs.GetValue("AutoFillBOShip", True)) Then
                     Call RaiseError(585, MODNAME, "")
                 End If
 
@@ -247,8 +235,8 @@ Partial Public Class SalesOrder
                             objPOLine.QtyOrdered = qty
                             objPOLine.StyleMatrixID = objLine.StyleMatrixID
                             'add dep for qty to each item
-                            objDep = modShared.LoadDep(True, 0, objPO.DocNo, objPO.TranType, objPOLine.ShipDates.Item(1).ShipDate, objPO.LineItems.Count, objLine.ItemID, DocNo, Me.TranType, objLine.ShipDates.Item(1).ShipDate, CLng(Items(ID)), 0, False, 0, True, Nothing)
-                            objPOLine.ShipDates.Item(1).Dependency.Add(objDep)
+                            objDep = modShared.LoadDep(True, 0, objPO.DocNo, objPO.TranType, objPOLine.ShipDates.ItemByIndex(1).ShipDate, objPO.LineItems.Count, objLine.ItemID, DocNo, Me.TranType, objLine.ShipDates.ItemByIndex(1).ShipDate, CLng(Items(ID)), 0, False, 0, True, Nothing)
+                            objPOLine.ShipDates.ItemByIndex(1).Dependency.Add(objDep)
                             objDep.Required = objPOLine.QtyOrdered
                             objDep.Quantity = objPOLine.QtyOrdered
                             ' A new PO enters the collection only once, after its first line,

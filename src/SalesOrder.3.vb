@@ -44,16 +44,16 @@ Partial Public Class SalesOrder
                             intErrNumber = 531
                             strErrSource = "SalesOrder:DiscountAmount_Let"
                             RaiseError(intErrNumber, strErrSource, "")
-                        ElseIf Value > Convert.ToDouble(Me(True)) Then
+                        ElseIf Value > Convert.ToDouble(Me.Amount(True)) Then
                             intErrNumber = 531
                             strErrSource = "SalesOrder:DiscountAmount_Let"
                             RaiseError(intErrNumber, strErrSource, "The discount would make the total negative.")
                         Else
                             mHasChanged = True
                             mDiscountAmount = Value
-                            ' The rate follows from the amount: 10 off a Me(False) of 200 gives
-                            ' 0.05. When Me(False) is 0 the previous rate is kept.
-                            dblAmount = Convert.ToDouble(Me(False))
+                            ' The rate follows from the amount: 10 off an Amount(False) of 200 gives
+                            ' 0.05. When Amount(False) is 0 the previous rate is kept.
+                            dblAmount = Convert.ToDouble(Me.Amount(False))
                             If dblAmount <> 0 Then
                                 mDiscountRate = mDiscountAmount / dblAmount
                             End If

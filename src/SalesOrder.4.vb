@@ -53,7 +53,7 @@ Partial Public Class SalesOrder
                     mFOB = Nlz(dr.Item("SOFOB"), "")
                     mLocation = Nlz(dr.Item("SOShipFromID"), 0)
                     mShipTo = CType(dr.Item("SOShipToID"), Integer)
-                    Dim addr As Address = CustomerObject.LoadCustomerAddress(ShipTo)
+                    Dim addr As Address = CustomerObject.LoadCustomerAddress(Me.ShipTo)
                     addr.UpdateFromDataRow(dr, "SOShip", True)
                     ' Cleared so that values copied from the row are not treated as user edits.
                     ' The same applies to the billing address below.
@@ -329,7 +329,7 @@ Partial Public Class SalesOrder
             mIsNew = False
             ' The discount rate comes from the loaded amounts, so a discount of 25 on a total of
             ' 500 gives 0.05. A zero total leaves the rate unchanged, avoiding a division by zero.
-            Dim dTotal As Double = CType(Me(False), Double)
+            Dim dTotal As Double = CType(Me.Amount(False), Double)
             If dTotal <> 0 Then
                 'Set original rate make sure order has some balance
                 mDiscountRate = mDiscountAmount / dTotal

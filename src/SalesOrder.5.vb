@@ -26,7 +26,7 @@ Partial Public Class SalesOrder
 
         ' After Load, the taxable flag and rates are overwritten with the values stored on the
         ' line, so the order keeps the tax it was saved with.
-        objItem.SalesTaxCodeObject.Load(CType(Nlz(drows("SOISalesTaxCode"), 0), Integer))
+        objItem.SalesTaxCodeObject.ID = CType(Nlz(drows("SOISalesTaxCode"), 0), Integer)
         objItem.SalesTaxCodeObject.HasChanges = True
 
         objItem.SalesTaxCodeObject.IsTaxable = CType(Nlz(drows("SOIIsTaxable"), False), Boolean)
@@ -52,7 +52,7 @@ Partial Public Class SalesOrder
         If objItem.ItemType = NC_ItemType.NC_ItemType_BOM Or objItem.ItemType = NC_ItemType.NC_ItemType_Job Then
             ' BOM and Job lines take the order's ship-from location when the preference is on and
             ' a location is set; otherwise they take the stored work order location.
-            If CType(mobjPrefs.Item("WOLocIsSOShipFrom", False), Boolean) = True And Not Me.Location = 0 Then
+            If CType(mobjPrefs.GetValue("WOLocIsSOShipFrom", False), Boolean) = True And Not Me.Location = 0 Then
                 objItem.WOLoc = Me.Location
             Else
                 objItem.WOLoc = CInt(Nlz(drows("WOLoc"), 0))
@@ -222,7 +222,7 @@ Partial Public Class SalesOrder
         Dim objSess As SessionObjects
 
         ' The session must already exist under TicketField, and Nav must be set before this runs.
-        objSess = CType(Sessions.Item(TicketField), SessionObjects)
+        objSess = CType(App.Sessions.Item(TicketField), SessionObjects)
         objSess.objShare = Me
 
         Me.Nav.TranType = mTranType

@@ -60,9 +60,9 @@ Partial Public Class SalesOrder
 
             'Sales Order page needs to be able to default location in new mode, so can only
             'set location not editable for existing orders.
-            obj = objUser.Item("CanEditDefault")
+            obj = objUser.Value("CanEditDefault")
 
-            objUser.Item("CanEditDefault") = 1
+            objUser.Value("CanEditDefault") = 1
 
             ' Preference value "1" always creates a new ship doc. "2" looks for an open doc tied
             ' to this order number. Any other value accepts any matching doc for the customer,
@@ -291,7 +291,7 @@ Partial Public Class SalesOrder
 
             'Sales Order page needs to be able to default location in new mode, so can only
             'set location not editable for existing orders.
-            objUser.Item("CanEditDefault") = obj
+            objUser.Value("CanEditDefault") = obj
 
             Return objShpDoc
 
@@ -310,7 +310,7 @@ Partial Public Class SalesOrder
         Else
             ' Users with an NCUserID need full sales-order permission. Users without one are
             ' instead stopped when the quote is already linked.
-            If Not IsDBNull(objUser.Item("NCUserID")) Then
+            If Not IsDBNull(objUser.Value("NCUserID")) Then
                 If Not objUser.HasPermission(NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.AccessLevel.FULL) Then
                     Logging.WriteToEventLog("SO:ConvertQuoteToSalesOrder", "aoweb", EventLogEntryType.Error, "Application")
                     modErrorHandler.RaiseError(524, "SalesOrder:ConvertQuoteToSalesOrder", "")
@@ -344,7 +344,7 @@ Partial Public Class SalesOrder
 
             mDocDate = Now
 
-            mRecInfo.ModifiedBy = Nlz(objUser.Item("UserName"), "")
+            mRecInfo.ModifiedBy = Nlz(objUser.Value("UserName"), "")
             mRecInfo.CreatedBy = mRecInfo.ModifiedBy
             mRecInfo.ModifiedDate = Now
             mRecInfo.CreatedDate = Now

@@ -59,7 +59,7 @@ Partial Public Class SalesOrder
                 Dim AllowDateSkip As String = "Select PreferenceValue From CompanyPreference Where PreferenceName = 'AllowDateSkip'"
                 Dim allowDS As String = CStr(Q.ExecScalar(AllowDateSkip, cn, tn))
                 If CDbl(allowDS) <> 1 Then
-                    If mRecInfo.ModifiedDate < Nav.ModifiedDate(cn, tn) Then
+                    If mRecInfo.ModifiedDate < Nav.LastModified(cn, tn) Then
                         Dim MessageNumber As Integer = 546
                         Dim ExtraInfo As String = ""
                         Throw New Exception("This record has been updated at the same time by another user. This save has aborted.")
@@ -114,7 +114,7 @@ Partial Public Class SalesOrder
                 .Item("SOFOB") = mFOB
                 .Item("SOShipFromID") = Ztn(mLocation)
                 .Item("SOShipToID") = mShipTo
-                Me.CustomerObject.LoadCustomerAddress(Me.ShipTo).SaveToDataRow(.Table.Rows(ndx), "SOShip")
+                Me.CustomerObject.LoadCustomerAddress(Me.ShipTo).SaveToDataRow(.Table.Rows(ndx), "SOShip", True)
                 CustomerObject.BillingAddress.SaveToDataRow(.Table.Rows(ndx), "SOBill", False) 'Don't save the datafields as they're updated from qb SDK
                 .Item("DiscountIsByAmount") = IIf(mDiscountIsByAmount, 1, 0)
                 .Item("SOCustomerPO") = mCustomerPO
@@ -163,7 +163,7 @@ Partial Public Class SalesOrder
                 .Item("SOQBPmtTxnID") = mPayment.QBTxnID
                 .Item("PaymentTranType") = Ztn(mPayment.PaymentTranType)
                 If mPayment.PaymentTypeID = NC_PaymentType.NC_PaymentTypeCC Then
-                    If objPrefs.Item("CCXXXX", "0") = "0" Then
+                    If objPrefs.GetValue("CCXXXX", "0") = "0" Then
                         .Item("SOPaymentRef") = Me.mPayment.Customer.CreditCardNo
                     Else
                         .Item("SOPaymentRef") = "xxxxxxxxxxxx" & Right(Me.mPayment.Customer.CreditCardNo, 4)
@@ -234,7 +234,7 @@ Partial Public Class SalesOrder
                             Me.Payment.ProcessCreditCard()
                             If VoidTran Then 'You don't want to process the payment amount on save as that has already been done.
                                 mPayment.PaymentAmount = 0
-                                mPayment.PaymentTranType = objPrefs.Item("ProcessorTranType", CCTranType.Auth_only)
+                                mPayment.PaymentTranType = objPrefs.GetValue("ProcessorTranType", CCTranType.Auth_only)
                             Else
                                 mPayment.OriginalPaymentType = mPayment.PaymentTranType
                             End If
@@ -277,7 +277,7 @@ Partial Public Class SalesOrder
             mPayment.OriginalAmount = mPayment.PaymentAmount
             mIsNew = False
             If Not mProcessTried Then
-                ResetHasChanged()
+                ResetHasChanged(False)
             Else
                 mHasChanged = True
 

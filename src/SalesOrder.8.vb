@@ -149,7 +149,7 @@ Partial Public Class SalesOrder
             Next
 
             For x = 1 To i.ShipDates.Count
-                ShipDate = i.ShipDates.Item(x)
+                ShipDate = i.ShipDates.ItemByIndex(x)
                 ' sp_SaveShipDate must return a row with Ident. Storing it back makes the next
                 ' save update this ship date instead of inserting it again.
                 ShipDateD = dbSQL.GetDataSet("exec sp_SaveShipDate " & ShipDate.Index & "," & mDocNo & "," & mTranType & "," & i.ItemID & "," & DispOrd & "," & FixField(ShipDate.ShipDate, NCDataTypes.NCFieldType.ncDate), Conn, Tran)

@@ -97,7 +97,7 @@ Partial Public Class SalesOrder
 
                             ' The dependency quantity is passed through the line's conversion
                             ' rate, while the work order keeps the unconverted quantity.
-                            lDep = modShared.LoadDep(False, 0, lWODocNo, objWO.TranType, objWO.DueDate, 1, objLine.ItemID, lSODocNo, TranType, objSDate.ShipDate, objLine.DisplayOrder, modShared.GetDisplayQty(objLine.ConversionRate, IIf(qty = 0, objSDate.QtyOrdered, qty)))
+                            lDep = modShared.LoadDep(False, 0, lWODocNo, objWO.TranType, objWO.DueDate, 1, objLine.ItemID, lSODocNo, TranType, objSDate.ShipDate, objLine.DisplayOrder, modShared.GetDisplayQty(objLine.ConversionRate, IIf(qty = 0, objSDate.QtyOrdered, qty)), False)
 
                             objSDate.Dependency.Add(lDep)
 
@@ -324,7 +324,7 @@ Partial Public Class SalesOrder
             For Each objLine In Me.LineItems
                 ' Standalone lines (KitGroupID 0) are always repriced. Kit component lines are
                 ' repriced only when the KitPricing preference is set.
-                If objLine.KitGroupID = 0 Or mobjPrefs.Item("KitPricing", False) Then
+                If objLine.KitGroupID = 0 Or mobjPrefs.GetValue("KitPricing", False) Then
                     sSQL = "exec sp_GetPrice @ItemID,1,@Customer,@CurrencyID,@ExchangeRate"
                     mData = cnLookup.GetDataSet(sSQL, Nothing, Nothing, New SqlParameter() { _
                         New SqlParameter("@ItemID", objLine.ItemID), _

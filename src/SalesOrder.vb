@@ -360,7 +360,7 @@ Partial Public Class SalesOrder
                             SQL = SQL & FixField(mRecInfo.ModifiedBy, NCFieldType.ncString) & ", SOLastModified="
                             SQL = SQL & FixField(mRecInfo.ModifiedDate, NCFieldType.ncDatetime) & _
                                     " WHERE SOID = " & mDocNo & " AND SOTranTypeID=" & mTranType
-                            db.ExecNonQuery(SQL, Nothing, Nothing, Nothing)
+                            db.ExecNonQuery(SQL)
                             mIsApproved = Value
                         End If
                     End If
@@ -423,7 +423,7 @@ Partial Public Class SalesOrder
         Set(ByVal Value As NC_TranType)
             Select Case Value
                 Case NC_TranType.NC_TranType_Quote,
-                  NC_TranType.NC_TranType_Order,
+                  NC_TranType.NC_TranType_SalesOrder,
                   NC_TranType.NC_TranType_RMA
                     mTranType = Value
                     Nav.TranType = Value

@@ -21,65 +21,65 @@ Public Class Scroll
             m_TranType = Value
 
             Select Case m_TranType
-                Case NCDataTypes.NC_TranType.SalesOrder, NCDataTypes.NC_TranType.Invoice, NCDataTypes.NC_TranType.CreditMemo
+                Case NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.NC_TranType.NC_TranType_Quote, NCDataTypes.NC_TranType.NC_TranType_RMA
                     m_Data.TableName = "tblSalesOrder"
                     m_Data.DocField = "SOID"
                     m_Data.TranTypeField = "SOTranTypeID"
                     m_Data.DateModifiedField = "SOLastModified"
                     m_Data.SalesRepIDField = "SOSalesRepID"
                     m_Data.LocationIDField = "SOShipFromID"
-                Case NCDataTypes.NC_TranType.ShipDoc, NCDataTypes.NC_TranType.SRetDoc
+                Case NCDataTypes.NC_TranType.NC_TranType_Shipping, NCDataTypes.NC_TranType.NC_TranType_CustReturn
                     m_Data.TableName = "tblShipDoc"
                     m_Data.DocField = "SDID"
                     m_Data.TranTypeField = "SDTranType"
                     m_Data.DateModifiedField = "SDLastModified"
                     m_Data.SalesRepIDField = "SDSalesRepID"
                     m_Data.LocationIDField = "SDLocID"
-                Case NCDataTypes.NC_TranType.Bill, NCDataTypes.NC_TranType.BillCredit
+                Case NCDataTypes.NC_TranType.NC_TranType_Bill, NCDataTypes.NC_TranType.NC_TranType_CreditMemo
                     m_Data.TableName = "tblBill"
                     m_Data.DocField = "BillID"
                     m_Data.TranTypeField = "BillTranID"
                     m_Data.DateModifiedField = "BillLastModified"
                     m_Data.LocationIDField = "BillLocationID"
-                Case NCDataTypes.NC_TranType.POrder, NCDataTypes.NC_TranType.PIncomingOrder
+                Case NCDataTypes.NC_TranType.NC_TranType_PO, NCDataTypes.NC_TranType.NC_TranType_RFP
                     m_Data.TableName = "tblPO"
                     m_Data.DocField = "POID"
                     m_Data.TranTypeField = "POTranID"
                     m_Data.DateModifiedField = "POLastModified"
                     m_Data.LocationIDField = "POLocationID"
-                Case NCDataTypes.NC_TranType.Adj
+                Case NCDataTypes.NC_TranType.NC_TranType_Adjustment
                     m_Data.TableName = "tblAdj"
                     m_Data.DocField = "AdjID"
                     m_Data.TranTypeField = "AdjTranID"
                     m_Data.LocationIDField = "AdjLocationID"
                     m_Data.DateModifiedField = "AdjLastModified"
-                Case NCDataTypes.NC_TranType.TFr
+                Case NCDataTypes.NC_TranType.NC_TranType_Transfer
                     m_Data.TableName = "tblTransfer"
                     m_Data.DocField = "TfrID"
                     ' An empty TranTypeField makes LastModified filter by document number alone.
                     m_Data.TranTypeField = ""
                     m_Data.DateModifiedField = "TfrLastModified"
-                Case NCDataTypes.NC_TranType.WorkOrder, NCDataTypes.NC_TranType.WOrder
+                Case NCDataTypes.NC_TranType.NC_TranType_WO, NCDataTypes.NC_TranType.NC_TranType_Disassembly
                     m_Data.TableName = "tblWorkOrder"
                     m_Data.DocField = "WODocNo"
                     m_Data.TranTypeField = "WOTranType"
                     m_Data.DateModifiedField = "WOLastModified"
-                Case NCDataTypes.NC_TranType.MRO
+                Case NCDataTypes.NC_TranType.NC_TranType_MRO
                     m_Data.TableName = "tblMRO"
                     m_Data.DocField = "MROID"
                     m_Data.TranTypeField = "MROTranType"
                     m_Data.DateModifiedField = "MROLastModified"
-                Case NCDataTypes.NC_TranType.MRS
+                Case NCDataTypes.NC_TranType.NC_TranType_MRS
                     m_Data.TableName = "tblMRS"
                     m_Data.DocField = "MRSID"
                     m_Data.TranTypeField = "MRSTranType"
                     m_Data.DateModifiedField = "MRSLastModified"
-                Case NCDataTypes.NC_TranType.ValuationAdjustment
+                Case NCDataTypes.NC_TranType.NC_TranType_ValAdj
                     m_Data.TableName = "tblValAdj"
                     m_Data.DocField = "ValAdjID"
                     m_Data.TranTypeField = ""
                     m_Data.DateModifiedField = "ValAdjLastModified"
-                Case NCDataTypes.NC_TranType.Count
+                Case NCDataTypes.NC_TranType.NC_TranType_Count
                     m_Data.TableName = "tblCount"
                     m_Data.DocField = "CntID"
                     m_Data.TranTypeField = ""

@@ -966,7 +966,7 @@ Imports PriteNex.NCDataTypes
                     cDAL.SetNextDocNo(mTranType, mDocNo, cn, ctx)
                 Else
                     Nav.LastDocNo = mDocNo
-                    If mRecInfo.ModifiedDate < Nav(cn, ctx) Then
+                    If mRecInfo.ModifiedDate < Nav.LastModified(cn, ctx) Then
                         Throw New Exception(GetErrorTextFromResource(546) & " Shipdoc:SAVE")
                     End If
                 End If
@@ -1264,7 +1264,7 @@ Imports PriteNex.NCDataTypes
                     sSQL = UpdateItemAvailSQL(CInt(IsShipped))
 
                     If sSQL <> "" Then
-                        adoHelper.ExecNonQuery(sSQL, Nothing, Nothing, Nothing)
+                        adoHelper.ExecNonQuery(sSQL)
                     End If
 
                 Catch ex As Exception
@@ -1315,6 +1315,133 @@ Imports PriteNex.NCDataTypes
             args.Row("SDICntr") = iID
         End If
     End Sub
+
+    ''' <summary>
+    ''' Loads a ship doc or customer return: the header from tblShipDoc with its customer, the lines
+    ''' from tblShipDocItem in display order, and each line's bins and lots from the stock ledger
+    ''' (tblItemLot, tblItemLotNumbers) that Save writes. The ship doc becomes the session's object and
+    ''' is returned unchanged; an unknown number raises. IsNewObject is the callers' flag for a fresh
+    ''' object and changes nothing here.
+    ''' </summary>
+    Public Function Load(ByVal TranType As NC_TranType, ByVal DocNo As Integer, Optional ByRef IsNewObject As Boolean = True) As ShipDoc
+        Dim sh As New SQLHelper
+        Dim sd As FillLineItem = Nothing
+        Dim f As FillBin = Nothing
+        Dim iLine, iBin As Integer
+        Try
+            Dim ds As DataSet = sh.GetDataSet("SELECT * FROM tblShipDoc WHERE SDID = @DocNo AND SDTranType = @TranType;" & _
+                " SELECT tblShipDocItem.*, ItemInventory.FullName, ItemInventory.NCItemTypeID, ItemInventory.HasLotSer," & _
+                " tblItemLot.ItemLotID, tblItemLot.ItemLotBinID, tblItemLot.ItemLotQty, tblItemLotNumbers.ILNoID, tblItemLotNumbers.ILNoNumber," & _
+                " tblItemLotNumbers.ILNoComment, tblItemLotNumbers.ILNoQuantity, tblItemLotNumbers.ILNoPartOf, tblItem_LotSer.Expiry, tblItem_LotSer.Description" & _
+                " FROM tblShipDocItem INNER JOIN ItemInventory ON tblShipDocItem.SDISOILItemID = ItemInventory.NCItemInventoryID" & _
+                " LEFT JOIN tblItemLot ON tblItemLot.ItemLotDocNo = tblShipDocItem.SDISDID AND tblItemLot.ItemLotTranType = tblShipDocItem.SDISDTranTypeID" & _
+                " AND tblItemLot.ItemLotItemID = tblShipDocItem.SDISOILItemID AND tblItemLot.ItemLotRef3 = tblShipDocItem.SDIDisplayOrder" & _
+                " LEFT JOIN tblItemLotNumbers ON tblItemLotNumbers.ILNoItemLotID = tblItemLot.ItemLotID" & _
+                " LEFT JOIN tblItem_LotSer ON tblItem_LotSer.ItemID = tblShipDocItem.SDISOILItemID AND tblItem_LotSer.LotSer = tblItemLotNumbers.ILNoNumber" & _
+                " WHERE tblShipDocItem.SDISDID = @DocNo AND tblShipDocItem.SDISDTranTypeID = @TranType" & _
+                " ORDER BY tblShipDocItem.SDIDisplayOrder, tblItemLot.ItemLotID, tblItemLotNumbers.ILNoID", , , _
+                {New SqlParameter("@DocNo", DocNo), New SqlParameter("@TranType", CInt(TranType))})
+            If Not DsTableHasRows(ds, 0) Then Throw New Exception("ShipDoc:Load : DocNo " & DocNo & " cannot be found.")
+            Clear()
+            Me.TranType = TranType
+            mDocNo = DocNo
+            Dim dr As DataRow = ds.Tables(0).Rows(0)
+            Customer = dr("SDCustomerID")
+            mFX.LoadByNameID(NC_AddressType.NC_AddType_Customer, mCustomer.ID)
+            mFX.ExchangeRate = Nlz(dr("SDFXRate"), 1)
+            mFX.Parent = Me
+            Location = dr("SDLocID")
+            mShipTo = dr("SDShipTo")
+            mShipDate = dr("SDDate")
+            mClass = Nlz(dr("SDClassID"), 0)
+            mShipDocRef = Nlz(dr("SDShipDocRef"), "")
+            mSalesRep = Nlz(dr("SDSalesRepID"), 0)
+            ShipMethod = Nlz(dr("SDShipMethodID"), 0)
+            mFOB = Nlz(dr("SDFOB"), "")
+            mWeight = Nlz(dr("SDTotalWeight"), 0)
+            mShipUOM = Nlz(dr("SDUOMID"), 0)
+            mPackages = Nlz(dr("SDNumOfPackages"), 0)
+            mTerms.ID = Nlz(dr("SDTermID"), 0)
+            mMemo = Nlz(dr("SDComment"), "")
+            mPreparedBy = Nlz(dr("SDBy"), "")
+            mIsShipped = Nlz(dr("SDShipped"), False)
+            mQB.Number = Nlz(dr("SDTargetTranID"), "")
+            mQB.ID = Nlz(dr("SDTargetTranType"), "")
+            mCustomerPO = Nlz(dr("SDCustomerPO"), "")
+            DiscountID = Nlz(dr("SDItemDiscountID"), 0)
+            mPayment.PaymentMethodID = Nlz(dr("SDPaymentMethodID"), 0)
+            mPayment.PaymentAmount = GetDisplayFX(Nlz(dr("SDPaymentAmount"), 0), mFX.ExchangeRate)
+            mPayment.PaymentTypeID = Nlz(dr("SDPaymentTypeID"), 0)
+            m_NCOnly = Abs(CInt(Nlz(dr("SDSyncQB"), 0)))
+            mDiscountAmount = GetDisplayFX(Nlz(dr("SDDiscountAmount"), 0), mFX.ExchangeRate)
+            mShipAmount = GetDisplayFX(Nlz(dr("SDShipPrice"), 0), mFX.ExchangeRate)
+            If objPrefs("QBVer", "US") = "US" Then mItemSalesTax.ID = Nlz(dr("SDTaxID"), 0)
+            mStateTaxAmount = GetDisplayFX(Nlz(dr("SDStateTaxAmount"), 0), mFX.ExchangeRate)
+            mStateTaxableAmount = GetDisplayFX(Nlz(dr("SDStateTaxableAmount"), 0), mFX.ExchangeRate)
+            mFedTaxAmount = GetDisplayFX(Nlz(dr("SDFedTaxAmount"), 0), mFX.ExchangeRate)
+            mFedTaxableAmount = GetDisplayFX(Nlz(dr("SDFedTaxableAmount"), 0), mFX.ExchangeRate)
+            mShipIsTaxable = Nlz(dr("SDShipIsTaxable"), False)
+            mDiscountIsByAmount = Nlz(dr("DiscountIsByAmount"), False)
+            mRecInfo.ModifiedDate = Nlz(dr("SDLastModified"), Now)
+            mRecInfo.ModifiedBy = Nlz(dr("SDModifiedBy"), "")
+            mRecInfo.CreatedDate = Nlz(dr("SDDateCreated"), Now)
+            mRecInfo.CreatedBy = Nlz(dr("SDCreatedBy"), "")
+            mDateLastModified = mRecInfo.ModifiedDate
+            colCF = New Collection
+            objFlds.LoadValues(ds, CustomFieldTable, Me)
+            For iRow As Integer = 0 To ds.Tables(1).Rows.Count - 1
+                dr = ds.Tables(1).Rows(iRow)
+                ' The rows of one line arrive together, one per lot; a new display order starts a line.
+                If iLine <> dr("SDIDisplayOrder") Then
+                    iLine = dr("SDIDisplayOrder")
+                    sd = LineItems.AddLine(dr("SDISOILItemID"), Nlz(dr("SDIDescription"), ""), 0, 0, 0, 0, True, Nlz(dr("AliasPartNoID"), 0))
+                    sd.ItemType = dr("NCItemTypeID")
+                    sd.UOM = dr("SDIUOMID")
+                    sd.ConversionRate = dr("SDIConversionRate")
+                    sd.Index = dr("SDICntr")
+                    sd.PrevLineNo = iLine
+                    sd.OrderRef = New DependencyInfo With {.DocNo = Nlz(dr("SDISOILSOID"), 0), .TranType = Nlz(dr("SDISOILSOTranTypeID"), 0),
+                        .LineNo = Nlz(dr("SDISOILDisplayOrder"), 0), .ShipDate = Nlz(dr("SDISOILShipDate"), Date.MinValue),
+                        .ShiptoID = Nlz(dr("SDIAddSeqNo"), 0), .ItemID = dr("SDISOILItemID")}
+                    sd.OriginalItemID = sd.ItemID
+                    sd.IsSerialized = dr("HasLotSer")
+                    sd.NameNumber = dr("FullName")
+                    sd.Price = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDIPrice"), 0), mFX.ExchangeRate)
+                    sd.Cost = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDICost"), 0), mFX.ExchangeRate)
+                    sd.Class_Renamed = Nlz(dr("SDIClass"), 0)
+                    sd.IsTaxable = Nlz(dr("SDIIsTaxable"), False)
+                    sd.Comment = Nlz(dr("SDIComment"), "")
+                    sd.StandardPrice = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDIStdPrice"), 0), mFX.ExchangeRate)
+                    sd.StandardCost = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDIStdCost"), 0), mFX.ExchangeRate)
+                    sd.Quantity = GetDisplayQty(sd.ConversionRate, mFactor * CDbl(dr("SDIQuantity")))
+                    objFlds.LoadValues(ds, 1, iRow, sd.CustomFieldTable, sd)
+                    iBin = 0
+                End If
+                ' The ledger holds stock leaving as negative, so a ship doc's bins read back with the
+                ' sign turned (mFactor -1 for customer returns).
+                If Not IsDBNull(dr("ItemLotID")) AndAlso iBin <> dr("ItemLotID") Then
+                    iBin = dr("ItemLotID")
+                    f = sd.FillBins.Add(dr("ItemLotBinID"))
+                    f.Quantity = GetDisplayQty(sd.ConversionRate, -mFactor * CDbl(dr("ItemLotQty")))
+                    f.Index = iBin
+                End If
+                If Not IsDBNull(dr("ILNoNumber")) Then
+                    Dim lo As Lot = f.Lots.AddLot(dr("ILNoNumber"), Nlz(dr("ILNoComment"), Nlz(dr("Description"), "")), Nlz(dr("Expiry"), #1/1/3000#),
+                        GetDisplayQty(sd.ConversionRate, -mFactor * CDbl(dr("ILNoQuantity"))), Nlz(dr("ILNoPartOf"), ""), "", "", "", "", "", False, True)
+                    lo.Index = dr("ILNoID")
+                End If
+            Next
+            LineItems.UpdatePrevQty(False)
+            ResetConvRate()
+            mIsLoaded = True
+            mIsNew = False
+            ResetHasChanged(False)
+            UpdateHeaderInfo()
+            Return Me
+        Finally
+            sh.CloseConnection()
+        End Try
+    End Function
 
     Friend Sub ResetHasChanged(ByRef bValue As Boolean)
 
@@ -1699,7 +1826,7 @@ Imports PriteNex.NCDataTypes
                             sSQL = UpdateItemAvailSQL(CInt(Value))
 
                             If sSQL <> "" Then
-                                adoHelper.ExecNonQuery(sSQL, Nothing, Nothing, Nothing)
+                                adoHelper.ExecNonQuery(sSQL)
                             End If
 
                         Catch ex As Exception

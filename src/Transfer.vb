@@ -394,7 +394,7 @@ HandleError:
                     ' Optimistic concurrency check. If the stored record was modified after this
                     ' copy's ModifiedDate, the save is aborted and the transaction is rolled back
                     ' in the Catch block.
-                    If m_RecInfo.ModifiedDate < Nav.ModifyTime(adoconn, currentTrans) Then
+                    If m_RecInfo.ModifiedDate < Nav.LastModified(adoconn, currentTrans) Then
                         Throw New Exception("This record has been updated at the same time by another user. This save has aborted.")
                     End If
                 End If

@@ -859,4 +859,92 @@ Public Class Vendor
             cn.CloseConnection()
         End Try
     End Function
+    ''' <summary>
+    ''' Loads the vendor row, its custom fields and, with LoadAddresses, its billing addresses from
+    ''' tblVendorAddresses, and leaves it unchanged. An unknown ID raises 532. IsReadOnly and
+    ''' FromDocument are the callers' switches for a vendor shown on a document; they change nothing here.
+    ''' </summary>
+    Public Sub Load(ByVal ID As Integer, Optional ByVal IsReadOnly As Boolean = False, Optional ByVal FromDocument As Boolean = False, _
+                    Optional ByVal LoadAddresses As Boolean = True)
+        Dim cn As New SQLHelper
+        Try
+            Dim ds As DataSet = cn.GetDataSet("SELECT * FROM Vendor WHERE NCVendorID = @ID;" & _
+                " SELECT * FROM tblVendorAddresses WHERE VendorId = @ID ORDER BY SeqNo", , , {New SqlParameter("@ID", ID)})
+            If Not DsTableHasRows(ds, 0) Then RaiseError(ERR_NO_RECORD, "Vendor:Load", "Vendor " & ID & " does not exist.")
+            Clear()
+            Dim rs As DataRow = ds.Tables(0).Rows(0)
+            mID = ID
+            mQB.ID = Nlz(rs("ListID"), "")
+            mQB.EditSeq = Nlz(rs("EditSequence"), "")
+            mName = rs("Name")
+            mProxyID = Nlz(rs("ProxyID"), 0)
+            mCompanyName = Nlz(rs("CompanyName"), "")
+            mFirstName = Nlz(rs("FirstName"), "")
+            mLastName = Nlz(rs("LastName"), "")
+            mMiddleName = Nlz(rs("MiddleName"), "")
+            mSalutation = Nlz(rs("Salutation"), "")
+            mNotes = Nlz(rs("Notes"), "")
+            mType = Nlz(rs("Type"), 0)
+            mCreditLimit = Nlz(rs("CreditLimit"), 0)
+            mTotalBalance = Nlz(rs("Balance"), 0)
+            mTermsRef = Nlz(rs("TermsRef"), 0)
+            mIsActive = Abs(CShort(rs("IsActive")))
+            mAccountNum = Nlz(rs("AccountNumber"), "")
+            mCurrency = Nlz(rs("Currency"), 0)
+            mAccountPayable = Nlz(rs("AccountPayable"), 0)
+            mTaxID = Nlz(rs("TaxID"), "")
+            mNameOnCheck = Nlz(rs("NameOnCheck"), "")
+            m1099Eligible = Nlz(rs("TenNineNineEligible"), False)
+            mDateCreated = Nlz(rs("TimeCreated"), Now)
+            mDateLastModified = Nlz(rs("TimeModified"), Now)
+            mAddr.Addr1 = Nlz(rs("Addr1"), "")
+            mAddr.Addr2 = Nlz(rs("Addr2"), "")
+            mAddr.Addr3 = Nlz(rs("Addr3"), "")
+            mAddr.Addr4 = Nlz(rs("Addr4"), "")
+            mAddr.City = Nlz(rs("City"), "")
+            mAddr.State = Nlz(rs("State"), "")
+            mAddr.Zip = Nlz(rs("Zip"), "")
+            mAddr.Country = Nlz(rs("Country"), "")
+            mAddr.Contact = Nlz(rs("Contact"), "")
+            mAddr.Email = Nlz(rs("Email"), "")
+            mAddr.Fax = Nlz(rs("Fax"), "")
+            mAddr.Phone = Nlz(rs("Phone"), "")
+            mAddr.AltPhone = Nlz(rs("AltPhone"), "")
+            mAddr.AltContact = Nlz(rs("AltContact"), "")
+            mobjFlds.LoadValues(ds, CustomFieldTable, Me)
+            mBillAddresses.Parent = Me
+            If LoadAddresses Then
+                For iRow As Integer = 0 To ds.Tables(1).Rows.Count - 1
+                    Dim ra As DataRow = ds.Tables(1).Rows(iRow)
+                    Dim objAddr As Address = mBillAddresses.Add(CInt(ra("SeqNo")))
+                    objAddr.ID = ra("AddCntr")
+                    objAddr.IsActive = ra("AddIsActive")
+                    objAddr.IsDefault = ra("AddDefault")
+                    objAddr.Title = Nlz(ra("AddTitle"), "")
+                    objAddr.Addr1 = Nlz(ra("AddAddr1"), "")
+                    objAddr.Addr2 = Nlz(ra("AddAddr2"), "")
+                    objAddr.Addr3 = Nlz(ra("AddAddr3"), "")
+                    objAddr.Addr4 = Nlz(ra("AddAddr4"), "")
+                    objAddr.City = Nlz(ra("AddCity"), "")
+                    objAddr.State = Nlz(ra("AddState"), "")
+                    objAddr.Zip = Nlz(ra("AddZip"), "")
+                    objAddr.Country = Nlz(ra("AddCountry"), "")
+                    objAddr.Contact = Nlz(ra("AddContact"), "")
+                    objAddr.AltContact = Nlz(ra("AddAltContact"), "")
+                    objAddr.Email = Nlz(ra("AddEmail"), "")
+                    objAddr.Fax = Nlz(ra("AddFax"), "")
+                    objAddr.Phone = Nlz(ra("AddPhone"), "")
+                    objAddr.AltPhone = Nlz(ra("AddAltPhone"), "")
+                    objAddr.ZipID = Nlz(ra("AddZipID"), 0)
+                    mobjFlds.LoadValues(ds, 1, iRow, objAddr.CustomFieldTable, objAddr)
+                Next
+            End If
+            mIsLoaded = True
+            mIsNew = False
+            ResetHasChanged()
+        Finally
+            cn.CloseConnection()
+        End Try
+    End Sub
+
 End Class

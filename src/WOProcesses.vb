@@ -234,7 +234,7 @@ Imports System.Web.SessionState
 
             mobjProcess = Me.Item(CStr(Before))
             ' Insertion is allowed only before a step still uncommitted.
-            If mobjProcess.Status > NCDataTypes.NC_Status.NC_Status_UnCommitted Then
+            If mobjProcess.Status > NCDataTypes.NC_Status.NC_Status_Ready Then
                 Call modErrorHandler.RaiseError(527, "WOProcesses:Delete", "A step cannot only be inserted before a step that is not in production.")
             End If
         End If

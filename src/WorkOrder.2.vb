@@ -368,7 +368,7 @@ Partial Public Class WorkOrder
 						.Item("WOCQtyUsed") = GetSaveQty(comp.ConversionRate, comp.Quantity) * m_Factor
 						.Item("WOCStandardCost") = GetSaveAmount(comp.ConversionRate, comp.Cost)
 						.Item("WOCIsCosted") = System.Math.Abs(comp.IsCosted)
-						.Item("IsOneTime") = System.Math.Abs(comp.IsOneTime)
+						.Item("IsOneTime") = System.Math.Abs(CInt(comp.IsOneTime))
 						.Item("WOCDesc") = cDAL.Ztn(comp.Description)
 					End With
 
@@ -435,7 +435,7 @@ Partial Public Class WorkOrder
 							sql = ""
 							'---- Catalogue the lot numbers.
 							For i = 1 To FillBin.Lots.Count
-								Lot = FillBin.Lots.Item(i)
+								Lot = FillBin.Lots.Lot(i)
 								If Lot.ItemLot.HasChanged = True Then
 									sql = sql & "; " & Lot.ItemLot.GetSaveSQL
 								End If
@@ -482,7 +482,7 @@ Partial Public Class WorkOrder
 			For Each proc In Me.Processes
 				'---Proc_NotProduce is to make sure the WO's status will not change to at least "incomplete" or "history" when it is reversed to "new" from "Not producing"
 				'---Do not need to save those removed processes into history when they are being reversed from "NotProducing"
-				If proc.Status > NCDataTypes.NC_Status.NC_Status_Proc_NotProduce And Not Me.InChangeStatus And proc.PriorStatus < NCDataTypes.NC_Status.NC_Status_WOComplete And Not CBool(mobjPrefs("RecordWOWhenHistory", False)) Then
+				If proc.Status > NCDataTypes.NC_Status.NC_Status_Proc_NotProduce And Not Me.InChangeStatus And proc.PriorStatus < NCDataTypes.NC_Status.NC_Status_Complete And Not CBool(mobjPrefs("RecordWOWhenHistory", False)) Then
 					SQLHelperException.ExecNonQuery("exec sp_RecordTransaction " & DocNo & "," & Me.TranType & "," & proc.ProcessID, sc, sqlT)
 				End If
 			Next
@@ -494,7 +494,7 @@ Partial Public Class WorkOrder
 
 				SQLHelperException.ExecNonQuery("exec sp_RecordTransaction " & DocNo & "," & Me.TranType, sc, sqlT)
 
-			ElseIf status > NCDataTypes.NC_Status.NC_Status_Unreleased And Not Me.InChangeStatus And PriorStatus < NCDataTypes.NC_Status.NC_Status_MarkedHist And CBool(mobjPrefs("RecordWOWhenHistory", False)) And Me.NCOnly Then
+			ElseIf status > NCDataTypes.NC_Status.NC_Status_Unreleased And Not Me.InChangeStatus And PriorStatus < NCDataTypes.NC_Status.NC_Status_History And CBool(mobjPrefs("RecordWOWhenHistory", False)) And Me.NCOnly Then
 				For Each proc In Me.Processes
 					SQLHelperException.ExecNonQuery("exec sp_RecordTransaction " & DocNo & "," & Me.TranType & "," & proc.ProcessID, sc, sqlT)
 				Next
@@ -557,7 +557,7 @@ Partial Public Class WorkOrder
 			m_Restarted = False
 			' Clearing the change flag makes an immediate second Save return True at the early
 			' exit.
-			Me.ResetHasChanged()
+			Me.ResetHasChanged(False)
 			'------------------------------------------------------------------
 			'>>>> RETURN....WITH NO ERRORS
 			'------------------------------------------------------------------

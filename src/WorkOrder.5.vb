@@ -92,7 +92,7 @@ Partial Public Class WorkOrder
 		m_FI.RemoveUnusedBins()
 		For i = 1 To Processes.Count
 			proc = Processes.Item(i)
-			If proc.Status < WOPStatus.WOPS_COMPLETE Then
+			If proc.Status < NC_Status.NC_Status_Complete Then
 				For Each fi In proc.Components
 					fi.RemoveUnusedBins()
 				Next
@@ -100,7 +100,7 @@ Partial Public Class WorkOrder
 		Next
 
 		'If quantity is 0 then don't check the qty in bin...this is for turning off the dependency.
-		If CBool(mobjPrefs.Item("AllowNegInv", False)) = False Then
+		If CBool(mobjPrefs.GetValue("AllowNegInv", False)) = False Then
 			' Finished-item stock is checked only when its quantity is nonzero and the order is
 			' not a new work order, or is a disassembly.
 			If m_FI.Quantity <> 0 And (Not (IsNew And Me.TranType = NCDataTypes.NC_TranType.NC_TranType_WO) Or Me.TranType = NCDataTypes.NC_TranType.NC_TranType_Disassembly) Then VerifyQuantity()
@@ -108,7 +108,7 @@ Partial Public Class WorkOrder
 			For z = 1 To Processes.Count
 				proc = Processes.Item(z)
 				' THe following lines will decrement the components.
-				proc.Components.VerifyQuantity(proc.LocationID, CShort(m_Factor * -1), NCDataTypes.NC_CheckQtyType.NC_SumBinLot, CBool(mobjPrefs.Item("CheckAvailableOnWOPick", False)), True, False, "")
+				proc.Components.VerifyQuantity(proc.LocationID, CShort(m_Factor * -1), NCDataTypes.NC_CheckQtyType.NC_SumBinLot, CBool(mobjPrefs.GetValue("CheckAvailableOnWOPick", False)), True, False, "")
 
 				For Each fi In proc.Components
 					For k = 1 To fi.FillBins.Count
@@ -167,8 +167,8 @@ Partial Public Class WorkOrder
 					If ProcessID <> Row.Item("ProcessID") Then
 						' A nonzero location on the user overrides the location stored on the bill
 						' of materials.
-						If Nlz(objUser.Item("LocID"), 0) <> 0 Then
-							LocID = CLng(objUser.Item("LocID"))
+						If Nlz(objUser.Value("LocID"), 0) <> 0 Then
+							LocID = CLng(objUser.Value("LocID"))
 						Else
 							LocID = CLng(Row.Item("LocationID"))
 						End If

@@ -153,7 +153,7 @@ Partial Public Class WorkOrder
                         sqlH2 = New SQLHelper
                         strSQL = UpdateItemAvailSQL(p.ProcessID)
                         If strSQL.Trim <> "" Then
-                            sqlH2.ExecNonQuery(strSQL, Nothing, Nothing, Nothing)
+                            sqlH2.ExecNonQuery(strSQL)
                         End If
                     Catch ex As Exception
                         Logging.WriteToEventLog(ex.Message, "aoweb", EventLogEntryType.Information, "Application")
@@ -270,7 +270,7 @@ Partial Public Class WorkOrder
             ' without a ListID are dropped instead of queueing an update.
             If m_QB.ID = "TEMP" Then
                 'SyncQ - store Id's to create later
-                sqlH.ExecNonQuery("delete from SyncQ where ListID is null and TxnTypeID=" & CInt(Me.TranType) & " and UniqueID=" & Me.DocNo, Nothing, Nothing, Nothing)
+                sqlH.ExecNonQuery("delete from SyncQ where ListID is null and TxnTypeID=" & CInt(Me.TranType) & " and UniqueID=" & Me.DocNo)
             Else
                 SyncQ_Add(CInt(Me.TranType), Me.DocNo, m_QB.ID, "Bill", Nothing, Nothing) 'calls sproc that updates record in syncq
             End If

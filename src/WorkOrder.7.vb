@@ -38,7 +38,7 @@ Partial Public Class WorkOrder
 
             If Me.TranType <> NCDataTypes.NC_TranType.NC_TranType_WO Then
                 modErrorHandler.RaiseError(521, "WorkOrder:DrillDown", "") 'Only for work orders.
-            ElseIf (Me.status > NCDataTypes.NC_Status.NC_Status_AllInProduction) Then
+            ElseIf (Me.status > NCDataTypes.NC_Status.NC_Status_Ready) Then
                 modErrorHandler.RaiseError(527, "WorkOrder:DrillDown", "You cannot drill down the work order if status if one of the steps / operations are 'In Production' or 'Finished'.")
             ElseIf Me.DrillDownRef = Me.DocNo Then
                 modErrorHandler.RaiseError(521, "WorkOrder:DrillDown", "Drill-down has already been performed on this work order.")
@@ -204,7 +204,7 @@ Partial Public Class WorkOrder
                                   mobjPrefs,
                                   wop.LocationID,
                                   wop.Components,
-                                  CType(mobjPrefs.Item("CheckAvailableOnWOPick", False), Boolean))
+                                  CType(mobjPrefs.GetValue("CheckAvailableOnWOPick", False), Boolean))
                 End If
             Next wop
         End If

@@ -245,7 +245,7 @@ funcReturn:
         Dim cCnt As Integer
         Dim fli As FillLineItem
         For Each p As WOProcess In Processes
-            If p.Status < WOProcessStatuses.Complete Then
+            If p.Status < NC_Status.NC_Status_Complete Then
                 If p.Components.Exists(OldCompID) Then
                     fli = p.Components(CStr(OldCompID))
                     If fli.Quantity = 0 Then

@@ -260,7 +260,7 @@ Imports PriteNex.NCDataTypes
         End Get
         Set(ByVal Value As NC_TranType)
             Select Case Value
-                Case NC_TranType.NC_TranType_Assembly, NC_TranType.NC_TranType_Disassembly
+                Case NC_TranType.NC_TranType_WO, NC_TranType.NC_TranType_Disassembly
                     m_TranType = Value
                     ' The factor is -1 for disassembly and 1 for assembly. Any other type raises
                     ' error 521 and leaves the type and factor unchanged.

@@ -112,7 +112,7 @@ Public Class aoReport
                 RptTranType = .Item("ReportTranType")
                 bmReportSp = Nlz(.Item("ReportSP"), "")
                 bmReportSpField = Nlz(.Item("ReportSPFilterField"), "")
-                bmReportSpOp = Nlz(.Item("ReportSPFieldOP"), NCDataTypes.NCFilterOp.ncEquals)
+                bmReportSpOp = Nlz(.Item("ReportSPFieldOP"), NCDataTypes.NCFilterOp.ncEqualTo)
                 fld = New aoReportFields
                 LastError = fld.GetFields(CStr(.Item("ReportText")))
                 'Ticket #5922 - Start
@@ -587,7 +587,7 @@ L0:
                 Fields(bmReportSpField).Criteria2 = ""
                 Fields(bmReportSpField).Operator_Renamed = "="
                 CheckSPFilter = True
-            Case NCDataTypes.NCFilterOp.ncEquals
+            Case NCDataTypes.NCFilterOp.ncEqualTo
                 Fields(bmReportSpField).Operator_Renamed = "="
                 CheckSPFilter = True
             Case Else
@@ -604,7 +604,7 @@ L0:
             Case NCDataTypes.NCFilterOp.ncToday
                 Dim dtEquals As String = FixField(CDate(Fields(bmReportSpField).Criteria1), NCDataTypes.NCFieldType.ncDate)
                 Return Left(dtEquals, Len(dtEquals) - 1) & " 11:59:00 PM'"
-            Case NCDataTypes.NCFilterOp.ncEquals
+            Case NCDataTypes.NCFilterOp.ncEqualTo
                 If Fields(bmReportSpField).Criteria1 = "" Then
                     Return "NULL"
                 Else

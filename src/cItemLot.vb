@@ -136,4 +136,14 @@ Public Class cItemLot
         Class_Initialize_Renamed()
     End Sub
 
+    ''' <summary>
+    ''' Writes the lot through GetSaveSQL in the caller's transaction, named TranName there, and
+    ''' leaves it unchanged under its saved number.
+    ''' </summary>
+    Friend Sub Save(ByVal TranName As String, ByVal Conn As SqlClient.SqlConnection, ByVal Tran As SqlClient.SqlTransaction)
+        Call New SQLHelper(False).ExecNonQuery(GetSaveSQL(), Conn, Tran)
+        m_OldLotSer = m_LotSer
+        m_HasChanged = False
+    End Sub
+
 End Class

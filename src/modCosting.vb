@@ -31,10 +31,10 @@ Module modCosting
             oPref = App.CompanyPrefs
             ' Both preferences are forced for the whole run and restored in Finally, even when an
             ' exception is thrown. Restoring needs oPref to have been set.
-            bDontAllowNegInv = oPref.Value("AllowNegInv", False)
+            bDontAllowNegInv = oPref.GetValue("AllowNegInv", False)
             oPref.SetValue("AllowNegInv", True, "") 'Turn off so we can allocate the upcore inventory for allocate part of to work.+
 
-            bShowLotSerPartOf = oPref.Value("ShowLotSerPartOf", True) 'doesn't show a window 
+            bShowLotSerPartOf = oPref.GetValue("ShowLotSerPartOf", True) 'doesn't show a window 
             oPref.SetValue("ShowLotSerPartOf", False, "")
 
             sSQL = " exec " & _
@@ -344,7 +344,7 @@ Module modCosting
                                                 End If
                                                 oDSShip = Nothing
                                                 If SDoc <> 0 Then
-                                                    SD.Load(NCDataTypes.NC_TranType.NC_TranType_ShipDoc, SDoc, True)
+                                                    SD.Load(NCDataTypes.NC_TranType.NC_TranType_Shipping, SDoc, True)
                                                     SD.Activate()
                                                     FI = SD.LineItems.GetLineItemByOrder(OrderRef)
                                                     ' An existing ship document without a line for this

@@ -284,57 +284,57 @@ ExitFix:
 
         Try
             Select Case lTranType
-                Case NCDataTypes.NC_TranType.ncWO, NCDataTypes.NC_TranType.ncDisWO
+                Case NCDataTypes.NC_TranType.NC_TranType_WO, NCDataTypes.NC_TranType.NC_TranType_Disassembly
                     sTable = "tblWorkOrder"
                     sDocNoField = "WODocNo"
                     sTranField = "WOTranType"
 
-                Case NCDataTypes.NC_TranType.ncPO, NCDataTypes.NC_TranType.ncRFP
+                Case NCDataTypes.NC_TranType.NC_TranType_PO, NCDataTypes.NC_TranType.NC_TranType_RFP
                     sTable = "tblPO"
                     sDocNoField = "POID"
                     sTranField = "POTranID"
 
-                Case NCDataTypes.NC_TranType.ncBill, NCDataTypes.NC_TranType.ncCM
+                Case NCDataTypes.NC_TranType.NC_TranType_Bill, NCDataTypes.NC_TranType.NC_TranType_CreditMemo
                     sTable = "tblBill"
                     sDocNoField = "BillID"
                     sTranField = "BillTranID"
 
-                Case NCDataTypes.NC_TranType.ncAdjustment
+                Case NCDataTypes.NC_TranType.NC_TranType_Adjustment
                     sTable = "tblAdj"
                     sDocNoField = "AdjID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncCount
+                Case NCDataTypes.NC_TranType.NC_TranType_Count
                     sTable = "tblCount"
                     sDocNoField = "CntID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncTransfer
+                Case NCDataTypes.NC_TranType.NC_TranType_Transfer
                     sTable = "tblTransfer"
                     sDocNoField = "TfrID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncQuote, NCDataTypes.NC_TranType.ncSO, NCDataTypes.NC_TranType.ncRMA
+                Case NCDataTypes.NC_TranType.NC_TranType_Quote, NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.NC_TranType.NC_TranType_RMA
                     sTable = "tblSalesOrder"
                     sDocNoField = "SOID"
                     sTranField = "SOTranTypeID"
 
-                Case NCDataTypes.NC_TranType.ncSD, NCDataTypes.NC_TranType.ncCR
+                Case NCDataTypes.NC_TranType.NC_TranType_Shipping, NCDataTypes.NC_TranType.NC_TranType_CustReturn
                     sTable = "tblShipDoc"
                     sDocNoField = "SDID"
                     sTranField = "SDTranType"
 
-                Case NCDataTypes.NC_TranType.ncMRO
+                Case NCDataTypes.NC_TranType.NC_TranType_MRO
                     sTable = "tblMRO"
                     sDocNoField = "MROID"
                     sTranField = "MROTranType"
 
-                Case NCDataTypes.NC_TranType.ncMRS
+                Case NCDataTypes.NC_TranType.NC_TranType_MRS
                     sTable = "tblMRS"
                     sDocNoField = "MRSID"
                     sTranField = "MRSTranType"
 
-                Case NCDataTypes.NC_TranType.ncValuationAdjustment
+                Case NCDataTypes.NC_TranType.NC_TranType_ValAdj
                     sTable = "tblValAdj"
                     sDocNoField = "ValAdjID"
                     sTranField = ""
@@ -415,119 +415,119 @@ ExitFix:
         Try
 
             Select Case lTranType
-                Case NCDataTypes.NC_TranType.ncWO
+                Case NCDataTypes.NC_TranType.NC_TranType_WO
                     sDocNoProp = "NextWO"
                     sDocNoIncProp = "NextWOInc"
                     sTable = "tblWorkOrder"
                     sDocNoField = "WODocNo"
                     sTranField = "WOTranType"
 
-                Case NCDataTypes.NC_TranType.ncPO
+                Case NCDataTypes.NC_TranType.NC_TranType_PO
                     sDocNoProp = "NextPO"
                     sDocNoIncProp = "NextPOInc"
                     sTable = "tblPO"
                     sDocNoField = "POID"
                     sTranField = "POTranID"
 
-                Case NCDataTypes.NC_TranType.ncBill
+                Case NCDataTypes.NC_TranType.NC_TranType_Bill
                     sDocNoProp = "NextBill"
                     sDocNoIncProp = "NextBillInc"
                     sTable = "tblBill"
                     sDocNoField = "BillID"
                     sTranField = "BillTranID"
 
-                Case NCDataTypes.NC_TranType.ncAdjustment
+                Case NCDataTypes.NC_TranType.NC_TranType_Adjustment
                     sDocNoProp = "NextAdj"
                     sDocNoIncProp = "NextAdjInc"
                     sTable = "tblAdj"
                     sDocNoField = "AdjID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncDisWO
+                Case NCDataTypes.NC_TranType.NC_TranType_Disassembly
                     sDocNoProp = "NextDis"
                     sDocNoIncProp = "NextDisInc"
                     sTable = "tblWorkOrder"
                     sDocNoField = "WODocNo"
                     sTranField = "WOTranType"
 
-                Case NCDataTypes.NC_TranType.ncRFP
+                Case NCDataTypes.NC_TranType.NC_TranType_RFP
                     sDocNoProp = "NextRFP"
                     sDocNoIncProp = "NextRFPInc"
                     sTable = "tblPO"
                     sDocNoField = "POID"
                     sTranField = "POTranID"
 
-                Case NCDataTypes.NC_TranType.ncCM
+                Case NCDataTypes.NC_TranType.NC_TranType_CreditMemo
                     sDocNoProp = "NextCM"
                     sDocNoIncProp = "NextCMInc"
                     sTable = "tblBill"
                     sDocNoField = "BillID"
                     sTranField = "BillTranID"
 
-                Case NCDataTypes.NC_TranType.ncTransfer
+                Case NCDataTypes.NC_TranType.NC_TranType_Transfer
                     sDocNoProp = "NextTxf"
                     sDocNoIncProp = "NextTxfInc"
                     sTable = "tblTransfer"
                     sDocNoField = "TfrID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncQuote
+                Case NCDataTypes.NC_TranType.NC_TranType_Quote
                     sDocNoProp = "NextQuote"
                     sDocNoIncProp = "NextQuoteInc"
                     sTable = "tblSalesOrder"
                     sDocNoField = "SOID"
                     sTranField = "SOTranTypeID"
 
-                Case NCDataTypes.NC_TranType.ncSO
+                Case NCDataTypes.NC_TranType.NC_TranType_SalesOrder
                     sDocNoProp = "NextSO"
                     sDocNoIncProp = "NextSOInc"
                     sTable = "tblSalesOrder"
                     sDocNoField = "SOID"
                     sTranField = "SOTranTypeID"
 
-                Case NCDataTypes.NC_TranType.ncRMA
+                Case NCDataTypes.NC_TranType.NC_TranType_RMA
                     sDocNoProp = "NextRMA"
                     sDocNoIncProp = "NextRMAInc"
                     sTable = "tblSalesOrder"
                     sDocNoField = "SOID"
                     sTranField = "SOTranTypeID"
 
-                Case NCDataTypes.NC_TranType.ncSD
+                Case NCDataTypes.NC_TranType.NC_TranType_Shipping
                     sDocNoProp = "NextSD"
                     sDocNoIncProp = "NextSDInc"
                     sTable = "tblShipDoc"
                     sDocNoField = "SDID"
                     sTranField = "SDTranType"
 
-                Case NCDataTypes.NC_TranType.ncCR
+                Case NCDataTypes.NC_TranType.NC_TranType_CustReturn
                     sDocNoProp = "NextCR"
                     sDocNoIncProp = "NextCRInc"
                     sTable = "tblShipDoc"
                     sDocNoField = "SDID"
                     sTranField = "SDTranType"
 
-                Case NCDataTypes.NC_TranType.ncMRO
+                Case NCDataTypes.NC_TranType.NC_TranType_MRO
                     sDocNoProp = "NextMRO"
                     sDocNoIncProp = "NextMROInc"
                     sTable = "tblMRO"
                     sDocNoField = "MROID"
                     sTranField = "MROTranType"
 
-                Case NCDataTypes.NC_TranType.ncMRS
+                Case NCDataTypes.NC_TranType.NC_TranType_MRS
                     sDocNoProp = "NextMRS"
                     sDocNoIncProp = "NextMRSInc"
                     sTable = "tblMRS"
                     sDocNoField = "MRSID"
                     sTranField = "MRSTranType"
 
-                Case NCDataTypes.NC_TranType.ncValuationAdjustment
+                Case NCDataTypes.NC_TranType.NC_TranType_ValAdj
                     sDocNoProp = "NextValAdj"
                     sDocNoIncProp = "NextValAdjInc"
                     sTable = "tblValAdj"
                     sDocNoField = "ValAdjID"
                     sTranField = ""
 
-                Case NCDataTypes.NC_TranType.ncCount
+                Case NCDataTypes.NC_TranType.NC_TranType_Count
                     sDocNoProp = "NextCnt"
                     sDocNoIncProp = "NextCntInc"
                     sTable = "tblCount"
@@ -664,6 +664,32 @@ ExitFix:
             FixFieldForSQL = "[" & sTBName & "].[" & sFldWithoutTable & "]"
         End If
 
+    End Function
+
+    ''' <summary>
+    ''' Value as an SQL literal. DataType "String" quotes it (cut to Length characters when Length is above
+    ''' 0), "Date" gives a quoted m/d/yyyy date, a number stays bare; Nothing, DBNull and "" give NULL.
+    ''' </summary>
+    Public Function FixValue(ByVal Value As Object, ByVal DataType As Object, Optional ByVal Length As Integer = 0) As String
+        If IsNothing(Value) OrElse IsDBNull(Value) OrElse CStr(Value) = "" Then Return "NULL"
+        Select Case LCase(CStr(DataType))
+            Case "date"
+                Return modShared.FixField(Value, NCFieldType.ncDate)
+            Case "string"
+            Case Else
+                If IsNumeric(Value) Then Return FixFX(CDbl(Value), NC_FX.NC_ConvertToUS)
+        End Select
+        If Length > 0 Then Value = Left(CStr(Value), Length)
+        Return "'" & Replace(CStr(Value), "'", "''") & "'"
+    End Function
+
+    ''' <summary>
+    ''' A number as text: NC_ConvertToUS writes it with a point for SQL whatever the regional settings,
+    ''' NC_ConvertToFX in the regional format.
+    ''' </summary>
+    Public Function FixFX(ByVal Value As Double, ByVal Direction As NC_FX) As String
+        If Direction = NC_FX.NC_ConvertToUS Then Return Value.ToString(Globalization.CultureInfo.InvariantCulture)
+        Return Value.ToString(Globalization.CultureInfo.CurrentCulture)
     End Function
 
 End Module

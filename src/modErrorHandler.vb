@@ -124,6 +124,27 @@ Module modErrorHandler
     Public Const ERR_TIME_SUBFORM As Short = 600 '"This function cannot be called from a subform."
 
     ''' <summary>
+    ''' Errors of the business objects, raised through RaiseError as the ERR_ code of the same meaning.
+    ''' </summary>
+    Public Enum AOErrors
+        RECORD_NOT_FOUND = ERR_NO_RECORD
+        NO_PERMISSION = ERR_USER_LEVEL
+        READ_ONLY_PROPERTY = ERR_READONLY
+        INVALID_USE_OF_PROPERTY = ERR_READONLY
+        INVALID_VAL_FOR_PROPERTY = ERR_INVALID_DATA
+        INVALID_DATA = ERR_INVALID_DATA
+        AO_InvalidCustomer = ERR_INVALID_NCID
+        AO_CantChangeCust = ERR_READONLY
+        AO_Read_Only = ERR_READONLY
+        AO_PermissionDenied = ERR_USER_LEVEL
+        AO_DOCNO_LT_ZERO = ERR_LESS_THAN_ZERO
+        AO_DUPLICATE_DOCNO = ERR_DUP_DOCNO
+        AO_INVALID_CUST_FOR_SALESREP = ERR_INVALID_SALESREP
+        AO_Invalid_Tran_Type = ERR_INVALID_TRANTYPE
+        AO_RECEIPT_NO_LINES = ERR_NO_ITEMS
+    End Enum
+
+    ''' <summary>
     ''' The message comes from the resource table, keyed by "str" and the number; for example, 530
     ''' reads resource "str530".
     ''' </summary>

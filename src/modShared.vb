@@ -570,7 +570,7 @@ Public Module modShared
                     FixField = "'" & Month(vValue) & "/" & Day(vValue) & "/" & iYear & "'"
                 End If
 
-            Case NCDataTypes.NCFieldType.ncString, NCDataTypes.NCFieldType.ncMemo ' String
+            Case NCDataTypes.NCFieldType.ncString, NCDataTypes.NCFieldType.ncSelect ' String
                 If IsDBNull(vValue) Or IsNothing(vValue) Then
                     FixField = "NULL"
                 ElseIf vValue = "" Then
@@ -595,7 +595,7 @@ Public Module modShared
                                     " " & TimeSerial(Hour(vValue), Minute(vValue), Second(vValue)) & "'"
                 End If
 
-            Case NCDataTypes.NCFieldType.ncBool
+            Case NCDataTypes.NCFieldType.ncYesNo
                 If IsDBNull(vValue) Or IsNothing(vValue) Then
                     FixField = "0"
                 ElseIf vValue.ToString.Trim = String.Empty Then
@@ -850,13 +850,13 @@ Public Module modShared
     Public Function TransformItemQuantity(ByRef SumBinLot As Double, ByRef Committed As Double, ByRef Allocated As Double, ByRef InTransit As Double,
                                           ByRef RMA As Double, ByRef WIP As Double, ByRef ncQtyType As NCDataTypes.NC_CheckQtyType, CoPref As CompanyPreference) As Double
         Select Case ncQtyType
-            Case NCDataTypes.NC_CheckQtyType.NC_Avail_Available
+            Case NCDataTypes.NC_CheckQtyType.NC_Owned
                 Return SumBinLot - InTransit - RMA
-            Case NCDataTypes.NC_CheckQtyType.NC_Avail_OnHand
+            Case NCDataTypes.NC_CheckQtyType.NC_OnHand
                 Return SumBinLot - IIf(Not CoPref("InTran_In_Avail", 1), InTransit, 0) - IIf(Not CoPref("RMA_In_Avail", 1), RMA, 0)
-            Case NCDataTypes.NC_CheckQtyType.NC_Avail_OnHandCommitedAllocated
+            Case NCDataTypes.NC_CheckQtyType.NC_AvailableToShip
                 Return SumBinLot + Committed + Allocated - RMA
-            Case NCDataTypes.NC_CheckQtyType.NC_Avail_OnHandComittedAllocatedInTransitDeductRMA
+            Case NCDataTypes.NC_CheckQtyType.NC_AvailableToSell
                 Return SumBinLot + Committed + Allocated - InTransit - RMA
             Case Else
                 Return SumBinLot
@@ -1794,16 +1794,16 @@ L1: Resume L0
         CheckPaymentIsValid = ""
         If TxnType = NCDataTypes.NC_TranType.NC_TranType_SalesOrder Then
             Select Case TType
-                Case NCDataTypes.TermPayType.NC_TermsPayReceived  'Payment in Full
+                Case NCDataTypes.TermPayType.NC_TermTypePaidInFullUponOrdering  'Payment in Full
                     If Round(PayAmount, 2, False) < Round(TxnAmount, 2, False) Then CheckPaymentIsValid = "Payment amount must equal order amount."
-                Case NCDataTypes.TermPayType.NC_TermsPart ' Allow partial payment
+                Case NCDataTypes.TermPayType.NC_TermTypePartialPaymentUponOrderingPaidInFullUponShipping ' Allow partial payment
                     If PayAmount <= 0 And TxnAmount > 0 Then CheckPaymentIsValid = "A partial payment must be made on this order."
             End Select
 
         ElseIf TxnType = NCDataTypes.NC_TranType.NC_TranType_Shipping Then
 
             Select Case TType
-                Case NCDataTypes.TermPayType.NC_TermsPayReceived, NCDataTypes.TermPayType.NC_TermsPayOnFulf, NCDataTypes.TermPayType.NC_TermsPart
+                Case NCDataTypes.TermPayType.NC_TermTypePaidInFullUponOrdering, NCDataTypes.TermPayType.NC_TermTypePaidInFullUponShipping, NCDataTypes.TermPayType.NC_TermTypePartialPaymentUponOrderingPaidInFullUponShipping
                     If Round(PayAmount, 2, False) < Round(TxnAmount, 2, False) Then CheckPaymentIsValid = "A payment must be made so that there is no outstanding balance when the item is shipped."
             End Select
 
@@ -1811,6 +1811,7 @@ L1: Resume L0
     End Function
 
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetStringValue(row As DataRow, columnName As String, Optional nullValue As String = "") As String
 
         If Not row.Table.Columns.Contains(columnName) OrElse row.IsNull(columnName) Then
@@ -1936,6 +1937,49 @@ L1: Resume L0
             Return CLng(sh.ExecScalar(" select ISNULL(SalesTaxCodeRef,0) FROM ItemDiscount WHERE NCItemDiscountID = " & ItemID))
         Catch ex As Exception
             Throw ex
+        Finally
+            sh.CloseConnection()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The lot or serial number after LotSer: its trailing digits counted up in the same width, so LOT009
+    ''' gives LOT010 (LastNo above 0 counts on from LastNo instead). Without LotSer the item's highest number
+    ''' in tblItem_LotSer is the start. "" when there is no number to count from.
+    ''' </summary>
+    Public Function NextSeqNo(ByVal SeqType As NCDataTypes.SeqTypes, ByVal LotSer As String, ByVal ItemID As Integer, Optional ByVal LastNo As Long = 0) As String
+        If LotSer = "" Then LotSer = Nlz(ScalarOf("SELECT MAX(LotSer) FROM tblItem_LotSer WHERE ItemID = @ItemID",
+                                                  New SqlClient.SqlParameter("@ItemID", ItemID)), "")
+        Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(LotSer, "^(.*?)(\d+)$")
+        If Not m.Success Then Return ""
+        Dim n As Long = If(LastNo > 0, LastNo, CLng(m.Groups(2).Value)) + 1
+        Return m.Groups(1).Value & n.ToString().PadLeft(m.Groups(2).Length, "0"c)
+    End Function
+
+    ''' <summary>
+    ''' The newest purchase order of the vendor that still takes lines (at LocID unless it is 0): with
+    ''' PORequireApproval on, only one not yet sent. 0 when there is none.
+    ''' </summary>
+    Public Function IsOnPO(ByVal VendorID As Integer, ByVal Prefs As CompanyPreference, ByVal LocID As Long) As Integer
+        Dim sql As String = "SELECT MAX(POID) FROM tblPO WHERE POTranID = @TranType AND POVendorID = @VendorID" &
+            IIf(LocID = 0, "", " AND POLocationID = @LocID") & IIf(CBool(Prefs("PORequireApproval", False)), " AND POSent = 0", "")
+        Return Nlz(ScalarOf(sql, New SqlClient.SqlParameter("@TranType", CInt(NCDataTypes.NC_TranType.NC_TranType_PO)),
+            New SqlClient.SqlParameter("@VendorID", VendorID), New SqlClient.SqlParameter("@LocID", LocID)), 0)
+    End Function
+
+    ''' <summary>
+    ''' The newest work order of the item not yet in production, or 0.
+    ''' </summary>
+    Public Function IsOnWO(ByVal ItemID As Integer) As Integer
+        Return Nlz(ScalarOf("SELECT MAX(WODocNo) FROM tblWorkOrder WHERE WOTranType = @TranType AND WOItemID = @ItemID AND WOStatus < @Status",
+            New SqlClient.SqlParameter("@TranType", CInt(NCDataTypes.NC_TranType.NC_TranType_WO)), New SqlClient.SqlParameter("@ItemID", ItemID),
+            New SqlClient.SqlParameter("@Status", CInt(NCDataTypes.NC_Status.NC_Status_InProduction))), 0)
+    End Function
+
+    Private Function ScalarOf(ByVal sql As String, ByVal ParamArray Parameters() As SqlClient.SqlParameter) As Object
+        Dim sh As New SQLHelper
+        Try
+            Return sh.ExecScalar(sql, , , Parameters)
         Finally
             sh.CloseConnection()
         End Try

@@ -301,7 +301,7 @@ Public Module modSharedDBFunctions
     Private Function CheckConcurrency(ByVal db As SQLHelper, ByVal tablename As String, ByVal idCol As String, ByVal idValue As Integer, ByVal lastmodifieddate As DateTime, Optional ByVal datefield As String = "lastmodifieddatetime") As Boolean
         Dim sql1 As String = " SELECT COUNT(*) FROM " & tablename & " WHERE " & datefield & "<= "
         Dim sql As String = sql1 & FixField(lastmodifieddate, NCDataTypes.NCFieldType.ncDatetime) & " and " & idCol & "=" & idValue
-        Dim Result As Boolean = Convert.ToBoolean(db.ExecScalar(sql, Nothing, Nothing, Nothing))
+        Dim Result As Boolean = Convert.ToBoolean(db.ExecScalar(sql))
         Return Result
 
     End Function
@@ -332,7 +332,7 @@ Public Module modSharedDBFunctions
 
             db = New SQLHelper
 
-            Dim obj As Object = db.ExecScalar(sql, Nothing, Nothing, Nothing)
+            Dim obj As Object = db.ExecScalar(sql)
 
             'if has rows then not unique.  zero is is unique for now
             ret = Not Convert.ToBoolean(obj)

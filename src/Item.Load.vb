@@ -1,0 +1,93 @@
+Imports System.Data.SqlClient
+
+Partial Public Class Item
+
+    ''' <summary>
+    ''' Loads the item from ItemInventory (its group first, then the item's own units, rates and
+    ''' accounts over the group's), its custom fields, vendors, customer part numbers and relations,
+    ''' and leaves it unchanged. Returns the item itself; an unknown ID raises RECORD_NOT_FOUND.
+    ''' IsReadOnly and FromDocument are the callers' switches for an item shown on a document; they
+    ''' change nothing here.
+    ''' </summary>
+    Public Function Load(ByVal ID As Integer, Optional ByVal IsReadOnly As Boolean = False, Optional ByVal FromDocument As Boolean = False) As Item
+        Dim hlpr As New SQLHelper
+        Try
+            Dim ds As DataSet = hlpr.GetDataSet("SELECT * FROM ItemInventory WHERE NCItemInventoryID = @ID;" & _
+                " SELECT ItemVendor.*, Vendor.Name AS VendorName FROM ItemVendor INNER JOIN Vendor ON ItemVendor.NCVendorID = Vendor.NCVendorID WHERE ItemVendor.NCItemInventoryID = @ID ORDER BY IVCntr;" & _
+                " SELECT CustomerID, CustomerNo, ICID FROM ItemCustomer WHERE ItemID = @ID ORDER BY ICID;" & _
+                " SELECT ItemRelation.RelatedItemID, ItemInventory.FullName, ItemRelation.RelatedItemTypeID, ItemRelation.Description FROM ItemRelation INNER JOIN ItemInventory ON ItemRelation.RelatedItemID = ItemInventory.NCItemInventoryID WHERE ItemRelation.PrimaryItemID = @ID", _
+                , , {New SqlParameter("@ID", ID)})
+            If Not DsTableHasRows(ds, 0) Then
+                RaiseError(ModErrorHandler.AOErrors.RECORD_NOT_FOUND, "Item:Load", "Item " & ID & " does not exist.")
+            End If
+            Clear()
+            If App.Sessions.Contains(TicketField) Then objUser = CType(App.Sessions(TicketField), SessionObjects).objUser
+            Dim dr As DataRow = ds.Tables(0).Rows(0)
+            mID_Renamed = ID
+            mGroup.ID = Nlz(dr("MakeUseTypeID"), 0)
+            mSavedItemType = mGroup.ItemType
+            mName = Nlz(dr("Name"), "")
+            mFullName = Nlz(dr("FullName"), "")
+            mProxyID = Nlz(dr("Proxy"), 0)
+            mNotes = Nlz(dr("Notes"), "")
+            mSFID = Nlz(dr("SFId"), "")
+            mSalesTaxCode.ID = Nlz(dr("SalesTaxCodeRef"), 0)
+            mSalesDesc = Nlz(dr("SalesDesc"), "")
+            mQtyOnHand = Nlz(dr("QuantityOnHand"), 0)
+            mAverageCost = Nlz(dr("AverageCost"), 0)
+            mWeight = Nlz(dr("Weight"), 0)
+            mBinID = Nlz(dr("BinID"), 0)
+            mIsActive = Abs(CInt(Nlz(dr("IsActive"), True)))
+            mPrice = Nlz(dr("Price"), 0)
+            mPurchDesc = Nlz(dr("PurchaseDesc"), "")
+            mPurchaseCost = Nlz(dr("PurchaseCost"), 0)
+            mCost = mPurchaseCost
+            mMftgPartNum = Nlz(dr("MftgPartNumber"), "")
+            mUPC = Nlz(dr("UPC"), "")
+            mReorderPoint = Nlz(dr("ReorderPoint"), 0)
+            mReorderAmount = Nlz(dr("ReorderAmount"), 0)
+            mManID = Nlz(dr("ManID"), 0)
+            mVolume = Nlz(dr("Volume"), 0)
+            mMaxQty = Nlz(dr("MaxQty"), 0)
+            mMakeLeadTime = Nlz(dr("MakeTime"), 0)
+            mSalesLeadTime = Nlz(dr("Leadtime"), 0)
+            mProducedAsUOM.ID = Nlz(dr("ProducedUOMId"), 0)
+            mProducedConvRate = Nlz(dr("ProduceFactor"), 0)
+            m_Class = Nlz(dr("DefaultClassId"), 0)
+            mHasLotSer = Nlz(dr("HasLotSer"), False)
+            mLinkFile = Nlz(dr("ImageFile"), "")
+            mQB.ID = Nlz(dr("ListID"), "")
+            mQB.EditSeq = Nlz(dr("EditSequence"), "")
+            mDateCreated = Nlz(dr("TimeCreated"), Now)
+            mDateLastModified = Nlz(dr("TimeModified"), Now)
+            mRecInfo.CreatedDate = mDateCreated
+            mRecInfo.ModifiedDate = mDateLastModified
+            ' The item's own units, rates and accounts override the group's; a NULL keeps the group's.
+            With mGroup
+                If Nlz(dr("PriceLevelID"), 0) <> 0 Then .PriceLevel = dr("PriceLevelID")
+                If Nlz(dr("NCUnitOfMeasureID"), 0) <> 0 Then .PrimaryUOM = dr("NCUnitOfMeasureID")
+                If Nlz(dr("UseUOMID"), 0) <> 0 Then .UsedAsUOM = dr("UseUOMID")
+                If Nlz(dr("PurchasesUOMID"), 0) <> 0 Then .PurchasedAsUOM = dr("PurchasesUOMID")
+                If Nlz(dr("SaleUOMID"), 0) <> 0 Then .SoldAsUOM = dr("SaleUOMID")
+                If Nlz(dr("UseFactor"), 0) <> 0 Then .UsedAsConvRate = dr("UseFactor")
+                If Nlz(dr("SaleFactor"), 0) <> 0 Then .SoldAsConvRate = dr("SaleFactor")
+                If Nlz(dr("PurchaseFactor"), 0) <> 0 Then .PurchAsConvRate = dr("PurchaseFactor")
+                If Nlz(dr("SalesAccountRef"), 0) <> 0 Then .IncomeAccount = dr("SalesAccountRef")
+                If Nlz(dr("AssetAccountRef"), 0) <> 0 Then .AssetAccount = dr("AssetAccountRef")
+                If Nlz(dr("COGSAccountRef"), 0) <> 0 Then .COGSAccount = dr("COGSAccountRef")
+                If Nlz(dr("ExpenseAccountRef"), 0) <> 0 Then .ExpenseAccount = dr("ExpenseAccountRef")
+            End With
+            If objFlds IsNot Nothing Then objFlds.LoadValues(ds, CustomFieldTable, Me)
+            If mItemVendors IsNot Nothing Then mItemVendors.Load(Me, ds.Tables(1))
+            mItemCustomers.Load(Me, ds.Tables(2))
+            mItemRelations.Load(Me, ds.Tables(3))
+            mIsLoaded = True
+            mIsNew = False
+            ResetHasChanged(False)
+            Return Me
+        Finally
+            hlpr.CloseConnection()
+        End Try
+    End Function
+
+End Class
