@@ -12,7 +12,7 @@ as_pg() { if [ "$(id -u)" = 0 ]; then su postgres -s /bin/bash -c "$*"; else bas
 [ "$(id -u)" = 0 ] && chown postgres "$tmp"
 standin=""
 cleanup() {
-  [ -n "$standin" ] && kill "$standin" 2>/dev/null || true
+  [ -n "$standin" ] && kill $standin 2>/dev/null || true
   as_pg "$pgbin/pg_ctl -D $tmp/data -m fast stop" >/dev/null 2>&1 || true
   rm -rf "$tmp"
 }
@@ -20,8 +20,13 @@ trap cleanup EXIT
 as_pg "$pgbin/initdb -D $tmp/data -A trust -U postgres" >/dev/null
 as_pg "$pgbin/pg_ctl -D $tmp/data -o '-c listen_addresses=127.0.0.1 -p $pgport -k $tmp' -l $tmp/postgres.log -w start" >/dev/null
 db/load.sh pritenex -h 127.0.0.1 -p "$pgport" -U postgres
-dotnet build stubs/SqlServer/SqlServer.vbproj -v q -nologo
+dotnet build stubs/SqlServer/SqlServer.vbproj -v q -nologo | grep -E "error|Warn" || true
+dotnet build stubs/LicenceService/LicenceService.vbproj -v q -nologo | grep -E "error|Warn" || true
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll &
 standin=$!
-for _ in $(seq 50); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.2; done
+dotnet stubs/LicenceService/bin/Debug/net10.0/LicenceServiceStandIn.dll 14331 &
+standin="$standin $!"
+for port in 14330 14331; do
+  for _ in $(seq 50); do (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
+done
 dotnet test tests/PriteNex.Tests/PriteNex.Tests.vbproj

@@ -527,7 +527,7 @@ Public Class LicenseManager
         Dim strReq, strUrl, strKey As String
         Dim AccessDate As Date
 
-        strUrl = "http://www.licensing.example/NCGen/Service.asmx"
+        strUrl = If(System.Configuration.ConfigurationManager.AppSettings("LicenceServiceUrl"), "http://www.licensing.example/NCGen/Service.asmx")
 
         strReq = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf
         strReq = strReq & "<soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" " & _

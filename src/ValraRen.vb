@@ -219,8 +219,8 @@ Public Class ValraRen
         Get
             Dim fld As String = ""
             Select Case TranType
-                Case NCDataTypes.NC_TranType.NC_TranType_Bill : fld = "BillAccess"
-                Case NCDataTypes.NC_TranType.NC_TranType_WO : fld = "WOAccess"
+                Case NCDataTypes.NC_TranType.NC_TranType_Bill, NCDataTypes.NC_TranType.NC_TranType_CreditMemo : fld = "BillAccess"
+                Case NCDataTypes.NC_TranType.NC_TranType_WO, NCDataTypes.NC_TranType.NC_TranType_Disassembly : fld = "WOAccess"
                 Case NCDataTypes.NC_TranType.NC_TranType_BOM : fld = "BOMAccess"
                 Case NCDataTypes.NC_TranType.NC_TranType_SalesOrder : fld = "SOAccess"
                 Case NCDataTypes.NC_TranType.NC_TranType_PO : fld = "POAccess"

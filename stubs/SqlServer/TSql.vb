@@ -333,7 +333,7 @@ Namespace SqlServerStandIn
 
         ''' <summary>T-SQL forms of DELETE and UPDATE ... FROM that PostgreSQL writes otherwise.</summary>
         Private Function FixDml(ByVal s As String) As String
-            Dim m As Match = Regex.Match(s, "^\s*DELETE\s+(""?\w+""?)\s+FROM\s+\1\b", RegexOptions.IgnoreCase)
+            Dim m As Match = Regex.Match(s, "^\s*DELETE\s+(?:FROM\s+)?(""?\w+""?)\s+FROM\s+\1\b", RegexOptions.IgnoreCase)
             If m.Success Then Return "DELETE FROM " & m.Groups(1).Value & s.Substring(m.Length)
             m = Regex.Match(s, "^\s*DELETE\s+(?!FROM\b)(""?\w+""?)(\s+WHERE\b|\s*$)", RegexOptions.IgnoreCase)
             If m.Success Then Return "DELETE FROM " & m.Groups(1).Value & s.Substring(m.Groups(1).Index + m.Groups(1).Length)

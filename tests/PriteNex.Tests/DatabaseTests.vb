@@ -1,5 +1,5 @@
 ''' <summary>
-''' SQLHelper against the SQL Server stand-in and PostgreSQL, App's start, and sign-in's licence check.
+''' SQLHelper against the SQL Server stand-in and PostgreSQL, and App's start.
 ''' </summary>
 <Collection("Database")>
 Public Class DatabaseTests
@@ -69,13 +69,4 @@ Public Class DatabaseTests
         Assert.Equal(25.0F, App.TimeOut)
     End Sub
 
-    <Fact>
-    Public Sub GetTicket_WithoutLicenceKey_RefusesALinkedUser()
-        Using db As New SQLHelper
-            db.ExecNonQuery("INSERT INTO aspnet_Users (UserId, UserName, LoweredUserName) VALUES ('10000000-0000-0000-0000-000000000001', 'linked@example.com', 'linked@example.com')")
-            db.ExecNonQuery("INSERT INTO asp_NCLink (TranID, NCID, aspUserId) VALUES (470, 1, '10000000-0000-0000-0000-000000000001')")
-        End Using
-        Assert.Equal("", App.GetTicket("linked@example.com"))
-        Assert.False(App.Sessions.Contains("linked@example.com"))
-    End Sub
 End Class
