@@ -16,7 +16,8 @@ CREATE TABLE Customer (
   CustomerRegion citext);
 -- A custom field of the customer: its column above and its definition here.
 INSERT INTO refCustomFieldTables (TableName) VALUES ('Customer');
-INSERT INTO refCustomFields (NCTable, NCField, NCFieldTypeID, QBField, FieldSize) VALUES ('Customer', 'CustomerRegion', 1, 'Region', 30);
+INSERT INTO refCustomFields (NCTable, NCField, NCFieldTypeID, QBField, FieldSize) VALUES ('Customer', 'CustomerRegion', 7, 'Region', 30);
+INSERT INTO refCustomFieldSelection (FieldName, SelectionName, IsDefault) VALUES ('CustomerRegion', 'North', true), ('CustomerRegion', 'South', false);
 
 -- Ship-to and other addresses of customers (AddRefTable 20) and locations.
 CREATE TABLE tblAddresses (

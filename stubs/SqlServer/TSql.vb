@@ -10,6 +10,7 @@ Namespace SqlServerStandIn
         Use
         IfExists
         Exec
+        SetVar
     End Enum
 
     Friend Class Stmt
@@ -35,8 +36,12 @@ Namespace SqlServerStandIn
                 If s = "" Then Continue For
                 Dim first As String = FirstWord(s).ToUpperInvariant()
                 Select Case first
-                    Case "SET", "DECLARE", "GO"
-                        ' Session switches (NOCOUNT, FMTONLY, NO_BROWSETABLE, ...) change nothing here.
+                    Case "SET"
+                        ' SET @x = value gives the batch's variable @x a value; session switches (NOCOUNT,
+                        ' FMTONLY, NO_BROWSETABLE, ...) change nothing here.
+                        Dim m As Match = Regex.Match(s, "^SET\s+@(\w+)\s*=\s*(.+)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                        If m.Success Then result.Add(New Stmt With {.Kind = StmtKind.SetVar, .Name = m.Groups(1).Value, .Text = Rewrite(m.Groups(2).Value)})
+                    Case "DECLARE", "GO"
                     Case "USE"
                         result.Add(New Stmt With {.Kind = StmtKind.Use, .Name = Unbracket(s.Substring(3).Trim())})
                     Case "IF"
@@ -46,6 +51,8 @@ Namespace SqlServerStandIn
                     Case Else
                         If first.StartsWith("SP_") Then
                             result.Add(ParseExec(s))
+                        ElseIf first = "WITH" Then
+                            result.Add(New Stmt With {.Kind = StmtKind.Sql, .Text = "WITH RECURSIVE " & Rewrite(s.Substring(4).Trim())})
                         Else
                             result.Add(New Stmt With {.Kind = StmtKind.Sql, .Text = Rewrite(s)})
                         End If
@@ -69,6 +76,7 @@ Namespace SqlServerStandIn
         Friend Function SplitTop(ByVal text As String) As List(Of String)
             Dim parts As New List(Of String)
             Dim start As Integer = 0, depth As Integer = 0, block As Integer = 0
+            Dim lastWord As String = ""
             Dim i As Integer = 0
             While i < text.Length
                 Dim c As Char = text(i)
@@ -84,7 +92,8 @@ Namespace SqlServerStandIn
                     depth -= 1
                 ElseIf Char.IsLetter(c) AndAlso (i = 0 OrElse Not IsWordChar(text(i - 1))) Then
                     Dim w As String = WordAt(text, i)
-                    Select Case w.ToUpperInvariant()
+                    Dim u As String = w.ToUpperInvariant()
+                    Select Case u
                         Case "BEGIN"
                             If Not Regex.IsMatch(text.Substring(i), "^BEGIN\s+TRAN", RegexOptions.IgnoreCase) Then block += 1
                         Case "CASE"
@@ -92,11 +101,22 @@ Namespace SqlServerStandIn
                         Case "END"
                             block -= 1
                     End Select
+                    If depth = 0 AndAlso block <= 0 Then
+                        ' T-SQL needs no ';' between statements: a statement after INSERT ... VALUES (...)
+                        ' or after DECLARE starts here.
+                        If (lastWord = "VALUES" AndAlso (u = "SELECT" OrElse u = "INSERT" OrElse u = "UPDATE" OrElse u = "DELETE")) OrElse
+                           (lastWord = "DECLARE" AndAlso u = "SET") Then
+                            parts.Add(text.Substring(start, i - start))
+                            start = i
+                        End If
+                        If u = "VALUES" OrElse u = "DECLARE" OrElse u = "SELECT" OrElse u = "INSERT" OrElse u = "SET" Then lastWord = u
+                    End If
                     i += w.Length
                     Continue While
                 ElseIf c = ";"c AndAlso depth = 0 AndAlso block <= 0 Then
                     parts.Add(text.Substring(start, i - start))
                     start = i + 1
+                    lastWord = ""
                 End If
                 i += 1
             End While
@@ -286,7 +306,16 @@ Namespace SqlServerStandIn
                         i = s.IndexOf("."c, i) + 1
                         Continue While
                     ElseIf u = "ISNULL" AndAlso after.StartsWith("(") Then
-                        sb.Append("COALESCE")
+                        ' A bare number as the fallback goes as an untyped literal, so that it takes the
+                        ' type of the first argument as SQL Server converts it.
+                        Dim p As Integer = s.IndexOf("("c, i)
+                        Dim q As Integer = MatchParen(s, p)
+                        Dim args As List(Of String) = SplitArgs(s.Substring(p + 1, q - p - 1))
+                        Dim fallback As String = args(1).Trim()
+                        If Regex.IsMatch(fallback, "^-?\d+(\.\d+)?$") Then fallback = "'" & fallback & "'" Else fallback = Rewrite(fallback)
+                        sb.Append("COALESCE(").Append(Rewrite(args(0).Trim())).Append(", ").Append(fallback).Append(")")
+                        i = q + 1
+                        Continue While
                     ElseIf u = "SCOPE_IDENTITY" AndAlso after.StartsWith("(") Then
                         sb.Append("lastval")
                     ElseIf (u = "DATEADD" OrElse u = "DATEDIFF") AndAlso after.StartsWith("(") Then
@@ -306,13 +335,14 @@ Namespace SqlServerStandIn
                         Dim m As Match = Regex.Match(s.Substring(i), "^TOP\s*\(?\s*(\d+)\s*\)?", RegexOptions.IgnoreCase)
                         i += m.Length
                         Return Rewrite(sb.ToString() & s.Substring(i)).TrimEnd() & " LIMIT " & m.Groups(1).Value
-                    ElseIf TypeWords.ContainsKey(w) AndAlso prev = "AS" Then
-                        sb.Append(TypeWords(w))
-                        If after.StartsWith("(") AndAlso Regex.IsMatch(after, "^\(\s*max\s*\)", RegexOptions.IgnoreCase) Then
+                    ElseIf (TypeWords.ContainsKey(w) OrElse u = "VARCHAR") AndAlso prev = "AS" Then
+                        If Regex.IsMatch(after, "^\(\s*max\s*\)", RegexOptions.IgnoreCase) Then
+                            sb.Append("text")
                             i = s.IndexOf(")"c, i) + 1
                             prev = u
                             Continue While
                         End If
+                        sb.Append(If(TypeWords.ContainsKey(w), TypeWords(w), w))
                     ElseIf u = "INFORMATION_SCHEMA" AndAlso after.StartsWith(".") Then
                         sb.Append("information_schema_tables")
                         i = s.IndexOf("."c, i) + 1

@@ -271,6 +271,9 @@ Namespace SqlServerStandIn
                     Next
                 Case StmtKind.Exec
                     CallFunction(st, pars, w, doneToken)
+                Case StmtKind.SetVar
+                    pars.RemoveAll(Function(p) p.ParameterName.Equals(st.Name, StringComparison.OrdinalIgnoreCase))
+                    pars.Add(New NpgsqlParameter(st.Name, Scalar("SELECT " & st.Text, pars)))
                 Case Else
                     Query(st.Text, pars, w, doneToken)
             End Select
