@@ -38,7 +38,7 @@ CREATE TABLE "user" (
   SOCanApprove boolean NOT NULL DEFAULT false, POCanApprove boolean NOT NULL DEFAULT false, POApprovalLimit numeric(19,4),
   CanEditDefault boolean NOT NULL DEFAULT false, CanDesignReports boolean NOT NULL DEFAULT false,
   CanChangePrices boolean NOT NULL DEFAULT false, CanViewQtyCount boolean NOT NULL DEFAULT false,
-  DateTimeModified timestamp DEFAULT localtimestamp(3),
+  ManageHolds boolean NOT NULL DEFAULT false, DateTimeModified timestamp DEFAULT localtimestamp(3),
   InventoryAccess smallint NOT NULL DEFAULT 0, BOMAccess smallint NOT NULL DEFAULT 0, POAccess smallint NOT NULL DEFAULT 0,
   BillAccess smallint NOT NULL DEFAULT 0, WOAccess smallint NOT NULL DEFAULT 0, SOAccess smallint NOT NULL DEFAULT 0,
   ShipAccess smallint NOT NULL DEFAULT 0, ProfileListsAccess smallint NOT NULL DEFAULT 0, PRAccess smallint NOT NULL DEFAULT 0,
@@ -46,11 +46,11 @@ CREATE TABLE "user" (
   TransferAccess smallint NOT NULL DEFAULT 0, CustomerAccess smallint NOT NULL DEFAULT 0, LocationAccess smallint NOT NULL DEFAULT 0,
   ValAdjAccess smallint NOT NULL DEFAULT 0, ConsignmentAccess smallint NOT NULL DEFAULT 0);
 -- The company's administrator, with every right (AccessLevel FULL = 2).
-INSERT INTO "user" (UserID, UserName, Admin, LocID, SOCanApprove, POCanApprove, CanEditDefault, CanChangePrices, ViewCostPrices,
+INSERT INTO "user" (UserID, UserName, Admin, LocID, ManageHolds, SOCanApprove, POCanApprove, CanEditDefault, CanChangePrices, ViewCostPrices,
   ViewSellingPrices, CanViewQtyCount, DeleteRecords, InventoryAccess, BOMAccess, POAccess, BillAccess, WOAccess, SOAccess,
   ShipAccess, ProfileListsAccess, PRAccess, VendorAccess, CountAccess, AdjAccess, TransferAccess, CustomerAccess,
   LocationAccess, ValAdjAccess, ConsignmentAccess)
-  VALUES ('admin@example.com', 'Admin', true, 10, true, true, true, true, true, true, true, true,
+  VALUES ('admin@example.com', 'Admin', true, 10, true, true, true, true, true, true, true, true, true,
           2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2, 2);
 
 CREATE TABLE UserLocation (NCUserId integer NOT NULL, LocId integer NOT NULL, PRIMARY KEY (NCUserId, LocId));

@@ -69,7 +69,7 @@ Partial Public Class SalesOrder
                                 objLine.DisplayOrder = CShort(lCounter)
                             End If
                         Else
-                            objReturn.AddMessage(0, 0, 3, "Error creating batch WO", 0)
+                            objReturn.AddMessage(0, NCDataTypes.NC_TranType.NC_TranType_WO, "Error creating batch WO", False)
                             Exit Function
                         End If
 
@@ -123,11 +123,11 @@ Partial Public Class SalesOrder
 
                     ' Message IDs are the 1-based position in Lines.
                     objMsg.ID = i + 1
-                    objReturn.AddMessage(objMsg.ID, lWODocNo, 3, objMsg.Description, objMsg.Completed)
+                    objReturn.AddMessage(lWODocNo, NCDataTypes.NC_TranType.NC_TranType_WO, objMsg.Description, objMsg.Completed)
                 Next
 
             Else
-                objReturn.AddMessage(0, 0, 3, "Error saving the Sales Order", 0)
+                objReturn.AddMessage(0, NCDataTypes.NC_TranType.NC_TranType_WO, "Error saving the Sales Order", False)
                 Exit Function
             End If
 

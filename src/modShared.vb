@@ -1422,7 +1422,7 @@ Public Module modShared
                     If ObjEntity.HasChildren(Conn, Tran) Then
 
                         strResult = "Failure"
-                        Resp.AddMessage(1, ID, TranType, "A Customer with children cannot be deleted until all of the children have been deleted.", 0)
+                        Resp.AddMessage(ID, TranType, "A Customer with children cannot be deleted until all of the children have been deleted.", False)
                     Else
 
                         Try
@@ -1447,7 +1447,7 @@ Public Module modShared
                             End If
 
                             If strStatus <> "Status OK" And DeleteFromQB Then
-                                Resp.AddMessage(1, ID, TranType, strStatus, 0)
+                                Resp.AddMessage(ID, TranType, strStatus, False)
                                 If IsTransaction Then
                                     sh.RollBack("DEL_CUSTOMER", Tran)
                                     IsTransaction = False
@@ -1459,7 +1459,7 @@ Public Module modShared
                                     IsTransaction = False
                                 End If
                                 strResult = "Success"
-                                Resp.AddMessage(1, ID, TranType, "Customer Deleted.", -1)
+                                Resp.AddMessage(ID, TranType, "Customer Deleted.", True)
 
                             End If
 
@@ -1471,7 +1471,7 @@ Public Module modShared
                             End If
 
                             strResult = "Failure"
-                            Resp.AddMessage(1, ID, TranType, "Customer Could not be deleted.", 0)
+                            Resp.AddMessage(ID, TranType, "Customer Could not be deleted.", False)
                             Throw
 
                         End Try
@@ -1481,7 +1481,7 @@ Public Module modShared
                 Else
 
                     strResult = "Failure"
-                    Resp.AddMessage(1, ID, TranType, "Customer is not deleted.", 0)
+                    Resp.AddMessage(ID, TranType, "Customer is not deleted.", False)
 
                 End If
 
