@@ -40,3 +40,27 @@ BEGIN
     WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND (p_LoadAddresses <> 0 OR AddDefault) ORDER BY AddSeqNo;
   RETURN NEXT addresses;
 END $$;
+
+-- Adds or rewrites a customer's address by its sequence number; returns its counter as Ident.
+CREATE FUNCTION sp_Save_CustomerAddress(p_CustomerID integer, p_SeqNo integer, p_IsActive integer, p_IsDefault integer, p_Title citext,
+  p_Addr1 citext, p_Addr2 citext, p_Addr3 citext, p_Addr4 citext, p_City citext, p_State citext, p_Zip citext, p_Country citext,
+  p_Contact citext, p_AltContact citext, p_Email citext, p_Fax citext, p_Phone citext, p_AltPhone citext, p_ZipID integer,
+  p_SalesTaxCodeRef integer DEFAULT NULL, p_ItemSalesTaxRef integer DEFAULT NULL, p_LocID integer DEFAULT NULL)
+RETURNS TABLE (Ident integer) LANGUAGE sql AS $$
+  INSERT INTO tblAddresses (AddRefTable, AddSourceID, AddType, AddSeqNo, AddIsActive, AddDefault, AddTitle, AddAddr1, AddAddr2, AddAddr3,
+    AddAddr4, AddCity, AddState, AddZip, AddCountry, AddContact, AddAltContact, AddEmail, AddFax, AddPhone, AddAltPhone, AddZipID,
+    AddSalesTaxCodeRef, AddItemSalesTaxRef, AddLocID)
+  VALUES (20, p_CustomerID, 60, p_SeqNo, p_IsActive <> 0, p_IsDefault <> 0, p_Title, p_Addr1, p_Addr2, p_Addr3, p_Addr4, p_City, p_State,
+    p_Zip, p_Country, p_Contact, p_AltContact, p_Email, p_Fax, p_Phone, p_AltPhone, COALESCE(p_ZipID, 0), p_SalesTaxCodeRef,
+    p_ItemSalesTaxRef, p_LocID)
+  ON CONFLICT (AddRefTable, AddSourceID, AddSeqNo) DO UPDATE SET AddIsActive = EXCLUDED.AddIsActive, AddDefault = EXCLUDED.AddDefault,
+    AddTitle = EXCLUDED.AddTitle, AddAddr1 = EXCLUDED.AddAddr1, AddAddr2 = EXCLUDED.AddAddr2, AddAddr3 = EXCLUDED.AddAddr3,
+    AddAddr4 = EXCLUDED.AddAddr4, AddCity = EXCLUDED.AddCity, AddState = EXCLUDED.AddState, AddZip = EXCLUDED.AddZip,
+    AddCountry = EXCLUDED.AddCountry, AddContact = EXCLUDED.AddContact, AddAltContact = EXCLUDED.AddAltContact,
+    AddEmail = EXCLUDED.AddEmail, AddFax = EXCLUDED.AddFax, AddPhone = EXCLUDED.AddPhone, AddAltPhone = EXCLUDED.AddAltPhone,
+    AddZipID = EXCLUDED.AddZipID, AddSalesTaxCodeRef = EXCLUDED.AddSalesTaxCodeRef, AddItemSalesTaxRef = EXCLUDED.AddItemSalesTaxRef,
+    AddLocID = EXCLUDED.AddLocID
+  RETURNING AddCntr $$;
+-- A customer's one address by its sequence number (the name has three d's, as its caller writes it).
+CREATE FUNCTION sp_LoadCustomerAdddress(p_CustomerID integer, p_SeqNo integer) RETURNS SETOF tblAddresses LANGUAGE sql AS $$
+  SELECT * FROM tblAddresses WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND AddSeqNo = p_SeqNo $$;

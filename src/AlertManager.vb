@@ -170,6 +170,7 @@ Public Class AlertManager
                     For Each dr In dt.Rows
                         EmailHelper.sendMail(dr(0).ToString, subject, body, "", "", False)
                     Next
+                    SendAlertEmails = True
                 End If
             End If
         Catch ex As Exception

@@ -277,8 +277,11 @@ Namespace SqlServerStandIn
             Dim sb As New StringBuilder()
             Dim i As Integer = 0
             Dim prev As String = ""
+            Dim opens As New Stack(Of Integer)
             While i < s.Length
                 Dim c As Char = s(i)
+                If c = "("c Then opens.Push(i)
+                If c = ")"c AndAlso opens.Count > 0 Then opens.Pop()
                 If c = "'"c Then
                     Dim j As Integer = SkipQuoted(s, i, "'"c)
                     sb.Append(s, i, j - i)
@@ -322,6 +325,7 @@ Namespace SqlServerStandIn
                         Dim p As Integer = s.IndexOf("("c, i)
                         Dim comma As Integer = s.IndexOf(","c, p)
                         sb.Append(w.ToLowerInvariant()).Append("('").Append(s.Substring(p + 1, comma - p - 1).Trim()).Append("'")
+                        opens.Push(p)
                         i = comma
                         Continue While
                     ElseIf u = "CONVERT" AndAlso after.StartsWith("(") Then
@@ -332,9 +336,15 @@ Namespace SqlServerStandIn
                         i = q + 1
                         Continue While
                     ElseIf u = "TOP" AndAlso (prev = "SELECT" OrElse prev = "DISTINCT") Then
+                        ' TOP n becomes LIMIT n at the end of its own query: the statement, or the
+                        ' subquery whose parenthesis is still open here.
                         Dim m As Match = Regex.Match(s.Substring(i), "^TOP\s*\(?\s*(\d+)\s*\)?", RegexOptions.IgnoreCase)
-                        i += m.Length
-                        Return Rewrite(sb.ToString() & s.Substring(i)).TrimEnd() & " LIMIT " & m.Groups(1).Value
+                        Dim limit As String = " LIMIT " & m.Groups(1).Value
+                        Dim rest As String = s.Substring(i + m.Length)
+                        If opens.Count = 0 Then Return Rewrite(sb.ToString() & rest).TrimEnd() & limit
+                        Dim close As Integer = MatchParen(s, opens.Peek()) - i - m.Length
+                        s = s.Substring(0, i) & rest.Substring(0, close) & limit & rest.Substring(close)
+                        Continue While
                     ElseIf (TypeWords.ContainsKey(w) OrElse u = "VARCHAR") AndAlso prev = "AS" Then
                         If Regex.IsMatch(after, "^\(\s*max\s*\)", RegexOptions.IgnoreCase) Then
                             sb.Append("text")

@@ -151,7 +151,7 @@ Namespace SqlServerStandIn
                     Case ColKind.Bit : w.Write(New Byte() {&H68, 1})
                     Case ColKind.Float : w.Write(New Byte() {&H6D, c.Size})
                     Case ColKind.Decimal : w.Write(New Byte() {&H6A, 17, 38, c.Scale})
-                    Case ColKind.DateTime : w.Write(New Byte() {&H6F, 8})
+                    Case ColKind.DateTime : w.Write(New Byte() {&H2A, 7})
                     Case ColKind.Guid : w.Write(New Byte() {&H24, 16})
                     Case ColKind.VarBinary
                         w.Write(CByte(&HA5))
@@ -257,12 +257,13 @@ Namespace SqlServerStandIn
                 Case ColKind.DateTime
                     If isNull Then w.Write(CByte(0)) : Return
                     Dim dt As Date = If(TypeOf v Is DateOnly, CType(v, DateOnly).ToDateTime(TimeOnly.MinValue), If(TypeOf v Is DateTimeOffset, CType(v, DateTimeOffset).DateTime, CDate(v)))
-                    Dim ticks As Long = CLng(Math.Round((dt - dt.Date).TotalMilliseconds * 0.3))
-                    Dim days As Integer = (dt.Date - New Date(1900, 1, 1)).Days
-                    If ticks >= 25920000 Then ticks -= 25920000 : days += 1
+                    ' datetime2(7): 100-ns units since midnight in 5 bytes, then days since 0001-01-01 in 3,
+                    ' so that a value read back compares equal with the stored one.
+                    Dim units As Byte() = BitConverter.GetBytes((dt - dt.Date).Ticks)
+                    Dim days As Byte() = BitConverter.GetBytes(CInt((dt.Date - Date.MinValue).TotalDays))
                     w.Write(CByte(8))
-                    w.Write(days)
-                    w.Write(CUInt(ticks))
+                    w.Write(units, 0, 5)
+                    w.Write(days, 0, 3)
                 Case ColKind.Guid
                     If isNull Then w.Write(CByte(0)) : Return
                     w.Write(CByte(16))
