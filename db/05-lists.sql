@@ -189,7 +189,7 @@ CREATE TABLE refReports (
   ReportSource citext,
   ReportPrinter citext,
   ReportDisplayOrder integer,
-  ReportType integer,
+  ReportType citext,
   ReportGroupName citext,
   ReportTextReportRPX citext,
   ReportGroup integer,

@@ -6,5 +6,5 @@ db="$1"; shift
 here="$(cd "$(dirname "$0")" && pwd)"
 psql -v ON_ERROR_STOP=1 -q "$@" -d postgres -c "DROP DATABASE IF EXISTS \"$db\" WITH (FORCE)" -c "CREATE DATABASE \"$db\""
 for f in "$here"/[0-9]*.sql; do
-  psql -v ON_ERROR_STOP=1 -q "$@" -d "$db" -f "$f"
+  psql -v ON_ERROR_STOP=1 -v reports="$here/reports" -q "$@" -d "$db" -f "$f"
 done

@@ -3,7 +3,6 @@ Imports System.Math
 Imports System.Text.RegularExpressions
 Imports Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.Collection
-Imports Microsoft.VisualBasic.CallType
 Imports System.Text.ASCIIEncoding ''******* add to global.asa for UI process
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
@@ -369,22 +368,22 @@ L0:
             With mobjPrefs
                 smPercent = "0.00%"
                 smTotal = "#,##0.00"
-                smQtyDecimal = "#,##0." & New String("0", CType(mobjPrefs.Item("QtyDecimal", 2), Integer))
-                smCostDecimal = "#,##0." & New String("0", CType(mobjPrefs.Item("CostDecimal", 2), Integer))
-                smPriceDecimal = "#,##0." & New String("0", CType(mobjPrefs.Item("PriceDecimal", 2), Integer))
+                smQtyDecimal = "#,##0." & New String("0", CType(mobjPrefs.GetValue("QtyDecimal", 2), Integer))
+                smCostDecimal = "#,##0." & New String("0", CType(mobjPrefs.GetValue("CostDecimal", 2), Integer))
+                smPriceDecimal = "#,##0." & New String("0", CType(mobjPrefs.GetValue("PriceDecimal", 2), Integer))
                 If smQtyDecimal = "#,##0." Then smQtyDecimal = "#,##0"
                 If smCostDecimal = "#,##0." Then smCostDecimal = "#,##0"
                 If smPriceDecimal = "#,##0." Then smPriceDecimal = "#,##0"
 
-                strCurrency = "$#,##0." & New String("0", CType(mobjPrefs.Item("PriceDecimal", 2), Integer))
+                strCurrency = "$#,##0." & New String("0", CType(mobjPrefs.GetValue("PriceDecimal", 2), Integer))
                 strLongDate = "dddd mmmm dd, yyyy"
 
-                bmIncludeCompanyName = CType(.Item("IncludeCompanyName", True), Boolean)
+                bmIncludeCompanyName = CType(.GetValue("IncludeCompanyName", True), Boolean)
                 bmNewPageForItems = False
-                UseFormating = CBool(.Item("UseDecimalFormatting", False))
-                bmIncludeEmail = CType(.Item("IncludeEmail", 0), Boolean)
-                bmIncludeFax = CType(.Item("IncludeFax", 0), Boolean)
-                bmIncludePhone = CType(.Item("IncludePhone", 0), Boolean)
+                UseFormating = CBool(.GetValue("UseDecimalFormatting", False))
+                bmIncludeEmail = CType(.GetValue("IncludeEmail", 0), Boolean)
+                bmIncludeFax = CType(.GetValue("IncludeFax", 0), Boolean)
+                bmIncludePhone = CType(.GetValue("IncludePhone", 0), Boolean)
                 smFont = "Arial"
                 bmFontBold = False
                 bmFontItalic = False
@@ -534,19 +533,19 @@ L0:
         Dim sRangeText As String
         Select Case sOp
             Case "="
-                sRangeText = " on " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " on " & Format(CDate(sC1), "MM/dd/yyyy")
             Case "<="
-                sRangeText = " on or before " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " on or before " & Format(CDate(sC1), "MM/dd/yyyy")
             Case "<"
-                sRangeText = " before " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " before " & Format(CDate(sC1), "MM/dd/yyyy")
             Case ">"
-                sRangeText = " after " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " after " & Format(CDate(sC1), "MM/dd/yyyy")
             Case ">="
-                sRangeText = " on or after " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " on or after " & Format(CDate(sC1), "MM/dd/yyyy")
             Case "<>"
-                sRangeText = " not on " & Format(sC1, "mm/dd/yyyy")
+                sRangeText = " not on " & Format(CDate(sC1), "MM/dd/yyyy")
             Case "From"
-                sRangeText = " from " & Format(sC1, "mm/dd/yyyy") & " to " & Format(sC2, "mm/dd/yyyy")
+                sRangeText = " from " & Format(CDate(sC1), "MM/dd/yyyy") & " to " & Format(CDate(sC2), "MM/dd/yyyy")
             Case Else
                 sRangeText = ""
         End Select
@@ -635,29 +634,29 @@ L0:
         Dim aTemp(4) As String
         Dim bContinue As Boolean
 
-        If mobjPrefs.Item("CentAsString", 1) = 1 Then
+        If mobjPrefs.GetValue("CentAsString", 1) = 1 Then
             bContinue = Right(Format(dblNo, "0.00"), 2) = 0
             If bContinue Then
                 strCents = "ZERO"
             Else
-                strCents = Hundred(Format(Right(Format(dblNo, "0.00"), 2), "000"))
+                strCents = Hundred(Format(CInt(Right(Format(dblNo, "0.00"), 2)), "000"))
             End If
         Else
             strCents = Right(Format(dblNo, "0.00"), 2)
         End If
-        strCentPrefix = mobjPrefs.Item("CentPrefix", " AND ")
-        strCentTrailer = mobjPrefs.Item("CentTrailer", " Cents")
+        strCentPrefix = mobjPrefs.GetValue("CentPrefix", " AND ")
+        strCentTrailer = mobjPrefs.GetValue("CentTrailer", " Cents")
         lNumber = Fix(dblNo)
         strNumb = CStr(lNumber)
         lLen = Len(strNumb)
 
         If lLen < 4 Then
-            strTmpDollar = Hundred(Format(strNumb, "000"))
+            strTmpDollar = Hundred(Format(lNumber, "000"))
         ElseIf lLen < 7 Then
-            strNumb = Format(strNumb, "000000")
+            strNumb = Format(lNumber, "000000")
             strTmpDollar = Thousand(Left$(strNumb, 3)) & " " & Hundred(Right$(strNumb, 3))
         Else
-            strNumb = Format(strNumb, "000000000")
+            strNumb = Format(lNumber, "000000000")
             aTemp(0) = Million(Left$(strNumb, 3))
             aTemp(1) = " "
             aTemp(2) = Thousand(Mid$(strNumb, 4, 3))
@@ -740,6 +739,7 @@ L0:
 #Region "ActiveReport"
 
     Public Sub SetReportScripts(ByRef rpt As ActiveReport, ByRef cRPT As aoReport)
+        BuildNonLabelScripts(rpt, cRPT)
     End Sub
     Private Function AddSpecialScripts(ByRef sSection As String, ByVal rpt As ActiveReport, ByVal cRPT As aoReport) As String
         '---------------------------------------------------------------------------------
@@ -851,10 +851,10 @@ L1:
                         Case "CompanyInfo"
                             Dim sComapnyInfo As String = CacheHelper.Cache("CompanyInfo")
                             If sComapnyInfo Is Nothing Then
-                                If Not CBool(mobjPrefs.Item("UseAddrForCompAddr", False)) Then
+                                If Not CBool(mobjPrefs.GetValue("UseAddrForCompAddr", False)) Then
                                     ocont.Text = GetCompanyNameAddress(nIncludeCompanyName, True, True, True, True, True, True, nIncludePhone, nIncludeFax, nIncludeEmail)
                                 Else
-                                    ocont.Text = GetShipToAddress(mobjPrefs.Item("UseAddr", NCDataTypes.NC_Defaults.NC_DftLocation), nIncludeCompanyName)
+                                    ocont.Text = GetShipToAddress(mobjPrefs.GetValue("UseAddr", NCDataTypes.NC_Defaults.NC_DftLocation), nIncludeCompanyName)
                                 End If
                                 CacheHelper.Cache("CompanyInfo") = ocont.Text
                             Else

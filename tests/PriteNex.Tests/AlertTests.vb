@@ -12,12 +12,6 @@ Public Class AlertTests
         Host.Start()
     End Sub
 
-    Private Shared Function Scalar(ByVal sql As String) As Object
-        Using db As New SQLHelper
-            Return db.ExecScalar(sql)
-        End Using
-    End Function
-
     ''' <summary>Rules for customers: one trigger for each operator, data type and kind of criteria.</summary>
     Private Shared Function Rules(ByVal recipient As String) As Xml.XmlDocument
         Dim doc As New Xml.XmlDocument

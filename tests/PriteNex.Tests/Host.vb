@@ -27,8 +27,15 @@ Friend Module Host
                 mStarted = True
             End If
         End SyncLock
-        HttpContext.Current = New HttpContext(New HttpRequest("default.aspx", "http://localhost/default.aspx", ""), New HttpResponse(New StringWriter()))
+        HttpContext.Current = New HttpContext(New SiteRequest())
     End Sub
+
+    ''' <summary>Runs one statement through the library's SQLHelper; returns the first value.</summary>
+    Public Function Scalar(ByVal sql As String) As Object
+        Using db As New SQLHelper
+            Return db.ExecScalar(sql)
+        End Using
+    End Function
 
     ''' <summary>Puts a session for the [User] row into App.Sessions under the e-mail; returns the ticket.</summary>
     Public Function SignIn(ByVal email As String, ByVal NCUserID As Integer) As String
@@ -42,3 +49,16 @@ Friend Module Host
         Return email
     End Function
 End Module
+
+''' <summary>A request for the site's default page; virtual paths map under the test assembly's folder, the site's root.</summary>
+Friend Class SiteRequest
+    Inherits Hosting.SimpleWorkerRequest
+
+    Public Sub New()
+        MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, "default.aspx", "", New StringWriter())
+    End Sub
+
+    Public Overrides Function MapPath(ByVal virtualPath As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, virtualPath.TrimStart("/"c))
+    End Function
+End Class
