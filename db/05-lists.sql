@@ -38,8 +38,8 @@ CREATE TABLE ItemDiscount (
   FullName citext,
   Name citext,
   DiscountRate double precision,
-  SalesTaxCodeRef citext,
-  AccountRef citext,
+  SalesTaxCodeRef integer,
+  AccountRef integer,
   IsActive boolean NOT NULL DEFAULT true,
   TimeModified timestamp,
   PRIMARY KEY (NCItemDiscountID));
@@ -68,7 +68,7 @@ CREATE TABLE ItemSalesTax (
   IsActive boolean NOT NULL DEFAULT true,
   ItemDesc citext,
   TaxRate double precision,
-  TaxVendorRef citext,
+  TaxVendorRef integer,
   NCItemTypeID integer,
   PRIMARY KEY (NCItemSalesTaxID));
 
@@ -116,7 +116,7 @@ CREATE TABLE Vendor (
   Type integer,
   CreditLimit numeric(19,4),
   Balance numeric(19,4) NOT NULL DEFAULT 0,
-  TermsRef citext,
+  TermsRef integer,
   IsActive boolean NOT NULL DEFAULT true,
   AccountNumber citext,
   Currency integer,
@@ -282,7 +282,7 @@ CREATE TABLE Currency (
   Symbol citext,
   Code citext,
   IsActive boolean NOT NULL DEFAULT true,
-  TimeCreated timestamp,
+  TimeCreated timestamp DEFAULT localtimestamp(3),
   TimeModified timestamp,
   PRIMARY KEY (NCCurrencyID));
 
@@ -305,8 +305,10 @@ $$ SELECT Name, CASE WHEN IsActive THEN '1' ELSE '0' END::citext FROM SalesTaxCo
 CREATE FUNCTION sp_SyncQ_Add(p_TxnID integer, p_NCID integer, p_ListID citext DEFAULT NULL, p_QBType citext DEFAULT NULL) RETURNS void
 LANGUAGE sql AS $$ INSERT INTO SyncQ (TxnTypeID, UniqueID, ListID, QBType) VALUES (p_TxnID, p_NCID, p_ListID, p_QBType) $$;
 
-INSERT INTO refPriceLevelType (PriceLevelTypeID, PriceLevelTypeName, IsItemPrice, IsCustomerPrice) VALUES
-  (10, 'Company wide', false, true), (20, 'Customer price', false, true), (30, 'Customer cost plus', false, true),
-  (40, 'Customer item', true, true), (50, 'Item cost plus', true, false), (60, 'Item volume', true, false),
-  (70, 'Add-on', true, false), (80, 'Customer item group', true, true), (90, 'Foreign price', true, false);
+INSERT INTO refPriceLevelType (PriceLevelTypeID, PriceLevelTypeName, Description, IsItemPrice, IsCustomerPrice) VALUES
+  (10, 'Company wide', 'A percentage on every price', false, true), (20, 'Customer price', 'A percentage on the customer''s prices', false, true),
+  (30, 'Customer cost plus', 'A percentage over average cost', false, true), (40, 'Customer item', 'A price per item for the customer', true, true),
+  (50, 'Item cost plus', 'A percentage over the item''s cost', true, false), (60, 'Item volume', 'A price per quantity bracket', true, false),
+  (70, 'Add-on', 'An amount added to the price', true, false), (80, 'Customer item group', 'A price per item group', true, true),
+  (90, 'Foreign price', 'A price in another currency', true, false);
 INSERT INTO PaymentMethod (Name, PaymentTypeID) VALUES ('Visa', 1), ('Cash', 2), ('Check', 2);

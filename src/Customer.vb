@@ -870,12 +870,12 @@ Public Class Customer
         If (Not App.Sessions.Contains(Ticket)) Then
             Throw New Exception("Session expired.")
         End If
-        TicketField = Ticket
-        objPrefs = CoPrefs
-        objFlds = CustFlds
         ' Initialize is not run. There is no default ship-to and mIsLoaded stays False until Load
         ' or AddNew.
         Class_Initialize_Renamed()
+        TicketField = Ticket
+        objPrefs = CoPrefs
+        objFlds = CustFlds
     End Sub
 
     Public Sub Load(ByVal ID As Integer, Optional ByVal LoadAddresses As Boolean = True)
@@ -1275,10 +1275,10 @@ Public Class Customer
                         If mIsCreditHold Then
                             ' Placing a hold flags only type-7 sales orders that still have at
                             ' least one uncleared item. Fully cleared orders keep their flag.
-                            saveHelper.ExecNonQuery("update tblsalesorder set soiscredithold =" & CInt(mIsCreditHold).ToString & " where (select top 1 soiiscleared from tblSalesOrderItem where soiiscleared=0 and soisoid=tblsalesorder.soid and SOISOTranTypeID=tblsalesorder.SOTranTypeID) is not null and tblsalesorder.SOTranTypeID = 7 and socustomerid=" & ID)
+                            saveHelper.ExecNonQuery("update tblsalesorder set soiscredithold =" & CInt(mIsCreditHold).ToString & " where (select top 1 soiiscleared from tblSalesOrderItem where soiiscleared=0 and soisoid=tblsalesorder.soid and SOISOTranTypeID=tblsalesorder.SOTranTypeID) is not null and tblsalesorder.SOTranTypeID = 7 and socustomerid=" & ID, SaveCon, SaveTran)
                         Else
                             'check to see if orders need to have the hold removed.
-                            saveHelper.ExecNonQuery("update tblsalesorder set soiscredithold =0  where tblsalesorder.SOTranTypeID = 7 and socustomerid=" & ID)
+                            saveHelper.ExecNonQuery("update tblsalesorder set soiscredithold =0  where tblsalesorder.SOTranTypeID = 7 and socustomerid=" & ID, SaveCon, SaveTran)
                         End If
                     End If
                     ' Change flags are reset only after the commit, so a failed save leaves them

@@ -62,6 +62,24 @@ Imports System.Runtime.InteropServices
 			ID = mID_Renamed
 		End Get
 		Set(ByVal Value As Integer)
+			' Setting 0 clears the rep; another ID loads its row, and no row leaves the rep new.
+			Clear()
+			If Value = 0 Then Exit Property
+			Dim db As New SQLHelper()
+			Try
+				Dim rows = db.GetDataSet("SELECT Name, Initial, ListID, EditSequence, IsActive FROM SalesRep WHERE NCSalesRepID = @ID", Nothing, Nothing, New SqlClient.SqlParameter() {New SqlClient.SqlParameter("@ID", Value)}).Tables(0).Rows
+				If rows.Count > 0 Then
+					mID_Renamed = Value
+					mName = rows(0).Item("Name")
+					mInitial = Nlz(rows(0).Item("Initial"), "")
+					mListID = Nlz(rows(0).Item("ListID"), "")
+					mEditSequence = Nlz(rows(0).Item("EditSequence"), "")
+					mIsActive = rows(0).Item("IsActive")
+					mHasChanged = False
+				End If
+			Finally
+				db.CloseConnection()
+			End Try
 		End Set
 	End Property
 

@@ -153,9 +153,9 @@ Public Class SalesTaxCode
                             ' values.
                             Me.mFedTaxRate = Nlz(lds.Tables(0).Rows(0)("Tax1Rate"), 0)
                             Me.mStateTaxRate = Nlz(lds.Tables(0).Rows(0)("Tax2Rate"), 0)
-                            Me.mFedIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax1Exempt"), False)
-                            Me.mStateIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax2Exempt"), False)
-                            Me.mIsPiggyback = Nlz(lds.Tables(0).Rows(0)("IsPiggybackRate"), False)
+                            Me.FedIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax1Exempt"), False)
+                            Me.StateIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax2Exempt"), False)
+                            Me.IsPiggyback = Nlz(lds.Tables(0).Rows(0)("IsPiggybackRate"), False)
 
                             ' A fresh load counts as a change even though the values match the
                             ' database.
@@ -219,9 +219,9 @@ Public Class SalesTaxCode
         mEditSequence = ""
         Me.mFedTaxRate = 0
         Me.mStateTaxRate = 0
-        Me.mFedIsExempt = False
-        Me.mStateIsExempt = False
-        Me.mIsPiggyback = False
+        Me.FedIsExempt = False
+        Me.StateIsExempt = False
+        Me.IsPiggyback = False
     End Sub
 
     ''' <summary>
