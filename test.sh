@@ -2,6 +2,7 @@
 # Builds the library and runs its tests against the SQL Server stand-in: starts a PostgreSQL cluster in
 # a temporary folder (as the postgres user when run as root), loads the company database from db/,
 # starts the stand-in, runs the tests, and stops both.
+# "bash test.sh example <e-mail> <customer name>" runs the example program instead of the tests.
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
@@ -29,4 +30,10 @@ standin="$standin $!"
 for port in 14330 14331; do
   for _ in $(seq 50); do (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
 done
-dotnet test tests/PriteNex.Tests/PriteNex.Tests.vbproj
+if [ "${1:-}" = example ]; then
+  shift
+  dotnet build examples/PriteNex.Example/PriteNex.Example.vbproj -v q -nologo | grep -E " error " || true
+  mono examples/PriteNex.Example/bin/Debug/net48/PriteNex.Example.exe "$@"
+else
+  dotnet test tests/PriteNex.Tests/PriteNex.Tests.vbproj
+fi
