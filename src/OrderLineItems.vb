@@ -1329,7 +1329,7 @@ E_Handle:
     Public Sub SortAlpa()
         Dim OrderLineArray As Object, i As Integer, j As Integer, Ioline As OrderLineItem
 
-        If Parent.[ReadOnly] Then
+        If Parent.ReadOnly_Renamed Then
             Call modErrorHandler.RaiseError(527, "OrderLineItems:SortAlpa", "")
         ElseIf HasKits() Then
             Call modErrorHandler.RaiseError(527, "OrderLineItems:SortAlpa", "Orders with kits or configurable boms cannot be re-sorted")
