@@ -276,10 +276,9 @@ Imports System.Xml
     End Property
     Public Property Processed() As Boolean
         Get
-            ' The getter reports whether a transaction ID exists. The setter only stores the
-            ' m_Processed flag that the PaymentAmount setter checks, so reading Processed does not
-            ' echo the value set.
-            Processed = (Me.PaymentTranID <> "")
+            ' The m_Processed flag that the PaymentAmount setter checks: SetStatus sets it from
+            ' the transaction IDs, and the setter (an order's Locked) sets it directly.
+            Processed = Me.m_Processed
         End Get
         Set(ByVal Value As Boolean)
             Me.m_Processed = Value

@@ -121,5 +121,129 @@ Public Class SalesOrderTests
         again.RecalcPricing()
         Assert.Equal(0.9, cog.Price, 6)
     End Sub
-End Class
 
+    <Fact>
+    Public Sub Approval_HoldAndLock_FollowRightsAndPreference()
+        Scalar("INSERT INTO CompanyPreference (PreferenceName, PreferenceValue) VALUES ('SORequireApproval', '1')")
+        Try
+            Dim prefs As New CompanyPreference
+            prefs.Load()
+            Dim so As New SalesOrder(Admin(), prefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+            so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+            so.Customer = NewCustomer("Approval Buyer")
+            so.LineItems.AddLine(NewItem("Approved Part", 3), "", 1)
+            Assert.False(so.IsApproved)
+            so.IsApproved = True
+            Assert.True(CBool(Scalar("SELECT SOApproved FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
+            so.IsCreditHold = True
+            Assert.False(so.IsApproved)
+            so.Save()
+            Assert.True(CBool(Scalar("SELECT SOIsCreditHold FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
+
+            Dim clerk As Integer = CInt(Scalar("INSERT INTO [User] (UserName, SOAccess) VALUES ('Order clerk', 2); SELECT @@IDENTITY"))
+            Dim byClerk As New SalesOrder(Host.SignIn("orderclerk@example.com", clerk), prefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+            byClerk.Load(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+            For Each change As Action In {Sub() byClerk.IsApproved = True, Sub() byClerk.IsCreditHold = False}
+                Assert.Equal(GetErrorTextFromResource(524), Assert.ThrowsAny(Of Exception)(change).Message)
+            Next
+            byClerk.Locked = True
+            Assert.True(byClerk.Locked)
+            Assert.Equal("Only Admins can unlock a transaction.", Assert.ThrowsAny(Of Exception)(Sub() byClerk.Locked = False).Message)
+        Finally
+            Scalar("DELETE FROM CompanyPreference WHERE PreferenceName = 'SORequireApproval'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Quote_IsConvertedToAnOrderAndThenStaysActive()
+        Dim quote As SalesOrder = NewOrder(NC_TranType.NC_TranType_Quote)
+        quote.Customer = NewCustomer("Quote Buyer")
+        quote.LineItems.AddLine(NewItem("Quoted Part", 7), "", 2)
+        quote.Save()
+        Dim quoteNo As Integer = quote.DocNo
+        Assert.True(quote.QuoteIsActive)
+
+        quote.ConvertQuoteToSalesOrder()
+        Assert.Equal(NC_TranType.NC_TranType_SalesOrder, quote.TranType)
+        Assert.True(quote.Save())
+        Dim reloadedQuote As SalesOrder = Loaded(NC_TranType.NC_TranType_Quote, quoteNo)
+        Assert.False(reloadedQuote.QuoteIsActive)
+        Assert.Equal(quote.DocNo, reloadedQuote.LinkedDocNo)
+        Assert.Equal(quoteNo, Loaded(NC_TranType.NC_TranType_SalesOrder, quote.DocNo).LinkedDocNo)
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() reloadedQuote.QuoteIsActive = False)
+        Assert.Equal("Quote has already been converted to Sales Order# " & quote.DocNo, ex.Message)
+        Assert.ThrowsAny(Of Exception)(Sub() Loaded(NC_TranType.NC_TranType_SalesOrder, quote.DocNo).ConvertQuoteToSalesOrder())
+    End Sub
+
+    <Fact>
+    Public Sub Payment_IsCheckedPreparedSavedAndReloaded()
+        Dim cashTerms As Integer = CInt(Scalar("INSERT INTO Term (Name, TermType) VALUES ('Cash with order', 2); SELECT @@IDENTITY"))
+        Dim so As SalesOrder = NewOrder(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = NewCustomer("Paying Buyer")
+        so.Terms = cashTerms
+        so.LineItems.AddLine(NewItem("Paid Part", 12.5D), "", 2)
+        Assert.Equal("Payment amount must equal order amount.", so.PaymentIsValid())
+        so.PreparePayment()
+        Assert.Equal(25.0, so.Payment.PaymentAmount)
+        Assert.Equal("", so.PaymentIsValid())
+        so.Payment.Customer.CreditCardNo = "4111111111111111"
+        so.Save()
+        Assert.DoesNotContain("4111111111111111", CStr(Scalar("SELECT SOPaymentInfo FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
+        Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Assert.Equal(25.0, again.Payment.PaymentAmount)
+        Assert.Equal("Sales Order # " & so.DocNo, again.Payment.Memo)
+        Assert.Equal("4111111111111111", again.CustomerObject.CreditCardNo)
+        Assert.False(again.Payment.ProcessCreditCard())
+    End Sub
+
+    <Fact>
+    Public Sub TaxAndTotals_FollowTaxableLinesShippingAndDiscount()
+        Dim taxable As Integer = CInt(Scalar("INSERT INTO SalesTaxCode (Name, IsTaxable) VALUES ('Taxable goods', 1); SELECT @@IDENTITY"))
+        Dim county As Integer = CInt(Scalar("INSERT INTO ItemSalesTax (Name, TaxRate) VALUES ('County rate', 0.08); SELECT @@IDENTITY"))
+        Dim discount As Integer = CInt(Scalar("INSERT INTO ItemDiscount (Name, FullName, DiscountRate) VALUES ('Tenth off', 'Tenth off', 0.1); SELECT @@IDENTITY"))
+        Dim shipItem As Integer = NewItem("Freight", 0)
+        Dim ship As Integer = CInt(Scalar("INSERT INTO ShipMethod (Name, Price, ItemID) VALUES ('Van', 15, " & shipItem & "); SELECT @@IDENTITY"))
+        Dim taxed As Integer = NewItem("Taxed Part", 50)
+        Scalar("UPDATE ItemInventory SET SalesTaxCodeRef = " & taxable & " WHERE NCItemInventoryID = " & taxed)
+        Dim so As SalesOrder = NewOrder(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = NewCustomer("Taxed Buyer")
+        so.ItemSalesTax = county
+        so.LineItems.AddLine(taxed, "", 2)
+        so.LineItems.AddLine(NewItem("Untaxed Part", 20), "", 1)
+        Assert.True(so.LineItems(1).IsTaxable)
+        Assert.False(so.LineItems(2).IsTaxable)
+        so.ShipMethod = ship
+        so.DiscountID = discount
+        Assert.Equal(120.0, CDbl(so.Amount(False)))
+        Assert.Equal(12.0, so.DiscountAmount, 6)
+        Assert.Equal(15.0, so.ShipAmount)
+        Assert.Equal(8.0, so.StateTaxAmount())
+        Assert.Equal(0.0, so.FederalTaxAmount())
+        Assert.Equal(131.0, so.TotalAmount, 6)
+        so.Save()
+        Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Assert.Equal(131.0, again.TotalAmount, 6)
+        Assert.Equal(131.0, CDbl(Scalar("SELECT SOAmount FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)), 6)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateShipped_ReadsShipDocsAndListsThem()
+        Dim so As SalesOrder = NewOrder(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = NewCustomer("Shipped Buyer")
+        Dim part As Integer = NewItem("Shipped Part", 4)
+        so.LineItems.AddLine(part, "", 6)
+        so.Save()
+        Dim shipDate As Date = so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate
+        Scalar("INSERT INTO tblShipDoc (SDID, SDTranType, SDCustomerID, SDShipped, SDAmount) VALUES (9301, 4, " & so.Customer & ", 1, 16), (9302, 4, " & so.Customer & ", 0, 4)")
+        For Each doc In {"9301, 4", "9302, 1"}
+            Dim parts = doc.Split(","c)
+            Scalar("INSERT INTO tblShipDocItem (SDISDID, SDISDTranTypeID, SDISOILSOID, SDISOILSOTranTypeID, SDISOILItemID, SDISOILDisplayOrder, SDISOILShipDate, SDIAddSeqNo, SDIQuantity) " &
+                   "VALUES (" & parts(0) & ", 4, " & so.DocNo & ", 7, " & part & ", 1, '" & shipDate.ToString("yyyy-MM-dd") & "', 1, " & parts(1) & ")")
+        Next
+        so.UpdateShipped()
+        Assert.Equal(5.0, Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo).LineItems(1).QtyShipped)
+        Assert.Equal({9301, 9302}, so.GetRelatedShipDocs(2).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SDID"))).OrderBy(Function(i) i).ToArray())
+        Assert.Equal({9301}, so.GetRelatedShipDocs(1).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SDID"))).ToArray())
+        Assert.Throws(Of Exception)(Function() Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo).LineItems.DeleteLine(1))
+    End Sub
+End Class
