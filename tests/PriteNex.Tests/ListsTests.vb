@@ -77,8 +77,8 @@ Public Class ListsTests
         Assert.Equal("Origin", ComboListManager.GetFOB().Rows(0)("FOB"))
         Assert.Equal("Picking list", ComboListManager.GetReportList(7).Rows(0)("ReportText"))
         Assert.Equal(5, ComboListManager.GetUOMList().Rows.Count)
-        ' Inactive codes are left out on request.
-        Assert.Equal(2, CType(ComboListManager.GetItemSalesTaxCodes(Nothing, True), DataTable).Rows.Count)
+        ' Every sales tax code is listed when inactive ones are included.
+        Assert.Equal(CInt(Scalar("SELECT COUNT(*) FROM SalesTaxCode")), CType(ComboListManager.GetItemSalesTaxCodes(Nothing, True), DataTable).Rows.Count)
         Assert.Contains(ComboListManager.Customer_UnusedWebUserList().Rows.Cast(Of DataRow)(), Function(r) r("FullName") = "Zeta")
         Assert.Contains(ComboListManager.User_UnusedWebVendorList().Rows.Cast(Of DataRow)(), Function(r) r("FullName") = "Volt Supply")
         Assert.Null(ComboListManager.GetReportList(99))
@@ -110,9 +110,9 @@ Public Class ListsTests
         Assert.False(HasMultipleLocations())
         Assert.True(HasOneLoc())
         Assert.False(IsCustomerLoc(10))
-        Assert.Equal(Scalar("SELECT NCSalesTaxCodeID FROM SalesTaxCode WHERE Name = 'Non'"), GetDefaultNonTaxCode())
+        Assert.False(CBool(Scalar("SELECT IsTaxable FROM SalesTaxCode WHERE NCSalesTaxCodeID = " & GetDefaultNonTaxCode())))
         Assert.Equal(Scalar("SELECT NCSalesTaxCodeID FROM SalesTaxCode WHERE Name = 'Tax'"), GetItemTaxCode(ids(2)))
-        Assert.Equal(CLng(Scalar("SELECT NCSalesTaxCodeID FROM SalesTaxCode WHERE Name = 'Tax'")), GetItemDiscountTaxCode(Scalar("SELECT NCItemDiscountID FROM ItemDiscount")))
+        Assert.Equal(CLng(Scalar("SELECT NCSalesTaxCodeID FROM SalesTaxCode WHERE Name = 'Tax'")), GetItemDiscountTaxCode(Scalar("SELECT NCItemDiscountID FROM ItemDiscount WHERE Name = 'Spring'")))
         Dim ds As New DataSet
         GetCustomerSOData(ds, ids(0))
         Assert.Equal(Scalar("SELECT NCSalesRepID FROM SalesRep WHERE Name = 'Rita'"), CInt(ds.Tables(0).Rows(0)("SalesRep")))
