@@ -36,7 +36,7 @@ CREATE TABLE tblMakeUseType (
   IsPurchased boolean NOT NULL DEFAULT false,
   IsUsed boolean NOT NULL DEFAULT false,
   IsActive boolean NOT NULL DEFAULT true,
-  CostType integer,
+  CostType integer NOT NULL DEFAULT 0,
   CreatedBy citext,
   ModifiedBy citext,
   ModifiedDateTime timestamp,
@@ -147,19 +147,28 @@ CREATE TABLE tblCountItem (
   CntModifiedDate timestamp,
   PRIMARY KEY (CIID));
 
--- The item types of NC_ItemType and the default item groups.
-INSERT INTO ItemType (NCItemTypeID, ItemType, ItemTypeShort, QBType, IsNCItem, HasQty) VALUES
-  (10, 'Inventory Part', 'Inv', 'ItemInventory', false, true), (11, 'Component', 'Comp', 'ItemInventory', true, true),
-  (20, 'Service', 'Svc', 'ItemService', false, false), (25, 'Job', 'Job', 'ItemInventoryAssembly', true, false),
-  (30, 'Non-inventory Part', 'NonInv', 'ItemNonInventory', false, false), (31, 'Non-stock Lotted', 'NSLot', 'ItemNonInventory', true, false),
-  (32, 'Non-stock Serialized', 'NSSer', 'ItemNonInventory', true, false), (35, 'Rental', 'Rent', 'ItemInventory', true, true),
-  (40, 'Other Charge', 'Other', 'ItemOtherCharge', false, false), (45, 'Bill of Materials', 'BOM', 'ItemInventoryAssembly', false, true),
-  (50, 'Discount', 'Disc', 'ItemDiscount', false, false), (60, 'Payment', 'Pmt', 'ItemPayment', false, false),
-  (70, 'Group', 'Grp', 'ItemGroup', false, false), (80, 'Sales Tax Group', 'TaxGrp', 'ItemSalesTaxGroup', false, false),
-  (85, 'Sales Tax Item', 'Tax', 'ItemSalesTax', false, false), (90, 'Subtotal', 'Sub', 'ItemSubtotal', false, false);
-INSERT INTO tblMakeUseType (MakeUseTypeID, MakeUseTypeName, MakeUseTypeShort, ItemType, IsSold, IsPurchased, IsUsed, IsDefault, UnitOfMeasureID) VALUES
-  (1, 'Inventory', 'Inv', 10, true, true, true, true, 1), (2, 'Service', 'Svc', 20, true, false, false, true, 4),
-  (3, 'Assembly', 'BOM', 45, true, false, true, true, 1), (4, 'Non-inventory', 'NonInv', 30, true, true, false, true, 1);
+-- The item types of NC_ItemType, the QuickBooks query of each item type; IsNCItem marks the types that items here may have.
+INSERT INTO QBXMLInfo (QBXMLInfoID, RequestTag) VALUES
+  (1, 'ItemInventoryQueryRq'), (2, 'ItemServiceQueryRq'), (3, 'ItemInventoryAssemblyQueryRq'), (4, 'ItemNonInventoryQueryRq'), (5, 'ItemOtherChargeQueryRq'), (6, 'ItemDiscountQueryRq'), (7, 'ItemPaymentQueryRq'), (8, 'ItemGroupQueryRq'), (9, 'ItemSalesTaxGroupQueryRq'), (10, 'ItemSalesTaxQueryRq'), (11, 'ItemSubtotalQueryRq');
+INSERT INTO ItemType (NCItemTypeID, ItemType, ItemTypeShort, QBType, RequestTag, IsNCItem, HasQty) VALUES
+  (10, 'Inventory Part', 'Inv', 'ItemInventory', 1, true, true), (11, 'Component', 'Comp', 'ItemInventory', 1, true, true),
+  (20, 'Service', 'Svc', 'ItemService', 2, true, false), (25, 'Job', 'Job', 'ItemInventoryAssembly', 3, true, false),
+  (30, 'Non-inventory Part', 'NonInv', 'ItemNonInventory', 4, true, false), (31, 'Non-stock Lotted', 'NSLot', 'ItemNonInventory', 4, true, false),
+  (32, 'Non-stock Serialized', 'NSSer', 'ItemNonInventory', 4, true, false), (35, 'Rental', 'Rent', 'ItemInventory', 1, true, true),
+  (40, 'Other Charge', 'Other', 'ItemOtherCharge', 5, true, false), (45, 'Bill of Materials', 'BOM', 'ItemInventoryAssembly', 3, true, true),
+  (50, 'Discount', 'Disc', 'ItemDiscount', 6, false, false), (60, 'Payment', 'Pmt', 'ItemPayment', 7, false, false),
+  (70, 'Group', 'Grp', 'ItemGroup', 8, true, false), (80, 'Sales Tax Group', 'TaxGrp', 'ItemSalesTaxGroup', 9, false, false),
+  (85, 'Sales Tax Item', 'Tax', 'ItemSalesTax', 10, false, false), (90, 'Subtotal', 'Sub', 'ItemSubtotal', 11, false, false);
+INSERT INTO Account (NCAccountID, Name, FullName, AccountType) VALUES
+  (1, 'Inventory Asset', 'Inventory Asset', 2), (2, 'Cost of Goods Sold', 'Cost of Goods Sold', 13), (3, 'Sales', 'Sales', 11),
+  (4, 'Purchases', 'Purchases', 14), (5, 'Stock Adjustments', 'Stock Adjustments', 14);
+ALTER TABLE Account ALTER COLUMN NCAccountID RESTART WITH 100;
+INSERT INTO tblMakeUseType (MakeUseTypeID, MakeUseTypeName, MakeUseTypeShort, ItemType, IsSold, IsPurchased, IsUsed, IsDefault, UnitOfMeasureID,
+  AssetAccount, COGSAccount, IncomeAccount, ExpenseAccount) VALUES
+  (1, 'Inventory', 'Inv', 10, true, true, true, true, 1, 1, 2, 3, NULL), (2, 'Service', 'Svc', 20, true, false, false, true, 4, NULL, NULL, 3, 4),
+  (3, 'Assembly', 'BOM', 45, true, false, true, true, 1, 1, 2, 3, NULL), (4, 'Non-inventory', 'NonInv', 30, true, true, false, true, 1, NULL, NULL, 3, 4),
+  (5, 'Kit', 'Kit', 70, true, false, false, true, 1, NULL, NULL, 3, 4);
+UPDATE tblMakeUseType SET UseUOMID = UnitOfMeasureID, PurchasesUOMID = UnitOfMeasureID, SaleUOMID = UnitOfMeasureID;
 ALTER TABLE tblMakeUseType ALTER COLUMN MakeUseTypeID RESTART WITH 100;
 INSERT INTO refCustomFieldTables (TableName) VALUES ('tblItem_LotSer');
 INSERT INTO refCustomFields (NCTable, NCField, NCFieldTypeID, QBField) VALUES

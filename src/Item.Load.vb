@@ -4,8 +4,8 @@ Partial Public Class Item
 
     ''' <summary>
     ''' Loads the item from ItemInventory (its group first, then the item's own units, rates and
-    ''' accounts over the group's), its custom fields, vendors, customer part numbers and relations,
-    ''' and leaves it unchanged. Returns the item itself; an unknown ID raises RECORD_NOT_FOUND.
+    ''' accounts over the group's), its custom fields, vendors, customer part numbers, relations,
+    ''' images and kit, and leaves it unchanged. Returns the item itself; an unknown ID raises RECORD_NOT_FOUND.
     ''' IsReadOnly and FromDocument are the callers' switches for an item shown on a document; they
     ''' change nothing here.
     ''' </summary>
@@ -15,7 +15,13 @@ Partial Public Class Item
             Dim ds As DataSet = hlpr.GetDataSet("SELECT * FROM ItemInventory WHERE NCItemInventoryID = @ID;" & _
                 " SELECT ItemVendor.*, Vendor.Name AS VendorName FROM ItemVendor INNER JOIN Vendor ON ItemVendor.NCVendorID = Vendor.NCVendorID WHERE ItemVendor.NCItemInventoryID = @ID ORDER BY IVCntr;" & _
                 " SELECT CustomerID, CustomerNo, ICID FROM ItemCustomer WHERE ItemID = @ID ORDER BY ICID;" & _
-                " SELECT ItemRelation.RelatedItemID, ItemInventory.FullName, ItemRelation.RelatedItemTypeID, ItemRelation.Description FROM ItemRelation INNER JOIN ItemInventory ON ItemRelation.RelatedItemID = ItemInventory.NCItemInventoryID WHERE ItemRelation.PrimaryItemID = @ID", _
+                " SELECT ItemRelation.RelatedItemID, ItemInventory.FullName, ItemRelation.RelatedItemTypeID, ItemRelation.Description FROM ItemRelation INNER JOIN ItemInventory ON ItemRelation.RelatedItemID = ItemInventory.NCItemInventoryID WHERE ItemRelation.PrimaryItemID = @ID;" & _
+                " SELECT PicName, PicPath, IsDefault, 1 AS InDB, ItemImageID AS IdentID FROM tblItemImages WHERE ItemID = @ID ORDER BY ItemImageID;" & _
+                " SELECT c.KitComponentID, c.DisplayOrder, c.ComponentName, c.Description, c.ComponentType, c.IsActive, c.IsPrintable, s.KitSelectionID, s.KitSelectionItemID, i.FullName, i.SalesDesc, s.Price, s.QtyPerUnit, s.IsDefault, s.BOMCompID, s.IsOptional" & _
+                " FROM KitComponent c INNER JOIN KitSelection s ON s.KitComponentID = c.KitComponentID INNER JOIN ItemInventory i ON i.NCItemInventoryID = s.KitSelectionItemID WHERE c.KitItemID = @ID ORDER BY c.DisplayOrder, s.KitSelectionID;" & _
+                " SELECT (SELECT COUNT(*) FROM KitComponent o WHERE o.KitItemID = r.KitItemID AND o.DisplayOrder < c.DisplayOrder) AS DisplayOrder, r.CntrID, r.KitComponentID, c.ComponentName AS KitComponentName, r.KitComponentItemID, i.FullName AS KitItemName," & _
+                " r.PreComponentID, p.ComponentName AS PreComponentName, r.PreComponentItemID, pi.FullName AS PreItemName FROM KitRule r INNER JOIN KitComponent c ON c.KitComponentID = r.KitComponentID INNER JOIN KitComponent p ON p.KitComponentID = r.PreComponentID" & _
+                " INNER JOIN ItemInventory i ON i.NCItemInventoryID = r.KitComponentItemID INNER JOIN ItemInventory pi ON pi.NCItemInventoryID = r.PreComponentItemID WHERE r.KitItemID = @ID ORDER BY r.CntrID", _
                 , , {New SqlParameter("@ID", ID)})
             If Not DsTableHasRows(ds, 0) Then
                 RaiseError(ModErrorHandler.AOErrors.RECORD_NOT_FOUND, "Item:Load", "Item " & ID & " does not exist.")
@@ -81,6 +87,11 @@ Partial Public Class Item
             If mItemVendors IsNot Nothing Then mItemVendors.Load(Me, ds.Tables(1))
             mItemCustomers.Load(Me, ds.Tables(2))
             mItemRelations.Load(Me, ds.Tables(3))
+            mItemImages.Load(Me, ds.Tables(4))
+            If mKit IsNot Nothing Then
+                mKit.load(Me, ds.Tables(5))
+                mKit.LoadKitRules(ds.Tables(6))
+            End If
             mIsLoaded = True
             mIsNew = False
             ResetHasChanged(False)

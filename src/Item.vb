@@ -6,7 +6,7 @@ Imports PriteNex.cDAL
 <Serializable(), System.Runtime.InteropServices.ProgId("Item_NET.Item")> Partial Public Class Item
 
     Private Const MODNAME As String = "Item"
-    Private mGroup As ItemGroup
+    Private WithEvents mGroup As ItemGroup
     Private mID_Renamed As Integer
     Private mName, mFullName As String
     Private mProxyID As Integer
@@ -257,6 +257,7 @@ Imports PriteNex.cDAL
             Return mHasLotSer
         End Get
         Set(ByVal Value As Boolean)
+            mHasLotSer = ChangeVal(mIsLoaded, mHasLotSer, Value, mHasChanged)
         End Set
     End Property
 
@@ -356,6 +357,7 @@ Imports PriteNex.cDAL
             Return mProxyID
         End Get
         Set(ByVal Value As Integer)
+            mProxyID = ChangeVal(mIsLoaded, mProxyID, Value, mHasChanged)
         End Set
     End Property
 
@@ -392,6 +394,11 @@ Imports PriteNex.cDAL
             End If
         End Get
         Set(ByVal Value As String)
+            ' The parent is put before the name: parent "A" with name "B" gives "A:B".
+            If Value <> Parent Then
+                mFullName = If(Value = "", mName, Value & ":" & mName)
+                mQBHasChanged = True
+            End If
         End Set
     End Property
     Public ReadOnly Property FullName() As String
@@ -447,6 +454,10 @@ Imports PriteNex.cDAL
             Return mName
         End Get
         Set(ByVal Value As String)
+            If Not CheckFieldLen("Name", Value, 31, MODNAME) Then Exit Property
+            ' The full name keeps the parent: parent "A" with name "B" gives "A:B".
+            mFullName = If(Parent = "", Value, Parent & ":" & Value)
+            mName = ChangeVal(mIsLoaded, mName, Value, mQBHasChanged)
         End Set
     End Property
 
@@ -690,6 +701,10 @@ Imports PriteNex.cDAL
             Return mGroup.ID
         End Get
         Set(ByVal Value As Integer)
+            ' Setting the group's ID loads the group, which raises ItemTypeChanged. The old ID
+            ' goes to ChangeVal in a variable, as a ByRef property would be written back.
+            Dim oldID As Integer = mGroup.ID
+            mGroup.ID = ChangeVal(mIsLoaded, oldID, Value, mHasChanged)
         End Set
     End Property
 
@@ -1159,11 +1174,10 @@ Imports PriteNex.cDAL
             Call objFlds.SaveValues(dst, CustomFieldTable, Me)
 
             hlpr.Update_Adapter(dap, dst.Tables(0))
-            dap.Fill(dst)
 
             ' The ID must be read back before the saves and SQL below, which build on ID and
-            ' mID_Renamed.
-            mID_Renamed = dst.Tables(0).Rows(0)("NCItemInventoryID")
+            ' mID_Renamed. A new row's ID is the identity the insert made.
+            mID_Renamed = If(IsNew, CInt(hlpr.ExecScalar("SELECT @@IDENTITY", dcn, tran)), dst.Tables(0).Rows(0)("NCItemInventoryID"))
 
             If Not mItemVendors Is Nothing Then
                 'delete marked vendors and vendor types
@@ -1184,6 +1198,7 @@ Imports PriteNex.cDAL
             Call Me.ItemRelations.Save()
             Call mItemCustomers.Save()
             Call Me.ItemImages.Save()
+            If mKit IsNot Nothing AndAlso mKit.HasChanged Then mKit.Save(dcn, tran)
             If objPrefs("SyncBOMDesc", False) Then
                 hlpr.ExecNonQuery("exec sp_UpdateBOMDescriptions " & mID_Renamed, dcn, tran)
             End If
@@ -1246,7 +1261,7 @@ Imports PriteNex.cDAL
         Return objItemInfoList
     End Function
 
-    Friend Function AddNew() As Item
+    Public Function AddNew() As Item
 
         Dim objSessionInfo As SessionObjects
         objSessionInfo = App.Sessions(TicketField)
@@ -1270,7 +1285,7 @@ Imports PriteNex.cDAL
         Return Me
 
     End Function
-    Private Sub mGroup_ItemTypeChanged()
+    Private Sub mGroup_ItemTypeChanged() Handles mGroup.ItemTypeChanged
         'This is ala design decision based on the assumption
         'of whether a type of item can have sub-items.
         'If not, you must clear properties that only applied
@@ -1517,7 +1532,6 @@ Imports PriteNex.cDAL
             ' SetCost writes mCost directly. This skips the Cost setter's cost-type checks and
             ' its change flag.
             Call .SetCost(CDbl(FromItem.Cost))
-            ' The HasLotSer setter has no body, so the field is assigned directly.
             mHasLotSer = FromItem.HasLotSer
             .LinkFile = FromItem.LinkFile
             .Manufacturer = FromItem.Manufacturer
@@ -1583,7 +1597,7 @@ Imports PriteNex.cDAL
 
             mBOM = FromItem.ItemBOM
             mKit = FromItem.ItemKit
-            mKit.ForSO = True
+            If mKit IsNot Nothing Then mKit.ForSO = True
             If ItemKit IsNot Nothing Then
                 ItemKit.Parent = Me
                 For Each kitComp In ItemKit.Components
@@ -1611,7 +1625,7 @@ Imports PriteNex.cDAL
                 Next
             End If
 
-            mKit.ForSO = False
+            If mKit IsNot Nothing Then mKit.ForSO = False
 
             ' Clearing process and component IDs and setting IsNew makes the BOM save as new
             ' rows under this item. It has to run after the kit relinking above, which still

@@ -223,6 +223,27 @@ Error_Handler:
     End Function
 
     Public Function Save(Optional ByVal Conn As SqlConnection = Nothing, Optional ByVal Tran As SqlTransaction = Nothing) As Boolean
-
+        ' Removed images are deleted from tblItemImages, new ones inserted and changed ones rewritten.
+        Dim db As New SQLHelper(Conn Is Nothing)
+        Try
+            For Each o As ItemImage In colDelImages
+                db.ExecNonQuery("DELETE FROM tblItemImages WHERE ItemImageID = @ID", Conn, Tran, {New SqlParameter("@ID", o.ID)})
+            Next
+            For Each o As ItemImage In colImages
+                Dim params As SqlParameter() = {New SqlParameter("@ItemID", mParent.ID), New SqlParameter("@Name", o.Name), _
+                    New SqlParameter("@Path", o.Path), New SqlParameter("@IsDefault", o.IsDefault), New SqlParameter("@ID", o.ID)}
+                If Not o.ExistsInDatabase Then
+                    o.ID = CInt(db.ExecScalar("INSERT INTO tblItemImages (ItemID, PicName, PicPath, IsDefault) VALUES (@ItemID, @Name, @Path, @IsDefault); SELECT @@IDENTITY", Conn, Tran, params))
+                    o.ExistsInDatabase = True
+                ElseIf o.HasChanged Then
+                    db.ExecNonQuery("UPDATE tblItemImages SET PicName = @Name, PicPath = @Path, IsDefault = @IsDefault WHERE ItemImageID = @ID", Conn, Tran, params)
+                End If
+            Next
+            colDelImages = New Collection
+            HasChanged = False
+            Return True
+        Finally
+            If Conn Is Nothing Then db.CloseConnection()
+        End Try
     End Function
 End Class

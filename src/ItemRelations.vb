@@ -347,7 +347,7 @@ Public Class ItemRelations
                     'insert ancestor into descendant with relationship of replacement
                     '(backward ancestor(replacement))
                     sqlText = " INSERT INTO ItemRelation (PrimaryItemID, RelatedItemID, RelatedItemTypeID, Description) " & _
-                              " VALUES (" & ir.ItemID & "," & Parent.ID & "," & CInt(ItemRelationTypes.Backward_Replacement) & "," & FixField(ir.Description, 0) & ")"
+                              " VALUES (" & ir.ItemID & "," & Parent.ID & "," & CInt(ItemRelationTypes.Backward_Replacement) & "," & FixString(ir.Description) & ")"
                     cn.ExecNonQuery(sqlText, Conn, Tran)
                     ir.CascadeRelated = False 'reset flag
                 End If

@@ -230,6 +230,51 @@ Public Class Kit
 
 	End Sub
 
+	''' <summary>
+	''' Writes the kit of its item: deleted components go with their selections, the others are
+	''' inserted (taking their new IDs) or rewritten, each with its selections, and the rules are
+	''' written again.
+	''' </summary>
+	Friend Sub Save(ByVal Conn As SqlClient.SqlConnection, ByVal Tran As SqlClient.SqlTransaction)
+		Dim db As New SQLHelper(False)
+		For Each comp As KitComponent In Components.DeletedItems
+			db.ExecNonQuery("DELETE FROM KitRule WHERE KitComponentID = @ID OR PreComponentID = @ID; DELETE FROM KitComponent WHERE KitComponentID = @ID", Conn, Tran, P("@ID", comp.ComponentID))
+		Next
+		db.ExecNonQuery("DELETE FROM KitRule WHERE KitItemID = @Kit", Conn, Tran, P("@Kit", Parent.ID))
+		For Each comp As KitComponent In Components
+			Dim compParams = P("@Kit", Parent.ID, "@ID", comp.ComponentID, "@Order", comp.DisplayOrder, "@Name", comp.Name, "@Desc", comp.Description, "@Type", CInt(comp.ComponentType), "@Active", comp.IsActive, "@Printable", comp.IsPrintable)
+			If comp.ComponentID = 0 Then
+				comp.ComponentID = CInt(db.ExecScalar("INSERT INTO KitComponent (KitItemID, DisplayOrder, ComponentName, Description, ComponentType, IsActive, IsPrintable) VALUES (@Kit, @Order, @Name, @Desc, @Type, @Active, @Printable); SELECT @@IDENTITY", Conn, Tran, compParams))
+			Else
+				db.ExecNonQuery("UPDATE KitComponent SET DisplayOrder = @Order, ComponentName = @Name, Description = @Desc, ComponentType = @Type, IsActive = @Active, IsPrintable = @Printable WHERE KitComponentID = @ID", Conn, Tran, compParams)
+			End If
+			Dim kept As New List(Of String) From {"0"}
+			For Each sel As KitSelection In comp.Selections
+				Dim selParams = P("@Comp", comp.ComponentID, "@ID", sel.KitSelectionID, "@Item", sel.ItemID, "@Price", sel.Price, "@Qty", sel.QtyPerUnit, "@Default", sel.IsDefault, "@BOM", CInt(sel.BOMComponentID), "@Optional", Not sel.IsIncluded)
+				If sel.KitSelectionID = 0 Then
+					sel.KitSelectionID = CInt(db.ExecScalar("INSERT INTO KitSelection (KitComponentID, KitSelectionItemID, Price, QtyPerUnit, IsDefault, BOMCompID, IsOptional) VALUES (@Comp, @Item, @Price, @Qty, @Default, NULLIF(@BOM, 0), @Optional); SELECT @@IDENTITY", Conn, Tran, selParams))
+				Else
+					db.ExecNonQuery("UPDATE KitSelection SET KitSelectionItemID = @Item, Price = @Price, QtyPerUnit = @Qty, IsDefault = @Default, BOMCompID = NULLIF(@BOM, 0), IsOptional = @Optional WHERE KitSelectionID = @ID", Conn, Tran, selParams)
+				End If
+				kept.Add(CStr(sel.KitSelectionID))
+			Next
+			db.ExecNonQuery("DELETE FROM KitSelection WHERE KitComponentID = @Comp AND NOT KitSelectionID IN (" & String.Join(",", kept) & ")", Conn, Tran, P("@Comp", comp.ComponentID))
+		Next
+		For Each comp As KitComponent In Components
+			For Each rule As KitRuleComponent In comp.RuleComponents
+				rule.CntrID = CInt(db.ExecScalar("INSERT INTO KitRule (KitItemID, KitComponentID, KitComponentItemID, PreComponentID, PreComponentItemID) VALUES (@Kit, @Comp, @CompItem, @Pre, @PreItem); SELECT @@IDENTITY", Conn, Tran, _
+					P("@Kit", Parent.ID, "@Comp", comp.ComponentID, "@CompItem", rule.KitComponentItemID, "@Pre", rule.PreComponentID, "@PreItem", rule.PreComponentItemID)))
+			Next
+		Next
+		Components.DeletedItems = New Collection
+		HasChanged = False
+	End Sub
+
+	' Parameters from name and value pairs.
+	Private Shared Function P(ByVal ParamArray pairs() As Object) As SqlClient.SqlParameter()
+		Return Enumerable.Range(0, pairs.Length \ 2).Select(Function(i) New SqlClient.SqlParameter(CStr(pairs(2 * i)), pairs(2 * i + 1))).ToArray()
+	End Function
+
 	Public Sub Price(ByVal NewPrice As Double, ByVal Qty As Double)
 		' 4631
 		Dim CmpObj As KitComponent
