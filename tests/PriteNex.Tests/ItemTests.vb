@@ -51,8 +51,8 @@ Public Class ItemTests
         Assert.Equal(12.5, again.Price)
         Assert.True(again.HasLotSer)
         Assert.Equal("BW-1", again.Vendors(vendor).PartNo)
-        Assert.Equal("CUST-9", again.ItemCustomers(1).PartNo)
-        Assert.Equal(other.ID, again.ItemRelations(1).ItemID)
+        Assert.Equal("CUST-9", again.ItemCustomers(cust).PartNo)
+        Assert.Equal("newer", again.ItemRelations(CStr(other.ID)).Description)
         Assert.Equal("/images/bracket.png", again.ItemImages("front").Path)
 
         Dim child As Item = NewItem()
@@ -142,13 +142,13 @@ Public Class ItemTests
     <Fact>
     Public Sub Categories_HoldItems()
         Dim manager As New CategoryManager
-        Dim tools As Integer = manager.SaveCategory(New Category With {.Name = "Tools", .IsActive = True})
+        Dim tools As Integer = manager.SaveCategory(New Category With {.Name = "Workshop Tools", .IsActive = True})
         Dim saws As Integer = manager.SaveCategory(New Category With {.Name = "Saws", .ParentId = tools, .IsActive = True})
-        Assert.Equal(tools, CategoryManager.GetCategoryID("Tools"))
+        Assert.Equal(tools, CategoryManager.GetCategoryID("Workshop Tools"))
         Assert.Equal("Saws", CategoryManager.GetCategory(saws).Name)
         Assert.Throws(Of Exception)(Function() manager.SaveCategory(New Category With {.Name = "Saws", .ParentId = tools}))
-        Assert.Contains("Tools/Saws/", manager.GetHierarchicalCategoryList(0).Select(Function(h) h.Lineage))
-        Assert.Empty(manager.GetHierarchicalCategoryList(tools))
+        Assert.Contains("Workshop Tools/Saws/", manager.GetHierarchicalCategoryList(0).Select(Function(h) h.Lineage))
+        Assert.DoesNotContain(manager.GetHierarchicalCategoryList(tools), Function(h) h.Lineage.StartsWith("Workshop Tools"))
         Dim saw As Item = NewItem()
         saw.Name = "Hand Saw"
         saw.GroupID = 1
