@@ -158,7 +158,7 @@ BEGIN
                (SELECT b.BinID FROM tblBin b WHERE b.LocID = p_LocID ORDER BY b.IsDefault DESC, b.BinID LIMIT 1)) AS DefaultBin,
       v.VendorPartNO AS VendorPartNo, v.NCVendorID AS VendorID, v.Cost, v.OrderIncrement, v.MinOrder,
       (SELECT c.CustomerNo FROM ItemCustomer c WHERE c.ItemID = i.NCItemInventoryID AND c.CustomerID = p_CustomerID ORDER BY c.ICID DESC LIMIT 1) AS CustomerNo,
-      t.SalesTaxTypeID, t.IsTaxable, t.NCSalesTaxCodeID, false AS HasKit,
+      t.SalesTaxTypeID, t.IsTaxable, t.NCSalesTaxCodeID, EXISTS (SELECT 1 FROM KitComponent k WHERE k.KitItemID = i.NCItemInventoryID) AS HasKit,
       g.IsSold, g.IsPurchased, g.IsUsed, i.SaleFactor AS SOConvRate, i.SaleUOMID AS SOUOM, i.PurchaseFactor AS POConvRate, i.PurchasesUOMID AS POUOM
     FROM ItemInventory i LEFT JOIN tblMakeUseType g ON g.MakeUseTypeID = i.MakeUseTypeID
       LEFT JOIN SalesTaxCode t ON t.NCSalesTaxCodeID = i.SalesTaxCodeRef

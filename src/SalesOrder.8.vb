@@ -178,7 +178,7 @@ Partial Public Class SalesOrder
                 For y = 1 To ShipDate.ShipToAddr.Count
                     ShipTo = ShipDate.ShipToAddr.Item2(y)
                     shipToD = _
-                        dbSQL.GetDataSet("exec sp_SaveShipTo " & ShipTo.Index & "," & mDocNo & "," & mTranType & "," & i.ItemID & "," & DispOrd & "," & FixField(ShipDate.ShipDate, NCDataTypes.NCFieldType.ncDate) & "," & ShipTo.ShipToAddr & "," & GetSaveQty(i.ConversionRate, ShipTo.QtyOrdered, 1) & "," & GetSaveQty(i.ConversionRate, ShipTo.QtyShipped, 1) & "," & mCustomer.ID & "," & ShipTo.KitQty, Conn, Tran)
+                        dbSQL.GetDataSet("exec sp_SaveShipTo " & ShipTo.Index & "," & mDocNo & "," & mTranType & "," & i.ItemID & "," & DispOrd & "," & FixField(ShipDate.ShipDate, NCDataTypes.NCFieldType.ncDate) & "," & ShipTo.ShipToAddr & "," & GetSaveQty(i.ConversionRate, (ShipTo.QtyOrdered), 1) & "," & GetSaveQty(i.ConversionRate, (ShipTo.QtyShipped), 1) & "," & mCustomer.ID & "," & ShipTo.KitQty, Conn, Tran)
                     ' The returned Ident is kept so that a later save of this ship-to updates
                     ' it.
                     ShipTo.Index = shipToD.Tables(0).Rows(0).Item("Ident")

@@ -246,4 +246,40 @@ Public Class SalesOrderTests
         Assert.Equal({9301}, so.GetRelatedShipDocs(1).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SDID"))).ToArray())
         Assert.Throws(Of Exception)(Function() Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo).LineItems.DeleteLine(1))
     End Sub
+
+    <Fact>
+    Public Sub Kit_IsPutOnAnOrderSavedAndRemoved()
+        Dim cap As Integer = NewItem("Order Cap", 2)
+        Dim ink As Integer = NewItem("Order Ink", 3)
+        Dim pen As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
+        pen.AddNew()
+        pen.Name = "Order Pen Kit"
+        pen.GroupID = 5
+        pen.ItemKit.Components.Add(1, "Cap", "", KitType.variable).Selections.Add(cap, "Order Cap", 2, 1, True)
+        pen.ItemKit.Components.Add(2, "Ink", "", KitType.variable).Selections.Add(ink, "Order Ink", 3, 2, True)
+        pen.Save()
+
+        Dim so As SalesOrder = NewOrder(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = NewCustomer("Kit Buyer")
+        so.LineItems.AddKit(so.LineItems.Kit(0, pen.ID), 3)
+        Assert.Equal({cap, ink}, so.LineItems.Cast(Of OrderLineItem).Select(Function(l) l.ItemID).ToArray())
+        Dim group As Integer = so.LineItems(1).KitGroupID
+        Assert.NotEqual(0, group)
+        Assert.Equal(8.0, so.LineItems.KitPrice(group))
+        so.LineItems.SetKitPrice(group, 16)
+        Assert.Equal(4.0, so.LineItems(1).Price)
+        so.Save()
+
+        Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Assert.Equal(pen.ID, again.LineItems(2).KitID)
+        Assert.Equal(6.0, again.LineItems(2).QtyOrdered)
+        Dim onOrder As Kit = again.LineItems.Kit(group, pen.ID)
+        Assert.Equal(2.0, onOrder.Components(2).Selections(1).QtyPerUnit)
+        Assert.Throws(Of Exception)(Function() again.LineItems.DeleteLine(1))
+        again.LineItems.DeleteKit(group)
+        Assert.Equal(0, CInt(again.LineItems.Count))
+        again.LineItems.AddLine(cap, "", 1)
+        again.Save()
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSalesOrderItem WHERE KitGroupID <> 0 AND SOISOTranTypeID = 7 AND SOISOID = " & so.DocNo)))
+    End Sub
 End Class
