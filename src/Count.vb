@@ -787,7 +787,7 @@ Public Class Count
     temp(0) = m_AdjID
     ' Deletes the linked adjustment. AdjID is cleared only when the deletion reports completion,
     ' which makes the count editable again.
-    retval = DeleteTrans(NCDataTypes.NC_TranType.NC_TranType_Adjustment, TicketField, CStr(temp), True)
+    retval = DeleteTrans(NCDataTypes.NC_TranType.NC_TranType_Adjustment, temp, TicketField, True)
     If retval.Messages(1).Completed = True Then
       m_AdjID = 0
       DeFinalize = True

@@ -444,6 +444,8 @@ L0:
                     sNextDocNoProp = "NextMRO"
                 Case NCDataTypes.NC_TranType.NC_TranType_MRS
                     sNextDocNoProp = "NextMRS"
+                Case NCDataTypes.NC_TranType.NC_TranType_Count
+                    sNextDocNoProp = "NextCnt"
 
                 Case Else
                     Throw New Exception("Invalid transaction type provided.")

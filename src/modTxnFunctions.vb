@@ -5,11 +5,35 @@ Module modTxnFunctions
     Public DoNotDeleteFromQB As Boolean
 
 
+    ''' <summary>
+    ''' Deletes each adjustment in pvDocNos (one number or an array) with its lines, its stock postings
+    ''' and its ledger rows, each in its own transaction, and reports each in a message: Completed, or
+    ''' not with the error text. Availability is then recalculated.
+    ''' </summary>
     Public Function DeleteTrans(ByRef pTranType As NC_TranType _
                                     , ByRef pvDocNos As Object _
                                     , ByVal Ticket As String _
                                     , Optional ByRef pbResumeOnQBError As Boolean = True) As ResponseMessage
-        Return Nothing
+        Dim result As New ResponseMessage
+        For Each docNo As Object In If(IsArray(pvDocNos), pvDocNos, New Object() {pvDocNos})
+            Dim db As New SQLHelper
+            Dim tran As SqlTransaction = db.Connection.BeginTransaction()
+            Try
+                If pTranType <> NC_TranType.NC_TranType_Adjustment Then Throw New Exception("Only adjustments can be deleted.")
+                db.ExecNonQuery("exec sp_DeleteTransaction " & CInt(docNo) & "," & CInt(pTranType) & _
+                    "; DELETE FROM tblItemLot WHERE ItemLotDocNo = " & CInt(docNo) & " AND ItemLotTranType = " & CInt(pTranType) & _
+                    "; DELETE FROM tblAdjItem WHERE AdjItemAdjID = " & CInt(docNo) & "; DELETE FROM tblAdj WHERE AdjID = " & CInt(docNo), db.Connection, tran)
+                tran.Commit()
+                result.AddMessage(CLng(docNo), pTranType, "Deleted.", True)
+            Catch ex As Exception
+                tran.Rollback()
+                result.AddMessage(CLng(docNo), pTranType, ex.Message, False)
+            Finally
+                db.CloseConnection()
+            End Try
+        Next
+        ResetItemAvail()
+        Return result
     End Function
 
     Public Function ResetItemAvail(Optional ByRef ItemID As Integer = 0 _

@@ -28,9 +28,8 @@ Public Class StockTests
         Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
         adj.AddNew()
         adj.Account = 5
-        With adj.LineItems.AddLine(bolt)
-            .FillBins(1).Quantity = 12
-        End With
+        Dim boltLine As FillLineItem = adj.LineItems.AddLine(bolt)
+        boltLine.FillBins(1).Quantity = 12
         With adj.LineItems.AddLine(nut)
             With .FillBins(1).Lots
                 .AddLot("L-1", "", Nothing, 4)
@@ -44,8 +43,79 @@ Public Class StockTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblItem_LotSer WHERE LotSer = 'L-2' AND ItemID = " & nut)))
         Assert.Equal(12.0, CDbl(Scalar("SELECT SumQty FROM tblItemAvailable WHERE ItemID = " & bolt)))
 
-        adj.LineItems(1).FillBins(1).Quantity = 7
+        boltLine.FillBins(1).Quantity = 7
         adj.Save()
         Assert.Equal(7.0, OnHand(bolt))
+    End Sub
+
+    <Fact>
+    Public Sub Adjustment_RefusesStockBelowZeroUnlessAllowed()
+        Dim washer As Integer = NewItem("Scarce Washer")
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        adj.LineItems.AddLine(washer).FillBins(1).Quantity = -3
+        Assert.ThrowsAny(Of Exception)(Function() adj.Save())
+        Assert.Equal(0.0, OnHand(washer))
+    End Sub
+
+    <Fact>
+    Public Sub Transfer_MovesStockBetweenLocations()
+        Scalar("INSERT INTO tblLocations (LocID, LocLocation) VALUES (20, 'Annex'); INSERT INTO tblBin (BinID, BinName, LocID, IsDefault) VALUES (20, 'Annex bin', 20, true)")
+        Try
+            Dim crate As Integer = NewItem("Moved Crate")
+            Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+            adj.AddNew()
+            adj.Account = 5
+            adj.LineItems.AddLine(crate).FillBins(1).Quantity = 9
+            adj.Save()
+
+            Dim tfr As New Transfer(Admin(), App.CompanyPrefs, App.CustomFields)
+            tfr.AddNew()
+            tfr.LocationFrom = 10
+            tfr.LocationTo = 20
+            Dim line As FillLineItem = tfr.LineItems.AddLine(crate)
+            line.FillBins(1).Quantity = 4
+            tfr.ToActive = True
+            line.FillBins(1).Quantity = 4
+            tfr.ToActive = False
+            Assert.True(tfr.Save())
+            Assert.Equal(5.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotBinID = 10 AND ItemLotItemID = " & crate)))
+            Assert.Equal(4.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotBinID = 20 AND ItemLotItemID = " & crate)))
+            tfr.IsShipped = 1
+            Assert.True(CBool(Scalar("SELECT TfrIsShipped FROM tblTransfer WHERE TfrID = " & tfr.DocNo)))
+        Finally
+            Scalar("DELETE FROM tblBin WHERE BinID = 20; DELETE FROM tblLocations WHERE LocID = 20")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Count_IsEnteredSavedFinalisedAndUndone()
+        Dim gear As Integer = NewItem("Counted Gear")
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        adj.LineItems.AddLine(gear).FillBins(1).Quantity = 8
+        adj.Save()
+
+        Dim cnt As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
+        cnt.AddNew()
+        cnt.Account = 5
+        cnt.Location = 10
+        Dim line As CountItem = cnt.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = gear)
+        Assert.Equal(8.0, line.Quantity)
+        line.NewQty = 6
+        Assert.True(cnt.Save())
+        Dim docNo As Integer = cnt.DocNo
+        Dim again As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(docNo)
+        Assert.Equal(6.0, again.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = gear).NewQty)
+        Assert.True(again.Finalize_Renamed())
+        Assert.Equal(6.0, OnHand(gear))
+        Dim finalised As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
+        finalised.Load(docNo)
+        Assert.NotEqual(0, finalised.AdjID)
+        Assert.True(finalised.DeFinalize())
+        Assert.Equal(8.0, OnHand(gear))
     End Sub
 End Class
