@@ -300,6 +300,7 @@ Public Class Lots
         End If
         If Me.Exists(CStr(OldValue)) Then
             L = Me.Lot(CStr(OldValue))
+            m_colLots.Remove(CStr(OldValue))
         Else
             ' An unknown old value gives a fresh lot with quantity 1 under the new value.
             L = New Lot

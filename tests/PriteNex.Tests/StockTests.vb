@@ -118,4 +118,35 @@ Public Class StockTests
         Assert.True(finalised.DeFinalize())
         Assert.Equal(8.0, OnHand(gear))
     End Sub
+
+    <Fact>
+    Public Sub Availability_Locations_AndLots_AreRead()
+        Dim pin As Integer = NewItem("Lotted Pin", True)
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        Dim lots As Lots = adj.LineItems.AddLine(pin).FillBins(1).Lots
+        lots.AddLot("P-1", "", Nothing, 3)
+        lots.AddLot("P-2", "", Nothing, 5)
+        lots.ReplaceItem("P-2", "P-9")
+        Assert.True(lots.Exists("P-9"))
+        Assert.Throws(Of Exception)(Sub() lots.ReplaceItem("P-1", "P-9"))
+        lots.AddLot("P-3", "", Nothing, 1)
+        lots.Remove("P-3")
+        Assert.Equal(8.0, lots.Quantity)
+        adj.Save()
+
+        Dim avail As New AvailableItems(Admin(), App.CustomFields, App.CompanyPrefs)
+        avail.Load_CheckQty(CStr(pin), "10", NC_CheckQtyType.NC_SumBinLot, Today, False, 1)
+        Dim atMain As AvailableLocation = avail.Item(pin).Locations.Location(10)
+        Assert.Equal(8.0, atMain.Qty)
+        Assert.Equal(3.0, atMain.Bins.Bin(10).Lots.Lot("P-1").Qty)
+        Assert.Equal(8.0, CDbl(Scalar("SELECT Quantity FROM sp_GetItemAvailable('" & pin & "', NULL, 0, 1, 10)")))
+
+        Dim loc As New Location(Admin(), App.CompanyPrefs, App.CustomFields)
+        loc.Load(10)
+        Assert.Equal("Main Warehouse", loc.Name)
+        Assert.Equal(10, loc.DefaultBin)
+        Assert.Equal("Default", loc.Bins.BinByID(10).Name)
+    End Sub
 End Class
