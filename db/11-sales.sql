@@ -273,3 +273,15 @@ CREATE FUNCTION sp_UpdateSOShipped(p_DocNo integer, p_TranType integer) RETURNS 
 -- The same for several orders at once ('1,2,3'), as a ship doc's save sends them.
 CREATE FUNCTION sp_UpdateSOShipped(p_DocNos citext, p_TranType integer) RETURNS void LANGUAGE sql AS $$
   SELECT sp_UpdateSOShipped(d, p_TranType) FROM unnest(string_to_array(p_DocNos, ',')::integer[]) AS d $$;
+
+-- Marks a ship doc with the order whose payment it carries (the first order its lines come from).
+CREATE FUNCTION sp_LinkSOPaymentToShipdoc(p_SDID integer) RETURNS void LANGUAGE sql AS $$
+  UPDATE tblShipDoc SET SDSOIDPmtRef = (SELECT MIN(SDISOILSOID) FROM tblShipDocItem WHERE SDISDID = p_SDID AND SDISDTranTypeID = 4)
+  WHERE SDID = p_SDID AND SDTranType = 4 $$;
+-- An open (unshipped) ship doc of the customer for the ship-to and location, of one order when given.
+CREATE FUNCTION sp_GetExistingShipDocNoForBatch(p_TranType integer, p_ShipTo integer, p_CustomerID integer, p_LocID integer, p_SODocNo integer DEFAULT NULL)
+RETURNS TABLE (SDID integer) LANGUAGE sql AS $$
+  SELECT d.SDID FROM tblShipDoc d WHERE d.SDTranType = 4 AND NOT d.SDShipped AND d.SDCustomerID = p_CustomerID AND d.SDShipTo = p_ShipTo
+    AND d.SDLocID = p_LocID AND (p_SODocNo IS NULL OR EXISTS (SELECT 1 FROM tblShipDocItem i WHERE i.SDISDID = d.SDID
+      AND i.SDISDTranTypeID = 4 AND i.SDISOILSOID = p_SODocNo AND i.SDISOILSOTranTypeID = p_TranType))
+  ORDER BY d.SDID DESC LIMIT 1 $$;

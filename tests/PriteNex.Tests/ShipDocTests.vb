@@ -1,0 +1,53 @@
+''' <summary>
+''' Ship docs made from orders, saved, reopened, shipped and returned; filling and batch shipping.
+''' </summary>
+<Collection("Database")>
+Public Class ShipDocTests
+    Public Sub New()
+        Host.Start()
+    End Sub
+
+    Private Shared Function Admin() As String
+        Return Host.SignIn("admin@example.com", 1)
+    End Function
+
+    ''' <summary>An approved order for a new customer: 6 of an item that has 10 in stock at bin 10.</summary>
+    Private Shared Function StockedOrder(ByVal name As String) As SalesOrder
+        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('" & name & " Buyer', '" & name & " Buyer'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim item As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost, SaleFactor) VALUES ('" &
+                                          name & "', '" & name & "', 10, 1, 1, 4, 2, 1); SELECT @@IDENTITY"))
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        adj.LineItems.AddLine(item).FillBins(1).Quantity = 10
+        adj.Save()
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = cust
+        so.Location = 10
+        so.LineItems.AddLine(item, "", 6)
+        so.Save()
+        Return so
+    End Function
+
+    <Fact>
+    Public Sub ShipDoc_IsMadeFromAnOrderSavedShippedAndReopened()
+        Dim so As SalesOrder = StockedOrder("Shipped Widget")
+        Dim item As Integer = so.LineItems(1).ItemID
+        Dim sd As ShipDoc = so.PrepareShipDoc(so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
+        Assert.Equal(1, CInt(sd.LineItems.Count))
+        sd.LineItems(1).FillBins.Add(10).Quantity = 4
+        Assert.True(sd.Save())
+        Dim docNo As Integer = sd.DocNo
+        Assert.Equal(-4.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & docNo)))
+
+        sd.IsShipped = True
+        Assert.Equal(6.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
+        Assert.Equal(4.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
+        Dim again As New ShipDoc(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(NC_TranType.NC_TranType_Shipping, docNo, True)
+        Assert.Equal(4.0, again.LineItems(1).Quantity)
+        Assert.True(again.IsShipped)
+    End Sub
+End Class
