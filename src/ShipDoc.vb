@@ -640,7 +640,7 @@ Imports PriteNex.NCDataTypes
             If mHasChanged Or LineItems.HasChanged Then Return True
             If mDiscount.HasChanges Or mShipMethod.HasChanges _
                 Or mPayment.HasChanged Then Return True
-            Return True
+            Return False
         End Get
         Set(ByVal Value As Boolean)
             If Value Then

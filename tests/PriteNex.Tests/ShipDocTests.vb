@@ -50,4 +50,26 @@ Public Class ShipDocTests
         Assert.Equal(4.0, again.LineItems(1).Quantity)
         Assert.True(again.IsShipped)
     End Sub
+
+    <Fact>
+    Public Sub Return_TakesBackWhatWasShipped_AndHeldOrdersAreRefused()
+        Dim so As SalesOrder = StockedOrder("Returned Widget")
+        Dim item As Integer = so.LineItems(1).ItemID
+        Dim shipDate As Date = so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate
+        Dim sd As ShipDoc = so.PrepareShipDoc(shipDate, 1, 10)
+        sd.LineItems(1).FillBins.Add(10).Quantity = 5
+        sd.Save()
+        sd.IsShipped = True
+        Dim ret As ShipDoc = sd.ReturnShipDoc()
+        Assert.Equal(NC_TranType.NC_TranType_CustReturn, ret.TranType)
+        Assert.Equal(5.0, ret.LineItems(1).Quantity)
+        ret.LineItems(1).Quantity = 2
+        Assert.True(ret.Save())
+        ret.IsShipped = True
+        Assert.Equal(7.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
+
+        Dim held As SalesOrder = StockedOrder("Held Widget")
+        held.IsCreditHold = True
+        Assert.Equal("Salesorder is not approved", Assert.ThrowsAny(Of Exception)(Function() held.PrepareShipDoc(shipDate, 1, 10)).Message)
+    End Sub
 End Class
