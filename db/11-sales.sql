@@ -297,3 +297,39 @@ CREATE FUNCTION sp_GetShipDocReturnInfo(p_SDID integer, p_TranType integer) RETU
     LEFT JOIN tblItemLotNumbers n ON n.ILNoItemLotID = l.ItemLotID
   WHERE di.SDISDID = p_SDID AND di.SDISDTranTypeID = p_TranType
   GROUP BY di.SDIDisplayOrder, di.SDISOILItemID, n.ILNoNumber ORDER BY di.SDIDisplayOrder $$;
+-- An open ship doc that already holds the order line for the ship date and ship-to (no row: a new one).
+CREATE FUNCTION sp_GetExistingShipDocNo(p_SOID integer, p_TranType integer, p_ShipDate timestamp, p_ShipTo integer, p_CustomerID integer,
+  p_LocID integer, p_ItemID integer, p_LineNo integer) RETURNS TABLE (SDID integer) LANGUAGE sql AS $$
+  SELECT d.SDID FROM tblShipDoc d JOIN tblShipDocItem i ON i.SDISDID = d.SDID AND i.SDISDTranTypeID = d.SDTranType
+  WHERE d.SDTranType = p_TranType AND NOT d.SDShipped AND d.SDCustomerID = p_CustomerID AND d.SDLocID = p_LocID AND i.SDISOILSOID = p_SOID
+    AND i.SDISOILItemID = p_ItemID AND i.SDISOILDisplayOrder = p_LineNo AND i.SDISOILShipDate = p_ShipDate AND i.SDIAddSeqNo = p_ShipTo
+  ORDER BY d.SDID DESC LIMIT 1 $$;
+-- Open sales order quantities to fill: one row per line, ship date and ship-to still short of its
+-- quantity, of approved or unapproved orders, filtered by order, dates, location and customer, in the
+-- order of the ORDER BY clause given (which names the tables below).
+CREATE FUNCTION sp_LoadOrdersToFill(p_DocNo integer, p_OrderFrom timestamp, p_OrderTo timestamp, p_ShipFrom timestamp, p_ShipTo timestamp,
+  p_LocID integer, p_CustomerID integer, p_OrderBy citext) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE orders refcursor;
+BEGIN
+  OPEN orders FOR EXECUTE 'SELECT tblSalesOrder.SOID, tblSalesOrderItemLoc.SOILSOIDShipDate, tblSalesOrderItemLoc.SOILAddSeqNo, tblSalesOrder.SOCustomerID,
+      Customer.FullName AS CustomerName, tblSalesOrder.SOOrderDate, tblLocations.LocLocation, tblSalesOrder.SOShipFromID, tblSalesOrder.SOApproved,
+      tblSalesOrder.SOAllowBackOrder, tblAddresses.AddTitle AS ItemAddr, tblSalesOrderItem.SOIDisplayOrder, tblSalesOrderItemLoc.SOILSOIItemID,
+      ItemInventory.FullName AS ItemName, tblSalesOrderItem.SOIConversionRate, ItemInventory.NCItemTypeID, tblSalesOrderItemLoc.SOILQuantity,
+      tblSalesOrderItemLoc.SOILShipped
+    FROM tblSalesOrder JOIN Customer ON Customer.NCCustomerID = tblSalesOrder.SOCustomerID
+      JOIN tblSalesOrderItem ON tblSalesOrderItem.SOISOID = tblSalesOrder.SOID AND tblSalesOrderItem.SOISOTranTypeID = tblSalesOrder.SOTranTypeID
+      JOIN tblSalesOrderShipDate ON tblSalesOrderShipDate.SOIDSOID = tblSalesOrder.SOID AND tblSalesOrderShipDate.SOIDSOTranTypeID = tblSalesOrder.SOTranTypeID
+        AND tblSalesOrderShipDate.SOIDDisplayOrder = tblSalesOrderItem.SOIDisplayOrder AND tblSalesOrderShipDate.SOIDItemID = tblSalesOrderItem.SOIItemID
+      JOIN tblSalesOrderItemLoc ON tblSalesOrderItemLoc.SOILSOID = tblSalesOrder.SOID AND tblSalesOrderItemLoc.SOILSOTranTypeID = tblSalesOrder.SOTranTypeID
+        AND tblSalesOrderItemLoc.SOILSOIDisplayOrder = tblSalesOrderItem.SOIDisplayOrder AND tblSalesOrderItemLoc.SOILSOIDShipDate = tblSalesOrderShipDate.SOIDShipDate
+      JOIN ItemInventory ON ItemInventory.NCItemInventoryID = tblSalesOrderItem.SOIItemID
+      LEFT JOIN tblLocations ON tblLocations.LocID = tblSalesOrder.SOShipFromID
+      LEFT JOIN tblAddresses ON tblAddresses.AddRefTable = 20 AND tblAddresses.AddSourceID = tblSalesOrder.SOCustomerID AND tblAddresses.AddSeqNo = tblSalesOrderItemLoc.SOILAddSeqNo
+    WHERE tblSalesOrder.SOTranTypeID = 7 AND NOT tblSalesOrderItem.SOIIsCleared AND tblSalesOrderItemLoc.SOILQuantity > tblSalesOrderItemLoc.SOILShipped
+      AND ($1 IS NULL OR tblSalesOrder.SOID = $1) AND ($2 IS NULL OR tblSalesOrder.SOOrderDate >= $2) AND ($3 IS NULL OR tblSalesOrder.SOOrderDate <= $3)
+      AND ($4 IS NULL OR tblSalesOrderShipDate.SOIDShipDate >= $4) AND ($5 IS NULL OR tblSalesOrderShipDate.SOIDShipDate <= $5)
+      AND ($6 IS NULL OR tblSalesOrder.SOShipFromID = $6) AND ($7 IS NULL OR tblSalesOrder.SOCustomerID = $7) '
+    || COALESCE(p_OrderBy, 'ORDER BY tblSalesOrder.SOID, tblSalesOrderItem.SOIDisplayOrder')
+    USING p_DocNo, p_OrderFrom, p_OrderTo, p_ShipFrom, p_ShipTo, p_LocID, p_CustomerID;
+  RETURN NEXT orders;
+END $$;

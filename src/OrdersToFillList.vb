@@ -217,7 +217,7 @@ Public Class OrdersToFillList
                         End If
                         For i = 1 To lnCnt
                             With so
-                                .Load(NC_TranType.NC_TranType_Shipping, CInt(currOrd.ID), True) 'sonar 324959
+                                .Load(NC_TranType.NC_TranType_SalesOrder, CInt(currOrd.ID), True) 'sonar 324959
                             End With
                             If colItemLoc.Count <> 0 Then
                                 lLocID = CInt(colItemLoc.Item(i))
@@ -253,9 +253,9 @@ Public Class OrdersToFillList
 
                                     SQ.CloseConnection()
                                     cLineItem = so.LineItems(oDep.LineNo) 'sonar 324959
-                                    QShipTo = cLineItem.ShipDates(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
+                                    QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
                                     eli = so.LineItems(oDep.LineNo) 'sonar 324959
-                                    myShipDate = so.LineItems(oDep.LineNo).ShipDates(oDep.ShipDate) 'sonar 324959
+                                    myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate) 'sonar 324959
                                     If lExistingDoc Then
                                         ' A ship doc is reopened only when the number differs from
                                         ' the last doc touched (lPrevDoc). Consecutive lines for
@@ -352,9 +352,9 @@ Public Class OrdersToFillList
 
                                             SQ.CloseConnection()
                                             cLineItem = so.LineItems(oDep.LineNo) 'sonar 324959
-                                            QShipTo = cLineItem.ShipDates(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
+                                            QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
                                             eli = so.LineItems(oDep.LineNo) 'sonar 324959
-                                            myShipDate = so.LineItems(oDep.LineNo).ShipDates(oDep.ShipDate) 'sonar 324959
+                                            myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate) 'sonar 324959
                                             If lExistingDoc Then
                                                 If lPrevDoc <> lExistingDoc Then
                                                     ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)

@@ -72,4 +72,15 @@ Public Class ShipDocTests
         held.IsCreditHold = True
         Assert.Equal("Salesorder is not approved", Assert.ThrowsAny(Of Exception)(Function() held.PrepareShipDoc(shipDate, 1, 10)).Message)
     End Sub
+
+    <Fact>
+    Public Sub Fill_ShipsTheWholeOrderFromStock()
+        Dim so As SalesOrder = StockedOrder("Filled Widget")
+        Dim item As Integer = so.LineItems(1).ItemID
+        so.Fill()
+        Dim sdid As Object = Scalar("SELECT SDISDID FROM tblShipDocItem WHERE SDISDTranTypeID = 4 AND SDISOILSOID = " & so.DocNo)
+        Assert.NotNull(sdid)
+        Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & CInt(sdid))))
+        Assert.Equal(6.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
+    End Sub
 End Class
