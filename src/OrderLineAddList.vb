@@ -168,7 +168,7 @@ Public Class OrderLineAddList
 
     Private Function GetSQL(ByVal TranType As NC_TranType, ByVal NameID As Long, ByVal ShiptoID As Long, ByVal LocID As Long) As String
         Select Case TranType
-            Case NC_TranType.NC_TranType_Shipping, NC_TranType.NC_TranType_RMA
+            Case NC_TranType.NC_TranType_Shipping, NC_TranType.NC_TranType_CustReturn
                 ' Shipping and customer RMA pass three arguments. Receipt and vendor RMA also pass
                 ' the location. Any other type yields an empty SQL string.
                 GetSQL = "exec sp_LoadOrderLineAddList " & TranType & "," & NameID & "," & mZTN(ShiptoID, True)

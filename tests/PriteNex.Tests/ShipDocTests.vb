@@ -83,4 +83,25 @@ Public Class ShipDocTests
         Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & CInt(sdid))))
         Assert.Equal(6.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
     End Sub
+
+    <Fact>
+    Public Sub BatchFill_ShipsACustomersOrdersAndLogsThem()
+        Dim so As SalesOrder = StockedOrder("Batched Widget")
+        Dim picked As New OrderLineAddList(Admin(), App.CompanyPrefs, App.CustomFields)
+        Dim open As FillLineItems = picked.Load(NC_TranType.NC_TranType_Shipping, so.Customer)
+        Assert.Equal(1, CInt(open.Count))
+        Assert.Equal(6.0, open.colItems(1).QtyOrdered)
+
+        Dim batch As New OrdersToFillList(Admin(), App.CompanyPrefs, App.CustomFields)
+        batch.Filter_Renamed = New BatchShipFilter With {.CustomerID = so.Customer, .LocationID = 10}
+        batch.AllocationType = BatchShipAllocation.OrderDate
+        batch.LoadOrders()
+        Assert.Equal(1, CInt(batch.Count))
+        batch.AllocateAll()
+        Dim log As BatchShipment = Nothing
+        batch.ProcessOrders(True, "nightly", log)
+        Dim batchNo As Integer = CInt(Scalar("SELECT MAX(BatchCntr) FROM BatchShip WHERE Memo = 'nightly'"))
+        Assert.Equal(CInt(BatchLineStatusCode.Success), CInt(Scalar("SELECT BatchStatusID FROM BatchShipDetails WHERE BatchNum = " & batchNo & " AND SOID = " & so.DocNo)))
+        Assert.Equal(6.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
+    End Sub
 End Class
