@@ -49,6 +49,8 @@ Public Class ShipDocTests
         again.Load(NC_TranType.NC_TranType_Shipping, docNo, True)
         Assert.Equal(4.0, again.LineItems(1).Quantity)
         Assert.True(again.IsShipped)
+        again.IsShipped = False
+        Assert.Equal(10.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
     End Sub
 
     <Fact>
@@ -103,5 +105,21 @@ Public Class ShipDocTests
         Dim batchNo As Integer = CInt(Scalar("SELECT MAX(BatchCntr) FROM BatchShip WHERE Memo = 'nightly'"))
         Assert.Equal(CInt(BatchLineStatusCode.Success), CInt(Scalar("SELECT BatchStatusID FROM BatchShipDetails WHERE BatchNum = " & batchNo & " AND SOID = " & so.DocNo)))
         Assert.Equal(6.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
+    End Sub
+
+    <Fact>
+    Public Sub FillLine_AllocatesFromStockAndRefusesMoreThanAvailable()
+        Dim so As SalesOrder = StockedOrder("Allocated Widget")
+        Dim sd As ShipDoc = so.PrepareShipDoc(so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
+        Dim line As FillLineItem = sd.LineItems(1)
+        Dim stock As New AvailableItems(Admin(), App.CustomFields, App.CompanyPrefs)
+        stock.Load_CheckQty(CStr(line.ItemID), "10", NC_CheckQtyType.NC_SumBinLot, Today, False, 1)
+        Dim main As New Location(Admin(), App.CompanyPrefs, App.CustomFields)
+        main.Load(10)
+        line.Allocate(stock, main)
+        Assert.Equal(6.0, line.Quantity)
+        line.FillBins(1).Quantity = 12
+        Assert.ThrowsAny(Of Exception)(Function() sd.Save())
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotItemID = " & line.ItemID)))
     End Sub
 End Class
