@@ -209,8 +209,8 @@ CREATE TABLE tblPO (
   POCreatedByUser citext,
   POQBTXNID citext,
   POQBTxnRef citext,
-  PORequireApproval boolean NOT NULL DEFAULT false,
-  POAutoFillOnReceive boolean NOT NULL DEFAULT false,
+  PORequireApproval boolean DEFAULT false,
+  POAutoFillOnReceive boolean DEFAULT false,
   PRIMARY KEY (POID, POTranID));
 
 CREATE TABLE tblBill (

@@ -221,10 +221,17 @@ BEGIN
   RETURN NEXT wos;
 END $$;
 
--- The dependencies of a document: those it is the target of (p_AsSource 0) or the source of.
-CREATE FUNCTION sp_LoadDep(p_DocNo integer, p_TranType integer, p_AsSource integer) RETURNS SETOF tblDependency LANGUAGE sql AS $$
-  SELECT * FROM tblDependency WHERE CASE WHEN p_AsSource = 0 THEN TargetID = p_DocNo AND TargetTranType = p_TranType
-                                         ELSE SourceID = p_DocNo AND SourceTranType = p_TranType END ORDER BY DepID $$;
+-- The dependencies of a document: those it is the target of (p_AsSource 0) or, without the third
+-- argument, the source of; with what the target line ordered and has shipped.
+CREATE FUNCTION sp_LoadDep(p_DocNo integer, p_TranType integer, p_AsSource integer DEFAULT 1)
+RETURNS TABLE (DepID integer, SourceID integer, SourceTranType integer, SourceDate timestamp, SourceLineNo integer, DepItemID integer,
+  TargetID integer, TargetTranType integer, TargetDate timestamp, TargetLineNo integer, Quantity double precision, Locked boolean,
+  Ordered double precision, Shipped double precision) LANGUAGE sql AS $$
+  SELECT d.*, COALESCE(t.Ordered, 0), COALESCE(t.Shipped, 0) FROM tblDependency d
+    LEFT JOIN LATERAL (SELECT SUM(SOILQuantity) AS Ordered, SUM(SOILShipped) AS Shipped FROM tblSalesOrderItemLoc
+      WHERE SOILSOID = d.TargetID AND SOILSOTranTypeID = d.TargetTranType AND SOILSOIDisplayOrder = d.TargetLineNo AND SOILSOIDShipDate = d.TargetDate) t ON true
+  WHERE CASE WHEN p_AsSource = 0 THEN d.TargetID = p_DocNo AND d.TargetTranType = p_TranType
+             ELSE d.SourceID = p_DocNo AND d.SourceTranType = p_TranType END ORDER BY d.DepID $$;
 
 -- Adds or moves a line's ship date (counter 0 adds); returns its counter as Ident.
 CREATE FUNCTION sp_SaveShipDate(p_Cntr integer, p_DocNo integer, p_TranType integer, p_ItemID integer, p_DisplayOrder integer, p_ShipDate timestamp)
@@ -241,7 +248,7 @@ END $$;
 
 -- Adds or rewrites a ship-to of a line's ship date (counter 0 adds); quantities in stock units.
 CREATE FUNCTION sp_SaveShipTo(p_Cntr integer, p_DocNo integer, p_TranType integer, p_ItemID integer, p_DisplayOrder integer, p_ShipDate timestamp,
-  p_AddSeqNo integer, p_Qty double precision, p_Shipped double precision, p_CustomerID integer, p_KitQty double precision)
+  p_AddSeqNo integer, p_Qty double precision, p_Shipped double precision, p_CustomerID integer, p_KitQty double precision DEFAULT NULL)
 RETURNS TABLE (Ident integer) LANGUAGE plpgsql AS $$
 BEGIN
   UPDATE tblSalesOrderItemLoc SET SOILSOIItemID = p_ItemID, SOILSOIDisplayOrder = p_DisplayOrder, SOILSOIDShipDate = p_ShipDate,

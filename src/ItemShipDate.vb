@@ -117,7 +117,7 @@ Dim dblQty As Double
 Dim objShipTo As ItemShipTo
 
 For lngCounter = 1 To m_Tos.Count
-	objShipTo = m_Tos.Item(lngCounter)
+	objShipTo = m_Tos.Item2(lngCounter)
 	dblQty = dblQty + objShipTo.QtyOrdered
 Next lngCounter
 ' Rounding to 8 places makes 0.1 + 0.2 read as 0.3 rather than
@@ -157,7 +157,7 @@ Else
 	
 	' At most one ship-to here. With none, the value is not stored.
 	For lngCounter = 1 To m_Tos.Count
-		objShipTo = m_Tos.Item(lngCounter)
+		objShipTo = m_Tos.Item2(lngCounter)
 		objShipTo.QtyOrdered = Value
 	Next lngCounter
 End If
@@ -171,7 +171,7 @@ Dim dblQty As Double
 Dim objShipTo As ItemShipTo
 
 For lngCounter = 1 To m_Tos.Count
-	objShipTo = m_Tos.Item(lngCounter)
+	objShipTo = m_Tos.Item2(lngCounter)
 	dblQty = dblQty + objShipTo.QtyShipped
 Next lngCounter
 QtyShipped = dblQty

@@ -90,7 +90,7 @@ Imports NCDataTypes
                 If (Me.ShipDates.Count > 1) Or (Me.ShipDates.ItemByIndex(1).ShipToAddr.Count > 1) Then
                     RaiseError(527, "OrderLineItem:KitQuantity", "The quantity for lines with multiple ship dates/ship to locations must be edited through the ship dates ot ship to locations forms.")
                 Else
-                    Me.ShipDates.ItemByIndex(1).ShipToAddr.Item(1).KitQty = CInt(Value)
+                    Me.ShipDates.ItemByIndex(1).ShipToAddr.Item2(1).KitQty = CInt(Value)
                 End If
             End If
         End Set
@@ -452,7 +452,7 @@ Imports NCDataTypes
                         Exit For
                     End If
                     For i2 = 1 To Me.ShipDates.ItemByIndex(i1).ShipToAddr.Count
-                        If Me.ShipDates.ItemByIndex(i1).ShipToAddr.Item(i2).HasChanged Then
+                        If Me.ShipDates.ItemByIndex(i1).ShipToAddr.Item2(i2).HasChanged Then
                             m_HasChanged = True
                             Exit For
                         End If
@@ -548,7 +548,7 @@ Imports NCDataTypes
 
                 idShipDate = Me.ShipDates.ItemByIndex(j)
                 For k = 1 To idShipDate.ShipToAddr.Count
-                    itsLoc = idShipDate.ShipToAddr.Item(k)
+                    itsLoc = idShipDate.ShipToAddr.Item2(k)
                     m_QtyOriginal += itsLoc.QtyOrdered
                 Next k
 
@@ -651,7 +651,7 @@ Imports NCDataTypes
             For j = 1 To Me.ShipDates.Count
                 idShipDate = Me.ShipDates.ItemByIndex(j)
                 For k = 1 To idShipDate.ShipToAddr.Count
-                    itsLoc = idShipDate.ShipToAddr.Item(k)
+                    itsLoc = idShipDate.ShipToAddr.Item2(k)
                     m_QtyShip += itsLoc.QtyShipped
                 Next k
 

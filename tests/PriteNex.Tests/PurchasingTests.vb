@@ -1,0 +1,60 @@
+''' <summary>
+''' Vendors, purchase orders and requests for price, receipts and vendor returns.
+''' </summary>
+<Collection("Database")>
+Public Class PurchasingTests
+    Public Sub New()
+        Host.Start()
+    End Sub
+
+    Private Shared Function Admin() As String
+        Return Host.SignIn("admin@example.com", 1)
+    End Function
+
+    Private Shared Function NewVendor(ByVal name As String) As Vendor
+        Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        v.AddNew()
+        v.Name = name
+        v.BillingAddresses(1).Addr1 = "4 Mill Lane"
+        Assert.True(v.Save())
+        Return v
+    End Function
+
+    Private Shared Function NewItem(ByVal name As String) As Integer
+        Return CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, PurchaseCost, PurchaseFactor) VALUES ('" &
+                           name & "', '" & name & "', 10, 1, 1, 9, 3, 1); SELECT @@IDENTITY"))
+    End Function
+
+    <Fact>
+    Public Sub Vendor_IsSavedWithItsAddressAndLoaded()
+        Dim v As Vendor = NewVendor("Mill Supplies")
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM SyncQ WHERE TxnTypeID = 130 AND UniqueID = " & v.ID)))
+        Dim again As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(v.ID)
+        Assert.Equal("Mill Supplies", again.Name)
+        Assert.Equal("4 Mill Lane", again.BillingAddresses(1).Addr1)
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrder_IsSavedLoadedSentAndReceived()
+        Dim v As Vendor = NewVendor("Bolt Foundry")
+        Dim bolt As Integer = NewItem("Foundry Bolt")
+        Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        po.AddNew(NC_TranType.NC_TranType_PO)
+        po.Vendor = v.ID
+        po.LineItems.AddLine(bolt, "", 20, 3)
+        Assert.True(po.Save())
+        Dim again As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(NC_TranType.NC_TranType_PO, po.DocNo)
+        Assert.Equal(v.ID, again.Vendor)
+        Assert.Equal(20.0, again.LineItems(1).QtyOrdered)
+        again.Sent = True
+        Dim receipt As ReceiveItems = again.Receive("Receive")
+        Assert.Equal(20.0, receipt.LineItems.colItems(1).Quantity)
+        Assert.True(receipt.Save())
+        Assert.Equal(20.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & bolt)))
+        again.UpdateReceived()
+        Assert.Equal(20.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOID = " & po.DocNo)))
+        Assert.Equal(1, again.GetRelatedReceivers().Rows.Count)
+    End Sub
+End Class
