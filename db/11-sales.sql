@@ -237,7 +237,7 @@ RETURNS TABLE (DepID integer, SourceID integer, SourceTranType integer, SourceDa
 CREATE FUNCTION sp_SaveShipDate(p_Cntr integer, p_DocNo integer, p_TranType integer, p_ItemID integer, p_DisplayOrder integer, p_ShipDate timestamp)
 RETURNS TABLE (Ident integer) LANGUAGE plpgsql AS $$
 BEGIN
-  UPDATE tblSalesOrderShipDate SET SOIDItemID = p_ItemID, SOIDDisplayOrder = p_DisplayOrder, SOIDShipDate = p_ShipDate
+  UPDATE tblSalesOrderShipDate SET SOIDSOID = p_DocNo, SOIDSOTranTypeID = p_TranType, SOIDItemID = p_ItemID, SOIDDisplayOrder = p_DisplayOrder, SOIDShipDate = p_ShipDate
     WHERE SOIDCntr = p_Cntr RETURNING SOIDCntr INTO Ident;
   IF NOT FOUND THEN
     INSERT INTO tblSalesOrderShipDate (SOIDSOID, SOIDSOTranTypeID, SOIDItemID, SOIDDisplayOrder, SOIDShipDate)
@@ -251,7 +251,7 @@ CREATE FUNCTION sp_SaveShipTo(p_Cntr integer, p_DocNo integer, p_TranType intege
   p_AddSeqNo integer, p_Qty double precision, p_Shipped double precision, p_CustomerID integer, p_KitQty double precision DEFAULT NULL)
 RETURNS TABLE (Ident integer) LANGUAGE plpgsql AS $$
 BEGIN
-  UPDATE tblSalesOrderItemLoc SET SOILSOIItemID = p_ItemID, SOILSOIDisplayOrder = p_DisplayOrder, SOILSOIDShipDate = p_ShipDate,
+  UPDATE tblSalesOrderItemLoc SET SOILSOID = p_DocNo, SOILSOTranTypeID = p_TranType, SOILSOIItemID = p_ItemID, SOILSOIDisplayOrder = p_DisplayOrder, SOILSOIDShipDate = p_ShipDate,
     SOILAddSeqNo = p_AddSeqNo, SOILQuantity = p_Qty, SOILShipped = COALESCE(p_Shipped, 0), SOILKitQuantity = p_KitQty
     WHERE SOILCntr = p_Cntr RETURNING SOILCntr INTO Ident;
   IF NOT FOUND THEN

@@ -191,14 +191,14 @@ Imports System.Data.SqlClient
         End Get
         Set(ByVal Value As NC_TranType)
 
-            ' Only purchase orders are accepted here. RFP and other types raise error 521.
+            ' Purchase orders and requests for price are accepted here. Other types raise error 521.
             Select Case Value
-                Case NC_TranType.NC_TranType_PO
+                Case NC_TranType.NC_TranType_PO, NC_TranType.NC_TranType_RFP
                     m_TranType = Value
                     Nav.TranType = Value
                     m_Factor = 1
                 Case Else
-                    RaiseError(521, "PurchaseOrder:TranType", "RFP is not supported")
+                    RaiseError(521, "PurchaseOrder:TranType", "Only purchase orders and requests for price are supported")
             End Select
 
         End Set

@@ -480,6 +480,8 @@ Public Class ReceiveItems
             IsShipped = m_IsShipped
         End Get
         Set(ByVal Value As Short)
+            ' Kept for the next Save, which records the return when it is not 0.
+            m_IsShipped = ChangeVal(m_IsLoaded, m_IsShipped, Value, m_HasChanged)
         End Set
     End Property
     Public Function PurchaseOrderNumbers() As String
@@ -1391,6 +1393,7 @@ Public Class ReceiveItems
             oNav.Update_Adapter(adpBillI, dsBillI.Tables(0), Nothing, Nothing)
 
             sSQL = " SELECT BItemID FROM tblBillItem WHERE BItemBillID = " & m_DocNo & " AND BItemBillTranID = " & CInt(m_TranType) & " AND BItemSeqNo = " & iLine
+            If bNewRow Then i.Index = CInt(oNav.ExecScalar(sSQL, Conn, Tran, Nothing))
 
             If i.OrderRef.DocNo <> 0 Then
                 If sPO = "" Then

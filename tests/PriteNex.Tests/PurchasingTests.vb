@@ -56,5 +56,53 @@ Public Class PurchasingTests
         again.UpdateReceived()
         Assert.Equal(20.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOID = " & po.DocNo)))
         Assert.Equal(1, again.GetRelatedReceivers().Rows.Count)
+
+        Dim receiptNo As Integer = receipt.DocNo
+        Dim reopened As New ReceiveItems(Admin(), App.CompanyPrefs, App.CustomFields)
+        reopened.Load(NC_TranType.NC_TranType_Bill, receiptNo)
+        Assert.Equal(20.0, reopened.LineItems.colItems(1).Quantity)
+        Assert.NotEqual(0, reopened.LineItems.colItems(1).Index)
+        reopened.Memo = "checked"
+        Assert.True(reopened.Save())
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblBillItem WHERE BItemBillTranID = 2 AND BItemBillID = " & receiptNo)))
+
+        Dim back As New ReceiveItems(Admin(), App.CompanyPrefs, App.CustomFields)
+        back.AddNew(NC_TranType.NC_TranType_CreditMemo)
+        back.Vendor = v.ID
+        back.LineItems.AddLine(bolt).FillBins(1).Quantity = 5
+        back.IsShipped = 1
+        Assert.True(back.Save())
+        Assert.Equal(15.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & bolt)))
+    End Sub
+
+    <Fact>
+    Public Sub RequestForPrice_BecomesAPurchaseOrder_AndSendingNeedsTheRight()
+        Dim v As Vendor = NewVendor("Quote Works")
+        Dim rfp As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        rfp.AddNew(NC_TranType.NC_TranType_RFP)
+        rfp.Vendor = v.ID
+        rfp.LineItems.AddLine(NewItem("Quoted Bolt"), "", 4, 2)
+        rfp.Save()
+        Dim rfpNo As Integer = rfp.DocNo
+        Dim reopened As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        reopened.Load(NC_TranType.NC_TranType_RFP, rfpNo)
+        Assert.Equal(4.0, reopened.LineItems(1).QtyOrdered)
+        Dim po As PurchaseOrder = reopened.GetPOFromRFP()
+        Assert.Equal(NC_TranType.NC_TranType_PO, po.TranType)
+        Assert.True(po.Save())
+        Assert.Equal(po.DocNo, CInt(Scalar("SELECT POFromRFPID FROM tblPO WHERE POTranID = 12 AND POID = " & rfpNo)))
+        Assert.Equal(4.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOID = " & po.DocNo)))
+
+        Scalar("INSERT INTO CompanyPreference (PreferenceName, PreferenceValue) VALUES ('PORequireApproval', '1')")
+        Try
+            Dim prefs As New CompanyPreference
+            prefs.Load()
+            Dim buyer As Integer = CInt(Scalar("INSERT INTO [User] (UserName, POAccess) VALUES ('Buyer', 2); SELECT @@IDENTITY"))
+            Dim byBuyer As New PurchaseOrder(Host.SignIn("buyer@example.com", buyer), prefs, App.CustomFields)
+            byBuyer.Load(NC_TranType.NC_TranType_PO, po.DocNo)
+            Assert.Equal(GetErrorTextFromResource(524), Assert.ThrowsAny(Of Exception)(Sub() byBuyer.Sent = Not byBuyer.Sent).Message)
+        Finally
+            Scalar("DELETE FROM CompanyPreference WHERE PreferenceName = 'PORequireApproval'")
+        End Try
     End Sub
 End Class
