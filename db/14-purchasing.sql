@@ -62,3 +62,64 @@ BEGIN
     WHERE b.BillID = p_DocNo AND b.BillTranID = p_TranType ORDER BY bi.BItemSeqNo, l.ItemLotID, n.ILNoID;
   RETURN NEXT lines;
 END $$;
+
+-- Reorder analysis for buying (TranType 6: items that are purchased) or making (3: assemblies): stock at
+-- the location (all when NULL), open purchase or work orders, what open sales orders require and what
+-- dependencies reserve, and the default vendor; items are kept by ReorderType (0 at or below the reorder
+-- point, 1 below it plus what is required, 2 anything required, 3 required beyond stock and orders), or
+-- all the listed items when a list ('1,2,3') is given. Extra vendors of the items come second.
+CREATE FUNCTION sp_LoadReorderAnalysis(p_TranType integer, p_ReorderType integer, p_Unused citext, p_Date timestamp, p_LocID integer,
+  p_Items citext DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE items refcursor; vendors refcursor;
+BEGIN
+  DROP TABLE IF EXISTS reorder;
+  CREATE TEMP TABLE reorder ON COMMIT DROP AS
+  SELECT i.NCItemInventoryID, i.FullName, i.NCItemTypeID, i.PurchaseFactor, i.PurchaseDesc, i.Leadtime, i.ReorderAmount, i.ReorderPoint,
+    i.MaxQty, i.ManID AS Manufacturer, i.NCUnitOfMeasureID, i.PurchasesUOMID,
+    COALESCE((SELECT SUM(l.ItemLotQty) FROM tblItemLot l JOIN tblBin b ON b.BinID = l.ItemLotBinID WHERE l.ItemLotItemID = i.NCItemInventoryID
+      AND (p_LocID IS NULL OR b.LocID = p_LocID)), 0) AS Available,
+    CASE WHEN p_TranType = 6 THEN COALESCE((SELECT SUM(sil.SOILQuantity - sil.SOILShipped) FROM tblSalesOrderItemLoc sil JOIN tblPOItem poi
+        ON poi.POIPOID = sil.SOILSOID AND poi.POITranID = sil.SOILSOTranTypeID AND poi.POISeqNo = sil.SOILSOIDisplayOrder
+        WHERE sil.SOILSOTranTypeID = 6 AND sil.SOILSOIItemID = i.NCItemInventoryID AND NOT poi.POIIsCleared), 0)
+      ELSE COALESCE((SELECT SUM(WOQtyOrdered - COALESCE(WOQtyProduced, 0)) FROM tblWorkOrder WHERE WOItemID = i.NCItemInventoryID
+        AND COALESCE(WOStatus, 0) < 7), 0) END AS OnOrder,
+    COALESCE((SELECT SUM(sil.SOILQuantity - sil.SOILShipped) FROM tblSalesOrderItemLoc sil JOIN tblSalesOrderItem soi ON soi.SOISOID = sil.SOILSOID
+        AND soi.SOISOTranTypeID = sil.SOILSOTranTypeID AND soi.SOIDisplayOrder = sil.SOILSOIDisplayOrder
+      WHERE sil.SOILSOTranTypeID = 7 AND sil.SOILSOIItemID = i.NCItemInventoryID AND NOT soi.SOIIsCleared
+        AND (p_Date IS NULL OR sil.SOILSOIDShipDate <= p_Date)), 0) AS Required,
+    COALESCE((SELECT SUM(Quantity) FROM tblDependency WHERE DepItemID = i.NCItemInventoryID), 0) AS Reserved,
+    COALESCE(v.Cost, i.PurchaseCost) AS Cost, v.NCVendorID, vn.Name AS VendorName, vn.Contact, vn.Phone
+  FROM ItemInventory i JOIN tblMakeUseType g ON g.MakeUseTypeID = i.MakeUseTypeID
+    LEFT JOIN ItemVendor v ON v.NCItemInventoryID = i.NCItemInventoryID AND v.IsDefault
+    LEFT JOIN Vendor vn ON vn.NCVendorID = v.NCVendorID
+  WHERE i.IsActive AND CASE WHEN p_TranType = 6 THEN g.IsPurchased AND i.NCItemTypeID IN (10, 11, 30) ELSE i.NCItemTypeID IN (25, 45) END
+    AND (p_Items IS NULL OR i.NCItemInventoryID = ANY (string_to_array(p_Items, ',')::integer[]));
+  OPEN items FOR SELECT * FROM reorder r WHERE p_Items IS NOT NULL OR CASE p_ReorderType
+      WHEN 0 THEN r.ReorderPoint > 0 AND r.Available + r.OnOrder <= r.ReorderPoint
+      WHEN 1 THEN r.Available + r.OnOrder < COALESCE(r.ReorderPoint, 0) + r.Required
+      WHEN 2 THEN r.Required > 0
+      ELSE r.Required > r.Available + r.OnOrder END ORDER BY r.FullName;
+  RETURN NEXT items;
+  OPEN vendors FOR SELECT v.NCItemInventoryID, v.NCVendorID FROM ItemVendor v JOIN reorder r ON r.NCItemInventoryID = v.NCItemInventoryID
+    WHERE NOT v.IsDefault ORDER BY v.NCItemInventoryID, v.NCVendorID;
+  RETURN NEXT vendors;
+END $$;
+
+-- The newest open, unsent purchase order of each item's default vendor, and the newest open work order of an item.
+CREATE FUNCTION sp_GetLastOpenPOByItem(p_Items citext) RETURNS TABLE (ItemID integer, VendorID integer, PONo integer) LANGUAGE sql AS $$
+  SELECT v.NCItemInventoryID, v.NCVendorID, (SELECT MAX(POID) FROM tblPO WHERE POTranID = 6 AND POVendorID = v.NCVendorID AND NOT POSent)
+  FROM ItemVendor v WHERE v.IsDefault AND v.NCItemInventoryID = ANY (string_to_array(p_Items, ',')::integer[]) $$;
+CREATE FUNCTION sp_GetLastOpenWOByItem(p_Items citext) RETURNS TABLE (WOItemID integer, WONo integer) LANGUAGE sql AS $$
+  SELECT WOItemID, MAX(WODocNo) FROM tblWorkOrder WHERE COALESCE(WOStatus, 0) = 0 AND WOItemID = ANY (string_to_array(p_Items, ',')::integer[])
+  GROUP BY WOItemID $$;
+-- What open sales order lines of the items still need beyond what dependencies already reserve for them.
+CREATE FUNCTION sp_GetRequiredNetReservedDetails(p_Items citext, p_LocID integer, p_Date timestamp) RETURNS TABLE (ItemID integer, TargetDocNo integer,
+  TargetTranType integer, TargetShipDate timestamp, TargetLineNo integer, Required double precision) LANGUAGE sql AS $$
+  SELECT * FROM (SELECT sil.SOILSOIItemID, sil.SOILSOID, sil.SOILSOTranTypeID, sil.SOILSOIDShipDate, sil.SOILSOIDisplayOrder,
+      SUM(sil.SOILQuantity - sil.SOILShipped) - COALESCE((SELECT SUM(d.Quantity) FROM tblDependency d WHERE d.TargetID = sil.SOILSOID
+        AND d.TargetTranType = sil.SOILSOTranTypeID AND d.TargetLineNo = sil.SOILSOIDisplayOrder AND d.TargetDate = sil.SOILSOIDShipDate), 0) AS Required
+    FROM tblSalesOrderItemLoc sil JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID
+    WHERE sil.SOILSOTranTypeID = 7 AND sil.SOILSOIItemID = ANY (string_to_array(p_Items, ',')::integer[])
+      AND (p_LocID IS NULL OR so.SOShipFromID = p_LocID) AND (p_Date IS NULL OR sil.SOILSOIDShipDate <= p_Date)
+    GROUP BY sil.SOILSOIItemID, sil.SOILSOID, sil.SOILSOTranTypeID, sil.SOILSOIDShipDate, sil.SOILSOIDisplayOrder) r
+  WHERE r.Required > 0 ORDER BY 1, 4 $$;

@@ -219,7 +219,7 @@ Public Class Req
                     ' Work orders use rate 1. Purchase quantities and costs are converted by the
                     ' item's purchase factor.
                     If m_TranType = NCDataTypes.NC_TranType.NC_TranType_WO Then Itm.ConversionRate = 1 Else Itm.ConversionRate = PriteNex.modShared.GetConvRate(DR("PurchaseFactor"))
-                    Itm.Available = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("Available"), ""), 1)
+                    Itm.Available = PriteNex.modShared.GetDisplayQty(Itm.ConversionRate, Nlz(DR("Available"), 0), 1)
                     Itm.Cost = PriteNex.modShared.GetDisplayAmount(Itm.ConversionRate, Nlz(DR("Cost"), 0), -1, 1)
                     Itm.Description = Nlz(DR("PurchaseDesc"), "")
                     Itm.ItemID = DR("NCItemInventoryID")
@@ -510,6 +510,8 @@ Public Class Req
                 End If
 
                 If ReorderAmount = NCDataTypes.NC_ReorderAmountType.NC_RequiredAmount Then
+                    ' The quantity to buy, kept while the dependencies below are moved onto the line.
+                    buyQty = I.Quantity
                     For Each dep In I.Dependency
                         If dep.Quantity > 0 Then
                             If mobjPrefs("UseLinkedLocation", False) Then

@@ -105,4 +105,23 @@ Public Class PurchasingTests
             Scalar("DELETE FROM CompanyPreference WHERE PreferenceName = 'PORequireApproval'")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ReorderAnalysis_BuysWhatIsBelowItsReorderPoint()
+        Dim v As Vendor = NewVendor("Reorder Supplies")
+        Dim low As Integer = NewItem("Low Stock Rivet")
+        Scalar("UPDATE ItemInventory SET ReorderPoint = 5, ReorderAmount = 50 WHERE NCItemInventoryID = " & low)
+        Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & low & ", " & v.ID & ", 2.5, true)")
+        Dim req As New Req(Admin(), App.CompanyPrefs, App.CustomFields)
+        req.TranType = NC_TranType.NC_TranType_PO
+        req.ReorderType = NC_ReorderType.NC_ReorderPoint
+        req.ReorderAmount = NC_ReorderAmountType.NC_ReorderAmount
+        req.Load()
+        Dim rivet As ReqItem = req.Items.Cast(Of ReqItem).Single(Function(r) r.ItemID = low)
+        Assert.Equal(50.0, rivet.Quantity)
+        Assert.Equal(v.ID, rivet.VendorID)
+        req.Process()
+        Assert.Equal(50.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOIItemID = " & low)))
+        Assert.Equal(v.ID, CInt(Scalar("SELECT POVendorID FROM tblPO WHERE POTranID = 6 AND POID = " & rivet.OrderNo)))
+    End Sub
 End Class
