@@ -472,7 +472,7 @@ Public Class Req
             ' Index of the last item column.
             iArrayCount = UBound(arrItems, 2)
             For iLineID = 0 To iArrayCount
-                I = Items.Items(arrItems(0, iLineID))
+                I = Items.Items(CStr(arrItems(0, iLineID)))
                 qty = 0
 
                 If (lLastOrderID = I.OrderNo Or I.OrderNo = 0) And lLastVendorID = I.VendorID Then
@@ -647,7 +647,7 @@ Public Class Req
                 iArrayCount = UBound(arrItems, 2)
                 For iLineID = 0 To iArrayCount
                     qty = 0
-                    I = Items.Items(arrItems(0, iLineID))
+                    I = Items.Items(CStr(arrItems(0, iLineID)))
 
                     ' The previous item's work order is saved before this item's order is loaded
                     ' or created.
