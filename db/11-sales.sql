@@ -304,11 +304,12 @@ CREATE FUNCTION sp_GetShipDocReturnInfo(p_SDID integer, p_TranType integer) RETU
     LEFT JOIN tblItemLotNumbers n ON n.ILNoItemLotID = l.ItemLotID
   WHERE di.SDISDID = p_SDID AND di.SDISDTranTypeID = p_TranType
   GROUP BY di.SDIDisplayOrder, di.SDISOILItemID, n.ILNoNumber ORDER BY di.SDIDisplayOrder $$;
--- An open ship doc that already holds the order line for the ship date and ship-to (no row: a new one).
+-- An open ship doc that already holds the sales order line for the ship date and ship-to (no row: a new
+-- one); its callers pass the order's or the ship doc's type second, so that argument is not compared.
 CREATE FUNCTION sp_GetExistingShipDocNo(p_SOID integer, p_TranType integer, p_ShipDate timestamp, p_ShipTo integer, p_CustomerID integer,
   p_LocID integer, p_ItemID integer, p_LineNo integer) RETURNS TABLE (SDID integer) LANGUAGE sql AS $$
   SELECT d.SDID FROM tblShipDoc d JOIN tblShipDocItem i ON i.SDISDID = d.SDID AND i.SDISDTranTypeID = d.SDTranType
-  WHERE d.SDTranType = p_TranType AND NOT d.SDShipped AND d.SDCustomerID = p_CustomerID AND d.SDLocID = p_LocID AND i.SDISOILSOID = p_SOID
+  WHERE d.SDTranType = 4 AND i.SDISOILSOTranTypeID = 7 AND NOT d.SDShipped AND d.SDCustomerID = p_CustomerID AND d.SDLocID = p_LocID AND i.SDISOILSOID = p_SOID
     AND i.SDISOILItemID = p_ItemID AND i.SDISOILDisplayOrder = p_LineNo AND i.SDISOILShipDate = p_ShipDate AND i.SDIAddSeqNo = p_ShipTo
   ORDER BY d.SDID DESC LIMIT 1 $$;
 -- Open sales order quantities to fill: one row per line, ship date and ship-to still short of its

@@ -123,3 +123,11 @@ CREATE FUNCTION sp_GetRequiredNetReservedDetails(p_Items citext, p_LocID integer
       AND (p_LocID IS NULL OR so.SOShipFromID = p_LocID) AND (p_Date IS NULL OR sil.SOILSOIDShipDate <= p_Date)
     GROUP BY sil.SOILSOIItemID, sil.SOILSOID, sil.SOILSOTranTypeID, sil.SOILSOIDShipDate, sil.SOILSOIDisplayOrder) r
   WHERE r.Required > 0 ORDER BY 1, 4 $$;
+-- The order lines that wait on what a receipt brought in: dependencies whose source is a PO line and
+-- ship date that the receipt's lines received.
+CREATE FUNCTION sp_GetDepDocs(p_DocNo integer, p_TranType integer) RETURNS TABLE (DepItemID integer, TargetTranType integer, TargetID integer,
+  TargetLineNo integer, TargetDate timestamp) LANGUAGE sql AS $$
+  SELECT DISTINCT d.DepItemID, d.TargetTranType, d.TargetID, d.TargetLineNo, d.TargetDate FROM tblBillItem bi
+    JOIN tblDependency d ON d.SourceID = bi.BItemPOID AND d.SourceTranType = bi.BItemPOTranID AND d.SourceLineNo = bi.BItemPOSeqNo
+      AND d.SourceDate = bi.BItemShipDate AND d.DepItemID = bi.BitemItemID
+  WHERE bi.BItemBillID = p_DocNo AND bi.BItemBillTranID = p_TranType ORDER BY d.TargetTranType, d.TargetID, d.TargetLineNo $$;

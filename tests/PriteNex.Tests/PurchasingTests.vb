@@ -124,4 +124,33 @@ Public Class PurchasingTests
         Assert.Equal(50.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOIItemID = " & low)))
         Assert.Equal(v.ID, CInt(Scalar("SELECT POVendorID FROM tblPO WHERE POTranID = 6 AND POID = " & rivet.OrderNo)))
     End Sub
+
+    <Fact>
+    Public Sub Receipt_IsAllocatedToTheOrderWaitingOnIt()
+        Dim v As Vendor = NewVendor("Allocating Vendor")
+        Dim gear As Integer = NewItem("Awaited Gear")
+        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Waiting Buyer', 'Waiting Buyer'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = cust
+        so.Location = 10
+        so.LineItems.AddLine(gear, "", 6)
+        so.Save()
+        Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        po.AddNew(NC_TranType.NC_TranType_PO)
+        po.Vendor = v.ID
+        po.LineItems.AddLine(gear, "", 6, 3)
+        po.Save()
+        Scalar("INSERT INTO tblDependency (SourceID, SourceTranType, SourceDate, SourceLineNo, DepItemID, TargetID, TargetTranType, TargetDate, TargetLineNo, Quantity) " &
+               "SELECT " & po.DocNo & ", 6, p.SOIDShipDate, 1, " & gear & ", " & so.DocNo & ", 7, s.SOIDShipDate, 1, 6 FROM tblSalesOrderShipDate p, tblSalesOrderShipDate s " &
+               "WHERE p.SOIDSOTranTypeID = 6 AND p.SOIDSOID = " & po.DocNo & " AND s.SOIDSOTranTypeID = 7 AND s.SOIDSOID = " & so.DocNo)
+        po.Sent = True
+        Dim receipt As ReceiveItems = po.Receive("Receive")
+        receipt.Save()
+        receipt.AllocateDeps(Admin())
+        Dim sdid As Object = Scalar("SELECT SDISDID FROM tblShipDocItem WHERE SDISDTranTypeID = 4 AND SDISOILSOID = " & so.DocNo)
+        Assert.NotNull(sdid)
+        Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & CInt(sdid))))
+    End Sub
 End Class
