@@ -921,6 +921,8 @@ Private Sub SaveItem(ByRef adpMROI As SqlClient.SqlDataAdapter, ByRef dsMROI As 
     If bNew Then view.Table.Rows.Add(row)
 
     db.Update_Adapter(adpMROI, dsMROI.Tables(0))
+    ' A new line takes the identity its insert made, so the next save updates it.
+    If bNew Then i.Index = CInt(db.ExecScalar("SELECT @@IDENTITY", Conn, Tran))
 
     ' PrevLineNo is set from Index here, while Load sets it from the display order.
     i.PrevLineNo = i.Index
