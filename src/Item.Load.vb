@@ -92,6 +92,7 @@ Partial Public Class Item
                 mKit.load(Me, ds.Tables(5))
                 mKit.LoadKitRules(ds.Tables(6))
             End If
+            If mBOM IsNot Nothing Then LoadBOM(hlpr)
             mIsLoaded = True
             mIsNew = False
             ResetHasChanged(False)
@@ -100,5 +101,34 @@ Partial Public Class Item
             hlpr.CloseConnection()
         End Try
     End Function
+
+    ''' <summary>
+    ''' Fills the item's bill of materials (header, steps and their components) from sp_LoadBOM; an item
+    ''' without one keeps its new, empty BOM.
+    ''' </summary>
+    Private Sub LoadBOM(ByVal hlpr As SQLHelper)
+        Dim proc As BOMProcess = Nothing
+        For Each dr As DataRow In hlpr.GetDataSet("exec sp_LoadBOM " & ID & ",NULL,1,1", Nothing, Nothing, Nothing, True).Tables(0).Rows
+            If mBOM.ID = 0 Then
+                mBOM.ID = dr("BOMID")
+                mBOM.Version = dr("BOMVer")
+                mBOM.Instructions = Nlz(dr("BOMInstructions"), "")
+                mBOM.IsPhantom = dr("BOMIsPhantom")
+                mBOM.CreatedBy = Nlz(dr("BOMCreatedBy"), "")
+                mBOM.CreatedDate = Nlz(dr("BOMCreatedDate"), Now)
+                mBOM.IsNew = False
+            End If
+            If IsDBNull(dr("ProcessID")) Then Continue For
+            If proc Is Nothing OrElse proc.BOMProcessID <> dr("BOMProcessID") Then
+                proc = mBOM.Processes.Load(dr("BOMProcessID"), dr("ProcessID"), dr("LocationID"), Nlz(dr("ProcessDescription"), ""), dr("ProcessName"), dr("TimeToComplete"), Nlz(dr("TimeUOMID"), 0))
+            End If
+            If Not IsDBNull(dr("BOMComponentID")) Then
+                proc.Components.Load(dr("BOMComponentID"), dr("CompItemID"), dr("CompName"), dr("QuantityPer"), Nlz(dr("CompDescription"), ""), GetUOM(dr("CompDefaultUOMID"), dr("UseUOMID")), _
+                    dr("IsCosted"), GetConvRate(dr("UseFactor")), dr("CostPer"), dr("NCItemTypeID"), , , dr("IsOneTime"))
+            End If
+        Next
+        mBOM.IsLoaded = True
+        mBOM.ResetHasChanged(False)
+    End Sub
 
 End Class

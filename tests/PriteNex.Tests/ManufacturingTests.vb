@@ -41,4 +41,31 @@ Public Class ManufacturingTests
         again.IsApproved = True
         Assert.True(CBool(Scalar("SELECT MROIsApproved FROM tblMRO WHERE MROID = " & mro.DocNo)))
     End Sub
+
+    <Fact>
+    Public Sub BillOfMaterials_IsSavedWithItsItemAndLoadedAgain()
+        Dim process As Integer = CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Assemble table', 10); SELECT @@IDENTITY"))
+        Dim leg As Integer = NewItem("Table Leg", 5)
+        Dim top As Integer = NewItem("Table Top", 20)
+        Dim table As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
+        table.AddNew()
+        table.Name = "Table"
+        table.GroupID = 3
+        With table.ItemBOM.Processes.Load(0, process, 10, "Glue and screw", "Assemble table", 30, 3)
+            .Components.Load(0, leg, "Table Leg", 4, "legs", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
+            .Components.Load(0, top, "Table Top", 1, "top", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
+        End With
+        Assert.Equal(10.0, table.ItemBOM.TotalPartsCost)
+        Assert.True(table.Save())
+        Assert.Equal(10.0, CDbl(Scalar("SELECT PurchaseCost FROM ItemInventory WHERE NCItemInventoryID = " & table.ID)))
+
+        Dim again As Item = New Item(Admin(), App.CompanyPrefs, App.CustomFields).Load(table.ID)
+        Dim steps = again.ItemBOM.Processes.Cast(Of BOMProcess).ToList()
+        Assert.Equal(process, steps.Single().ProcessID)
+        Assert.Equal({4.0, 1.0}, steps.Single().Components.Cast(Of BOMComponent).Select(Function(c) c.QuantityPer).ToArray())
+        steps.Single().Components.Delete(2)
+        again.SalesDesc = "Three-legged?"
+        Assert.True(again.Save())
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblBOMComponents c JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table.ID)))
+    End Sub
 End Class
