@@ -63,7 +63,7 @@ Public Class ManufacturingTests
         Dim steps = again.ItemBOM.Processes.Cast(Of BOMProcess).ToList()
         Assert.Equal(process, steps.Single().ProcessID)
         Assert.Equal({4.0, 1.0}, steps.Single().Components.Cast(Of BOMComponent).Select(Function(c) c.QuantityPer).ToArray())
-        steps.Single().Components.Delete(2)
+        steps.Single().Components.Delete(CStr(top))
         again.SalesDesc = "Three-legged?"
         Assert.True(again.Save())
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblBOMComponents c JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table.ID)))
