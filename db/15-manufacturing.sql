@@ -66,9 +66,10 @@ CREATE FUNCTION sp_RecalcBOMCostSum(p_BOMID integer) RETURNS void LANGUAGE sql A
       JOIN tblBOMComponents c ON c.BOMProcessID = p.BOMProcessID JOIN ItemInventory ci ON ci.NCItemInventoryID = c.CompItemID
       WHERE p.BOMID = p_BOMID AND c.IsCosted <> 0), 0)
   FROM tblBOM b WHERE b.BOMID = p_BOMID AND i.NCItemInventoryID = b.ItemID $$;
--- An item's BOM (the given version, or its first) with its steps and components, for a work order or the item.
+-- An item's BOM (the given version, or its first) with its steps and components, for a work order or the
+-- item (1); how many bins each step's location has (2); the item itself, for the order's custom fields (3).
 CREATE FUNCTION sp_LoadBOM(p_ItemID integer, p_Ver integer, p_Unused1 integer, p_Unused2 integer) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
-DECLARE bom refcursor;
+DECLARE bom refcursor; bins refcursor; item refcursor;
 BEGIN
   OPEN bom FOR SELECT c.*, ci.NCItemTypeID, ci.UseUOMID, ci.UseFactor, b.BOMID, b.BOMVer, b.BOMInstructions, b.BOMIsPhantom, b.BOMCreatedBy, b.BOMCreatedDate, b.BOMLastModifiedBy,
       b.BOMLastModified, fg.SalesDesc, fg.NCItemTypeID AS FGItemType, fg.HasLotSer AS FGHasLots, fg.FullName AS FGName, fg.NCUnitOfMeasureID,
@@ -82,4 +83,26 @@ BEGIN
     WHERE b.ItemID = p_ItemID AND b.BOMVer = COALESCE(p_Ver, (SELECT MIN(BOMVer) FROM tblBOM WHERE ItemID = p_ItemID))
     ORDER BY p.BOMProcessNo, p.ProcessID, c.BOMComponentNo;
   RETURN NEXT bom;
+  OPEN bins FOR SELECT p.ProcessID, (SELECT COUNT(*) FROM tblBin WHERE LocID = COALESCE(pr.LocationID, 10)) AS HasBins
+    FROM tblBOM b JOIN tblBOMProcess p ON p.BOMID = b.BOMID JOIN tblProcess pr ON pr.ProcessID = p.ProcessID
+    WHERE b.ItemID = p_ItemID AND b.BOMVer = COALESCE(p_Ver, (SELECT MIN(BOMVer) FROM tblBOM WHERE ItemID = p_ItemID));
+  RETURN NEXT bins;
+  OPEN item FOR SELECT * FROM ItemInventory WHERE NCItemInventoryID = p_ItemID;
+  RETURN NEXT item;
 END $$;
+
+-- The status of a work order's steps (finished when ended, in production when started, ready when every
+-- component is picked, else waiting) and of the order (finished when every step is, in production when
+-- any step is started, else unreleased).
+CREATE FUNCTION sp_UpdateProcessStatus(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$
+  UPDATE tblWOProcess p SET WOPStatus = CASE WHEN p.WOPDateTimeEnded IS NOT NULL THEN 7 WHEN p.WOPDateTimeStarted IS NOT NULL THEN 6
+      WHEN NOT EXISTS (SELECT 1 FROM tblWOComponent c WHERE c.WOPID = p.WOPID AND c.WOCQtyUsed < c.WOCQtyRequired) THEN 5 ELSE 4 END
+  FROM tblWorkOrder w WHERE w.WOID = p.WOID AND w.WODocNo = p_DocNo AND w.WOTranType = p_TranType;
+  UPDATE tblWorkOrder w SET WOStatus = CASE WHEN NOT EXISTS (SELECT 1 FROM tblWOProcess p WHERE p.WOID = w.WOID AND COALESCE(p.WOPStatus, 0) <> 7) THEN 7
+      WHEN EXISTS (SELECT 1 FROM tblWOProcess p WHERE p.WOID = w.WOID AND p.WOPStatus IN (6, 7)) THEN 6 ELSE 0 END
+  WHERE w.WODocNo = p_DocNo AND w.WOTranType = p_TranType $$;
+-- A work order's components not yet used take their items' current average cost.
+CREATE FUNCTION sp_UpdateWOAvgCost(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$
+  UPDATE tblWOComponent c SET WOCStandardCost = i.AverageCost FROM tblWOProcess p, tblWorkOrder w, ItemInventory i
+  WHERE c.WOPID = p.WOPID AND p.WOID = w.WOID AND w.WODocNo = p_DocNo AND w.WOTranType = p_TranType
+    AND i.NCItemInventoryID = c.WOCItemID AND c.WOCQtyUsed = 0 $$;

@@ -251,6 +251,7 @@ Partial Public Class WorkOrder
 			m_FI.FillBins.DefaultBin = DefaultBin
 
 			m_FI.FillBins.Parent = m_FI
+			m_IsLoaded = True
 			Return True
 
 		Catch exc As Exception

@@ -68,4 +68,40 @@ Public Class ManufacturingTests
         Assert.True(again.Save())
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblBOMComponents c JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table.ID)))
     End Sub
+
+    ''' <summary>A table made of four legs and a top in one step; legs and tops in stock at bin 10.</summary>
+    Private Shared Function TableWithBOM(ByVal name As String) As Integer
+        Dim process As Integer = CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Assemble " & name & "', 10); SELECT @@IDENTITY"))
+        Dim leg As Integer = NewItem(name & " Leg", 5)
+        Dim top As Integer = NewItem(name & " Top", 20)
+        Scalar("INSERT INTO tblItemLot (ItemLotDocNo, ItemLotTranType, ItemLotItemID, ItemLotBinID, ItemLotQty) VALUES (1, 1, " & leg & ", 10, 40), (1, 1, " & top & ", 10, 10)")
+        Scalar("SELECT sp_RecalcAvailWithParam('" & leg & "," & top & "')")
+        Dim table As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
+        table.AddNew()
+        table.Name = name
+        table.GroupID = 3
+        With table.ItemBOM.Processes.Load(0, process, 10, "", "Assemble " & name, 30, 3)
+            .Components.Load(0, leg, name & " Leg", 4, "legs", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
+            .Components.Load(0, top, name & " Top", 1, "top", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
+        End With
+        table.Save()
+        Return table.ID
+    End Function
+
+    <Fact>
+    Public Sub WorkOrder_IsBuiltFromTheBOMSavedAndLoaded()
+        Dim table As Integer = TableWithBOM("Desk")
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = table
+        wo.QtyOrdered = 3
+        Dim steps = wo.Processes.Cast(Of WOProcess).ToList()
+        Assert.Equal(1, steps.Count)
+        Assert.Equal(12.0, steps(0).Components.colItems(1).QtyOrdered)
+        Assert.True(wo.Save())
+        Dim again As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(NC_TranType.NC_TranType_WO, wo.DocNo)
+        Assert.Equal(3.0, again.QtyOrdered)
+        Assert.Equal(12.0, again.Processes.Cast(Of WOProcess).Single().Components.colItems(1).QtyOrdered)
+    End Sub
 End Class
