@@ -98,10 +98,15 @@ Public Class ManufacturingTests
         Dim steps = wo.Processes.Cast(Of WOProcess).ToList()
         Assert.Equal(1, steps.Count)
         Assert.Equal(12.0, steps(0).Components.colItems(1).QtyOrdered)
+        steps(0).AssignedTime.Add(New AssignProcessTime With {.CategoryId = 1, .NameID = 1, .StartDt = #1/5/2026 8:00#, .EndDt = #1/5/2026 12:00#})
         Assert.True(wo.Save())
         Dim again As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
         again.Load(NC_TranType.NC_TranType_WO, wo.DocNo)
         Assert.Equal(3.0, again.QtyOrdered)
-        Assert.Equal(12.0, again.Processes.Cast(Of WOProcess).Single().Components.colItems(1).QtyOrdered)
+        Dim loadedStep As WOProcess = again.Processes.Cast(Of WOProcess).Single()
+        Assert.Equal(12.0, loadedStep.Components.colItems(1).QtyOrdered)
+        Dim labour As AssignProcessTime = loadedStep.AssignedTime.Times(1)
+        Assert.Equal("Admin", labour.AssigneeName)
+        Assert.Equal(#1/5/2026 12:00#, labour.EndDt)
     End Sub
 End Class
