@@ -109,4 +109,22 @@ Public Class ManufacturingTests
         Assert.Equal("Admin", labour.AssigneeName)
         Assert.Equal(#1/5/2026 12:00#, labour.EndDt)
     End Sub
+
+    <Fact>
+    Public Sub WorkOrder_FinishedUsesTheComponentsAndStocksTheItem()
+        Dim table As Integer = TableWithBOM("Bench")
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = table
+        wo.QtyOrdered = 2
+        Assert.True(wo.Save())
+        wo.Activate()
+        Dim assemble As WOProcess = wo.Processes.Cast(Of WOProcess).Single()
+        wo.PickAll()
+        wo.ChangeStatus(assemble.ProcessID, NC_Status.NC_Status_InProduction)
+        Assert.True(wo.FinishAll())
+        Assert.Equal(CInt(NC_Status.NC_Status_Finished), CInt(Scalar("SELECT WOStatus FROM tblWorkOrder WHERE WODocNo = " & wo.DocNo)))
+        Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & table)))
+        Assert.Equal(32.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
+    End Sub
 End Class
