@@ -127,4 +127,30 @@ Public Class ManufacturingTests
         Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & table)))
         Assert.Equal(32.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
     End Sub
+
+    <Fact>
+    Public Sub WorkOrder_SplitLeavesTheRestOnANewOrderWhereAComponentIsReplaced()
+        Dim table As Integer = TableWithBOM("Stool")
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = table
+        wo.QtyOrdered = 10
+        Assert.True(wo.Save())
+        Dim first As Integer = wo.DocNo
+        wo.PickAll()
+        wo.QtyProduced = 3
+        wo.ChangeStatus(wo.Processes.Cast(Of WOProcess).Single().ProcessID, NC_Status.NC_Status_InProduction)
+        Assert.True(wo.Split_Renamed(7, True))
+        Assert.Equal(CInt(NC_Status.NC_Status_Finished), CInt(Scalar("SELECT WOStatus FROM tblWorkOrder WHERE WODocNo = " & first)))
+        Assert.Equal(28.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Stool Leg'")))
+        Assert.NotEqual(first, wo.DocNo)
+        Assert.Equal(7.0, wo.QtyOrdered)
+
+        Dim top As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Stool Top'"))
+        Dim roundTop As Integer = NewItem("Round Stool Top", 25)
+        Assert.Equal(1, wo.ReplaceComponent(top, roundTop))
+        Assert.True(wo.Save())
+        Assert.Equal(7.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & roundTop)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & top)))
+    End Sub
 End Class
