@@ -77,7 +77,7 @@ BEGIN
     WHERE l.ItemLotDocNo = p_DocNo AND l.ItemLotTranType = p_TranType GROUP BY l.ItemLotItemID, b.LocID;
   PERFORM sp_UpdateQtyOnHand(p_DocNo, p_TranType);
 END $$;
-CREATE FUNCTION sp_DeleteTransaction(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION sp_DeleteTransaction(p_DocNo integer, p_TranType integer, p_ProcessID integer DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
 BEGIN
   DELETE FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType;
   PERFORM sp_UpdateQtyOnHand(p_DocNo, p_TranType);

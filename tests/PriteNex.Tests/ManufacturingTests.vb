@@ -126,6 +126,10 @@ Public Class ManufacturingTests
         Assert.Equal(CInt(NC_Status.NC_Status_Finished), CInt(Scalar("SELECT WOStatus FROM tblWorkOrder WHERE WODocNo = " & wo.DocNo)))
         Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & table)))
         Assert.Equal(32.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
+        Assert.True(wo.Restart())
+        Assert.True(wo.Save())
+        Assert.Equal(0.0, CDbl(Scalar("SELECT COALESCE(SUM(ItemLotQty), 0) FROM tblItemLot WHERE ItemLotItemID = " & table)))
+        Assert.Equal(40.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
     End Sub
 
     <Fact>
