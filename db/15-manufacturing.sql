@@ -196,3 +196,26 @@ BEGIN
     WHERE a.APTranTypeID = p_TranType AND a.APDocNo = p_DocNo ORDER BY a.APLineNo, t.APTStartDt;
   RETURN NEXT times;
 END $$;
+
+-- The configurable-BOM choices of a sales order line, for the work order that makes it: the BOM
+-- components that were configured (1, dropped from the order) and none left at zero (2); with the last
+-- argument 1, the chosen items and their quantities by step (1).
+CREATE FUNCTION sp_GetConfigBOM(p_DocNo integer, p_TranType integer, p_ItemID integer, p_LineNo integer, p_Chosen integer DEFAULT 0)
+RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE comps refcursor; zeroed refcursor;
+BEGIN
+  IF p_Chosen = 1 THEN
+    OPEN comps FOR SELECT p.ProcessID, cfg.ItemID, SUM(cfg.Qty) AS Qty FROM tblSalesOrderItemBOMConfig cfg
+        JOIN tblBOMComponents c ON c.BOMComponentID = cfg.BOMCompID JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID
+      WHERE cfg.SOISOID = p_DocNo AND cfg.SOISOTranTypeID = p_TranType AND cfg.SOIItemID = p_ItemID AND cfg.SOIDisplayOrder = p_LineNo
+      GROUP BY p.ProcessID, cfg.ItemID;
+    RETURN NEXT comps;
+  ELSE
+    OPEN comps FOR SELECT DISTINCT p.ProcessID, c.CompItemID FROM tblSalesOrderItemBOMConfig cfg
+        JOIN tblBOMComponents c ON c.BOMComponentID = cfg.BOMCompID JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID
+      WHERE cfg.SOISOID = p_DocNo AND cfg.SOISOTranTypeID = p_TranType AND cfg.SOIItemID = p_ItemID AND cfg.SOIDisplayOrder = p_LineNo;
+    RETURN NEXT comps;
+    OPEN zeroed FOR SELECT NULL::integer AS ProcessID, NULL::integer AS CompItemID WHERE false;
+    RETURN NEXT zeroed;
+  END IF;
+END $$;

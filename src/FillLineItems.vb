@@ -192,7 +192,7 @@ Imports System.Runtime.InteropServices
                 'this code does'nt throw an error
                 'that code bypass transactypes for orders
                 If modShared.FillLineTranTypeException(.TranType) Then
-                    m_Items.Remove(Index)
+                    m_Items.Remove(CStr(Index))
                 Else
                     m_Items.Remove(Index)
                 End If

@@ -387,7 +387,7 @@ Public Class Req
 
             For Each row In ds.Tables(0).Rows
                 dep = Nothing
-                target = Items.Items(row("ItemID"))
+                target = Items.Items(CStr(row("ItemID")))
                 dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, Today, 1, row("ItemID"), row("TargetDocNo"), CType(row("TargetTranType"), NCDataTypes.NC_TranType), row("TargetShipDate"), row("TargetLineNo"), PriteNex.modShared.GetDisplayQty(target.ConversionRate, row("Required"), 1), True, PriteNex.modShared.GetDisplayQty(target.ConversionRate, row("Required"), 1), False, Nothing)
                 target.Dependency.Add(dep)
             Next row
@@ -407,10 +407,10 @@ Public Class Req
         If PriteNex.modShared.DsTableHasRows(DS, 0) Then
             For Each DR As DataRow In DS.Tables(0).Rows
                 If TranType = NCDataTypes.NC_TranType.NC_TranType_PO Then
-                    Items.Items(DR("ItemID")).VendorID = DR("VendorID")
-                    Items.Items(DR("ItemID")).OrderNo = DR("pONo")
+                    Items.Items(CStr(DR("ItemID"))).VendorID = DR("VendorID")
+                    Items.Items(CStr(DR("ItemID"))).OrderNo = DR("pONo")
                 Else
-                    Items.Items(DR("WOItemID")).OrderNo = DR("wONo")
+                    Items.Items(CStr(DR("WOItemID"))).OrderNo = DR("wONo")
                 End If
             Next DR
         End If
@@ -670,6 +670,7 @@ Public Class Req
                     If Not (ReorderAmount = NCDataTypes.NC_ReorderAmountType.NC_RequiredAmount) Then
                         If WO.IsNew Then WO.QtyOrdered = I.Quantity Else WO.QtyOrdered = WO.QtyOrdered + I.Quantity
                     Else
+                        buyQty = I.Quantity
                         For Each dep In I.Dependency
                             If dep.Quantity > 0 Then
                                 depQty = dep.Quantity : qty = qty + depQty
@@ -686,6 +687,8 @@ Public Class Req
 
                                 If Not WO.FillInfo.Dependency.Exists(dep.Key) Then WO.FillInfo.Dependency.Add(dep)
                                 WO.FillInfo.Dependency.Item(dep.Key).Quantity = WO.FillInfo.Dependency.Item(dep.Key).Quantity + depQty
+                                ' The order makes at least what its dependencies reserve.
+                                If WO.QtyOrdered < WO.FillInfo.Dependency.Quantity Then WO.QtyOrdered = WO.FillInfo.Dependency.Quantity
                                 dep.PrevQuantity = depQty
                                 ' Records the work order number against this item in processing
                                 ' order.
@@ -870,10 +873,11 @@ Public Class Req
                 End If
 
                 If Items.Exists(fiLine.ItemID) And Qty > 0 Then
-                    I = Items.Items(fiLine.ItemID) : dep = Nothing
+                    I = Items.Items(CStr(fiLine.ItemID)) : dep = Nothing
                     dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, Today, 1, fiLine.ItemID, m_CreatedFrom.DocNo, m_CreatedFrom.TranType, m_CreatedFrom.DueDate, wop.ProcessID, 0, True, PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(fiLine.ConversionRate, Qty, 1), 1), False, Nothing)
                     I.Dependency.Add(dep)
                     dep.Quantity = PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(fiLine.ConversionRate, Qty, 1), 1)
+                    I.Quantity = I.Quantity + dep.Quantity
                 End If
             Next fiLine
         Next wop
@@ -967,7 +971,7 @@ Public Class Req
                     End If
 
                     If IsOK Then
-                        I = Items.Items(Line.ItemID)
+                        I = Items.Items(CStr(Line.ItemID))
                         dep = Nothing
                         dep = PriteNex.modShared.LoadDep(True, 0, 0, 0, System.DateTime.Today, 1, Line.ItemID, m_CreatedFrom.DocNo, m_CreatedFrom.TranType, ship.ShipDate, iCount, 0, True, PriteNex.modShared.GetDisplayQty(I.ConversionRate, PriteNex.modShared.GetSaveQty(Line.ConversionRate, Qty, 1), 1), False, Nothing)
                         I.Dependency.Add(dep)

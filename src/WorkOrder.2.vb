@@ -265,7 +265,7 @@ Partial Public Class WorkOrder
 			For j = 1 To Processes.DeletedItems.Count
 				proc = CType(Processes.DeletedItems.Item(j), WOProcess)
 
-				dsProc.Tables(0).Select("WOPID=" & proc.Index)
+				For Each deletedRow As DataRow In dsProc.Tables(0).Select("WOPID=" & proc.Index) : deletedRow.Delete() : Next
 
 				SQLHelperException.Update_Adapter(adpProcess, dsProc.Tables(0), , )
 				proc.AssignedTime.Delete("SAVE_WO", sc, sqlT)

@@ -65,6 +65,7 @@ Partial Public Class WorkOrder
             With Req
                 .DeficientOnlyRequired = DeficientOnly
                 .ByPassWONoItems = True
+                .LoadFromWorkOrder(Me, NCDataTypes.NC_TranType.NC_TranType_WO)
                 If .Items.Count > 0 Then
                     .Process()
                     For Each oreqItem In .Items
@@ -138,6 +139,7 @@ Partial Public Class WorkOrder
         Req = New Req(TicketField, mobjPrefs, mobjFlds)
         With Req
             RaiseEvent ActivityMessage("Checking components...")
+            .LoadFromWorkOrder(ParentWO, NCDataTypes.NC_TranType.NC_TranType_WO)
             If .Items.Count > 0 Then
                 RaiseEvent ActivityMessage("Creating work orders...")
                 .Process()

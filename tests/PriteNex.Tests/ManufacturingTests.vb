@@ -157,4 +157,42 @@ Public Class ManufacturingTests
         Assert.Equal(7.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & roundTop)))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & top)))
     End Sub
+
+    <Fact>
+    Public Sub WorkOrder_DrillDownMakesSubOrdersForAssembledComponents()
+        Dim cabinet As Integer = TableWithBOM("Cabinet")
+        Dim process As Integer = CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Fit desk', 10); SELECT @@IDENTITY"))
+        Dim desk As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
+        desk.AddNew()
+        desk.Name = "Office Desk"
+        desk.GroupID = 3
+        desk.ItemBOM.Processes.Load(0, process, 10, "", "Fit desk", 30, 3).Components.Load(0, cabinet, "Cabinet", 2, "cabinets", 1, 1, 1, 2, NC_ItemType.NC_ItemType_BOM)
+        desk.Save()
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = desk.ID
+        wo.QtyOrdered = 3
+        Assert.Contains("for item Cabinet", wo.DrillDown())
+        Assert.Equal(6.0, CDbl(Scalar("SELECT WOQtyOrdered FROM tblWorkOrder WHERE WOItemID = " & cabinet & " AND WODrillDownRef = " & wo.DocNo)))
+        Assert.Throws(Of Exception)(Function() wo.DrillDown())
+    End Sub
+
+    <Fact>
+    Public Sub WorkOrder_ReloadBOMTakesInTheItemsStepsAndComponents()
+        Dim table As Integer = TableWithBOM("Shelf")
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = table
+        wo.QtyOrdered = 2
+        wo.Processes.Add(CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Varnish', 10); SELECT @@IDENTITY")))
+        Assert.True(wo.Save())
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo)))
+        Dim bracket As Integer = NewItem("Shelf Bracket", 1)
+        Scalar("INSERT INTO tblBOMComponents (BOMProcessID, CompItemID, BOMComponentNo, QuantityPer) SELECT p.BOMProcessID, " & bracket &
+               ", 3, 6 FROM tblBOMProcess p JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table)
+        wo.ReloadBOM()
+        Assert.True(wo.Save())
+        Assert.Equal(12.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & bracket)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo)))
+    End Sub
 End Class
