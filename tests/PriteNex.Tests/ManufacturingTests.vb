@@ -172,6 +172,8 @@ Public Class ManufacturingTests
         wo.AddNew(NC_TranType.NC_TranType_WO)
         wo.ItemID = desk.ID
         wo.QtyOrdered = 3
+        wo.ReloadComponentCost()
+        Assert.Equal(10.0, wo.Processes.Cast(Of WOProcess).Single().Components.Item(cabinet).Cost)
         Assert.Contains("for item Cabinet", wo.DrillDown())
         Assert.Equal(6.0, CDbl(Scalar("SELECT WOQtyOrdered FROM tblWorkOrder WHERE WOItemID = " & cabinet & " AND WODrillDownRef = " & wo.DocNo)))
         Assert.Throws(Of Exception)(Function() wo.DrillDown())
@@ -194,5 +196,23 @@ Public Class ManufacturingTests
         Assert.True(wo.Save())
         Assert.Equal(12.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & bracket)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo)))
+    End Sub
+
+    <Fact>
+    Public Sub WorkOrder_KeepsTheLotsItProducedThroughSaveAndLoad()
+        Dim table As Integer = TableWithBOM("Crate")
+        Scalar("UPDATE ItemInventory SET HasLotSer = true WHERE NCItemInventoryID = " & table)
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = table
+        wo.QtyOrdered = 2
+        Dim bin As FillBin = wo.FillInfo.FillBins.Add(10)
+        bin.Lots.AddLot("CR-1", "first crates", Date.MinValue, 2, "", "", "", "", "", "", True, False, Nothing, Nothing)
+        Assert.True(wo.Save())
+        Dim again As WorkOrder = WorkOrderEdit(NC_TranType.NC_TranType_WO, wo.DocNo, App.GetUserObject(Admin()), Admin())
+        Dim lot As Lot = again.FillInfo.FillBins(1).Lots(1)
+        Assert.Equal("CR-1", lot.ItemLot.LotSer)
+        Assert.Equal(2.0, again.QtyProduced)
+        Assert.Equal(2.0, lot.Quantity)
     End Sub
 End Class
