@@ -105,12 +105,12 @@ BEGIN
   RETURN NEXT vendors;
 END $$;
 
--- The newest open, unsent purchase order of each item's default vendor, and the newest open work order of an item.
+-- The newest open, unsent purchase order of each item's default vendor, and the newest work order of an item not yet in production.
 CREATE FUNCTION sp_GetLastOpenPOByItem(p_Items citext) RETURNS TABLE (ItemID integer, VendorID integer, PONo integer) LANGUAGE sql AS $$
   SELECT v.NCItemInventoryID, v.NCVendorID, (SELECT MAX(POID) FROM tblPO WHERE POTranID = 6 AND POVendorID = v.NCVendorID AND NOT POSent)
   FROM ItemVendor v WHERE v.IsDefault AND v.NCItemInventoryID = ANY (string_to_array(p_Items, ',')::integer[]) $$;
 CREATE FUNCTION sp_GetLastOpenWOByItem(p_Items citext) RETURNS TABLE (WOItemID integer, WONo integer) LANGUAGE sql AS $$
-  SELECT WOItemID, MAX(WODocNo) FROM tblWorkOrder WHERE COALESCE(WOStatus, 0) = 0 AND WOItemID = ANY (string_to_array(p_Items, ',')::integer[])
+  SELECT WOItemID, MAX(WODocNo) FROM tblWorkOrder WHERE COALESCE(WOStatus, 0) < 6 AND WOItemID = ANY (string_to_array(p_Items, ',')::integer[])
   GROUP BY WOItemID $$;
 -- What open sales order lines of the items still need beyond what dependencies already reserve for them.
 CREATE FUNCTION sp_GetRequiredNetReservedDetails(p_Items citext, p_LocID integer, p_Date timestamp) RETURNS TABLE (ItemID integer, TargetDocNo integer,

@@ -286,6 +286,7 @@ Partial Public Class SalesOrder
                         End If
 
                         objMsg.ID = CShort(Items(lCntr))
+                        objReturn.AddMessage(objMsg.ID, NCDataTypes.NC_TranType.NC_TranType_WO, objMsg.Description, objMsg.Completed, objMsg.Code)
                     Next lCntr
                 End If
             End If

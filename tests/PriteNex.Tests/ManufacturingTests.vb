@@ -215,4 +215,31 @@ Public Class ManufacturingTests
         Assert.Equal(2.0, again.QtyProduced)
         Assert.Equal(2.0, lot.Quantity)
     End Sub
+
+    <Fact>
+    Public Sub SalesOrder_LineMakesAWorkOrderThatThePickAndFinishReach()
+        Dim lamp As Integer = TableWithBOM("Lamp")
+        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Lamp Buyer', 'Lamp Buyer'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = cust
+        so.LineItems.AddLine(lamp, "", 2)
+        Assert.True(so.CreateBatchWO(New Integer() {lamp}).Messages.Cast(Of Message).Single().Completed)
+        Dim woNo As Integer = CInt(Scalar("SELECT WODocNo FROM tblWorkOrder WHERE WOItemID = " & lamp))
+        Assert.Equal(2.0, CDbl(Scalar("SELECT Quantity FROM tblDependency WHERE SourceID = " & woNo & " AND SourceTranType = 3 AND TargetID = " & so.DocNo)))
+
+        Dim again As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        again.Load(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Assert.Equal(NC_Status.NC_Status_Waiting, again.LineItems(1).WOStatus)
+        Assert.True(again.UpdateWOStaus(New Object() {1}))
+        Assert.Equal(NC_Status.NC_Status_Ready, again.LineItems(1).WOStatus)
+        App.CompanyPrefs.SetValue("SkipStatus", "1")
+        Try
+            Assert.True(again.FinishedSelectedWorkOrders(New Object() {1}).Messages.Cast(Of Message).Single().Completed)
+        Finally
+            App.CompanyPrefs.SetValue("SkipStatus", "0")
+        End Try
+        Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & lamp)))
+    End Sub
 End Class
