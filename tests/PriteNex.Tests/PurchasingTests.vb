@@ -153,4 +153,29 @@ Public Class PurchasingTests
         Assert.NotNull(sdid)
         Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & CInt(sdid))))
     End Sub
+
+    <Fact>
+    Public Sub SalesOrderLines_ArePurchasedInABatchAndByDirectShip()
+        Dim v As Vendor = NewVendor("Batch Supplier")
+        Dim gear As Integer = NewItem("Batched Gear")
+        Dim belt As Integer = NewItem("Direct Belt")
+        Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & gear & ", " & v.ID & ", 3, true), (" & belt & ", " & v.ID & ", 3, true)")
+        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Batch Buyer', 'Batch Buyer'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = cust
+        so.LineItems.AddLine(gear, "", 4)
+        so.LineItems.AddLine(belt, "", 3)
+        Dim req As Req = so.BatchCreateOrders(NC_TranType.NC_TranType_PO, New Object() {1})
+        req.Process()
+        Dim batched As Integer = req.Items.Cast(Of ReqItem).Single().OrderNo
+        Assert.Equal(4.0, CDbl(Scalar("SELECT Quantity FROM tblDependency WHERE SourceTranType = 6 AND SourceID = " & batched & " AND TargetID = " & so.DocNo)))
+
+        Dim reply As ResponseMessage = so.BatchDirectShipPO(New Object() {2})
+        Dim added As Message = reply.Messages.Cast(Of Message).Single()
+        Assert.True(added.Completed, added.Description)
+        Dim direct As Integer = CInt(Scalar("SELECT SourceID FROM tblDependency WHERE SourceTranType = 6 AND DepItemID = " & belt & " AND TargetID = " & so.DocNo))
+        Assert.Equal(cust, CInt(Scalar("SELECT POCustomerID FROM tblPO WHERE POTranID = 6 AND POID = " & direct)))
+    End Sub
 End Class
