@@ -185,14 +185,16 @@ RETURNS TABLE (ItemID integer, Quantity double precision, Unavail double precisi
   WHERE p_LocID IS NULL OR b.LocID = p_LocID OR l.ItemLotID IS NULL
   GROUP BY id $$;
 
--- An order by number: the header and its lines, one row per line, ship date and ship-to (1); the
+-- An order by number: the header and its lines, one row per line, ship date and ship-to, with where the
+-- last step of a line item's BOM is made (1); the
 -- configurable-BOM choices (2); the order made from a quote, or what was authorized on it (3); the
 -- status of the work orders that supply its lines (4).
 CREATE FUNCTION sp_loadsalesorder(p_DocNo integer, p_TranType integer) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE lines refcursor; boms refcursor; linked refcursor; wos refcursor;
 BEGIN
   OPEN lines FOR SELECT so.*, cur.Name AS RateName, cur.Symbol, cur.Code, soi.*, i.NCItemTypeID, i.AverageCost, i.HasLotSer, i.FullName,
-      NULL::integer AS WOLoc, i.AssetAccountRef, i.COGSAccountRef, i.SalesAccountRef, i.ExpenseAccountRef, COALESCE(i.Weight, 0) AS Weight,
+      (SELECT COALESCE(pr.LocationID, 10) FROM tblBOM b JOIN tblBOMProcess p ON p.BOMID = b.BOMID LEFT JOIN tblProcess pr ON pr.ProcessID = p.ProcessID
+        WHERE b.ItemID = soi.SOIItemID ORDER BY b.BOMVer, p.BOMProcessNo DESC, p.BOMProcessID DESC LIMIT 1) AS WOLoc, i.AssetAccountRef, i.COGSAccountRef, i.SalesAccountRef, i.ExpenseAccountRef, COALESCE(i.Weight, 0) AS Weight,
       i.BinID, i.PriceLevelID, t.IsTaxable AS SalesTaxCodeIsTaxable, i.SalesTaxCodeRef,
       sd.SOIDShipDate, sd.SOIDCntr, sil.SOILAddSeqNo, sil.SOILQuantity, sil.SOILKitQuantity, sil.SOILShipped, sil.SOILCntr
     FROM tblSalesOrder so LEFT JOIN Currency cur ON cur.NCCurrencyID = so.SOCurrencyID

@@ -88,11 +88,12 @@ Partial Public Class Item
             mItemCustomers.Load(Me, ds.Tables(2))
             mItemRelations.Load(Me, ds.Tables(3))
             mItemImages.Load(Me, ds.Tables(4))
+            ' The BOM comes first: a kit selection linked to a BOM component checks that component's item.
+            If mBOM IsNot Nothing Then LoadBOM(hlpr)
             If mKit IsNot Nothing Then
                 mKit.load(Me, ds.Tables(5))
                 mKit.LoadKitRules(ds.Tables(6))
             End If
-            If mBOM IsNot Nothing Then LoadBOM(hlpr)
             mIsLoaded = True
             mIsNew = False
             ResetHasChanged(False)

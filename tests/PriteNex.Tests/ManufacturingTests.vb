@@ -242,4 +242,36 @@ Public Class ManufacturingTests
         End Try
         Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & lamp)))
     End Sub
+
+    <Fact>
+    Public Sub ConfigurableBOM_ChoiceOnAnOrderLineIsBuiltByItsWorkOrder()
+        Dim desk As Integer = TableWithBOM("Config Desk")
+        Dim top As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Config Desk Top'"))
+        Dim oak As Integer = NewItem("Oak Desk Top", 35)
+        Dim item As Item = New Item(Admin(), App.CompanyPrefs, App.CustomFields).Load(desk)
+        With item.ItemKit.Components.Add(1, "Top", "", KitType.variable).Selections
+            .Add(top, "Config Desk Top", 20, 1, True).BOMComponentID = CInt(Scalar("SELECT BOMComponentID FROM tblBOMComponents WHERE CompItemID = " & top))
+            .Add(oak, "Oak Desk Top", 35, 1, False)
+        End With
+        Assert.True(item.Save())
+        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Desk Buyer', 'Desk Buyer'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = cust
+        so.LineItems.AddConfigurableBOM(desk, so.LineItems.Kit(0, desk), "", 2)
+        Dim group As Integer = so.LineItems(1).KitGroupID
+        Dim onOrder As Kit = so.LineItems.Kit(group, desk)
+        onOrder.Components(1).Selections(CStr(oak)).IsDefault = True
+        so.LineItems.UpdateConfigureableBOM(onOrder, group, 2)
+        Assert.True(so.Save())
+
+        Dim again As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        again.Load(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Assert.Equal(oak, again.LineItems(1).BOMConfig(1).ItemID)
+        again.BatchCreateOrders(NC_TranType.NC_TranType_WO).Process()
+        Dim woID As Integer = CInt(Scalar("SELECT WOID FROM tblWorkOrder WHERE WOItemID = " & desk))
+        Assert.Equal(2.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & oak)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & top)))
+    End Sub
 End Class
