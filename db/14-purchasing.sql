@@ -131,3 +131,24 @@ CREATE FUNCTION sp_GetDepDocs(p_DocNo integer, p_TranType integer) RETURNS TABLE
     JOIN tblDependency d ON d.SourceID = bi.BItemPOID AND d.SourceTranType = bi.BItemPOTranID AND d.SourceLineNo = bi.BItemPOSeqNo
       AND d.SourceDate = bi.BItemShipDate AND d.DepItemID = bi.BitemItemID
   WHERE bi.BItemBillID = p_DocNo AND bi.BItemBillTranID = p_TranType ORDER BY d.TargetTranType, d.TargetID, d.TargetLineNo $$;
+-- The lots of a receipt that name what they are part of, for the work-order components that wait on them
+-- (1, by work order); and those of the lots set aside for a work order (lot field 5 holding its number) (2).
+CREATE FUNCTION sp_GetAllocatePartOfInfo(p_DocNo integer, p_TranType integer) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE partof refcursor; reserved refcursor;
+BEGIN
+  DROP TABLE IF EXISTS partof_lots;
+  CREATE TEMP TABLE partof_lots ON COMMIT DROP AS
+  SELECT DISTINCT d.TargetID, d.TargetLineNo, d.DepItemID, l.ItemLotBinID, n.ILNoNumber, n.ILNoPartOf, n.ILNoQuantity, s.LotSerCust5
+  FROM tblBillItem bi
+    JOIN tblDependency d ON d.SourceID = bi.BItemPOID AND d.SourceTranType = bi.BItemPOTranID AND d.SourceLineNo = bi.BItemPOSeqNo
+      AND d.DepItemID = bi.BitemItemID AND d.TargetTranType = 3
+    JOIN tblItemLot l ON l.ItemLotDocNo = bi.BItemBillID AND l.ItemLotTranType = bi.BItemBillTranID AND l.ItemLotItemID = bi.BitemItemID
+      AND l.ItemLotRef3 = bi.BItemSeqNo
+    JOIN tblItemLotNumbers n ON n.ILNoItemLotID = l.ItemLotID
+    LEFT JOIN tblItem_LotSer s ON s.ItemID = bi.BitemItemID AND s.LotSer = n.ILNoNumber
+  WHERE bi.BItemBillID = p_DocNo AND bi.BItemBillTranID = p_TranType;
+  OPEN partof FOR SELECT * FROM partof_lots WHERE COALESCE(ILNoPartOf, '') <> '' ORDER BY TargetID, TargetLineNo, DepItemID, ILNoNumber;
+  RETURN NEXT partof;
+  OPEN reserved FOR SELECT * FROM partof_lots WHERE COALESCE(LotSerCust5, '') <> '' ORDER BY TargetID, ILNoNumber;
+  RETURN NEXT reserved;
+END $$;

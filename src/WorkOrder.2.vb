@@ -388,7 +388,7 @@ Partial Public Class WorkOrder
 						depItem.Required = comp.QtyOrdered
 						' Component dependencies are dated from the order date, while the finished
 						' item's dependencies use the due date.
-						SaveDep(False, depItem.Index, Me.DocNo, Me.TranType, Me.OrderDate, proc.ProcessID, depItem, comp.ConversionRate, sc, sqlT)
+						SaveDep(False, depItem.Index, m_DocNo, Me.TranType, Me.OrderDate, proc.ProcessID, depItem, comp.ConversionRate, sc, sqlT)
 					Next
 
 					'-------------------------------------------------

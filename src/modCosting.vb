@@ -257,7 +257,7 @@ Module modCosting
         Return rowsHaveNul
     End Function
 
-    Public Function AutoAllocateDeps(ByVal DocNo As Long, ByVal TranType As NCDataTypes.NC_TranType, ByVal LocID As Long, ByVal bAllocated As Boolean, ByVal Ticket As String) As String
+    Public Function AutoAllocateDeps(ByVal DocNo As Long, ByVal TranType As NCDataTypes.NC_TranType, ByVal LocID As Long, ByRef bAllocated As Boolean, ByVal Ticket As String) As String
         Const PROCNAME As String = MODNAME & ":" & "AutoAllocateDeps"
         Dim SOS As New SalesOrder(Ticket, App.CompanyPrefs, App.CustomFields)
         Dim Work As New WorkOrder(Ticket, App.CompanyPrefs, App.CustomFields) 'will only work in Plant

@@ -274,4 +274,45 @@ Public Class ManufacturingTests
         Assert.Equal(2.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & oak)))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & top)))
     End Sub
+
+    <Fact>
+    Public Sub ReceivedLotsPartOfAFinishedLot_AreAllocatedToTheWaitingWorkOrder()
+        Dim board As Integer = TableWithBOM("Board")
+        Dim chip As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Board Top'"))
+        Scalar("UPDATE ItemInventory SET HasLotSer = true WHERE NCItemInventoryID IN (" & board & ", " & chip & ")")
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = board
+        wo.QtyOrdered = 1
+        wo.Save()
+        Dim vendor As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        vendor.AddNew()
+        vendor.Name = "Chip Maker"
+        vendor.Save()
+        Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        po.AddNew(NC_TranType.NC_TranType_PO)
+        po.Vendor = vendor.ID
+        po.Location = 10
+        po.LineItems.AddLine(chip, "", 1, 20)
+        po.Save()
+        Scalar("INSERT INTO tblDependency (SourceID, SourceTranType, SourceDate, SourceLineNo, DepItemID, TargetID, TargetTranType, TargetDate, TargetLineNo, Quantity) " &
+               "SELECT " & po.DocNo & ", 6, SOIDShipDate, 1, " & chip & ", " & wo.DocNo & ", 3, SOIDShipDate, " & wo.Processes.Cast(Of WOProcess).Single().ProcessID &
+               ", 1 FROM tblSalesOrderShipDate WHERE SOIDSOTranTypeID = 6 AND SOIDSOID = " & po.DocNo)
+        po.Sent = True
+        Dim receipt As ReceiveItems = po.Receive("Receive")
+        receipt.LineItems(1).FillBins(1).Lots.AddLot("CH-1", "", Date.MinValue, 1, "BRD-1", "", "", "", "", "", True, False, Nothing, Nothing)
+        receipt.Save()
+        App.CompanyPrefs.SetValue("PartOfOnImport", "1")
+        App.CompanyPrefs.SetValue("ShowLotSerPartOf", "0")
+        Try
+            receipt.AllocateDeps(Admin())
+        Finally
+            App.CompanyPrefs.SetValue("PartOfOnImport", "0")
+            App.CompanyPrefs.SetValue("ShowLotSerPartOf", "1")
+        End Try
+        Dim made As WorkOrder = WorkOrderEdit(NC_TranType.NC_TranType_WO, wo.DocNo, App.GetUserObject(Admin()), Admin())
+        Dim chipLot As Lot = made.Processes.Cast(Of WOProcess).Single().Components.Item(chip).FillBins(1).Lots(1)
+        Assert.Equal("BRD-1", chipLot.PartOf)
+        Assert.Equal("BRD-1", made.FillInfo.FillBins(1).Lots(1).ItemLot.LotSer)
+    End Sub
 End Class
