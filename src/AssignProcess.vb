@@ -475,6 +475,11 @@
     End Sub
 
     Public Sub DeleteAll()
+        ' Saved entries are queued for Save as DeleteTime queues them; the collection is emptied.
+        For Each apt As AssignProcessTime In mcolTimes
+            If apt.Counter > 0 Then mcolDelTimes.Add(apt)
+        Next
+        mcolTimes = New Collection
         Clear(True)
     End Sub
 #End Region

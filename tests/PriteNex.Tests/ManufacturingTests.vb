@@ -120,6 +120,7 @@ Public Class ManufacturingTests
         Assert.True(wo.Save())
         wo.Activate()
         Dim assemble As WOProcess = wo.Processes.Cast(Of WOProcess).Single()
+        assemble.AssignedTime.Add(New AssignProcessTime With {.CategoryId = 1, .NameID = 1, .StartDt = #1/6/2026 8:00#, .EndDt = #1/6/2026 9:00#})
         wo.PickAll()
         wo.ChangeStatus(assemble.ProcessID, NC_Status.NC_Status_InProduction)
         Assert.True(wo.FinishAll())
@@ -128,6 +129,7 @@ Public Class ManufacturingTests
         Assert.Equal(32.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
         Assert.True(wo.Restart())
         Assert.True(wo.Save())
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblAssignProcess WHERE APTranTypeID = 3 AND APDocNo = " & wo.DocNo)))
         Assert.Equal(0.0, CDbl(Scalar("SELECT COALESCE(SUM(ItemLotQty), 0) FROM tblItemLot WHERE ItemLotItemID = " & table)))
         Assert.Equal(40.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
     End Sub
