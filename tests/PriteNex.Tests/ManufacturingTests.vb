@@ -56,6 +56,8 @@ Public Class ManufacturingTests
             .Components.Load(0, top, "Table Top", 1, "top", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
         End With
         Assert.Equal(10.0, table.ItemBOM.TotalPartsCost)
+        table.Price = 40
+        Assert.Equal({10.0, 30.0, 300.0}, {table.ItemBOM.TotalCost, table.ItemBOM.Margin, table.ItemBOM.Markup})
         Assert.True(table.Save())
         Assert.Equal(10.0, CDbl(Scalar("SELECT PurchaseCost FROM ItemInventory WHERE NCItemInventoryID = " & table.ID)))
 
