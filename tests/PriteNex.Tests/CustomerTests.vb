@@ -8,10 +8,6 @@ Public Class CustomerTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function Loaded(ByVal id As Integer, Optional ByVal ticket As String = Nothing) As Customer
         Dim cust As New Customer(If(ticket, Admin()), App.CompanyPrefs, App.CustomFields)
         cust.Load(id)

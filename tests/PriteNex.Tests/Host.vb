@@ -48,6 +48,27 @@ Friend Module Host
         End If
         Return email
     End Function
+
+    ''' <summary>The ticket of the seeded Admin user.</summary>
+    Public Function Admin() As String
+        Return SignIn("admin@example.com", 1)
+    End Function
+
+    ''' <summary>A new customer with one default address, 'Main'; returns its id.</summary>
+    Public Function CustomerWithAddress(ByVal name As String) As Integer
+        Dim id As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('" & name & "', '" & name & "'); SELECT @@IDENTITY"))
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & id & ", 1, 1, 'Main')")
+        Return id
+    End Function
+
+    ''' <summary>Adjusts the quantity of an item into its default bin at location 10.</summary>
+    Public Sub StockIn(ByVal item As Integer, ByVal quantity As Double)
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        adj.LineItems.AddLine(item).FillBins(1).Quantity = quantity
+        adj.Save()
+    End Sub
 End Module
 
 ''' <summary>A request for the site's default page; virtual paths map under the test assembly's folder, the site's root.</summary>

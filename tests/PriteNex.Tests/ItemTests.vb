@@ -8,10 +8,6 @@ Public Class ItemTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function NewItem() As Item
         Dim it As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
         Return it.AddNew()

@@ -7,10 +7,6 @@ Public Class ManufacturingTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function NewItem(ByVal name As String, ByVal price As Decimal) As Integer
         Return CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost) VALUES ('" &
                            name & "', '" & name & "', 10, 1, 1, " & price & ", 2); SELECT @@IDENTITY"))
@@ -18,8 +14,7 @@ Public Class ManufacturingTests
 
     <Fact>
     Public Sub MRO_IsSavedLoadedApprovedAndTotalled()
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Repair Client', 'Repair Client'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress("Repair Client")
         Dim vendor As Integer = CInt(Scalar("INSERT INTO Vendor (Name) VALUES ('Repair Shop'); SELECT @@IDENTITY"))
         Dim mro As New MRO(Admin(), App.CompanyPrefs, App.CustomFields)
         mro.AddNew(NC_TranType.NC_TranType_MRO)
@@ -71,6 +66,30 @@ Public Class ManufacturingTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblBOMComponents c JOIN tblBOMProcess p ON p.BOMProcessID = c.BOMProcessID JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table.ID)))
     End Sub
 
+    Private Shared Function ItemNamed(ByVal name As String) As Integer
+        Return CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = '" & name & "'"))
+    End Function
+
+    ''' <summary>What the ledger holds of an item, over all documents and bins.</summary>
+    Private Shared Function InStock(ByVal item As Integer) As Double
+        Return CDbl(Scalar("SELECT COALESCE(SUM(ItemLotQty), 0) FROM tblItemLot WHERE ItemLotItemID = " & item))
+    End Function
+
+    ''' <summary>The quantity a work order requires of a component, or Nothing when it has no such component.</summary>
+    Private Shared Function Required(ByVal docNo As Integer, ByVal item As Integer) As Object
+        Return Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID " &
+                      "WHERE w.WOTranType = 3 AND w.WODocNo = " & docNo & " AND c.WOCItemID = " & item)
+    End Function
+
+    ''' <summary>An unsaved work order for the quantity of an item, its steps and components from the item's BOM.</summary>
+    Private Shared Function NewWorkOrder(ByVal item As Integer, ByVal quantity As Double) As WorkOrder
+        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        wo.AddNew(NC_TranType.NC_TranType_WO)
+        wo.ItemID = item
+        wo.QtyOrdered = quantity
+        Return wo
+    End Function
+
     ''' <summary>A table made of four legs and a top in one step; legs and tops in stock at bin 10.</summary>
     Private Shared Function TableWithBOM(ByVal name As String) As Integer
         Dim process As Integer = CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Assemble " & name & "', 10); SELECT @@IDENTITY"))
@@ -115,10 +134,7 @@ Public Class ManufacturingTests
     <Fact>
     Public Sub WorkOrder_FinishedUsesTheComponentsAndStocksTheItem()
         Dim table As Integer = TableWithBOM("Bench")
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = table
-        wo.QtyOrdered = 2
+        Dim wo As WorkOrder = NewWorkOrder(table, 2)
         Assert.True(wo.Save())
         wo.Activate()
         Dim assemble As WOProcess = wo.Processes.Cast(Of WOProcess).Single()
@@ -127,22 +143,19 @@ Public Class ManufacturingTests
         wo.ChangeStatus(assemble.ProcessID, NC_Status.NC_Status_InProduction)
         Assert.True(wo.FinishAll())
         Assert.Equal(CInt(NC_Status.NC_Status_Finished), CInt(Scalar("SELECT WOStatus FROM tblWorkOrder WHERE WODocNo = " & wo.DocNo)))
-        Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & table)))
-        Assert.Equal(32.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
+        Assert.Equal(2.0, InStock(table))
+        Assert.Equal(32.0, InStock(ItemNamed("Bench Leg")))
         Assert.True(wo.Restart())
         Assert.True(wo.Save())
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblAssignProcess WHERE APTranTypeID = 3 AND APDocNo = " & wo.DocNo)))
-        Assert.Equal(0.0, CDbl(Scalar("SELECT COALESCE(SUM(ItemLotQty), 0) FROM tblItemLot WHERE ItemLotItemID = " & table)))
-        Assert.Equal(40.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Bench Leg'")))
+        Assert.Equal(0.0, InStock(table))
+        Assert.Equal(40.0, InStock(ItemNamed("Bench Leg")))
     End Sub
 
     <Fact>
     Public Sub WorkOrder_SplitLeavesTheRestOnANewOrderWhereAComponentIsReplaced()
         Dim table As Integer = TableWithBOM("Stool")
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = table
-        wo.QtyOrdered = 10
+        Dim wo As WorkOrder = NewWorkOrder(table, 10)
         Assert.True(wo.Save())
         Dim first As Integer = wo.DocNo
         wo.PickAll()
@@ -150,16 +163,16 @@ Public Class ManufacturingTests
         wo.ChangeStatus(wo.Processes.Cast(Of WOProcess).Single().ProcessID, NC_Status.NC_Status_InProduction)
         Assert.True(wo.Split_Renamed(7, True))
         Assert.Equal(CInt(NC_Status.NC_Status_Finished), CInt(Scalar("SELECT WOStatus FROM tblWorkOrder WHERE WODocNo = " & first)))
-        Assert.Equal(28.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot l JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID WHERE i.Name = 'Stool Leg'")))
+        Assert.Equal(28.0, InStock(ItemNamed("Stool Leg")))
         Assert.NotEqual(first, wo.DocNo)
         Assert.Equal(7.0, wo.QtyOrdered)
 
-        Dim top As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Stool Top'"))
+        Dim top As Integer = ItemNamed("Stool Top")
         Dim roundTop As Integer = NewItem("Round Stool Top", 25)
         Assert.Equal(1, wo.ReplaceComponent(top, roundTop))
         Assert.True(wo.Save())
-        Assert.Equal(7.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & roundTop)))
-        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & top)))
+        Assert.Equal(7.0, CDbl(Required(wo.DocNo, roundTop)))
+        Assert.Null(Required(wo.DocNo, top))
     End Sub
 
     <Fact>
@@ -172,10 +185,7 @@ Public Class ManufacturingTests
         desk.GroupID = 3
         desk.ItemBOM.Processes.Load(0, process, 10, "", "Fit desk", 30, 3).Components.Load(0, cabinet, "Cabinet", 2, "cabinets", 1, 1, 1, 2, NC_ItemType.NC_ItemType_BOM)
         desk.Save()
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = desk.ID
-        wo.QtyOrdered = 3
+        Dim wo As WorkOrder = NewWorkOrder(desk.ID, 3)
         wo.ReloadComponentCost()
         Assert.Equal(10.0, wo.Processes.Cast(Of WOProcess).Single().Components.Item(cabinet).Cost)
         Assert.Contains("for item Cabinet", wo.DrillDown())
@@ -186,10 +196,7 @@ Public Class ManufacturingTests
     <Fact>
     Public Sub WorkOrder_ReloadBOMTakesInTheItemsStepsAndComponents()
         Dim table As Integer = TableWithBOM("Shelf")
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = table
-        wo.QtyOrdered = 2
+        Dim wo As WorkOrder = NewWorkOrder(table, 2)
         wo.Processes.Add(CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Varnish', 10); SELECT @@IDENTITY")))
         Assert.True(wo.Save())
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo)))
@@ -198,7 +205,7 @@ Public Class ManufacturingTests
                ", 3, 6 FROM tblBOMProcess p JOIN tblBOM b ON b.BOMID = p.BOMID WHERE b.ItemID = " & table)
         wo.ReloadBOM()
         Assert.True(wo.Save())
-        Assert.Equal(12.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & bracket)))
+        Assert.Equal(12.0, CDbl(Required(wo.DocNo, bracket)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WODocNo = " & wo.DocNo)))
     End Sub
 
@@ -206,10 +213,7 @@ Public Class ManufacturingTests
     Public Sub WorkOrder_KeepsTheLotsItProducedThroughSaveAndLoad()
         Dim table As Integer = TableWithBOM("Crate")
         Scalar("UPDATE ItemInventory SET HasLotSer = true WHERE NCItemInventoryID = " & table)
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = table
-        wo.QtyOrdered = 2
+        Dim wo As WorkOrder = NewWorkOrder(table, 2)
         Dim bin As FillBin = wo.FillInfo.FillBins.Add(10)
         bin.Lots.AddLot("CR-1", "first crates", Date.MinValue, 2, "", "", "", "", "", "", True, False, Nothing, Nothing)
         Assert.True(wo.Save())
@@ -223,8 +227,7 @@ Public Class ManufacturingTests
     <Fact>
     Public Sub SalesOrder_LineMakesAWorkOrderThatThePickAndFinishReach()
         Dim lamp As Integer = TableWithBOM("Lamp")
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Lamp Buyer', 'Lamp Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress("Lamp Buyer")
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
@@ -244,13 +247,13 @@ Public Class ManufacturingTests
         Finally
             App.CompanyPrefs.SetValue("SkipStatus", "0")
         End Try
-        Assert.Equal(2.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotItemID = " & lamp)))
+        Assert.Equal(2.0, InStock(lamp))
     End Sub
 
     <Fact>
     Public Sub ConfigurableBOM_ChoiceOnAnOrderLineIsBuiltByItsWorkOrder()
         Dim desk As Integer = TableWithBOM("Config Desk")
-        Dim top As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Config Desk Top'"))
+        Dim top As Integer = ItemNamed("Config Desk Top")
         Dim oak As Integer = NewItem("Oak Desk Top", 35)
         Dim item As Item = New Item(Admin(), App.CompanyPrefs, App.CustomFields).Load(desk)
         With item.ItemKit.Components.Add(1, "Top", "", KitType.variable).Selections
@@ -258,8 +261,7 @@ Public Class ManufacturingTests
             .Add(oak, "Oak Desk Top", 35, 1, False)
         End With
         Assert.True(item.Save())
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Desk Buyer', 'Desk Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress("Desk Buyer")
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
@@ -274,20 +276,17 @@ Public Class ManufacturingTests
         again.Load(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
         Assert.Equal(oak, again.LineItems(1).BOMConfig(1).ItemID)
         again.BatchCreateOrders(NC_TranType.NC_TranType_WO).Process()
-        Dim woID As Integer = CInt(Scalar("SELECT WOID FROM tblWorkOrder WHERE WOItemID = " & desk))
-        Assert.Equal(2.0, CDbl(Scalar("SELECT c.WOCQtyRequired FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & oak)))
-        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID WHERE p.WOID = " & woID & " AND c.WOCItemID = " & top)))
+        Dim woNo As Integer = CInt(Scalar("SELECT WODocNo FROM tblWorkOrder WHERE WOItemID = " & desk))
+        Assert.Equal(2.0, CDbl(Required(woNo, oak)))
+        Assert.Null(Required(woNo, top))
     End Sub
 
     <Fact>
     Public Sub ReceivedLotsPartOfAFinishedLot_AreAllocatedToTheWaitingWorkOrder()
         Dim board As Integer = TableWithBOM("Board")
-        Dim chip As Integer = CInt(Scalar("SELECT NCItemInventoryID FROM ItemInventory WHERE Name = 'Board Top'"))
+        Dim chip As Integer = ItemNamed("Board Top")
         Scalar("UPDATE ItemInventory SET HasLotSer = true WHERE NCItemInventoryID IN (" & board & ", " & chip & ")")
-        Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        wo.AddNew(NC_TranType.NC_TranType_WO)
-        wo.ItemID = board
-        wo.QtyOrdered = 1
+        Dim wo As WorkOrder = NewWorkOrder(board, 1)
         wo.Save()
         Dim vendor As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
         vendor.AddNew()

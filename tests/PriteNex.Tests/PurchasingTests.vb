@@ -7,10 +7,6 @@ Public Class PurchasingTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function NewVendor(ByVal name As String) As Vendor
         Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
         v.AddNew()
@@ -129,8 +125,7 @@ Public Class PurchasingTests
     Public Sub Receipt_IsAllocatedToTheOrderWaitingOnIt()
         Dim v As Vendor = NewVendor("Allocating Vendor")
         Dim gear As Integer = NewItem("Awaited Gear")
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Waiting Buyer', 'Waiting Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress("Waiting Buyer")
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
@@ -160,8 +155,7 @@ Public Class PurchasingTests
         Dim gear As Integer = NewItem("Batched Gear")
         Dim belt As Integer = NewItem("Direct Belt")
         Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & gear & ", " & v.ID & ", 3, true), (" & belt & ", " & v.ID & ", 3, true)")
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Batch Buyer', 'Batch Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress("Batch Buyer")
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust

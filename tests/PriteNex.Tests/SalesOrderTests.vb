@@ -8,10 +8,6 @@ Public Class SalesOrderTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function NewCustomer(ByVal name As String) As Integer
         Dim id As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('" & name & "', '" & name & "'); SELECT @@IDENTITY"))
         Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle, AddCity) VALUES (" & id & ", 1, 1, 'Main', 'Leeds'), (" & id & ", 2, 0, 'Dock', 'Hull')")

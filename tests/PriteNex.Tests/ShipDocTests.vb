@@ -7,21 +7,12 @@ Public Class ShipDocTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     ''' <summary>An approved order for a new customer: 6 of an item that has 10 in stock at bin 10.</summary>
     Private Shared Function StockedOrder(ByVal name As String) As SalesOrder
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('" & name & " Buyer', '" & name & " Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & cust & ", 1, 1, 'Main')")
+        Dim cust As Integer = CustomerWithAddress(name & " Buyer")
         Dim item As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost, SaleFactor) VALUES ('" &
                                           name & "', '" & name & "', 10, 1, 1, 4, 2, 1); SELECT @@IDENTITY"))
-        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
-        adj.AddNew()
-        adj.Account = 5
-        adj.LineItems.AddLine(item).FillBins(1).Quantity = 10
-        adj.Save()
+        StockIn(item, 10)
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust

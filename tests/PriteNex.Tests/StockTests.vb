@@ -8,10 +8,6 @@ Public Class StockTests
         Host.Start()
     End Sub
 
-    Private Shared Function Admin() As String
-        Return Host.SignIn("admin@example.com", 1)
-    End Function
-
     Private Shared Function NewItem(ByVal name As String, Optional ByVal lotted As Boolean = False) As Integer
         Return CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost, HasLotSer) VALUES ('" &
                            name & "', '" & name & "', 10, 1, 1, 5, 2, " & If(lotted, "true", "false") & "); SELECT @@IDENTITY"))
@@ -64,11 +60,7 @@ Public Class StockTests
         Scalar("INSERT INTO tblLocations (LocID, LocLocation) VALUES (20, 'Annex'); INSERT INTO tblBin (BinID, BinName, LocID, IsDefault) VALUES (20, 'Annex bin', 20, true)")
         Try
             Dim crate As Integer = NewItem("Moved Crate")
-            Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
-            adj.AddNew()
-            adj.Account = 5
-            adj.LineItems.AddLine(crate).FillBins(1).Quantity = 9
-            adj.Save()
+            StockIn(crate, 9)
 
             Dim tfr As New Transfer(Admin(), App.CompanyPrefs, App.CustomFields)
             tfr.AddNew()
@@ -92,11 +84,7 @@ Public Class StockTests
     <Fact>
     Public Sub Count_IsEnteredSavedFinalisedAndUndone()
         Dim gear As Integer = NewItem("Counted Gear")
-        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
-        adj.AddNew()
-        adj.Account = 5
-        adj.LineItems.AddLine(gear).FillBins(1).Quantity = 8
-        adj.Save()
+        StockIn(gear, 8)
 
         Dim cnt As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
         cnt.AddNew()
