@@ -11,14 +11,7 @@ CREATE TABLE tblItemLotNumbers (
   ILNoNumber citext NOT NULL, ILNoComment citext, ILNoQuantity double precision NOT NULL DEFAULT 0,
   ILNoDateCreated timestamp, ILNoDateModified timestamp, ILNoPartOf citext);
 
--- Stock by item, bin and lot as the ledger holds it; the order columns are filled by the order documents.
-CREATE VIEW qryItemAvailableSummaryByBin AS
-  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer,
-         SUM(COALESCE(n.ILNoQuantity, l.ItemLotQty)) AS Qty, 0::double precision AS "committed", 0::double precision AS Allocated,
-         0::double precision AS InTransit, 0::double precision AS RMA, 0::double precision AS WIP
-  FROM tblItemLot l LEFT JOIN tblItemLotNumbers n ON n.ILNoItemLotID = l.ItemLotID
-  GROUP BY l.ItemLotItemID, l.ItemLotBinID, n.ILNoNumber;
--- The availability table rebuilt from the view (modTxnFunctions.ResetItemAvail).
+-- The availability table, rebuilt from the view qryItemAvailableSummaryByBin (db/11-sales.sql; modTxnFunctions.ResetItemAvail).
 CREATE TABLE tblItemAvailable (
   ItemID integer NOT NULL, BinID integer NOT NULL, LotSer citext NOT NULL DEFAULT '', SumQty double precision NOT NULL DEFAULT 0,
   "committed" double precision NOT NULL DEFAULT 0, Allocated double precision NOT NULL DEFAULT 0, InTransit double precision NOT NULL DEFAULT 0,

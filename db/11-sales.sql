@@ -169,20 +169,44 @@ END $$;
 
 -- Stock of each listed item ('1,2,3') at a location (all when NULL), as of a date when one is given:
 -- on hand in available bins, on hand in unavailable bins, and committed to open sales orders.
+-- Quantities by item, bin and lot, in the signs modShared.TransformItemQuantity reads. Qty: the ledger,
+-- less what unshipped ship docs have picked, which is Allocated (negative, as posted). InTransit: what a
+-- transfer not yet marked shipped brings to its destination. Committed (negative): open sales-order lines
+-- not yet on a ship doc; RMA: open RMA lines; WIP: open work orders; these three at the default bin of
+-- the order's ship-from or the work order's last location.
+CREATE VIEW qryItemQuantities AS
+  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer, l.ItemLotDate AS TranDate,
+    CASE WHEN NOT sd.SDShipped THEN 0 ELSE COALESCE(n.ILNoQuantity, l.ItemLotQty) END AS Qty, 0::double precision AS "committed",
+    CASE WHEN NOT sd.SDShipped THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS Allocated,
+    CASE WHEN NOT t.TfrIsShipped AND l.ItemLotRef1 = 1 THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS InTransit,
+    0::double precision AS RMA, 0::double precision AS WIP
+  FROM tblItemLot l LEFT JOIN tblItemLotNumbers n ON n.ILNoItemLotID = l.ItemLotID
+    LEFT JOIN tblShipDoc sd ON sd.SDID = l.ItemLotDocNo AND sd.SDTranType = l.ItemLotTranType
+    LEFT JOIN tblTransfer t ON t.TfrID = l.ItemLotDocNo AND l.ItemLotTranType = 5
+  UNION ALL
+  SELECT sil.SOILSOIItemID, b.BinID, NULL, NULL, 0, CASE so.SOTranTypeID WHEN 7 THEN sil.SOILShipped - sil.SOILQuantity ELSE 0 END, 0, 0,
+    CASE so.SOTranTypeID WHEN 17 THEN sil.SOILQuantity - sil.SOILShipped ELSE 0 END, 0
+  FROM tblSalesOrderItemLoc sil JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID
+    JOIN tblSalesOrderItem soi ON soi.SOISOID = sil.SOILSOID AND soi.SOISOTranTypeID = sil.SOILSOTranTypeID
+      AND soi.SOIDisplayOrder = sil.SOILSOIDisplayOrder AND soi.SOIItemID = sil.SOILSOIItemID
+    JOIN tblBin b ON b.LocID = so.SOShipFromID AND b.IsDefault
+  WHERE so.SOTranTypeID IN (7, 17) AND NOT soi.SOIIsCleared AND sil.SOILQuantity > sil.SOILShipped
+  UNION ALL
+  SELECT w.WOItemID, b.BinID, NULL, NULL, 0, 0, 0, 0, 0, w.WOQtyOrdered - COALESCE(w.WOQtyProduced, 0)
+  FROM tblWorkOrder w JOIN tblBin b ON b.LocID = w.WOLastLocId AND b.IsDefault WHERE COALESCE(w.WOStatus, 0) < 7;
+CREATE VIEW qryItemAvailableSummaryByBin AS
+  SELECT ItemID, BinID, LotSer, SUM(Qty) AS Qty, SUM("committed") AS "committed", SUM(Allocated) AS Allocated,
+    SUM(InTransit) AS InTransit, SUM(RMA) AS RMA, SUM(WIP) AS WIP
+  FROM qryItemQuantities GROUP BY ItemID, BinID, LotSer;
+
 CREATE FUNCTION sp_GetItemAvailable(p_Items citext, p_AsOf timestamp, p_Unused1 integer, p_Unused2 integer, p_LocID integer)
 RETURNS TABLE (ItemID integer, Quantity double precision, Unavail double precision, "committed" double precision,
   Allocated double precision, InTransit double precision, RMA double precision, WIP double precision) LANGUAGE sql AS $$
-  SELECT id, COALESCE(SUM(l.ItemLotQty) FILTER (WHERE b.IsAvailable), 0), COALESCE(SUM(l.ItemLotQty) FILTER (WHERE NOT b.IsAvailable), 0),
-    COALESCE((SELECT SUM(sil.SOILQuantity - sil.SOILShipped) FROM tblSalesOrderItemLoc sil
-      JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID
-      JOIN tblSalesOrderItem soi ON soi.SOISOID = sil.SOILSOID AND soi.SOISOTranTypeID = sil.SOILSOTranTypeID
-        AND soi.SOIDisplayOrder = sil.SOILSOIDisplayOrder AND soi.SOIItemID = sil.SOILSOIItemID
-      WHERE sil.SOILSOIItemID = id AND so.SOTranTypeID = 7 AND NOT soi.SOIIsCleared AND (p_LocID IS NULL OR so.SOShipFromID = p_LocID)), 0),
-    0, 0, 0, 0
+  SELECT id, COALESCE(SUM(q.Qty) FILTER (WHERE b.IsAvailable), 0), COALESCE(SUM(q.Qty) FILTER (WHERE NOT b.IsAvailable), 0),
+    COALESCE(SUM(q."committed"), 0), COALESCE(SUM(q.Allocated), 0), COALESCE(SUM(q.InTransit), 0), COALESCE(SUM(q.RMA), 0), COALESCE(SUM(q.WIP), 0)
   FROM unnest(string_to_array(p_Items, ',')::integer[]) AS id
-    LEFT JOIN tblItemLot l ON l.ItemLotItemID = id AND (p_AsOf IS NULL OR l.ItemLotDate IS NULL OR l.ItemLotDate <= p_AsOf)
-    LEFT JOIN tblBin b ON b.BinID = l.ItemLotBinID
-  WHERE p_LocID IS NULL OR b.LocID = p_LocID OR l.ItemLotID IS NULL
+    LEFT JOIN (qryItemQuantities q JOIN tblBin b ON b.BinID = q.BinID) ON q.ItemID = id
+      AND (p_AsOf IS NULL OR q.TranDate IS NULL OR q.TranDate <= p_AsOf) AND (p_LocID IS NULL OR b.LocID = p_LocID)
   GROUP BY id $$;
 
 -- An order by number: the header and its lines, one row per line, ship date and ship-to, with where the

@@ -28,8 +28,9 @@ CREATE FUNCTION sp_RecalcDep(p_ItemID integer) RETURNS void LANGUAGE sql AS $$
 CREATE FUNCTION sp_UpdateKitPrices() RETURNS void LANGUAGE sql AS $$
   UPDATE KitSelection s SET Price = i.Price FROM ItemInventory i WHERE i.NCItemInventoryID = s.KitSelectionItemID AND s.Price <> i.Price $$;
 
--- An item's status panel: stock by location (1), and its totals (2): on order, available, sales since
--- the start of the fiscal year (shipped less returned), name, description, unit and price.
+-- An item's status panel: stock by location (1), and its totals (2): on order (open purchase-order lines,
+-- ordered less received), available, sales (shipped less returned) and purchases (received less returned)
+-- since the start of the fiscal year, the earliest open PO ship date, name, description, unit and price.
 CREATE FUNCTION sp_LoadItemInfo(p_ItemID integer, p_MEDate citext) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE status refcursor; totals refcursor; since timestamp := p_MEDate::timestamp;
 BEGIN
@@ -37,17 +38,25 @@ BEGIN
     FROM tblItemLot l JOIN tblBin b ON b.BinID = l.ItemLotBinID JOIN tblLocations loc ON loc.LocID = b.LocID
     WHERE l.ItemLotItemID = p_ItemID GROUP BY loc.LocLocation ORDER BY loc.LocLocation;
   RETURN NEXT status;
-  OPEN totals FOR SELECT 0::double precision AS OnOrder, a.Quantity - a."committed" AS Available,
+  OPEN totals FOR SELECT COALESCE(po.OnOrder, 0) AS OnOrder,
+      a.Quantity + a."committed" + a.Allocated - a.InTransit - a.RMA AS Available,
       (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity * di.SDIPrice) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSales,
-      0::numeric AS YTDPurchases,
+      (SELECT SUM(CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END * bi.BItemQuantity * bi.BItemCostPer) FROM tblBillItem bi
+        JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
+        WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) AS YTDPurchases,
       (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSalesUnits,
-      0::double precision AS YTDPurchasesunits, ''::citext AS ETA, i.FullName, i.SalesDesc, u.UOMShort, i.Price
+      (SELECT SUM(CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END * bi.BItemQuantity) FROM tblBillItem bi
+        JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
+        WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) AS YTDPurchasesunits, po.ETA, i.FullName, i.SalesDesc, u.UOMShort, i.Price
     FROM ItemInventory i LEFT JOIN tblUnitOfMeasure u ON u.UOMID = i.NCUnitOfMeasureID
       LEFT JOIN sp_GetItemAvailable(p_ItemID::citext, NULL, 0, 1, NULL) a ON true
+      LEFT JOIN (SELECT SUM(sil.SOILQuantity - sil.SOILShipped) AS OnOrder, MIN(sil.SOILSOIDShipDate) AS ETA FROM tblSalesOrderItemLoc sil
+        JOIN tblPOItem poi ON poi.POIPOID = sil.SOILSOID AND poi.POITranID = sil.SOILSOTranTypeID AND poi.POISeqNo = sil.SOILSOIDisplayOrder
+        WHERE sil.SOILSOTranTypeID = 6 AND sil.SOILSOIItemID = p_ItemID AND NOT poi.POIIsCleared AND sil.SOILQuantity > sil.SOILShipped) po ON true
     WHERE i.NCItemInventoryID = p_ItemID;
   RETURN NEXT totals;
 END $$;

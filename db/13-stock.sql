@@ -94,6 +94,13 @@ CREATE FUNCTION sp_RecalcAvailWithParam(p_Items citext) RETURNS void LANGUAGE sq
     SELECT ItemID, BinID, COALESCE(LotSer, ''), Qty, "committed", Allocated, InTransit, RMA, WIP FROM qryItemAvailableSummaryByBin
     WHERE p_Items IS NULL OR ItemID = ANY (string_to_array(p_Items, ',')::integer[]) $$;
 CREATE FUNCTION sp_RecalcAvail() RETURNS void LANGUAGE sql AS $$ SELECT sp_RecalcAvailWithParam(NULL) $$;
+-- Order lines change what is committed: their items' availability is rebuilt as they are written.
+CREATE FUNCTION trg_RecalcOrderAvail() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+  PERFORM sp_RecalcAvailWithParam(COALESCE(NEW.SOILSOIItemID, OLD.SOILSOIItemID)::citext);
+  RETURN NULL;
+END $$;
+CREATE TRIGGER RecalcOrderAvail AFTER INSERT OR UPDATE OR DELETE ON tblSalesOrderItemLoc FOR EACH ROW EXECUTE FUNCTION trg_RecalcOrderAvail();
 
 -- What a location holds on a date, by item, bin and lot, for a count.
 CREATE FUNCTION sp_getitemcount(p_LocID integer, p_Date timestamp) RETURNS TABLE (ItemID integer, BinID integer, LotSer citext,

@@ -80,16 +80,23 @@ Public Class AvailableItems
     ''' as CheckType (TransformItemQuantity), divided by ConvRate when InDisplayUnits is set and raised
     ''' to 0 when negative with PutToMin. BinID and LotSer other than 0 and "" keep that bin or lot only;
     ''' AvailableOnly keeps bins and locations that are available. tblItemAvailable holds the current
-    ''' stock, which serves every TranDate.
+    ''' stock, which serves every TranDate. FilledOrders (sales-order numbers being filled) takes their
+    ''' own open quantities out of what is committed.
     ''' </summary>
     Public Sub Load_CheckQty(ByVal ItemIDs As String, ByVal LocIDs As String, ByVal CheckType As NC_CheckQtyType, ByVal TranDate As Date,
                              ByVal InDisplayUnits As Boolean, ByVal ConvRate As Double, Optional ByVal BinID As Integer = 0,
-                             Optional ByVal LotSer As String = "", Optional ByVal AvailableOnly As Boolean = True, Optional ByVal PutToMin As Boolean = False)
+                             Optional ByVal LotSer As String = "", Optional ByVal AvailableOnly As Boolean = True, Optional ByVal PutToMin As Boolean = False,
+                             Optional ByVal FilledOrders As String = "")
         Me.AvailableOnly = AvailableOnly
         If Trim(ItemIDs) = "" Then Exit Sub
         Dim params As New List(Of SqlClient.SqlParameter)
-        Dim sql As String = "SELECT a.ItemID, b.LocID, l.LocLocation, l.LocIsAvailable, a.BinID, b.IsAvailable, b.IsDefault, a.LotSer, a.SumQty," & _
-            " a.[Committed], a.Allocated, a.InTransit, a.RMA, a.WIP, s.Expiry, s.Description FROM tblItemAvailable a" & _
+        Dim committed As String = "a.[Committed]"
+        If FilledOrders <> "" Then committed &= " + (SELECT COALESCE(SUM(sil.SOILQuantity - sil.SOILShipped), 0) FROM tblSalesOrderItemLoc sil" & _
+            " INNER JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID WHERE so.SOTranTypeID = 7" & _
+            " AND so.SOShipFromID = b.LocID AND b.IsDefault = 1 AND a.LotSer = '' AND sil.SOILSOIItemID = a.ItemID" & _
+            " AND sil.SOILQuantity > sil.SOILShipped AND so.SOID IN (" & InList("@o", FilledOrders, params) & "))"
+        Dim sql As String = "SELECT a.ItemID, b.LocID, l.LocLocation, l.LocIsAvailable, a.BinID, b.IsAvailable, b.IsDefault, a.LotSer, a.SumQty, " & _
+            committed & " AS [Committed], a.Allocated, a.InTransit, a.RMA, a.WIP, s.Expiry, s.Description FROM tblItemAvailable a" & _
             " INNER JOIN tblBin b ON a.BinID = b.BinID INNER JOIN tblLocations l ON b.LocID = l.LocID" & _
             " LEFT JOIN tblItem_LotSer s ON s.ItemID = a.ItemID AND s.LotSer = a.LotSer" & _
             " WHERE a.ItemID IN (" & InList("@i", ItemIDs, params) & ")"

@@ -417,7 +417,8 @@ NOBother:
         Dim Loc As New Location(TicketField, objprefs, objflds)
         Loc.Load(LocationID)
         Dim AIs As New AvailableItems(TicketField, objflds, objprefs)
-        AIs.Load_CheckQty(GetItemString(Me), CStr(LocationID), CheckWhat, GetTranSensitiveDate(App.Sessions.Item(TicketField).ObjShare, objprefs), False, 1)
+        AIs.Load_CheckQty(GetItemString(Me), CStr(LocationID), CheckWhat, GetTranSensitiveDate(App.Sessions.Item(TicketField).ObjShare, objprefs), False, 1,
+                          FilledOrders:=String.Join(",", Me.Cast(Of FillLineItem).Where(Function(l) l.OrderRef.TranType = NC_TranType.NC_TranType_SalesOrder).Select(Function(l) CStr(l.OrderRef.DocNo))))
         Dim sMsg As String = ""
         For Each li As FillLineItem In Me
             If Not AIs.Contains(CStr(li.ItemID)) Then AIs.AddItem(CStr(li.ItemID))

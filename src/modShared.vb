@@ -853,7 +853,7 @@ Public Module modShared
             Case NCDataTypes.NC_CheckQtyType.NC_Owned
                 Return SumBinLot - InTransit - RMA
             Case NCDataTypes.NC_CheckQtyType.NC_OnHand
-                Return SumBinLot - IIf(Not CoPref("InTran_In_Avail", 1), InTransit, 0) - IIf(Not CoPref("RMA_In_Avail", 1), RMA, 0)
+                Return SumBinLot - IIf(Not CBool(CoPref("InTran_In_Avail", 1)), InTransit, 0) - IIf(Not CBool(CoPref("RMA_In_Avail", 1)), RMA, 0)
             Case NCDataTypes.NC_CheckQtyType.NC_AvailableToShip
                 Return SumBinLot + Committed + Allocated - RMA
             Case NCDataTypes.NC_CheckQtyType.NC_AvailableToSell

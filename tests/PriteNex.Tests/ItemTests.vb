@@ -121,9 +121,20 @@ Public Class ItemTests
         it.Price = 9
         it.SalesDesc = "For the panel"
         it.Save()
-        Scalar("INSERT INTO tblItemLot (ItemLotDocNo, ItemLotTranType, ItemLotItemID, ItemLotBinID, ItemLotQty) VALUES (1, 1, " & it.ID & ", 10, 14)")
+        StockIn(it.ID, 14)
+        Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        v.AddNew()
+        v.Name = "Panel Supplier"
+        v.Save()
+        Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+        po.AddNew(NC_TranType.NC_TranType_PO)
+        po.Vendor = v.ID
+        po.LineItems.AddLine(it.ID, "", 5, 3)
+        po.Save()
         Dim info As ItemInfoList = Loaded(it.ID).GetItemInfoList()
         Assert.Equal(14.0, info.Available)
+        Assert.Equal(5.0, info.OnOrder)
+        Assert.Equal(po.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, CDate(info.ETA))
         Assert.Equal("Panel Part", info.FullName)
         Assert.Equal("ea", info.UOM)
         Assert.Equal(1, info.StatusList.Count)

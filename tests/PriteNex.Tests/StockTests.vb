@@ -74,8 +74,18 @@ Public Class StockTests
             Assert.True(tfr.Save())
             Assert.Equal(5.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotBinID = 10 AND ItemLotItemID = " & crate)))
             Assert.Equal(4.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotBinID = 20 AND ItemLotItemID = " & crate)))
+            ' Not yet marked shipped, the 4 at the annex are in transit: on hand as InTran_In_Avail (1) says, not to sell.
+            tfr.IsShipped = 0
+            Assert.Equal(4.0, CDbl(Scalar("SELECT InTransit FROM sp_GetItemAvailable('" & crate & "', NULL, 0, 1, 20)")))
+            Dim annex As New AvailableItems(Admin(), App.CustomFields, App.CompanyPrefs)
+            annex.Load_CheckQty(CStr(crate), "20", NC_CheckQtyType.NC_OnHand, Today, False, 1)
+            Assert.Equal(4.0, annex.Item(crate).Locations.Location(20).Qty)
+            annex = New AvailableItems(Admin(), App.CustomFields, App.CompanyPrefs)
+            annex.Load_CheckQty(CStr(crate), "20", NC_CheckQtyType.NC_AvailableToSell, Today, False, 1)
+            Assert.Equal(0.0, annex.Item(crate).Locations.Location(20).Qty)
             tfr.IsShipped = 1
             Assert.True(CBool(Scalar("SELECT TfrIsShipped FROM tblTransfer WHERE TfrID = " & tfr.DocNo)))
+            Assert.Equal(0.0, CDbl(Scalar("SELECT InTransit FROM sp_GetItemAvailable('" & crate & "', NULL, 0, 1, 20)")))
         Finally
             Scalar("DELETE FROM tblBin WHERE BinID = 20; DELETE FROM tblLocations WHERE LocID = 20")
         End Try
@@ -130,6 +140,27 @@ Public Class StockTests
         Assert.Equal(8.0, atMain.Qty)
         Assert.Equal(3.0, atMain.Bins.Bin(10).Lots.Lot("P-1").Qty)
         Assert.Equal(8.0, CDbl(Scalar("SELECT Quantity FROM sp_GetItemAvailable('" & pin & "', NULL, 0, 1, 10)")))
+
+        ' 12 in stock and 3 on an open order: 9 available to sell, on the order line too.
+        Dim bolt As Integer = NewItem("Committed Bolt")
+        StockIn(bolt, 12)
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = CustomerWithAddress("Committed Buyer")
+        so.Location = 10
+        so.LineItems.AddLine(bolt, "", 3)
+        so.Save()
+        avail.Load_CheckQty(CStr(bolt), "10", NC_CheckQtyType.NC_AvailableToSell, Today, False, 1)
+        Assert.Equal(9.0, avail.Item(bolt).Locations.Location(10).Qty)
+        so.ReloadAvailable()
+        Assert.Equal(9.0, so.LineItems(1).Available)
+        ' A ship doc's picks move from committed to allocated: still 9 until it ships.
+        Dim sd As ShipDoc = so.PrepareShipDoc(so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
+        sd.LineItems(1).FillBins.Add(10).Quantity = 3
+        Assert.True(sd.Save())
+        Assert.Equal(-3.0, CDbl(Scalar("SELECT Allocated FROM sp_GetItemAvailable('" & bolt & "', NULL, 0, 1, 10)")))
+        so.ReloadAvailable()
+        Assert.Equal(9.0, so.LineItems(1).Available)
 
         Dim loc As New Location(Admin(), App.CompanyPrefs, App.CustomFields)
         loc.Load(10)
