@@ -12,6 +12,7 @@ Namespace SqlServerStandIn
 
     Friend Class TdsConnection
         Private Shared ReadOnly Compat As New Object
+        Private Shared ReadOnly DatabaseOids As New Dictionary(Of String, Object)
         Private Shared ReadOnly Unicode As Encoding = Encoding.Unicode
         Private ReadOnly mClient As TcpClient
         Private ReadOnly mStream As NetworkStream
@@ -130,6 +131,21 @@ Namespace SqlServerStandIn
             mPg = New NpgsqlConnection(csb.ConnectionString)
             mPg.Open()
             SyncLock Compat
+                ' A database dropped and created again (db/load.sh) leaves pooled connections and type
+                ' information behind: those are dropped and the types read afresh.
+                Dim oid As Object = Nothing
+                Try
+                    oid = Scalar("SELECT oid FROM pg_database WHERE datname = current_database()", New List(Of NpgsqlParameter))
+                Catch ex As NpgsqlException
+                End Try
+                If oid Is Nothing OrElse (DatabaseOids.ContainsKey(csb.Database) AndAlso Not oid.Equals(DatabaseOids(csb.Database))) Then
+                    NpgsqlConnection.ClearPool(mPg)
+                    mPg = New NpgsqlConnection(csb.ConnectionString)
+                    mPg.Open()
+                    mPg.ReloadTypes()
+                    oid = Scalar("SELECT oid FROM pg_database WHERE datname = current_database()", New List(Of NpgsqlParameter))
+                End If
+                DatabaseOids(csb.Database) = oid
                 If Scalar("SELECT to_regprocedure('getdate()') IS NULL", New List(Of NpgsqlParameter)) Then
                     Exec(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "compat.sql")))
                 End If
