@@ -16,25 +16,27 @@ INSERT INTO refCustomFields (NCTable, NCField, NCFieldTypeID, QBField, FieldSize
     ('tblTransferItem', 'TfrItemCust')) AS f(t, p), generate_series(1, 5) AS n ORDER BY t, n;
 
 -- A document line's bin in the ledger (Ref1..Ref3 tell lines of one document apart): removed, and
--- written with its quantity in stock units, negative for stock leaving.
+-- written with its quantity in stock units, negative for stock leaving. A line that had another number
+-- (PrevLineNo) takes its row from there; rows this save has already written are not taken again.
 CREATE FUNCTION sp_DeleteItemLot(p_DocNo integer, p_TranType integer, p_ItemID integer, p_BinID integer, p_Ref1 integer, p_Ref2 integer, p_Ref3 integer)
 RETURNS void LANGUAGE sql AS $$
   DELETE FROM tblItemLot WHERE ItemLotDocNo = p_DocNo AND ItemLotTranType = p_TranType AND ItemLotItemID = p_ItemID AND ItemLotBinID = p_BinID
-    AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND ItemLotRef3 = p_Ref3 $$;
+    AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND ItemLotRef3 = p_Ref3 AND ItemLotXact IS DISTINCT FROM txid_current() $$;
 CREATE FUNCTION sp_DeleteItemLotNumbers(p_DocNo integer, p_TranType integer, p_ItemID integer, p_BinID integer, p_Ref1 integer, p_Ref2 integer,
   p_Ref3 integer, p_LotSer citext) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tblItemLotNumbers n USING tblItemLot l WHERE n.ILNoItemLotID = l.ItemLotID AND n.ILNoNumber = p_LotSer
     AND l.ItemLotDocNo = p_DocNo AND l.ItemLotTranType = p_TranType AND l.ItemLotItemID = p_ItemID AND l.ItemLotBinID = p_BinID
-    AND l.ItemLotRef1 = p_Ref1 AND l.ItemLotRef2 = p_Ref2 AND l.ItemLotRef3 = p_Ref3 $$;
+    AND l.ItemLotRef1 = p_Ref1 AND l.ItemLotRef2 = p_Ref2 AND l.ItemLotRef3 = p_Ref3 AND l.ItemLotXact IS DISTINCT FROM txid_current() $$;
 CREATE FUNCTION sp_UpdateItemLot(p_DocNo integer, p_TranType integer, p_ItemID integer, p_BinID integer, p_Ref1 integer, p_Ref2 integer,
   p_Ref3 integer, p_Date timestamp, p_Unused citext, p_Qty double precision, p_PrevLineNo integer DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
 BEGIN
-  UPDATE tblItemLot SET ItemLotDate = p_Date, ItemLotQty = p_Qty, ItemLotPrevLineNo = p_PrevLineNo
+  UPDATE tblItemLot SET ItemLotRef3 = p_Ref3, ItemLotDate = p_Date, ItemLotQty = p_Qty, ItemLotPrevLineNo = p_PrevLineNo, ItemLotXact = txid_current()
     WHERE ItemLotDocNo = p_DocNo AND ItemLotTranType = p_TranType AND ItemLotItemID = p_ItemID AND ItemLotBinID = p_BinID
-      AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND ItemLotRef3 = p_Ref3;
+      AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND (ItemLotRef3 = COALESCE(NULLIF(p_PrevLineNo, 0), p_Ref3)
+        AND ItemLotXact IS DISTINCT FROM txid_current() OR ItemLotRef3 = p_Ref3 AND ItemLotXact = txid_current());
   IF NOT FOUND THEN
     INSERT INTO tblItemLot (ItemLotDocNo, ItemLotTranType, ItemLotItemID, ItemLotBinID, ItemLotRef1, ItemLotRef2, ItemLotRef3, ItemLotDate,
-      ItemLotQty, ItemLotPrevLineNo) VALUES (p_DocNo, p_TranType, p_ItemID, p_BinID, p_Ref1, p_Ref2, p_Ref3, p_Date, p_Qty, p_PrevLineNo);
+      ItemLotQty, ItemLotPrevLineNo, ItemLotXact) VALUES (p_DocNo, p_TranType, p_ItemID, p_BinID, p_Ref1, p_Ref2, p_Ref3, p_Date, p_Qty, p_PrevLineNo, txid_current());
   END IF;
 END $$;
 -- A lot or serial number under a line's bin, with its quantity.
@@ -44,7 +46,8 @@ CREATE FUNCTION sp_UpdateItemLotNumbers(p_DocNo integer, p_TranType integer, p_I
 DECLARE lot integer;
 BEGIN
   SELECT ItemLotID INTO lot FROM tblItemLot WHERE ItemLotDocNo = p_DocNo AND ItemLotTranType = p_TranType AND ItemLotItemID = p_ItemID
-    AND ItemLotBinID = p_BinID AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND ItemLotRef3 = p_Ref3;
+    AND ItemLotBinID = p_BinID AND ItemLotRef1 = p_Ref1 AND ItemLotRef2 = p_Ref2 AND ItemLotRef3 = p_Ref3
+    ORDER BY ItemLotXact = txid_current() DESC LIMIT 1;
   UPDATE tblItemLotNumbers SET ILNoComment = p_Comment, ILNoQuantity = p_Qty, ILNoDateModified = p_Modified, ILNoPartOf = p_PartOf
     WHERE ILNoItemLotID = lot AND ILNoNumber = p_LotSer;
   IF NOT FOUND THEN
@@ -69,23 +72,24 @@ END $$;
 -- Records a document in the item ledger from its posted bins (one row per item and location), and
 -- sets the items' quantity on hand from the ledger; undone by sp_DeleteTransaction.
 CREATE FUNCTION sp_RecordTransaction(p_DocNo integer, p_TranType integer, p_ProcessID integer DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE gone integer[] := ARRAY(SELECT ItemID FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType);
 BEGIN
   DELETE FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType;
   INSERT INTO tblNCLedger (TranType, DocNo, TranDate, ItemID, ItemTypeID, LocID, Quantity, Amount)
     SELECT p_TranType, p_DocNo, MAX(l.ItemLotDate), l.ItemLotItemID, MAX(i.NCItemTypeID), b.LocID, SUM(l.ItemLotQty), SUM(l.ItemLotQty) * MAX(i.AverageCost)
     FROM tblItemLot l JOIN tblBin b ON b.BinID = l.ItemLotBinID JOIN ItemInventory i ON i.NCItemInventoryID = l.ItemLotItemID
     WHERE l.ItemLotDocNo = p_DocNo AND l.ItemLotTranType = p_TranType GROUP BY l.ItemLotItemID, b.LocID;
-  PERFORM sp_UpdateQtyOnHand(p_DocNo, p_TranType);
+  PERFORM sp_UpdateQtyOnHand(p_DocNo, p_TranType, gone);
 END $$;
 CREATE FUNCTION sp_DeleteTransaction(p_DocNo integer, p_TranType integer, p_ProcessID integer DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
 BEGIN
   DELETE FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType;
   PERFORM sp_UpdateQtyOnHand(p_DocNo, p_TranType);
 END $$;
-CREATE FUNCTION sp_UpdateQtyOnHand(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$
+CREATE FUNCTION sp_UpdateQtyOnHand(p_DocNo integer, p_TranType integer, p_Also integer[] DEFAULT '{}') RETURNS void LANGUAGE sql AS $$
   UPDATE ItemInventory i SET QuantityOnHand = COALESCE((SELECT SUM(Quantity) FROM tblNCLedger g WHERE g.ItemID = i.NCItemInventoryID), 0)
   WHERE i.NCItemInventoryID IN (SELECT ItemLotItemID FROM tblItemLot WHERE ItemLotDocNo = p_DocNo AND ItemLotTranType = p_TranType
-                                UNION SELECT ItemID FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType) $$;
+                                UNION SELECT ItemID FROM tblNCLedger WHERE DocNo = p_DocNo AND TranType = p_TranType UNION SELECT unnest(p_Also)) $$;
 
 -- Rebuilds the availability table from the ledger view, for the listed items ('1,2,3') or all.
 CREATE FUNCTION sp_RecalcAvailWithParam(p_Items citext) RETURNS void LANGUAGE sql AS $$
@@ -129,3 +133,30 @@ BEGIN
   OPEN bins FOR SELECT COUNT(*) FROM tblBin b JOIN tblCount c ON c.CntLocID = b.LocID WHERE c.CntID = p_CntID;
   RETURN NEXT bins;
 END $$;
+
+-- Rows that hang off a deleted line go with it: an adjustment's or ship doc's posted bins, a labour
+-- entry's times, an order line's ship dates and a ship date's ship-tos.
+CREATE FUNCTION trg_DeleteLineRows() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+  CASE TG_TABLE_NAME
+  WHEN 'tbladjitem' THEN
+    DELETE FROM tblItemLot WHERE ItemLotDocNo = OLD.AdjItemAdjID AND ItemLotTranType = OLD.AdjItemAdjTranID AND ItemLotItemID = OLD.AdjItemItemID;
+    PERFORM sp_RecalcAvailWithParam(OLD.AdjItemItemID::citext);
+  WHEN 'tblshipdocitem' THEN
+    DELETE FROM tblItemLot WHERE ItemLotDocNo = OLD.SDISDID AND ItemLotTranType = OLD.SDISDTranTypeID AND ItemLotItemID = OLD.SDISOILItemID
+      AND ItemLotRef3 = OLD.SDIDisplayOrder;
+  WHEN 'tblassignprocess' THEN
+    DELETE FROM tblAssignProcessTime WHERE APTTranTypeID = OLD.APTranTypeID AND APTDocNo = OLD.APDocNo AND APTLineNo = OLD.APLineNo;
+  WHEN 'tblsalesorderitem' THEN
+    DELETE FROM tblSalesOrderShipDate WHERE SOIDSOID = OLD.SOISOID AND SOIDSOTranTypeID = OLD.SOISOTranTypeID AND SOIDItemID = OLD.SOIItemID
+      AND SOIDDisplayOrder = OLD.SOIDisplayOrder;
+  ELSE
+    DELETE FROM tblSalesOrderItemLoc WHERE SOILSOID = OLD.SOIDSOID AND SOILSOTranTypeID = OLD.SOIDSOTranTypeID AND SOILSOIItemID = OLD.SOIDItemID
+      AND SOILSOIDisplayOrder = OLD.SOIDDisplayOrder AND SOILSOIDShipDate = OLD.SOIDShipDate;
+  END CASE;
+  RETURN NULL;
+END $$;
+CREATE TRIGGER DeleteLineRows AFTER DELETE ON tblAdjItem FOR EACH ROW EXECUTE FUNCTION trg_DeleteLineRows();
+CREATE TRIGGER DeleteLineRows AFTER DELETE ON tblShipDocItem FOR EACH ROW EXECUTE FUNCTION trg_DeleteLineRows();
+CREATE TRIGGER DeleteLineRows AFTER DELETE ON tblSalesOrderItem FOR EACH ROW EXECUTE FUNCTION trg_DeleteLineRows();
+CREATE TRIGGER DeleteLineRows AFTER DELETE ON tblSalesOrderShipDate FOR EACH ROW EXECUTE FUNCTION trg_DeleteLineRows();

@@ -148,6 +148,7 @@ Public Class ManufacturingTests
         Assert.True(wo.Restart())
         Assert.True(wo.Save())
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblAssignProcess WHERE APTranTypeID = 3 AND APDocNo = " & wo.DocNo)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblAssignProcessTime WHERE APTTranTypeID = 3 AND APTDocNo = " & wo.DocNo)))
         Assert.Equal(0.0, InStock(table))
         Assert.Equal(40.0, InStock(ItemNamed("Bench Leg")))
     End Sub

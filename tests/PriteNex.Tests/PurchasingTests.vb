@@ -44,6 +44,11 @@ Public Class PurchasingTests
         again.Load(NC_TranType.NC_TranType_PO, po.DocNo)
         Assert.Equal(v.ID, again.Vendor)
         Assert.Equal(20.0, again.LineItems(1).QtyOrdered)
+        ' Moving the ship date keeps one ship-to row, so on order counts once.
+        again.CascadeShipDate(Today.AddDays(9))
+        Assert.True(again.Save())
+        Assert.Equal(20.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOID = " & po.DocNo)))
+        again.Load(NC_TranType.NC_TranType_PO, po.DocNo)
         again.Sent = True
         Dim receipt As ReceiveItems = again.Receive("Receive")
         Assert.Equal(20.0, receipt.LineItems.colItems(1).Quantity)

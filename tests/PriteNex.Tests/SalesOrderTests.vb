@@ -106,9 +106,15 @@ Public Class SalesOrderTests
         Assert.Equal({"Axle", "Bulk Bolt", "Cog"}, so.LineItems.Cast(Of OrderLineItem).Select(Function(l) l.NameNumber).ToArray())
         so.Save()
         Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        Dim axle As Integer = again.LineItems(1).ItemID
         again.LineItems.DeleteLine(1)
         again.Save()
         Assert.Equal({"Bulk Bolt", "Cog"}, Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo).LineItems.Cast(Of OrderLineItem).Select(Function(l) l.NameNumber).ToArray())
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOIItemID = " & axle)))
+        again = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
+        again.LineItems.AddLine(axle, "", 1)
+        again.Save()
+        Assert.Equal(3, CInt(Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo).LineItems.Count))
 
         Dim level As Integer = CInt(Scalar("INSERT INTO tblPriceLevel (Name, PriceLevelTypeID, Rate) VALUES ('Less ten', 20, -10); SELECT @@IDENTITY"))
         Scalar("UPDATE Customer SET PriceNameID = " & level & " WHERE NCCustomerID = " & again.Customer)

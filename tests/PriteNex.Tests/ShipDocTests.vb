@@ -26,11 +26,20 @@ Public Class ShipDocTests
     Public Sub ShipDoc_IsMadeFromAnOrderSavedShippedAndReopened()
         Dim so As SalesOrder = StockedOrder("Shipped Widget")
         Dim item As Integer = so.LineItems(1).ItemID
+        Dim washer As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost) VALUES ('Doc Washer', 'Doc Washer', 10, 1, 1, 1, 1); SELECT @@IDENTITY"))
+        StockIn(washer, 20)
+        so.LineItems.AddLine(washer, "", 3)
+        so.LineItems.MoveLine(True, 2)
+        so.Save()
         Dim sd As ShipDoc = so.PrepareShipDoc(so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
-        Assert.Equal(1, CInt(sd.LineItems.Count))
-        sd.LineItems(1).FillBins.Add(10).Quantity = 4
+        Assert.Equal(2, CInt(sd.LineItems.Count))
+        sd.LineItems(1).FillBins.Add(10).Quantity = 3
+        sd.LineItems(2).FillBins.Add(10).Quantity = 4
         Assert.True(sd.Save())
         Dim docNo As Integer = sd.DocNo
+        ' The washer line deleted and the widget line renumbered: the ledger holds what the lines hold.
+        sd.LineItems.DeleteLine(1)
+        Assert.True(sd.Save())
         Assert.Equal(-4.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & docNo)))
 
         sd.IsShipped = True

@@ -42,6 +42,11 @@ Public Class StockTests
         boltLine.FillBins(1).Quantity = 7
         adj.Save()
         Assert.Equal(7.0, OnHand(bolt))
+        ' A removed line's stock goes with it.
+        adj.LineItems.DeleteLine(nut)
+        Assert.True(adj.Save())
+        Assert.Equal(0.0, OnHand(nut))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblItemAvailable WHERE ItemID = " & nut)))
     End Sub
 
     <Fact>
