@@ -27,7 +27,7 @@ CREATE TABLE tblAddresses (
   AddAddr1 citext, AddAddr2 citext, AddAddr3 citext, AddAddr4 citext, AddCity citext, AddState citext, AddZip citext,
   AddCountry citext, AddContact citext, AddAltContact citext, AddEmail citext, AddFax citext, AddPhone citext, AddAltPhone citext,
   AddZipID integer NOT NULL DEFAULT 0, AddLocID integer, AddSalesTaxCodeRef integer, AddItemSalesTaxRef integer,
-  UNIQUE (AddRefTable, AddSourceID, AddSeqNo));
+  UNIQUE (AddRefTable, AddSourceID, AddType, AddSeqNo));
 
 -- The customer (result 1) and its addresses (result 2); without LoadAddresses only the default one.
 CREATE FUNCTION sp_LoadCustomer(p_CustomerID integer, p_LoadAddresses integer DEFAULT -1) RETURNS SETOF refcursor
@@ -53,7 +53,7 @@ RETURNS TABLE (Ident integer) LANGUAGE sql AS $$
   VALUES (20, p_CustomerID, 60, p_SeqNo, p_IsActive <> 0, p_IsDefault <> 0, p_Title, p_Addr1, p_Addr2, p_Addr3, p_Addr4, p_City, p_State,
     p_Zip, p_Country, p_Contact, p_AltContact, p_Email, p_Fax, p_Phone, p_AltPhone, COALESCE(p_ZipID, 0), p_SalesTaxCodeRef,
     p_ItemSalesTaxRef, p_LocID)
-  ON CONFLICT (AddRefTable, AddSourceID, AddSeqNo) DO UPDATE SET AddIsActive = EXCLUDED.AddIsActive, AddDefault = EXCLUDED.AddDefault,
+  ON CONFLICT (AddRefTable, AddSourceID, AddType, AddSeqNo) DO UPDATE SET AddIsActive = EXCLUDED.AddIsActive, AddDefault = EXCLUDED.AddDefault,
     AddTitle = EXCLUDED.AddTitle, AddAddr1 = EXCLUDED.AddAddr1, AddAddr2 = EXCLUDED.AddAddr2, AddAddr3 = EXCLUDED.AddAddr3,
     AddAddr4 = EXCLUDED.AddAddr4, AddCity = EXCLUDED.AddCity, AddState = EXCLUDED.AddState, AddZip = EXCLUDED.AddZip,
     AddCountry = EXCLUDED.AddCountry, AddContact = EXCLUDED.AddContact, AddAltContact = EXCLUDED.AddAltContact,

@@ -220,7 +220,10 @@ BEGIN
       (SELECT COALESCE(pr.LocationID, 10) FROM tblBOM b JOIN tblBOMProcess p ON p.BOMID = b.BOMID LEFT JOIN tblProcess pr ON pr.ProcessID = p.ProcessID
         WHERE b.ItemID = soi.SOIItemID ORDER BY b.BOMVer, p.BOMProcessNo DESC, p.BOMProcessID DESC LIMIT 1) AS WOLoc, i.AssetAccountRef, i.COGSAccountRef, i.SalesAccountRef, i.ExpenseAccountRef, COALESCE(i.Weight, 0) AS Weight,
       i.BinID, i.PriceLevelID, t.IsTaxable AS SalesTaxCodeIsTaxable, i.SalesTaxCodeRef,
-      sd.SOIDShipDate, sd.SOIDCntr, sil.SOILAddSeqNo, sil.SOILQuantity, sil.SOILKitQuantity, sil.SOILShipped, sil.SOILCntr
+      sd.SOIDShipDate, sd.SOIDCntr, sil.SOILAddSeqNo, sil.SOILKitQuantity, sil.SOILCntr,
+      -- RMA quantities are stored as saved (positive); the load reads them signed by the RMA factor -1.
+      CASE WHEN so.SOTranTypeID = 17 THEN -1 ELSE 1 END * sil.SOILQuantity AS SOILQuantity,
+      CASE WHEN so.SOTranTypeID = 17 THEN -1 ELSE 1 END * sil.SOILShipped AS SOILShipped
     FROM tblSalesOrder so LEFT JOIN Currency cur ON cur.NCCurrencyID = so.SOCurrencyID
       JOIN tblSalesOrderItem soi ON soi.SOISOID = so.SOID AND soi.SOISOTranTypeID = so.SOTranTypeID
       JOIN ItemInventory i ON i.NCItemInventoryID = soi.SOIItemID

@@ -410,13 +410,14 @@ Cleanup:
         Dim db As New SQLHelper
 
         Dim sql As String
-        ' A single UPDATE rewrites every address row for this source. The matching sequence number
+        ' A single UPDATE rewrites every address row of this owner. The matching sequence number
         ' gets 1 and every other row gets 0, so no earlier default survives.
         sql = " Update tblAddresses set AddDefault=case when AddSeqNo=@SeqNo then 1 else 0 end " & _
-        " WHERE AddSourceID= @SourceID"
+        " WHERE AddSourceID= @SourceID AND AddRefTable = @RefTable"
 
         ' Parent is late bound here. It must expose ID and Proxy, or this fails at run time.
-        Dim params As SqlParameter() = {New SqlParameter("@SeqNo", SeqNO), New SqlParameter("@SourceID", Me.Parent.ID)}
+        Dim params As SqlParameter() = {New SqlParameter("@SeqNo", SeqNO), New SqlParameter("@SourceID", Me.Parent.ID),
+            New SqlParameter("@RefTable", CInt(IIf(TypeName(Parent) = "Customer", NC_AddressType.NC_AddType_Customer, NC_AddressType.NC_AddType_Vendor)))}
 
         db.ExecNonQuery(sql, Nothing, Nothing, params)
         db.CloseConnection()

@@ -185,7 +185,7 @@ Partial Public Class SalesOrder
                 .Item("SOShipFedTaxIsExempt") = BooleanToOneOrZero(Me.mShipMethod.SalesTaxCodeObject.FedIsExempt)
                 .Item("SOShipTaxIsPiggybackRate") = BooleanToOneOrZero(Me.mShipMethod.SalesTaxCodeObject.IsPiggyback)
                 .Item("SOShipSalesTaxCode") = Ztn(Me.mShipMethod.SalesTaxCodeObject.ID)
-                .Item("SODiscountIsTaxable") = Me.ShipIsTaxable
+                .Item("SODiscountIsTaxable") = Me.DiscountIsTaxable
                 .Item("SODiscountStateTaxRate") = Ztn(Me.mDiscount.SalesTaxCodeObject.StateTaxRate)
                 .Item("SODiscountFedTaxRate") = Ztn(Me.mDiscount.SalesTaxCodeObject.FedTaxRate)
                 .Item("SODiscountStateIsExempt") = BooleanToOneOrZero(Me.mDiscount.SalesTaxCodeObject.StateIsExempt)

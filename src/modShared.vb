@@ -358,11 +358,8 @@ Public Module modShared
                 ' Create the crypto stream   
                 cs = New System.Security.Cryptography.CryptoStream(ms, desDecrypter, Security.Cryptography.CryptoStreamMode.Read)
                 Using cs
-                    ' Read contents of crypto stream
-                    ReDim decTextBytes((encTextBytes.Length / 2) - 1)
-                    cs.Read(decTextBytes, 0, decTextBytes.Length)
-                    'Return the string
-                    strReturned = System.Text.ASCIIEncoding.ASCII.GetString(decTextBytes)
+                    ' Read contents of crypto stream to its end and return the string
+                    strReturned = New System.IO.StreamReader(cs, System.Text.ASCIIEncoding.ASCII).ReadToEnd()
                 End Using
             End Using
 

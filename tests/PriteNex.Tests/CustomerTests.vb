@@ -47,6 +47,11 @@ Public Class CustomerTests
         Assert.Equal(3, again.ShippingAddresses.Count)
         Assert.Equal("Pier 2", again.ShippingAddresses("2").Addr1)
         Assert.True(again.ShippingAddresses("1").IsDefault)
+        For Each card As String In {"378282246310005", "6011000990139424123"}
+            again.CreditCardNo = card
+            Assert.True(again.Save())
+            Assert.Equal(card, Loaded(id).CreditCardNo)
+        Next
 
         again.ShippingAddresses.Delete("3")
         again.ShippingAddresses("2").City = "Hull"
@@ -54,6 +59,8 @@ Public Class CustomerTests
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblAddresses WHERE AddSourceID = " & id)))
         Assert.Equal("Hull", Scalar("SELECT AddCity FROM tblAddresses WHERE AddSeqNo = 2 AND AddSourceID = " & id))
         Assert.Throws(Of Exception)(Sub() again.ShippingAddresses.Delete("1"))
+        ' A default bill-to is made beside the ship-to of the same number.
+        Assert.DoesNotContain("Error", GetDefaultAddress(NC_TableName.NC_Table_Customer, id, NC_AddressType.NC_AddType_BillTo))
     End Sub
 
     <Fact>
@@ -101,8 +108,10 @@ Public Class CustomerTests
         cust.ShippingAddresses.MakeDefault("2")
         Assert.True(cust.ShippingAddresses("2").IsDefault)
         Assert.False(cust.ShippingAddresses("1").IsDefault)
+        Scalar("INSERT INTO tblAddresses (AddRefTable, AddSourceID, AddType, AddSeqNo, AddDefault, AddTitle) VALUES (30, " & id & ", 50, 1, 1, 'Vendor of the same id')")
         cust.ShippingAddresses.SaveDefault("2")
-        Assert.Equal("2", CStr(Scalar("SELECT AddSeqNo FROM tblAddresses WHERE AddDefault = 1 AND AddSourceID = " & id)))
+        Assert.Equal("2", CStr(Scalar("SELECT AddSeqNo FROM tblAddresses WHERE AddDefault = 1 AND AddRefTable = 20 AND AddSourceID = " & id)))
+        Assert.True(CBool(Scalar("SELECT AddDefault FROM tblAddresses WHERE AddRefTable = 30 AND AddSourceID = " & id)))
 
         Dim one As Address = cust.LoadCustomerAddress(2)
         Assert.Equal("Leeds", one.City)

@@ -65,7 +65,9 @@ Public Class SalesOrderTests
         Dim rma As SalesOrder = NewOrder(NC_TranType.NC_TranType_RMA)
         rma.Customer = cust
         rma.LineItems.AddLine(widget, "", 1)
+        rma.LineItems.AddLine(gadget, "", 2)
         rma.Save()
+        Assert.Equal(2.0, Loaded(NC_TranType.NC_TranType_RMA, rma.DocNo).LineItems(2).QtyOrdered)
         Assert.Equal(quote.DocNo + 1, CInt(Scalar("SELECT PreferenceValue FROM CompanyPreference WHERE PreferenceName = 'NextQuote'")))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSalesOrder WHERE SOTranTypeID = 17 AND SOID = " & rma.DocNo)))
     End Sub
@@ -222,10 +224,13 @@ Public Class SalesOrderTests
         Assert.Equal(8.0, so.StateTaxAmount())
         Assert.Equal(0.0, so.FederalTaxAmount())
         Assert.Equal(131.0, so.TotalAmount, 6)
+        so.DiscountIsTaxable = True
         so.Save()
+        Assert.Equal("1 0", CStr(Scalar("SELECT SODiscountIsTaxable || ' ' || SOShipIsTaxable FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
         Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
-        Assert.Equal(131.0, again.TotalAmount, 6)
-        Assert.Equal(131.0, CDbl(Scalar("SELECT SOAmount FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)), 6)
+        Assert.Equal(so.TotalAmount, again.TotalAmount, 6)
+        Assert.Equal(so.TotalAmount, CDbl(Scalar("SELECT SOAmount FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)), 6)
+        Assert.Equal(so.StateTaxAmount(), again.StateTaxAmount(), 6)
     End Sub
 
     <Fact>
