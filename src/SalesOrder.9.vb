@@ -123,7 +123,7 @@ Partial Public Class SalesOrder
 
                     ' Message IDs are the 1-based position in Lines.
                     objMsg.ID = i + 1
-                    objReturn.AddMessage(lWODocNo, NCDataTypes.NC_TranType.NC_TranType_WO, objMsg.Description, objMsg.Completed)
+                    objReturn.AddMessage(objMsg.ID, NCDataTypes.NC_TranType.NC_TranType_WO, objMsg.Description, objMsg.Completed, lWODocNo)
                 Next
 
             Else

@@ -564,6 +564,7 @@ Public Class Vendor
         Dim sQry As String
         Try
             saveCon = cn.Connection
+            saveTran = Nothing
             Save = False
             ' An untouched vendor, including one just returned by AddNew, returns True without any
             ' database write.

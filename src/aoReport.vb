@@ -662,7 +662,7 @@ L0:
             aTemp(2) = Thousand(Mid$(strNumb, 4, 3))
             aTemp(3) = " "
             aTemp(4) = Hundred(Right$(strNumb, 3))
-            strTmpDollar = Join(aTemp, "")
+            strTmpDollar = Trim(Replace(Join(aTemp, ""), "  ", " "))
         End If
         If strTmpDollar = "" Then strTmpDollar = "ZERO"
         If Left$(strTmpDollar, 1) = " " Then strTmpDollar = Mid$(strTmpDollar, 2)
@@ -701,11 +701,11 @@ L0:
     End Function
     '---------------------------------------------------------------------------------
     Private Function Thousand(ByRef strNo As String) As String
-        Thousand = Hundred(strNo) & " " & GetStringNumber(1000, sLanguage, 2)
+        Thousand = IIf(CInt(strNo) = 0, "", Hundred(strNo) & " " & GetStringNumber(1000, sLanguage, 2))
     End Function
     '---------------------------------------------------------------------------------
     Private Function Million(ByRef strNo As String) As String
-        Million = Hundred(strNo) & " " & GetStringNumber(1000000, sLanguage, 2)
+        Million = IIf(CInt(strNo) = 0, "", Hundred(strNo) & " " & GetStringNumber(1000000, sLanguage, 2))
     End Function
     '---------------------------------------------------------------------------------
     Private Function GetStringNumber(ByRef lNumber As Integer, ByRef sLang As String, ByRef lVerbID As Integer)

@@ -29,6 +29,11 @@ Public Class PurchasingTests
         again.Load(v.ID)
         Assert.Equal("Mill Supplies", again.Name)
         Assert.Equal("4 Mill Lane", again.BillingAddresses(1).Addr1)
+        ' After a committed save, a duplicate name is refused by the save itself.
+        Dim twin As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        twin.AddNew()
+        twin.Name = "Mill Supplies"
+        Assert.False(twin.Save())
     End Sub
 
     <Fact>

@@ -144,6 +144,8 @@ Public Class ReportTests
         Dim prefix As String = UCase(App.CompanyPrefs("CentPrefix", " AND "))
         Assert.Equal("ONE MILLION TWO HUNDRED THIRTY FOUR THOUSAND FIVE HUNDRED SIXTY SEVEN" & prefix & "FIFTY CENTS", rpt.ProcessNumber(1234567.5))
         Assert.Equal("NINETEEN" & prefix & "ZERO CENTS", rpt.ProcessNumber(19))
+        Assert.Equal("TWO MILLION FIFTEEN" & prefix & "FIVE CENTS", rpt.ProcessNumber(2000015.05))
+        Assert.Equal("ONE MILLION" & prefix & "ZERO CENTS", rpt.ProcessNumber(1000000))
         Assert.Equal("Sample Company", rpt.GetCompanyName())
         Assert.Equal("Sample Company" & vbCrLf & "1 Main Street" & vbCrLf & "Springfield, IL 62701" & vbCrLf & "555-0100", rpt.GetCompanyNameAddress(Phone:=True))
         Assert.Equal("Main Warehouse" & vbCrLf & "1 Main Street" & vbCrLf & "Springfield, IL 62701", rpt.GetShipToAddress("10"))

@@ -46,6 +46,7 @@ Public Class SalesOrderTests
         Assert.True(so.Save())
         Dim nextSO As Integer = CInt(Scalar("SELECT PreferenceValue FROM CompanyPreference WHERE PreferenceName = 'NextSO'"))
         Assert.Equal(so.DocNo + 1, nextSO)
+        Assert.Equal(10, CInt(Scalar("SELECT SOShipFromID FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
 
         Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
         Assert.Equal("PO-77", again.CustomerPO)
