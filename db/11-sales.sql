@@ -323,11 +323,11 @@ RETURNS TABLE (SDID integer) LANGUAGE sql AS $$
       AND i.SDISDTranTypeID = 4 AND i.SDISOILSOID = p_SODocNo AND i.SDISOILSOTranTypeID = p_TranType))
   ORDER BY d.SDID DESC LIMIT 1 $$;
 -- What can come back from a ship doc: each line (and lot) with the quantity shipped, less what returns
--- made from it already took.
+-- made from it already took (their quantities are stored negative).
 CREATE FUNCTION sp_GetShipDocReturnInfo(p_SDID integer, p_TranType integer) RETURNS TABLE (SDIDisplayOrder integer, SDISOILItemID integer,
   ILNoNumber citext, SumLot double precision, SumLine double precision) LANGUAGE sql AS $$
   SELECT di.SDIDisplayOrder, di.SDISOILItemID, n.ILNoNumber, -SUM(n.ILNoQuantity),
-    MAX(di.SDIQuantity) - COALESCE((SELECT SUM(r.SDIQuantity) FROM tblShipDocItem r WHERE r.SDISDTranTypeID = 10 AND r.SDISOILSOID = p_SDID
+    MAX(di.SDIQuantity) + COALESCE((SELECT SUM(r.SDIQuantity) FROM tblShipDocItem r WHERE r.SDISDTranTypeID = 10 AND r.SDISOILSOID = p_SDID
       AND r.SDISOILSOTranTypeID = p_TranType AND r.SDISOILDisplayOrder = di.SDIDisplayOrder), 0)
   FROM tblShipDocItem di LEFT JOIN tblItemLot l ON l.ItemLotDocNo = di.SDISDID AND l.ItemLotTranType = di.SDISDTranTypeID
       AND l.ItemLotItemID = di.SDISOILItemID AND l.ItemLotRef3 = di.SDIDisplayOrder

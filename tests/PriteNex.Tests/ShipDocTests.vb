@@ -69,6 +69,7 @@ Public Class ShipDocTests
         Assert.True(ret.Save())
         ret.IsShipped = True
         Assert.Equal(7.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
+        Assert.Equal(3.0, sd.ReturnShipDoc().LineItems(1).Quantity)
 
         Dim held As SalesOrder = StockedOrder("Held Widget")
         held.IsCreditHold = True
