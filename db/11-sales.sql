@@ -167,15 +167,13 @@ BEGIN
   RETURN NEXT info;
 END $$;
 
--- Stock of each listed item ('1,2,3') at a location (all when NULL), as of a date when one is given:
--- on hand in available bins, on hand in unavailable bins, and committed to open sales orders.
 -- Quantities by item, bin and lot, in the signs modShared.TransformItemQuantity reads. Qty: the ledger,
 -- less what unshipped ship docs have picked, which is Allocated (negative, as posted). InTransit: what a
 -- transfer not yet marked shipped brings to its destination. Committed (negative): open sales-order lines
 -- not yet on a ship doc; RMA: open RMA lines; WIP: open work orders; these three at the default bin of
--- the order's ship-from or the work order's last location.
+-- the order's ship-from or the work order's last location, with the order's number (SOID).
 CREATE VIEW qryItemQuantities AS
-  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer, l.ItemLotDate AS TranDate,
+  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer, l.ItemLotDate AS TranDate, NULL::integer AS SOID,
     CASE WHEN NOT sd.SDShipped THEN 0 ELSE COALESCE(n.ILNoQuantity, l.ItemLotQty) END AS Qty, 0::double precision AS "committed",
     CASE WHEN NOT sd.SDShipped THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS Allocated,
     CASE WHEN NOT t.TfrIsShipped AND l.ItemLotRef1 = 1 THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS InTransit,
@@ -184,7 +182,7 @@ CREATE VIEW qryItemQuantities AS
     LEFT JOIN tblShipDoc sd ON sd.SDID = l.ItemLotDocNo AND sd.SDTranType = l.ItemLotTranType
     LEFT JOIN tblTransfer t ON t.TfrID = l.ItemLotDocNo AND l.ItemLotTranType = 5
   UNION ALL
-  SELECT sil.SOILSOIItemID, b.BinID, NULL, NULL, 0, CASE so.SOTranTypeID WHEN 7 THEN sil.SOILShipped - sil.SOILQuantity ELSE 0 END, 0, 0,
+  SELECT sil.SOILSOIItemID, b.BinID, NULL, NULL, so.SOID, 0, CASE so.SOTranTypeID WHEN 7 THEN sil.SOILShipped - sil.SOILQuantity ELSE 0 END, 0, 0,
     CASE so.SOTranTypeID WHEN 17 THEN sil.SOILQuantity - sil.SOILShipped ELSE 0 END, 0
   FROM tblSalesOrderItemLoc sil JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID
     JOIN tblSalesOrderItem soi ON soi.SOISOID = sil.SOILSOID AND soi.SOISOTranTypeID = sil.SOILSOTranTypeID
@@ -192,13 +190,15 @@ CREATE VIEW qryItemQuantities AS
     JOIN tblBin b ON b.LocID = so.SOShipFromID AND b.IsDefault
   WHERE so.SOTranTypeID IN (7, 17) AND NOT soi.SOIIsCleared AND sil.SOILQuantity > sil.SOILShipped
   UNION ALL
-  SELECT w.WOItemID, b.BinID, NULL, NULL, 0, 0, 0, 0, 0, w.WOQtyOrdered - COALESCE(w.WOQtyProduced, 0)
+  SELECT w.WOItemID, b.BinID, NULL, NULL, NULL, 0, 0, 0, 0, 0, w.WOQtyOrdered - COALESCE(w.WOQtyProduced, 0)
   FROM tblWorkOrder w JOIN tblBin b ON b.LocID = w.WOLastLocId AND b.IsDefault WHERE COALESCE(w.WOStatus, 0) < 7;
 CREATE VIEW qryItemAvailableSummaryByBin AS
   SELECT ItemID, BinID, LotSer, SUM(Qty) AS Qty, SUM("committed") AS "committed", SUM(Allocated) AS Allocated,
     SUM(InTransit) AS InTransit, SUM(RMA) AS RMA, SUM(WIP) AS WIP
   FROM qryItemQuantities GROUP BY ItemID, BinID, LotSer;
 
+-- Stock of each listed item ('1,2,3') at a location (all when NULL), as of a date when one is given:
+-- on hand in available bins, on hand in unavailable bins, and the other quantities of qryItemQuantities.
 CREATE FUNCTION sp_GetItemAvailable(p_Items citext, p_AsOf timestamp, p_Unused1 integer, p_Unused2 integer, p_LocID integer)
 RETURNS TABLE (ItemID integer, Quantity double precision, Unavail double precision, "committed" double precision,
   Allocated double precision, InTransit double precision, RMA double precision, WIP double precision) LANGUAGE sql AS $$

@@ -43,20 +43,20 @@ BEGIN
       (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity * di.SDIPrice) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSales,
-      (SELECT SUM(CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END * bi.BItemQuantity * bi.BItemCostPer) FROM tblBillItem bi
-        JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
-        WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) AS YTDPurchases,
+      pur.Amount AS YTDPurchases,
       (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSalesUnits,
-      (SELECT SUM(CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END * bi.BItemQuantity) FROM tblBillItem bi
-        JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
-        WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) AS YTDPurchasesunits, po.ETA, i.FullName, i.SalesDesc, u.UOMShort, i.Price
+      pur.Units AS YTDPurchasesunits, po.ETA, i.FullName, i.SalesDesc, u.UOMShort, i.Price
     FROM ItemInventory i LEFT JOIN tblUnitOfMeasure u ON u.UOMID = i.NCUnitOfMeasureID
       LEFT JOIN sp_GetItemAvailable(p_ItemID::citext, NULL, 0, 1, NULL) a ON true
       LEFT JOIN (SELECT SUM(sil.SOILQuantity - sil.SOILShipped) AS OnOrder, MIN(sil.SOILSOIDShipDate) AS ETA FROM tblSalesOrderItemLoc sil
         JOIN tblPOItem poi ON poi.POIPOID = sil.SOILSOID AND poi.POITranID = sil.SOILSOTranTypeID AND poi.POISeqNo = sil.SOILSOIDisplayOrder
         WHERE sil.SOILSOTranTypeID = 6 AND sil.SOILSOIItemID = p_ItemID AND NOT poi.POIIsCleared AND sil.SOILQuantity > sil.SOILShipped) po ON true
+      LEFT JOIN (SELECT SUM(f * bi.BItemQuantity * bi.BItemCostPer) AS Amount, SUM(f * bi.BItemQuantity) AS Units FROM tblBillItem bi
+        JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
+        CROSS JOIN LATERAL (SELECT CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END AS f) s
+        WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) pur ON true
     WHERE i.NCItemInventoryID = p_ItemID;
   RETURN NEXT totals;
 END $$;

@@ -141,7 +141,6 @@ BEGIN
   CASE TG_TABLE_NAME
   WHEN 'tbladjitem' THEN
     DELETE FROM tblItemLot WHERE ItemLotDocNo = OLD.AdjItemAdjID AND ItemLotTranType = OLD.AdjItemAdjTranID AND ItemLotItemID = OLD.AdjItemItemID;
-    PERFORM sp_RecalcAvailWithParam(OLD.AdjItemItemID::citext);
   WHEN 'tblshipdocitem' THEN
     DELETE FROM tblItemLot WHERE ItemLotDocNo = OLD.SDISDID AND ItemLotTranType = OLD.SDISDTranTypeID AND ItemLotItemID = OLD.SDISOILItemID
       AND ItemLotRef3 = OLD.SDIDisplayOrder;

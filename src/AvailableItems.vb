@@ -91,10 +91,8 @@ Public Class AvailableItems
         If Trim(ItemIDs) = "" Then Exit Sub
         Dim params As New List(Of SqlClient.SqlParameter)
         Dim committed As String = "a.[Committed]"
-        If FilledOrders <> "" Then committed &= " + (SELECT COALESCE(SUM(sil.SOILQuantity - sil.SOILShipped), 0) FROM tblSalesOrderItemLoc sil" & _
-            " INNER JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID WHERE so.SOTranTypeID = 7" & _
-            " AND so.SOShipFromID = b.LocID AND b.IsDefault = 1 AND a.LotSer = '' AND sil.SOILSOIItemID = a.ItemID" & _
-            " AND sil.SOILQuantity > sil.SOILShipped AND so.SOID IN (" & InList("@o", FilledOrders, params) & "))"
+        If FilledOrders <> "" Then committed &= " - (SELECT COALESCE(SUM(q.[Committed]), 0) FROM qryItemQuantities q" & _
+            " WHERE q.ItemID = a.ItemID AND q.BinID = a.BinID AND a.LotSer = '' AND q.SOID IN (" & InList("@o", FilledOrders, params) & "))"
         Dim sql As String = "SELECT a.ItemID, b.LocID, l.LocLocation, l.LocIsAvailable, a.BinID, b.IsAvailable, b.IsDefault, a.LotSer, a.SumQty, " & _
             committed & " AS [Committed], a.Allocated, a.InTransit, a.RMA, a.WIP, s.Expiry, s.Description FROM tblItemAvailable a" & _
             " INNER JOIN tblBin b ON a.BinID = b.BinID INNER JOIN tblLocations l ON b.LocID = l.LocID" & _

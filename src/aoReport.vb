@@ -662,7 +662,7 @@ L0:
             aTemp(2) = Thousand(Mid$(strNumb, 4, 3))
             aTemp(3) = " "
             aTemp(4) = Hundred(Right$(strNumb, 3))
-            strTmpDollar = Trim(Replace(Join(aTemp, ""), "  ", " "))
+            strTmpDollar = Replace(Join(aTemp, ""), "  ", " ")
         End If
         If strTmpDollar = "" Then strTmpDollar = "ZERO"
         If Left$(strTmpDollar, 1) = " " Then strTmpDollar = Mid$(strTmpDollar, 2)

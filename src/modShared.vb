@@ -326,7 +326,6 @@ Public Module modShared
         Dim encTextBytes() As Byte
         Dim ms As System.IO.MemoryStream
         Dim cs As System.Security.Cryptography.CryptoStream
-        Dim decTextBytes() As Byte
 
         If byteHexStores IsNot Nothing Then
 

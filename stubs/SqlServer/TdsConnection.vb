@@ -135,7 +135,7 @@ Namespace SqlServerStandIn
                 ' information behind: those are dropped and the types read afresh.
                 Dim oid As Object = Nothing
                 Try
-                    oid = Scalar("SELECT oid FROM pg_database WHERE datname = current_database()", New List(Of NpgsqlParameter))
+                    oid = DatabaseOid()
                 Catch ex As NpgsqlException
                 End Try
                 If oid Is Nothing OrElse (DatabaseOids.ContainsKey(csb.Database) AndAlso Not oid.Equals(DatabaseOids(csb.Database))) Then
@@ -143,7 +143,7 @@ Namespace SqlServerStandIn
                     mPg = New NpgsqlConnection(csb.ConnectionString)
                     mPg.Open()
                     mPg.ReloadTypes()
-                    oid = Scalar("SELECT oid FROM pg_database WHERE datname = current_database()", New List(Of NpgsqlParameter))
+                    oid = DatabaseOid()
                 End If
                 DatabaseOids(csb.Database) = oid
                 If Scalar("SELECT to_regprocedure('getdate()') IS NULL", New List(Of NpgsqlParameter)) Then
@@ -157,6 +157,10 @@ Namespace SqlServerStandIn
             w.EnvChangeText(4, mPacketSize.ToString(), mPacketSize.ToString())
             w.Done(&HFD, 0, 0)
         End Sub
+
+        Private Function DatabaseOid() As Object
+            Return Scalar("SELECT oid FROM pg_database WHERE datname = current_database()", New List(Of NpgsqlParameter))
+        End Function
 
         Private Sub ResetSession()
             If mTran IsNot Nothing Then

@@ -61,6 +61,16 @@ Friend Module Host
         Return id
     End Function
 
+    ''' <summary>A new vendor with its billing address, saved.</summary>
+    Public Function NewVendor(ByVal name As String) As Vendor
+        Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
+        v.AddNew()
+        v.Name = name
+        v.BillingAddresses(1).Addr1 = "4 Mill Lane"
+        Assert.True(v.Save())
+        Return v
+    End Function
+
     ''' <summary>Adjusts the quantity of an item into its default bin at location 10.</summary>
     Public Sub StockIn(ByVal item As Integer, ByVal quantity As Double)
         Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)

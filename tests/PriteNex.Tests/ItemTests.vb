@@ -122,10 +122,7 @@ Public Class ItemTests
         it.SalesDesc = "For the panel"
         it.Save()
         StockIn(it.ID, 14)
-        Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
-        v.AddNew()
-        v.Name = "Panel Supplier"
-        v.Save()
+        Dim v As Vendor = NewVendor("Panel Supplier")
         Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
         po.AddNew(NC_TranType.NC_TranType_PO)
         po.Vendor = v.ID

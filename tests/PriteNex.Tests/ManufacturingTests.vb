@@ -289,10 +289,7 @@ Public Class ManufacturingTests
         Scalar("UPDATE ItemInventory SET HasLotSer = true WHERE NCItemInventoryID IN (" & board & ", " & chip & ")")
         Dim wo As WorkOrder = NewWorkOrder(board, 1)
         wo.Save()
-        Dim vendor As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
-        vendor.AddNew()
-        vendor.Name = "Chip Maker"
-        vendor.Save()
+        Dim vendor As Vendor = NewVendor("Chip Maker")
         Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
         po.AddNew(NC_TranType.NC_TranType_PO)
         po.Vendor = vendor.ID

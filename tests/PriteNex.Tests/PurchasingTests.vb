@@ -7,15 +7,6 @@ Public Class PurchasingTests
         Host.Start()
     End Sub
 
-    Private Shared Function NewVendor(ByVal name As String) As Vendor
-        Dim v As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
-        v.AddNew()
-        v.Name = name
-        v.BillingAddresses(1).Addr1 = "4 Mill Lane"
-        Assert.True(v.Save())
-        Return v
-    End Function
-
     Private Shared Function NewItem(ByVal name As String) As Integer
         Return CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, PurchaseCost, PurchaseFactor) VALUES ('" &
                            name & "', '" & name & "', 10, 1, 1, 9, 3, 1); SELECT @@IDENTITY"))
