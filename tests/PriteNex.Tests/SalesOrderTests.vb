@@ -125,6 +125,14 @@ Public Class SalesOrderTests
         cog.Price = 5
         again.RecalcPricing()
         Assert.Equal(0.9, cog.Price, 6)
+        Dim prices = CType(again.LineItems(1).PriceList, DataRowCollection).Cast(Of DataRow).Select(Function(r) r("PriceLevel").ToString() & " " & CDbl(r("Qty")) & " " & CDbl(r("Price")))
+        Assert.Equal({" 1 8", "Bulk 1 8", "Bulk 10 6", "Less ten 1 7.2"}, prices.Where(Function(p) Not p.StartsWith("Wholesale")).ToArray())
+
+        Dim style As Integer = CInt(Scalar("INSERT INTO tblStyle (StyleName, StyleDescription, Attr1, Attr2) VALUES ('Tee', 'cotton', 'Colour', 'Size'); SELECT @@IDENTITY"))
+        Dim matrix As Integer = CInt(Scalar("INSERT INTO tblStyleMatrix (StyleID, AttrSelName1, AttrSelName2, SIPrice, SICost) VALUES (" & style & ", 'Red', 'L', 12.5, 5); SELECT @@IDENTITY"))
+        Dim tee As OrderLineItem = again.LineItems.AddLine(axle, "", 1, 0, "", matrix)
+        Assert.Equal(12.5, tee.Price)
+        Assert.Equal("Tee cotton Colour-Red Size-L", tee.Description)
     End Sub
 
     <Fact>
