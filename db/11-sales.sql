@@ -197,7 +197,7 @@ BEGIN
       v.VendorPartNO AS VendorPartNo, v.NCVendorID AS VendorID, v.Cost, v.OrderIncrement, v.MinOrder,
       (SELECT c.CustomerNo FROM ItemCustomer c WHERE c.ItemID = i.NCItemInventoryID AND c.CustomerID = p_CustomerID ORDER BY c.ICID DESC LIMIT 1) AS CustomerNo,
       t.SalesTaxTypeID, t.IsTaxable, t.NCSalesTaxCodeID, EXISTS (SELECT 1 FROM KitComponent k WHERE k.KitItemID = i.NCItemInventoryID) AS HasKit,
-      g.IsSold, g.IsPurchased, g.IsUsed, i.SaleFactor AS SOConvRate, i.SaleUOMID AS SOUOM, i.PurchaseFactor AS POConvRate, i.PurchasesUOMID AS POUOM
+      ItemWOLoc(i.NCItemInventoryID) AS WOLoc, g.IsSold, g.IsPurchased, g.IsUsed, i.SaleFactor AS SOConvRate, i.SaleUOMID AS SOUOM, i.PurchaseFactor AS POConvRate, i.PurchasesUOMID AS POUOM
     FROM ItemInventory i LEFT JOIN tblMakeUseType g ON g.MakeUseTypeID = i.MakeUseTypeID
       LEFT JOIN SalesTaxCode t ON t.NCSalesTaxCodeID = i.SalesTaxCodeRef
       LEFT JOIN ItemVendor v ON v.NCItemInventoryID = i.NCItemInventoryID AND v.NCVendorID = p_VendorID
@@ -255,8 +255,7 @@ CREATE FUNCTION sp_loadsalesorder(p_DocNo integer, p_TranType integer) RETURNS S
 DECLARE lines refcursor; boms refcursor; linked refcursor; wos refcursor;
 BEGIN
   OPEN lines FOR SELECT so.*, cur.Name AS RateName, cur.Symbol, cur.Code, soi.*, i.NCItemTypeID, i.AverageCost, i.HasLotSer, i.FullName,
-      (SELECT COALESCE(pr.LocationID, 10) FROM tblBOM b JOIN tblBOMProcess p ON p.BOMID = b.BOMID LEFT JOIN tblProcess pr ON pr.ProcessID = p.ProcessID
-        WHERE b.ItemID = soi.SOIItemID ORDER BY b.BOMVer, p.BOMProcessNo DESC, p.BOMProcessID DESC LIMIT 1) AS WOLoc, i.AssetAccountRef, i.COGSAccountRef, i.SalesAccountRef, i.ExpenseAccountRef, COALESCE(i.Weight, 0) AS Weight,
+      ItemWOLoc(soi.SOIItemID) AS WOLoc, i.AssetAccountRef, i.COGSAccountRef, i.SalesAccountRef, i.ExpenseAccountRef, COALESCE(i.Weight, 0) AS Weight,
       i.BinID, i.PriceLevelID, t.IsTaxable AS SalesTaxCodeIsTaxable, i.SalesTaxCodeRef,
       sd.SOIDShipDate, sd.SOIDCntr, sil.SOILAddSeqNo, sil.SOILKitQuantity, sil.SOILCntr,
       -- RMA quantities are stored as saved (positive); the load reads them signed by the RMA factor -1.

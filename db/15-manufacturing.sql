@@ -33,6 +33,11 @@ CREATE TABLE tblBOMComponents (
   BOMComponentNo integer, CompDescription citext, QuantityPer double precision NOT NULL DEFAULT 0, IsCosted integer NOT NULL DEFAULT 1,
   IsOneTime boolean NOT NULL DEFAULT false);
 
+-- Where the last step of an item's BOM is made (an order line's WOLoc).
+CREATE FUNCTION ItemWOLoc(p_ItemID integer) RETURNS integer LANGUAGE sql AS $$
+  SELECT COALESCE(pr.LocationID, 10) FROM tblBOM b JOIN tblBOMProcess p ON p.BOMID = b.BOMID LEFT JOIN tblProcess pr ON pr.ProcessID = p.ProcessID
+  WHERE b.ItemID = p_ItemID ORDER BY b.BOMVer, p.BOMProcessNo DESC, p.BOMProcessID DESC LIMIT 1 $$;
+
 CREATE FUNCTION sp_Save_BOM(p_ItemID integer, p_Ver integer, p_Instructions citext, p_IsPhantom integer, p_CreatedBy citext, p_Created timestamp,
   p_ModifiedBy citext, p_Modified timestamp) RETURNS void LANGUAGE sql AS $$
   INSERT INTO tblBOM (ItemID, BOMVer, BOMInstructions, BOMIsPhantom, BOMCreatedBy, BOMCreatedDate, BOMLastModifiedBy, BOMLastModified)

@@ -111,6 +111,7 @@ Imports PriteNex.NCDataTypes
 
             objInfo.DefaultBin = CInt(Nlz(DSInventroy.Tables(0).Rows(0)("DefaultBin"), 0))
             objInfo.Weight = CDbl(Nlz(DSInventroy.Tables(0).Rows(0)("Weight"), 0))
+            objInfo.WOLoc = CInt(Nlz(DSInventroy.Tables(0).Rows(0)("WOLoc"), 0))
             objInfo.Cost = CDbl(Nlz(DSInventroy.Tables(0).Rows(0)("AvgCost"), 0))
 
             objInfo.QBName = DSInventroy.Tables(0).Rows(0)("QBName").ToString

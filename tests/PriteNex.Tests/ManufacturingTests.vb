@@ -233,7 +233,9 @@ Public Class ManufacturingTests
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
         so.LineItems.AddLine(lamp, "", 2)
-        Assert.True(so.CreateBatchWO(New Integer() {lamp}).Messages.Cast(Of Message).Single().Completed)
+        Dim bulb As Integer = NewItem("Lamp Bulb", 1)
+        so.LineItems.AddLine(bulb, "", 2)
+        Assert.Equal({True, False}, so.CreateBatchWO(New Integer() {lamp, bulb}).Messages.Cast(Of Message).Select(Function(m) m.Completed).ToArray())
         Dim woNo As Integer = CInt(Scalar("SELECT WODocNo FROM tblWorkOrder WHERE WOItemID = " & lamp))
         Assert.Equal(2.0, CDbl(Scalar("SELECT Quantity FROM tblDependency WHERE SourceID = " & woNo & " AND SourceTranType = 3 AND TargetID = " & so.DocNo)))
 
@@ -249,6 +251,13 @@ Public Class ManufacturingTests
             App.CompanyPrefs.SetValue("SkipStatus", "0")
         End Try
         Assert.Equal(2.0, InStock(lamp))
+
+        Dim entered As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        entered.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        entered.Customer = cust
+        entered.LineItems.AddLine(lamp, "", 3)
+        entered.BatchCreateOrders(NC_TranType.NC_TranType_WO).Process()
+        Assert.Equal(10, CInt(Scalar("SELECT WOLastLocId FROM tblWorkOrder WHERE WOItemID = " & lamp & " AND WOQtyOrdered = 3")))
     End Sub
 
     <Fact>
