@@ -540,8 +540,9 @@ Public Class Req
                                 End If
                                 POOBJ.Location = iLoc
                             End If
-                            ' The amount moves to the last ship date's dependency and is zeroed
-                            ' here so it is not ordered twice. PrevQuantity keeps what was moved.
+                            ' The amount moves to the last ship date's dependency and its ordered
+                            ' quantity, and is zeroed here so it is not ordered twice. PrevQuantity
+                            ' keeps what was moved.
                             dQty = dep.Quantity
                             dep.Quantity = 0
                             x = lineItem.ShipDates.Count : iCounter = 0
@@ -550,6 +551,7 @@ Public Class Req
                                 If iCounter = x Then
                                     If Not shipDate.Dependency.Exists(dep.Key) Then shipDate.Dependency.Add(dep)
                                     shipDate.Dependency.Item(dep.Key).Quantity = shipDate.Dependency.Item(dep.Key).Quantity + dQty
+                                    shipDate.QtyOrdered = shipDate.QtyOrdered + dQty
                                     qty = qty + dQty
                                     dep.PrevQuantity = dQty
                                     Exit For

@@ -1332,8 +1332,12 @@ Imports PriteNex.NCDataTypes
             Dim ds As DataSet = sh.GetDataSet("SELECT * FROM tblShipDoc WHERE SDID = @DocNo AND SDTranType = @TranType;" & _
                 " SELECT tblShipDocItem.*, ItemInventory.FullName, ItemInventory.NCItemTypeID, ItemInventory.HasLotSer," & _
                 " tblItemLot.ItemLotID, tblItemLot.ItemLotBinID, tblItemLot.ItemLotQty, tblItemLotNumbers.ILNoID, tblItemLotNumbers.ILNoNumber," & _
-                " tblItemLotNumbers.ILNoComment, tblItemLotNumbers.ILNoQuantity, tblItemLotNumbers.ILNoPartOf, tblItem_LotSer.Expiry, tblItem_LotSer.Description" & _
+                " tblItemLotNumbers.ILNoComment, tblItemLotNumbers.ILNoQuantity, tblItemLotNumbers.ILNoPartOf, tblItem_LotSer.Expiry, tblItem_LotSer.Description," & _
+                " tblSalesOrderItemLoc.SOILQuantity, tblSalesOrderItemLoc.SOILShipped" & _
                 " FROM tblShipDocItem INNER JOIN ItemInventory ON tblShipDocItem.SDISOILItemID = ItemInventory.NCItemInventoryID" & _
+                " LEFT JOIN tblSalesOrderItemLoc ON tblSalesOrderItemLoc.SOILSOID = tblShipDocItem.SDISOILSOID AND tblSalesOrderItemLoc.SOILSOTranTypeID = tblShipDocItem.SDISOILSOTranTypeID" & _
+                " AND tblSalesOrderItemLoc.SOILSOIDisplayOrder = tblShipDocItem.SDISOILDisplayOrder AND tblSalesOrderItemLoc.SOILSOIItemID = tblShipDocItem.SDISOILItemID" & _
+                " AND tblSalesOrderItemLoc.SOILSOIDShipDate = tblShipDocItem.SDISOILShipDate AND tblSalesOrderItemLoc.SOILAddSeqNo = tblShipDocItem.SDIAddSeqNo" & _
                 " LEFT JOIN tblItemLot ON tblItemLot.ItemLotDocNo = tblShipDocItem.SDISDID AND tblItemLot.ItemLotTranType = tblShipDocItem.SDISDTranTypeID" & _
                 " AND tblItemLot.ItemLotItemID = tblShipDocItem.SDISOILItemID AND tblItemLot.ItemLotRef3 = tblShipDocItem.SDIDisplayOrder" & _
                 " LEFT JOIN tblItemLotNumbers ON tblItemLotNumbers.ILNoItemLotID = tblItemLot.ItemLotID" & _
@@ -1352,6 +1356,7 @@ Imports PriteNex.NCDataTypes
             mFX.Parent = Me
             Location = dr("SDLocID")
             mShipTo = dr("SDShipTo")
+            If mCustomer.ShippingAddresses.DefaultAddress().SeqNum <> mShipTo Then mCustomer.LoadCustomerAddress(mShipTo)
             mShipDate = dr("SDDate")
             mClass = Nlz(dr("SDClassID"), 0)
             mShipDocRef = Nlz(dr("SDShipDocRef"), "")
@@ -1414,6 +1419,9 @@ Imports PriteNex.NCDataTypes
                     sd.StandardPrice = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDIStdPrice"), 0), mFX.ExchangeRate)
                     sd.StandardCost = GetDisplayAmount(sd.ConversionRate, Nlz(dr("SDIStdCost"), 0), mFX.ExchangeRate)
                     sd.Quantity = GetDisplayQty(sd.ConversionRate, mFactor * CDbl(dr("SDIQuantity")))
+                    ' What the order's ship-to holds and has shipped on its saved ship docs, as PrepareShipDoc sets them.
+                    sd.QtyOrdered = GetDisplayQty(sd.ConversionRate, Nlz(dr("SOILQuantity"), 0))
+                    sd.ShippedPrev = GetDisplayQty(sd.ConversionRate, Nlz(dr("SOILShipped"), 0))
                     objFlds.LoadValues(ds, 1, iRow, sd.CustomFieldTable, sd)
                     iBin = 0
                 End If

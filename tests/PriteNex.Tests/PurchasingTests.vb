@@ -126,28 +126,27 @@ Public Class PurchasingTests
     Public Sub Receipt_IsAllocatedToTheOrderWaitingOnIt()
         Dim v As Vendor = NewVendor("Allocating Vendor")
         Dim gear As Integer = NewItem("Awaited Gear")
+        Dim chain As Integer = NewItem("Awaited Chain")
+        Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & gear & ", " & v.ID & ", 3, true), (" & chain & ", " & v.ID & ", 3, true)")
         Dim cust As Integer = CustomerWithAddress("Waiting Buyer")
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
         so.Location = 10
         so.LineItems.AddLine(gear, "", 6)
-        so.Save()
+        so.LineItems.AddLine(chain, "", 4)
+        Dim req As Req = so.BatchCreateOrders(NC_TranType.NC_TranType_PO)
+        req.Process()
         Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
-        po.AddNew(NC_TranType.NC_TranType_PO)
-        po.Vendor = v.ID
-        po.LineItems.AddLine(gear, "", 6, 3)
-        po.Save()
-        Scalar("INSERT INTO tblDependency (SourceID, SourceTranType, SourceDate, SourceLineNo, DepItemID, TargetID, TargetTranType, TargetDate, TargetLineNo, Quantity) " &
-               "SELECT " & po.DocNo & ", 6, p.SOIDShipDate, 1, " & gear & ", " & so.DocNo & ", 7, s.SOIDShipDate, 1, 6 FROM tblSalesOrderShipDate p, tblSalesOrderShipDate s " &
-               "WHERE p.SOIDSOTranTypeID = 6 AND p.SOIDSOID = " & po.DocNo & " AND s.SOIDSOTranTypeID = 7 AND s.SOIDSOID = " & so.DocNo)
+        po.Load(NC_TranType.NC_TranType_PO, req.Items.Cast(Of ReqItem).First().OrderNo)
+        Assert.Equal({6.0, 4.0}, po.LineItems.Cast(Of OrderLineItem).OrderBy(Function(l) l.ItemID).Select(Function(l) l.QtyOrdered).ToArray())
         po.Sent = True
         Dim receipt As ReceiveItems = po.Receive("Receive")
         receipt.Save()
         receipt.AllocateDeps(Admin())
-        Dim sdid As Object = Scalar("SELECT SDISDID FROM tblShipDocItem WHERE SDISDTranTypeID = 4 AND SDISOILSOID = " & so.DocNo)
-        Assert.NotNull(sdid)
-        Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotDocNo = " & CInt(sdid))))
+        Dim sdid As Object = Scalar("SELECT MIN(SDISDID) FROM tblShipDocItem WHERE SDISDTranTypeID = 4 AND SDISOILSOID = " & so.DocNo)
+        Assert.Equal(-6.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotItemID = " & gear & " AND ItemLotDocNo = " & CInt(sdid))))
+        Assert.Equal(-4.0, CDbl(Scalar("SELECT SUM(ItemLotQty) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotItemID = " & chain & " AND ItemLotDocNo = " & CInt(sdid))))
     End Sub
 
     <Fact>

@@ -54,6 +54,22 @@ Public Class ShipDocTests
     End Sub
 
     <Fact>
+    Public Sub ShipDoc_ToASecondShipToIsReloadedAndSaved()
+        Dim so As SalesOrder = StockedOrder("Docked Widget")
+        Scalar("INSERT INTO tblAddresses (AddSourceID, AddSeqNo, AddDefault, AddTitle) VALUES (" & so.Customer & ", 2, 0, 'Dock')")
+        Dim shipDate As Date = so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate
+        so.LineItems(1).ShipDates.ItemByIndex(1).ShipToAddr.Add(2, 2)
+        Dim sd As ShipDoc = so.PrepareShipDoc(shipDate, 2, 10)
+        sd.LineItems(1).FillBins.Add(10).Quantity = 2
+        Assert.True(sd.Save())
+        Dim again As New ShipDoc(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(NC_TranType.NC_TranType_Shipping, sd.DocNo, True)
+        again.Memo = "to the dock"
+        Assert.True(again.Save())
+        Assert.Equal(2, CInt(Scalar("SELECT SDShipTo FROM tblShipDoc WHERE SDTranType = 4 AND SDID = " & sd.DocNo)))
+    End Sub
+
+    <Fact>
     Public Sub Return_TakesBackWhatWasShipped_AndHeldOrdersAreRefused()
         Dim so As SalesOrder = StockedOrder("Returned Widget")
         Dim item As Integer = so.LineItems(1).ItemID
