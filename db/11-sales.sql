@@ -409,15 +409,32 @@ BEGIN
   RETURN NEXT orders;
 END $$;
 -- Open order lines of a customer that a ship doc (its sales orders) or a customer return (its RMAs)
--- may take, for one ship-to when given: the custom-field map from order lines to doc lines (1), and
--- the lines with what is left to ship and what is available (2).
+-- may take, or of a vendor that a receipt (2: its purchase orders) may take, for one ship-to when given:
+-- the custom-field map from order lines to doc lines (1), and the lines with what is left to ship and
+-- what is available (2), at the receipt's location.
 CREATE FUNCTION sp_LoadOrderLineAddList(p_TranType integer, p_NameID integer, p_ShipTo integer DEFAULT NULL, p_LocID integer DEFAULT NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE map refcursor; lines refcursor;
 BEGIN
   OPEN map FOR SELECT s.NCField AS FromField, t.NCField AS ToField FROM refCustomFields s JOIN refCustomFields t ON t.QBField = s.QBField
-    WHERE s.NCTable = 'tblSalesOrderItem' AND t.NCTable = 'tblShipDocItem';
+    WHERE s.NCTable = CASE p_TranType WHEN 2 THEN 'tblPOItem' ELSE 'tblSalesOrderItem' END
+      AND t.NCTable = CASE p_TranType WHEN 2 THEN 'tblBillItem' ELSE 'tblShipDocItem' END;
   RETURN NEXT map;
+  IF p_TranType = 2 THEN
+    OPEN lines FOR SELECT po.POFXRate, poi.*, sil.*, i.NCItemTypeID, i.HasLotSer, i.FullName,
+        COALESCE((SELECT b.BinID FROM tblBin b WHERE b.BinID = i.BinID AND b.LocID = COALESCE(p_LocID, 10)),
+                 (SELECT b.BinID FROM tblBin b WHERE b.LocID = COALESCE(p_LocID, 10) ORDER BY b.IsDefault DESC, b.BinID LIMIT 1)) AS DefaultBin,
+        COALESCE((SELECT a.Quantity - a.Unavail FROM sp_GetItemAvailable(i.NCItemInventoryID::citext, NULL, 0, 1, p_LocID) a), 0) AS Available
+      FROM tblPO po JOIN tblPOItem poi ON poi.POIPOID = po.POID AND poi.POITranID = po.POTranID
+        JOIN tblSalesOrderItemLoc sil ON sil.SOILSOID = po.POID AND sil.SOILSOTranTypeID = po.POTranID
+          AND sil.SOILSOIDisplayOrder = poi.POISeqNo AND sil.SOILSOIItemID = poi.POIItemID
+        JOIN ItemInventory i ON i.NCItemInventoryID = poi.POIItemID
+      WHERE po.POTranID = 6 AND po.POVendorID = p_NameID AND NOT poi.POIIsCleared
+        AND sil.SOILQuantity > sil.SOILShipped AND (p_ShipTo IS NULL OR sil.SOILAddSeqNo = p_ShipTo)
+      ORDER BY po.POID, poi.POISeqNo, sil.SOILSOIDShipDate;
+    RETURN NEXT lines;
+    RETURN;
+  END IF;
   OPEN lines FOR SELECT soi.*, sil.*, i.NCItemTypeID, i.AverageCost, i.HasLotSer, i.FullName,
       COALESCE((SELECT b.BinID FROM tblBin b WHERE b.BinID = i.BinID AND b.LocID = so.SOShipFromID),
                (SELECT b.BinID FROM tblBin b WHERE b.LocID = COALESCE(so.SOShipFromID, 10) ORDER BY b.IsDefault DESC, b.BinID LIMIT 1)) AS DefaultBin,

@@ -159,7 +159,8 @@ Public Class Lots
                         .Descrip = Nlz(DS.Tables(0).Rows(0)("Description"), "")
                         ' A null expiry falls back to today.
                         .Expiry = Nlz(DS.Tables(0).Rows(0)("Expiry"), Date.Now)
-                        Call App.CustomFields.LoadValues(DS, .CustomFieldTable, oLot.ItemLot)
+                        ' In parentheses the lot's object is passed by value: no write-back through the ItemLot setter.
+                        Call App.CustomFields.LoadValues(DS, .CustomFieldTable, (oLot.ItemLot))
                     Else
                         ' For example, DefaultExpiryDays = 30 gives an expiry 30 days from now; a
                         ' missing preference gives today.

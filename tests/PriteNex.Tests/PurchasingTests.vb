@@ -47,6 +47,8 @@ Public Class PurchasingTests
         again.Load(NC_TranType.NC_TranType_PO, po.DocNo)
         again.Sent = True
         Dim receipt As ReceiveItems = again.Receive("Receive")
+        Dim open As FillLineItems = New OrderLineAddList(Admin(), App.CompanyPrefs, App.CustomFields).Load(NC_TranType.NC_TranType_Bill, v.ID)
+        Assert.Equal({20.0, CDbl(po.DocNo)}, {open.colItems(1).QtyOrdered, CDbl(open.colItems(1).OrderRef.DocNo)})
         Assert.Equal(20.0, receipt.LineItems.colItems(1).Quantity)
         Assert.True(receipt.Save())
         Assert.Equal(20.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & bolt)))

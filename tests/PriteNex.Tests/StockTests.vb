@@ -100,6 +100,12 @@ Public Class StockTests
     Public Sub Count_IsEnteredSavedFinalisedAndUndone()
         Dim gear As Integer = NewItem("Counted Gear")
         StockIn(gear, 8)
+        Dim rivet As Integer = NewItem("Counted Rivet", True)
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        adj.LineItems.AddLine(rivet).FillBins(1).Lots.AddLot("C-1", "", Nothing, 5)
+        adj.Save()
 
         Dim cnt As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
         cnt.AddNew()
@@ -108,6 +114,7 @@ Public Class StockTests
         Dim line As CountItem = cnt.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = gear)
         Assert.Equal(8.0, line.Quantity)
         line.NewQty = 6
+        cnt.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = rivet).NewQty = 4
         Assert.True(cnt.Save())
         Dim docNo As Integer = cnt.DocNo
         Dim again As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
@@ -115,6 +122,7 @@ Public Class StockTests
         Assert.Equal(6.0, again.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = gear).NewQty)
         Assert.True(again.Finalize_Renamed())
         Assert.Equal(6.0, OnHand(gear))
+        Assert.Equal(4.0, OnHand(rivet))
         Dim finalised As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
         finalised.Load(docNo)
         Assert.NotEqual(0, finalised.AdjID)
