@@ -843,6 +843,7 @@ Imports PriteNex.cDAL
             If ItemKit IsNot Nothing AndAlso ItemKit.HasChanged Then Return True
             If Not ItemRelations Is Nothing AndAlso ItemRelations.HasChanged Then Return True
             If Not ItemImages Is Nothing AndAlso ItemImages.HasChanged Then Return True
+            If Not Vendors Is Nothing AndAlso Vendors.HasChanged Then Return True
             Return False
         End Get
     End Property

@@ -223,7 +223,8 @@ Error_Handler:
     End Function
 
     Public Function Save(Optional ByVal Conn As SqlConnection = Nothing, Optional ByVal Tran As SqlTransaction = Nothing) As Boolean
-        ' Removed images are deleted from tblItemImages, new ones inserted and changed ones rewritten.
+        ' Removed images are deleted from tblItemImages, new ones (ID 0, as Add and Item.CopyFrom leave
+        ' them) inserted and changed ones rewritten.
         Dim db As New SQLHelper(Conn Is Nothing)
         Try
             For Each o As ItemImage In colDelImages
@@ -232,7 +233,7 @@ Error_Handler:
             For Each o As ItemImage In colImages
                 Dim params As SqlParameter() = {New SqlParameter("@ItemID", mParent.ID), New SqlParameter("@Name", o.Name), _
                     New SqlParameter("@Path", o.Path), New SqlParameter("@IsDefault", o.IsDefault), New SqlParameter("@ID", o.ID)}
-                If Not o.ExistsInDatabase Then
+                If o.ID = 0 Then
                     o.ID = CInt(db.ExecScalar("INSERT INTO tblItemImages (ItemID, PicName, PicPath, IsDefault) VALUES (@ItemID, @Name, @Path, @IsDefault); SELECT @@IDENTITY", Conn, Tran, params))
                     o.ExistsInDatabase = True
                 ElseIf o.HasChanged Then

@@ -804,9 +804,9 @@ Public Class ReceiveItems
                 End If
             Next
 
-            ' Line quantities are recorded as the previous quantities, and the load-time change
-            ' flags are cleared after the load.
-            LineItems.UpdatePrevQty(False)
+            ' Line quantities and costs are recorded as the previous ones (the average cost takes
+            ' them out on the next save), and the load-time change flags are cleared after the load.
+            LineItems.UpdatePrevQty(True)
 
             ResetConvRate()
 
@@ -1278,7 +1278,7 @@ Public Class ReceiveItems
                         oAvail = Nothing
                     End Try
 
-                    LineItems.UpdatePrevQty(False)
+                    LineItems.UpdatePrevQty(True)
                     Save = True
                     m_IsNew = False
                     HasChanged = False

@@ -141,16 +141,18 @@ Module modCosting
         Dim oldValue As Double = QOH * avgCost
         Dim sSQL As String
 
+        ' QOH holds the line's earlier posting (OriginalQty at the original cost, kept in
+        ' QuantityPer), which is taken out first: oldQOH is what is on hand without it.
         If FI.OriginalQty <> 0 Then
-            oldQOH = QOH + FI.OriginalQty
+            oldQOH = QOH - FI.OriginalQty
             ' With nothing left on hand after the reversal, the old value is dropped and only the
             ' new fill's cost counts.
-            If QOH = 0 Then
+            If oldQOH = 0 Then
                 avgCost = 0
                 newValue = 0
             Else
-                newValue = avgCost * oldQOH - FI.OriginalQty * FI.QuantityPer
-                avgCost = newValue / QOH
+                newValue = avgCost * QOH - FI.OriginalQty * FI.QuantityPer
+                avgCost = newValue / oldQOH
             End If
         Else
             oldQOH = QOH
@@ -158,7 +160,7 @@ Module modCosting
         End If
 
 
-        newQOH = QOH + FI.Quantity
+        newQOH = oldQOH + FI.Quantity
         ' A zero resulting quantity sets the cost to 0 instead of dividing by zero.
         If newQOH = 0 Then
             avgCost = 0

@@ -66,6 +66,11 @@ Public Class ItemTests
         again.Save()
         Assert.Equal("Galvanised bracket", Loaded(it.ID).SalesDesc)
         Assert.Equal(0, Loaded(it.ID).ItemImages.Count)
+
+        Dim vendorOnly As Item = Loaded(it.ID)
+        vendorOnly.Vendors(vendor).Cost = 4.5
+        Assert.True(vendorOnly.Save())
+        Assert.Equal(4.5, Loaded(it.ID).Vendors(vendor).Cost)
     End Sub
 
     <Fact>
@@ -173,6 +178,8 @@ Public Class ItemTests
         source.Price = 7
         source.Weight = 2
         source.Vendors.Add(vendor, "SRC", 3, 1, 1, 0, True)
+        source.ItemImages.Add("front", "/images/front.png")
+        source.ItemImages.Add("back", "/images/back.png")
         source.Save()
         Dim copy As Item = NewItem()
         copy.Name = "Copied Part"
@@ -184,6 +191,8 @@ Public Class ItemTests
         Assert.Equal(2.0, again.Weight)
         Assert.Equal("SRC", again.Vendors(vendor).PartNo)
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM ItemVendor WHERE NCItemInventoryID = " & source.ID)))
+        Assert.Equal("/images/back.png", again.ItemImages("back").Path)
+        Assert.Equal(2, Loaded(source.ID).ItemImages.Count)
         Assert.Throws(Of Exception)(Sub() again.CopyFrom(again))
 
         Dim kit As Item = NewItem()

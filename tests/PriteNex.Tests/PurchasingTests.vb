@@ -75,6 +75,33 @@ Public Class PurchasingTests
     End Sub
 
     <Fact>
+    Public Sub Bill_ReSavedTakesItsEarlierPostingOutOfTheAverageCost()
+        Dim v As Vendor = NewVendor("Costing Vendor")
+        Dim cog As Integer = NewItem("Costed Cog")
+        Dim bill As ReceiveItems = Nothing
+        For Each cost As Double In {2.0, 4.0}
+            bill = New ReceiveItems(Admin(), App.CompanyPrefs, App.CustomFields)
+            bill.AddNew(NC_TranType.NC_TranType_Bill)
+            bill.Vendor = v.ID
+            With bill.LineItems.AddLine(cog)
+                .Cost = cost
+                .FillBins(1).Quantity = 10
+            End With
+            Assert.True(bill.Save())
+        Next
+        Dim average = Function() CDbl(Scalar("SELECT AverageCost FROM ItemInventory WHERE NCItemInventoryID = " & cog))
+        Assert.Equal(3.0, average(), 4)
+        Dim again As New ReceiveItems(Admin(), App.CompanyPrefs, App.CustomFields)
+        again.Load(NC_TranType.NC_TranType_Bill, bill.DocNo)
+        again.LineItems.colItems(1).FillBins(1).Quantity = 20
+        Assert.True(again.Save())
+        Assert.Equal(100 / 30, average(), 4)
+        again.Memo = "checked"
+        Assert.True(again.Save())
+        Assert.Equal(100 / 30, average(), 4)
+    End Sub
+
+    <Fact>
     Public Sub RequestForPrice_BecomesAPurchaseOrder_AndSendingNeedsTheRight()
         Dim v As Vendor = NewVendor("Quote Works")
         Dim rfp As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
