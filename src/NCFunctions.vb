@@ -27,12 +27,16 @@ Namespace NCFunctions
         End Sub
 
         ''' <summary>
-        ''' Picks every step of the session's work order (WorkOrder.PickAll); False when the session
-        ''' holds no work order, so there is nothing to pick.
+        ''' Picks every step of the session's work order (WorkOrder.PickAll), or of the work order of
+        ''' the session's step, which then becomes the session's object; False when the session holds
+        ''' neither, so there is nothing to pick.
         ''' </summary>
         Public Function Pick() As Boolean
-            Dim wo As PriteNex.WorkOrder = TryCast(CType(App.Sessions.Item(mTicket), SessionObjects).objShare, PriteNex.WorkOrder)
+            Dim share As Object = CType(App.Sessions.Item(mTicket), SessionObjects).objShare
+            Dim wo As PriteNex.WorkOrder = TryCast(share, PriteNex.WorkOrder)
+            If TypeOf share Is PriteNex.WOProcess Then wo = CType(share, PriteNex.WOProcess).WorkOrder
             If wo Is Nothing Then Return False
+            wo.Activate()
             wo.PickAll()
             Return True
         End Function

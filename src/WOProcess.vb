@@ -34,6 +34,8 @@ Imports System.Runtime.InteropServices
     Private mIsLoaded As Boolean
     Private mAssignProcess As PriteNex.AssignProcess
     Private objShare As Object
+    ' The work order the step was loaded into (WOProcesses.Load), which WorkOrderManager picks for.
+    Friend WorkOrder As WorkOrder
     '
     '*****************************************************************************************
     '   Property:   AssignedTime

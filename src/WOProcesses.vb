@@ -287,6 +287,7 @@ Imports System.Web.SessionState
             .TimePer = .TimeToComplete  'reset as UOM changes
             If Not objSession.objShare Is Nothing Then
                 If TypeName(objSession.objShare) = "WorkOrder" Then
+                    .WorkOrder = objSession.objShare
                     Dim lngQty As Object
                     lngQty = objSession.objShare.QtyOrdered
                     If lngQty <> 0 Then
