@@ -98,13 +98,15 @@ END $$;
 
 -- The status of a work order's steps (finished when ended, in production when started, ready when every
 -- component is picked, else waiting) and of the order: that of its first unfinished step, finished when
--- every step is, ready when it has none.
+-- every step is (when it first is, its finished date), ready when it has none.
 CREATE FUNCTION sp_UpdateProcessStatus(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$
   UPDATE tblWOProcess p SET WOPStatus = CASE WHEN p.WOPDateTimeEnded IS NOT NULL THEN 7 WHEN p.WOPDateTimeStarted IS NOT NULL THEN 6
       WHEN NOT EXISTS (SELECT 1 FROM tblWOComponent c WHERE c.WOPID = p.WOPID AND c.WOCQtyUsed < c.WOCQtyRequired) THEN 5 ELSE 4 END
   FROM tblWorkOrder w WHERE w.WOID = p.WOID AND w.WODocNo = p_DocNo AND w.WOTranType = p_TranType;
   UPDATE tblWorkOrder w SET WOStatus = CASE WHEN NOT EXISTS (SELECT 1 FROM tblWOProcess p WHERE p.WOID = w.WOID) THEN 5
       ELSE COALESCE((SELECT p.WOPStatus FROM tblWOProcess p WHERE p.WOID = w.WOID AND p.WOPStatus <> 7 ORDER BY p.WOPDisplayOrder, p.WOPID LIMIT 1), 7) END
+  WHERE w.WODocNo = p_DocNo AND w.WOTranType = p_TranType;
+  UPDATE tblWorkOrder w SET WOFinishedDate = CASE WHEN w.WOStatus = 7 THEN COALESCE(w.WOFinishedDate, localtimestamp) END
   WHERE w.WODocNo = p_DocNo AND w.WOTranType = p_TranType $$;
 -- A work order's components not yet used take their items' current average cost.
 CREATE FUNCTION sp_UpdateWOAvgCost(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$

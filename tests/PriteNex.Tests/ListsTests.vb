@@ -121,18 +121,38 @@ Public Class ListsTests
 
     <Fact>
     Public Sub WorkOrderFigures_ComeFromFinishedOrders()
+        ' The seeded 'Assemble' is the first process (ID 1), the step whose time the repair figure counts.
         Dim ids = Seeded.Value
-        Using db As New SQLHelper
-            Dim wo As Integer = CInt(db.ExecScalar("INSERT INTO tblWorkOrder (WODocNo, WOTranType, WOItemID, WOQtyProduced, WOFinishedDate) VALUES (900, 3, " & ids(2) & ", 2, getdate()); SELECT SCOPE_IDENTITY()"))
-            Dim wop As Integer = CInt(db.ExecScalar("INSERT INTO tblWOProcess (WOID, WOProcessID, WOPTimeToActual) VALUES (" & wo & ", 1, 3.5); SELECT SCOPE_IDENTITY()"))
-            db.ExecNonQuery("INSERT INTO tblWOComponent (WOPID, WOCItemID, WOCQtyUsed, WOCStandardCost) VALUES (" & wop & ", " & ids(2) & ", 4, 5)")
-            Dim lot As Integer = CInt(db.ExecScalar("INSERT INTO tblItemLot (ItemLotDocNo, ItemLotTranType, ItemLotItemID, ItemLotBinID, ItemLotQty) VALUES (900, 3, " & ids(2) & ", 10, 2); SELECT SCOPE_IDENTITY()"))
-            db.ExecNonQuery("INSERT INTO tblItemLotNumbers (ILNoItemLotID, ILNoNumber, ILNoQuantity) VALUES (" & lot & ", 'SN-1', 1)")
-        End Using
-        Assert.Equal(3.5, CDbl(CType(ComboListManager.GetAvgRepairTime(ids(2)), DataTable).Rows(0)("AvgRepairTime")))
-        Assert.Equal(10D, CDec(CType(ComboListManager.GetAvgWOItemCost(ids(2)), DataTable).Rows(0)("AvgCost")))
-        Assert.Equal(900, ComboListManager.GetWoInfo("SN-1").Rows(0)("WODocNo"))
-        Assert.Contains(ComboListManager.GetWOItemHistory(New DropDownList, ids(2)).Items.Cast(Of ListItem)(), Function(li) li.Value = "SN-1")
+        Scalar("UPDATE tblProcess SET LocationID = 10 WHERE ProcessID = 1")
+        Dim part As Integer = Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, AverageCost) VALUES ('Repair Part', 'Repair Part', 10, 1, 1, 5); SELECT @@IDENTITY")
+        StockIn(part, 20)
+        Dim unit As New Item(Admin(), App.CompanyPrefs, App.CustomFields)
+        unit.AddNew()
+        unit.Name = "Repaired Unit"
+        unit.GroupID = 3
+        unit.HasLotSer = True
+        unit.ItemBOM.Processes.Load(0, 1, 10, "", "Repair", 3, 4).Components.Load(0, part, "Repair Part", 2, "parts", 1, 1, 1, 2, NC_ItemType.NC_ItemType_InventoryPart)
+        unit.Save()
+        Dim docNo As Integer
+        For Each hours As Integer In {2, 4}
+            Dim wo As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
+            wo.AddNew(NC_TranType.NC_TranType_WO)
+            wo.ItemID = unit.ID
+            wo.QtyOrdered = 1
+            wo.FillInfo.FillBins.Add(10).Lots.AddLot("SN-" & hours, "", Date.MinValue, 1, "", "", "", "", "", "", True, False, Nothing, Nothing)
+            Dim repair As WOProcess = wo.Processes.Cast(Of WOProcess).Single()
+            repair.AssignedTime.Add(New AssignProcessTime With {.CategoryId = 1, .NameID = 1, .StartDt = #1/6/2026 8:00#, .EndDt = #1/6/2026 8:00#.AddHours(hours)})
+            repair.PropigateTimeValues()
+            Assert.True(wo.Save())
+            wo.PickAll()
+            wo.ChangeStatus(1, NC_Status.NC_Status_InProduction)
+            Assert.True(wo.FinishAll())
+            docNo = wo.DocNo
+        Next
+        Assert.Equal(3.0, CDbl(CType(ComboListManager.GetAvgRepairTime(unit.ID), DataTable).Rows(0)("AvgRepairTime")))
+        Assert.Equal(10D, CDec(CType(ComboListManager.GetAvgWOItemCost(unit.ID), DataTable).Rows(0)("AvgCost")))
+        Assert.Equal(docNo, ComboListManager.GetWoInfo("SN-4").Rows(0)("WODocNo"))
+        Assert.Contains(ComboListManager.GetWOItemHistory(New DropDownList, unit.ID).Items.Cast(Of ListItem)(), Function(li) li.Value = "SN-2")
     End Sub
 
     <Fact>
