@@ -8,20 +8,38 @@ Imports DataDynamics.ActiveReports
 ''' </summary>
 <Collection("Database")>
 Public Class ReportTests
-    Private Shared ReadOnly Seeded As New Lazy(Of Integer)(AddressOf Seed)
+    Private Shared ReadOnly Seeded As New Lazy(Of Integer())(AddressOf Seed)
 
     Public Sub New()
         Host.Start()
     End Sub
 
-    ''' <summary>Orders of one customer at the user's location, at no known location, and in the future; returns a sales rep.</summary>
-    Private Shared Function Seed() As Integer
+    ''' <summary>
+    ''' Orders of one customer entered through SalesOrder while there are two locations: at the default
+    ''' ship-from (none given), at a location since removed, and in the future; returns a sales rep and
+    ''' the order numbers.
+    ''' </summary>
+    Private Shared Function Seed() As Integer()
         Dim rep As Integer = CInt(Scalar("INSERT INTO SalesRep (Name) VALUES ('Rory'); SELECT @@IDENTITY"))
-        Dim cust As Integer = CInt(Scalar("INSERT INTO Customer (Name, FullName) VALUES ('Report Buyer', 'Report Buyer'); SELECT @@IDENTITY"))
-        Scalar("INSERT INTO tblSalesOrder (SOID, SOTranTypeID, SOCustomerID, SOShipFromID, SOSalesRepID, SOOrderDate, SOAmount) VALUES " &
-               "(9001, 1, " & cust & ", 10, " & rep & ", '2026-01-05 10:30', 250), (9002, 1, " & cust & ", 10, NULL, '2026-02-01', 0.5), " &
-               "(9003, 1, " & cust & ", 11, " & rep & ", '2026-01-06', 99), (9004, 1, " & cust & ", 10, " & rep & ", '2999-01-01', 75)")
-        Return rep
+        Dim cust As Integer = CustomerWithAddress("Report Buyer")
+        Dim item As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID) VALUES ('Reported', 'Reported', 10, 1, 1); SELECT @@IDENTITY"))
+        Dim enter = Function(salesRep As Integer, orderDate As Date, amount As Double, location As Integer)
+                        Dim so As New SalesOrder(Host.Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+                        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+                        so.Customer = cust
+                        so.SalesRep = salesRep
+                        so.OrderDate = orderDate
+                        If location <> 0 Then so.Location = location
+                        so.LineItems.AddLine(item, "", 1, amount)
+                        Assert.True(so.Save())
+                        Return so.DocNo
+                    End Function
+        Dim annex As Integer = CInt(Scalar("INSERT INTO tblLocations (LocLocation) VALUES ('Report Annex'); SELECT @@IDENTITY"))
+        Try
+            Return {rep, enter(rep, #1/5/2026 10:30#, 250, 0), enter(0, #2/1/2026#, 0.5, 0), enter(rep, #1/6/2026#, 99, annex), enter(rep, #1/1/2999#, 75, 0)}
+        Finally
+            Scalar("DELETE FROM tblLocations WHERE LocID = " & annex)
+        End Try
     End Function
 
     Private Shared Function Admin() As ValraRen
@@ -59,7 +77,8 @@ Public Class ReportTests
 
     <Fact>
     Public Sub BuildQueryString_AppliesFiltersSortsAndTheUsersLimits()
-        Dim rep As Integer = Seeded.Value
+        Dim rep As Integer = Seeded.Value(0)
+        Dim orders = Seeded.Value
         Dim rpt As New aoReport(Admin(), App.CompanyPrefs)
         rpt.GetReport("Sales Orders")
         rpt.Fields("OrderDate").Operator_Renamed = "From"
@@ -68,7 +87,7 @@ Public Class ReportTests
         Dim sql As String = rpt.BuildQueryString(False)
         Assert.Contains("[Location] = 'Main Warehouse'", sql)
         Assert.EndsWith("ORDER BY [OrderDate]", sql)
-        Assert.Equal({9001}, Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).ToArray())
+        Assert.Equal({orders(1)}, Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).ToArray())
 
         Dim repID As Integer = CInt(Scalar("INSERT INTO [User] (UserName, SalesRepID) VALUES ('Rep user', " & rep & "); SELECT @@IDENTITY"))
         Dim forRep As New aoReport(App.GetUserObject(Host.SignIn("rep@example.com", repID)), App.CompanyPrefs)
@@ -77,20 +96,20 @@ Public Class ReportTests
         sql = forRep.BuildQueryString(False)
         Assert.StartsWith("SELECT  TOP 20 ", sql)
         Assert.Contains("AND SalesRepID = " & rep, sql)
-        Assert.Equal({9001, 9003, 9004}, Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).OrderBy(Function(i) i).ToArray())
+        Assert.Equal({orders(1), orders(3), orders(4)}, Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).OrderBy(Function(i) i).ToArray())
     End Sub
 
     <Fact>
     Public Sub BuildQueryString_RunsTheReportProcedureForTheUser()
-        Seeded.Value.ToString()
+        Dim orders = Seeded.Value
         Dim rpt As New aoReport(Admin(), App.CompanyPrefs)
         Assert.Equal("", rpt.GetReport("Sales Orders To Date"))
         Dim sql As String = rpt.BuildQueryString(False)
         Assert.Contains(" FROM sp_rptSalesOrdersToDate_1 ", sql)
         Dim ids = Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).ToArray()
-        Assert.Contains(9001, ids)
-        Assert.DoesNotContain(9004, ids)
-        Assert.DoesNotContain(9003, ids)
+        Assert.Contains(orders(1), ids)
+        Assert.DoesNotContain(orders(4), ids)
+        Assert.DoesNotContain(orders(3), ids)
     End Sub
 
     <Fact>
