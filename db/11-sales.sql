@@ -105,29 +105,28 @@ RETURNS TABLE (NCCurrencyID integer, Name citext, ExchangeRate double precision,
   WHERE c.NCCurrencyID = CASE p_NameTypeID WHEN 20 THEN (SELECT Currency FROM Customer WHERE NCCustomerID = p_NameID)
                                            WHEN 30 THEN (SELECT Currency FROM Vendor WHERE NCVendorID = p_NameID) END $$;
 
+-- A price under an active customer price level: a percentage up or down (company wide or customer price),
+-- a percentage over average cost (customer cost plus) or the item's own price (customer item); else as given.
+CREATE FUNCTION LevelPrice(p_LevelID integer, p_ItemID integer, p_Price numeric, p_AverageCost numeric) RETURNS numeric LANGUAGE sql AS $$
+  SELECT COALESCE((SELECT CASE WHEN l.PriceLevelTypeID IN (10, 20) THEN p_Price * (1 + l.Rate / 100)::numeric
+      WHEN l.PriceLevelTypeID = 30 THEN p_AverageCost * (1 + l.Rate / 100)::numeric
+      WHEN l.PriceLevelTypeID = 40 THEN COALESCE((SELECT d.Rate::numeric FROM tblPriceLevelDetail d WHERE d.PriceLevelID = l.PriceLevelID AND d.DetailID = p_ItemID), p_Price) END
+    FROM tblPriceLevel l WHERE l.PriceLevelID = p_LevelID AND l.IsActive), p_Price) $$;
+
 -- The selling price of a quantity of an item for a customer, in the currency of the exchange rate:
 -- the item's price, or its volume bracket (the item's price level: DetailID is the least quantity and
--- Rate the price); then the customer's price level: a percentage up or down (company wide or customer
--- price), a percentage over average cost (customer cost plus) or the item's own price (customer item).
+-- Rate the price); then the customer's price level (LevelPrice).
 CREATE FUNCTION sp_GetPrice(p_ItemID integer, p_Qty double precision, p_CustomerID integer DEFAULT NULL, p_CurrencyID integer DEFAULT NULL,
   p_ExchangeRate double precision DEFAULT NULL, p_Unused integer DEFAULT NULL, p_KitSelectionID integer DEFAULT NULL)
 RETURNS TABLE (Price numeric) LANGUAGE plpgsql AS $$
-DECLARE item ItemInventory%ROWTYPE; lvl tblPriceLevel%ROWTYPE; v numeric;
+DECLARE item ItemInventory%ROWTYPE; v numeric;
 BEGIN
   SELECT * INTO item FROM ItemInventory WHERE NCItemInventoryID = p_ItemID;
   Price := item.Price;
   SELECT d.Rate INTO v FROM tblPriceLevel l JOIN tblPriceLevelDetail d ON d.PriceLevelID = l.PriceLevelID
     WHERE l.PriceLevelID = item.PriceLevelID AND l.PriceLevelTypeID = 60 AND d.DetailID <= COALESCE(p_Qty, 1) ORDER BY d.DetailID DESC LIMIT 1;
   Price := COALESCE(v, Price);
-  SELECT l.* INTO lvl FROM Customer c JOIN tblPriceLevel l ON l.PriceLevelID = c.PriceNameID WHERE c.NCCustomerID = p_CustomerID AND l.IsActive;
-  IF lvl.PriceLevelTypeID IN (10, 20) THEN
-    Price := Price * (1 + lvl.Rate / 100);
-  ELSIF lvl.PriceLevelTypeID = 30 THEN
-    Price := item.AverageCost * (1 + lvl.Rate / 100);
-  ELSIF lvl.PriceLevelTypeID = 40 THEN
-    SELECT d.Rate INTO v FROM tblPriceLevelDetail d WHERE d.PriceLevelID = lvl.PriceLevelID AND d.DetailID = p_ItemID;
-    Price := COALESCE(v, Price);
-  END IF;
+  Price := LevelPrice((SELECT c.PriceNameID FROM Customer c WHERE c.NCCustomerID = p_CustomerID), p_ItemID, Price, item.AverageCost);
   IF COALESCE(p_ExchangeRate, 0) <> 0 THEN Price := Price / p_ExchangeRate; END IF;
   Price := round(Price, 4);
   RETURN NEXT;
@@ -146,9 +145,7 @@ RETURNS TABLE (PriceLevel citext, Qty double precision, Price numeric) LANGUAGE 
     SELECT l.Name, d.DetailID, d.Rate::numeric, 1 FROM item i JOIN tblPriceLevel l ON l.PriceLevelID = i.PriceLevelID AND l.PriceLevelTypeID = 60
       JOIN tblPriceLevelDetail d ON d.PriceLevelID = l.PriceLevelID
     UNION ALL
-    SELECT l.Name, p_Qty, CASE WHEN l.PriceLevelTypeID IN (10, 20) THEN i.Price * (1 + l.Rate / 100)::numeric
-      WHEN l.PriceLevelTypeID = 30 THEN i.AverageCost * (1 + l.Rate / 100)::numeric
-      ELSE COALESCE((SELECT d.Rate::numeric FROM tblPriceLevelDetail d WHERE d.PriceLevelID = l.PriceLevelID AND d.DetailID = p_ItemID), i.Price) END, 2
+    SELECT l.Name, p_Qty, LevelPrice(l.PriceLevelID, p_ItemID, i.Price, i.AverageCost), 2
     FROM item i, tblPriceLevel l WHERE l.IsActive AND l.PriceLevelTypeID IN (10, 20, 30, 40))
   SELECT PriceLevel, Qty, round(CASE WHEN COALESCE(p_ExchangeRate, 0) <> 0 THEN Price / p_ExchangeRate::numeric ELSE Price END, 4)
   FROM prices ORDER BY Ord, Qty, PriceLevel $$;
@@ -192,8 +189,7 @@ LANGUAGE plpgsql AS $$
 DECLARE info refcursor;
 BEGIN
   OPEN info FOR SELECT i.*, i.SalesDesc AS SODesc, i.PurchaseDesc AS PODesc, i.AverageCost AS AvgCost, i.FullName AS QBName,
-      COALESCE((SELECT b.BinID FROM tblBin b WHERE b.BinID = i.BinID AND b.LocID = p_LocID),
-               (SELECT b.BinID FROM tblBin b WHERE b.LocID = p_LocID ORDER BY b.IsDefault DESC, b.BinID LIMIT 1)) AS DefaultBin,
+      (SELECT d.BinID FROM sp_GetDefaultBin(i.NCItemInventoryID, p_LocID) d) AS DefaultBin,
       v.VendorPartNO AS VendorPartNo, v.NCVendorID AS VendorID, v.Cost, v.OrderIncrement, v.MinOrder,
       (SELECT c.CustomerNo FROM ItemCustomer c WHERE c.ItemID = i.NCItemInventoryID AND c.CustomerID = p_CustomerID ORDER BY c.ICID DESC LIMIT 1) AS CustomerNo,
       t.SalesTaxTypeID, t.IsTaxable, t.NCSalesTaxCodeID, EXISTS (SELECT 1 FROM KitComponent k WHERE k.KitItemID = i.NCItemInventoryID) AS HasKit,
@@ -422,8 +418,7 @@ BEGIN
   RETURN NEXT map;
   IF p_TranType = 2 THEN
     OPEN lines FOR SELECT po.POFXRate, poi.*, sil.*, i.NCItemTypeID, i.HasLotSer, i.FullName,
-        COALESCE((SELECT b.BinID FROM tblBin b WHERE b.BinID = i.BinID AND b.LocID = COALESCE(p_LocID, 10)),
-                 (SELECT b.BinID FROM tblBin b WHERE b.LocID = COALESCE(p_LocID, 10) ORDER BY b.IsDefault DESC, b.BinID LIMIT 1)) AS DefaultBin,
+        (SELECT d.BinID FROM sp_GetDefaultBin(i.NCItemInventoryID, COALESCE(p_LocID, 10)) d) AS DefaultBin,
         COALESCE((SELECT a.Quantity - a.Unavail FROM sp_GetItemAvailable(i.NCItemInventoryID::citext, NULL, 0, 1, p_LocID) a), 0) AS Available
       FROM tblPO po JOIN tblPOItem poi ON poi.POIPOID = po.POID AND poi.POITranID = po.POTranID
         JOIN tblSalesOrderItemLoc sil ON sil.SOILSOID = po.POID AND sil.SOILSOTranTypeID = po.POTranID

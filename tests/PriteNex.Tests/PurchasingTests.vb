@@ -12,6 +12,20 @@ Public Class PurchasingTests
                            name & "', '" & name & "', 10, 1, 1, 9, 3, 1); SELECT @@IDENTITY"))
     End Function
 
+    ''' <summary>An order of a new customer for two new items, of the quantities given, that a new vendor supplies at 3.</summary>
+    Private Shared Function OrderOfSuppliedItems(ByVal name As String, ByVal first As Double, ByVal second As Double) As SalesOrder
+        Dim v As Vendor = NewVendor(name & " Supplier")
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = CustomerWithAddress(name & " Buyer")
+        For Each qty As Double In {first, second}
+            Dim item As Integer = NewItem(name & " Part " & qty)
+            Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & item & ", " & v.ID & ", 3, true)")
+            so.LineItems.AddLine(item, "", qty)
+        Next
+        Return so
+    End Function
+
     <Fact>
     Public Sub Vendor_IsSavedWithItsAddressAndLoaded()
         Dim v As Vendor = NewVendor("Mill Supplies")
@@ -153,17 +167,9 @@ Public Class PurchasingTests
 
     <Fact>
     Public Sub Receipt_IsAllocatedToTheOrderWaitingOnIt()
-        Dim v As Vendor = NewVendor("Allocating Vendor")
-        Dim gear As Integer = NewItem("Awaited Gear")
-        Dim chain As Integer = NewItem("Awaited Chain")
-        Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & gear & ", " & v.ID & ", 3, true), (" & chain & ", " & v.ID & ", 3, true)")
-        Dim cust As Integer = CustomerWithAddress("Waiting Buyer")
-        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
-        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
-        so.Customer = cust
-        so.Location = 10
-        so.LineItems.AddLine(gear, "", 6)
-        so.LineItems.AddLine(chain, "", 4)
+        Dim so As SalesOrder = OrderOfSuppliedItems("Awaited", 6, 4)
+        Dim gear As Integer = so.LineItems(1).ItemID
+        Dim chain As Integer = so.LineItems(2).ItemID
         Dim req As Req = so.BatchCreateOrders(NC_TranType.NC_TranType_PO)
         req.Process()
         Dim po As New PurchaseOrder(Admin(), App.CompanyPrefs, App.CustomFields)
@@ -180,16 +186,8 @@ Public Class PurchasingTests
 
     <Fact>
     Public Sub SalesOrderLines_ArePurchasedInABatchAndByDirectShip()
-        Dim v As Vendor = NewVendor("Batch Supplier")
-        Dim gear As Integer = NewItem("Batched Gear")
-        Dim belt As Integer = NewItem("Direct Belt")
-        Scalar("INSERT INTO ItemVendor (NCItemInventoryID, NCVendorID, Cost, IsDefault) VALUES (" & gear & ", " & v.ID & ", 3, true), (" & belt & ", " & v.ID & ", 3, true)")
-        Dim cust As Integer = CustomerWithAddress("Batch Buyer")
-        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
-        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
-        so.Customer = cust
-        so.LineItems.AddLine(gear, "", 4)
-        so.LineItems.AddLine(belt, "", 3)
+        Dim so As SalesOrder = OrderOfSuppliedItems("Batched", 4, 3)
+        Dim belt As Integer = so.LineItems(2).ItemID
         Dim req As Req = so.BatchCreateOrders(NC_TranType.NC_TranType_PO, New Object() {1})
         req.Process()
         Dim batched As Integer = req.Items.Cast(Of ReqItem).Single().OrderNo
@@ -199,6 +197,6 @@ Public Class PurchasingTests
         Dim added As Message = reply.Messages.Cast(Of Message).Single()
         Assert.True(added.Completed, added.Description)
         Dim direct As Integer = CInt(Scalar("SELECT SourceID FROM tblDependency WHERE SourceTranType = 6 AND DepItemID = " & belt & " AND TargetID = " & so.DocNo))
-        Assert.Equal(cust, CInt(Scalar("SELECT POCustomerID FROM tblPO WHERE POTranID = 6 AND POID = " & direct)))
+        Assert.Equal(so.Customer, CInt(Scalar("SELECT POCustomerID FROM tblPO WHERE POTranID = 6 AND POID = " & direct)))
     End Sub
 End Class
