@@ -37,7 +37,7 @@ BEGIN
   OPEN customer FOR SELECT * FROM Customer WHERE NCCustomerID = p_CustomerID;
   RETURN NEXT customer;
   OPEN addresses FOR SELECT * FROM tblAddresses
-    WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND (p_LoadAddresses <> 0 OR AddDefault) ORDER BY AddSeqNo;
+    WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND AddType = 60 AND (p_LoadAddresses <> 0 OR AddDefault) ORDER BY AddSeqNo;
   RETURN NEXT addresses;
 END $$;
 
@@ -63,4 +63,4 @@ RETURNS TABLE (Ident integer) LANGUAGE sql AS $$
   RETURNING AddCntr $$;
 -- A customer's one address by its sequence number (the name has three d's, as its caller writes it).
 CREATE FUNCTION sp_LoadCustomerAdddress(p_CustomerID integer, p_SeqNo integer) RETURNS SETOF tblAddresses LANGUAGE sql AS $$
-  SELECT * FROM tblAddresses WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND AddSeqNo = p_SeqNo $$;
+  SELECT * FROM tblAddresses WHERE AddRefTable = 20 AND AddSourceID = p_CustomerID AND AddType = 60 AND AddSeqNo = p_SeqNo $$;

@@ -410,14 +410,15 @@ Cleanup:
         Dim db As New SQLHelper
 
         Dim sql As String
-        ' A single UPDATE rewrites every address row of this owner. The matching sequence number
+        ' A single UPDATE rewrites every address row of this owner and type. The matching sequence number
         ' gets 1 and every other row gets 0, so no earlier default survives.
         sql = " Update tblAddresses set AddDefault=case when AddSeqNo=@SeqNo then 1 else 0 end " & _
-        " WHERE AddSourceID= @SourceID AND AddRefTable = @RefTable"
+        " WHERE AddSourceID= @SourceID AND AddRefTable = @RefTable AND AddType = @AddType"
 
         ' Parent is late bound here. It must expose ID and Proxy, or this fails at run time.
         Dim params As SqlParameter() = {New SqlParameter("@SeqNo", SeqNO), New SqlParameter("@SourceID", Me.Parent.ID),
-            New SqlParameter("@RefTable", CInt(IIf(TypeName(Parent) = "Customer", NC_AddressType.NC_AddType_Customer, NC_AddressType.NC_AddType_Vendor)))}
+            New SqlParameter("@RefTable", CInt(IIf(TypeName(Parent) = "Customer", NC_AddressType.NC_AddType_Customer, NC_AddressType.NC_AddType_Vendor))),
+            New SqlParameter("@AddType", CInt(IIf(TypeName(Parent) = "Customer", NC_AddressType.NC_AddType_ShipTo, NC_AddressType.NC_AddType_BillTo)))}
 
         db.ExecNonQuery(sql, Nothing, Nothing, params)
         db.CloseConnection()

@@ -59,8 +59,18 @@ Public Class CustomerTests
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblAddresses WHERE AddSourceID = " & id)))
         Assert.Equal("Hull", Scalar("SELECT AddCity FROM tblAddresses WHERE AddSeqNo = 2 AND AddSourceID = " & id))
         Assert.Throws(Of Exception)(Sub() again.ShippingAddresses.Delete("1"))
-        ' A default bill-to is made beside the ship-to of the same number.
-        Assert.DoesNotContain("Error", GetDefaultAddress(NC_TableName.NC_Table_Customer, id, NC_AddressType.NC_AddType_BillTo))
+        ' A default bill-to is made beside the ship-to of the same number; it is no ship-to, and a ship-to
+        ' made the default leaves it the default bill-to.
+        Dim billTo = Function() GetDefaultAddress(NC_TableName.NC_Table_Customer, id, NC_AddressType.NC_AddType_BillTo, "AddTitle")
+        Assert.Equal("Default", billTo())
+        Dim withBill As Customer = Loaded(id)
+        Assert.Equal(2, withBill.ShippingAddresses.Count)
+        Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
+        so.AddNew(NC_TranType.NC_TranType_SalesOrder)
+        so.Customer = id
+        withBill.ShippingAddresses.SaveDefault("2")
+        Assert.Equal("Default", billTo())
+        Assert.Equal("", withBill.LoadCustomerAddress(1).Addr1)
     End Sub
 
     <Fact>
