@@ -205,9 +205,9 @@ END $$;
 -- less what unshipped ship docs have picked, which is Allocated (negative, as posted). InTransit: what a
 -- transfer not yet marked shipped brings to its destination. Committed (negative): open sales-order lines
 -- not yet on a ship doc; RMA: open RMA lines; WIP: open work orders; these three at the default bin of
--- the order's ship-from or the work order's last location, with the order's number (SOID).
+-- the order's ship-from or the work order's last location.
 CREATE VIEW qryItemQuantities AS
-  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer, l.ItemLotDate AS TranDate, NULL::integer AS SOID,
+  SELECT l.ItemLotItemID AS ItemID, l.ItemLotBinID AS BinID, n.ILNoNumber AS LotSer, l.ItemLotDate AS TranDate,
     CASE WHEN NOT sd.SDShipped THEN 0 ELSE COALESCE(n.ILNoQuantity, l.ItemLotQty) END AS Qty, 0::double precision AS "committed",
     CASE WHEN NOT sd.SDShipped THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS Allocated,
     CASE WHEN NOT t.TfrIsShipped AND l.ItemLotRef1 = 1 THEN COALESCE(n.ILNoQuantity, l.ItemLotQty) ELSE 0 END AS InTransit,
@@ -216,7 +216,7 @@ CREATE VIEW qryItemQuantities AS
     LEFT JOIN tblShipDoc sd ON sd.SDID = l.ItemLotDocNo AND sd.SDTranType = l.ItemLotTranType
     LEFT JOIN tblTransfer t ON t.TfrID = l.ItemLotDocNo AND l.ItemLotTranType = 5
   UNION ALL
-  SELECT sil.SOILSOIItemID, b.BinID, NULL, NULL, so.SOID, 0, CASE so.SOTranTypeID WHEN 7 THEN sil.SOILShipped - sil.SOILQuantity ELSE 0 END, 0, 0,
+  SELECT sil.SOILSOIItemID, b.BinID, NULL, NULL, 0, CASE so.SOTranTypeID WHEN 7 THEN sil.SOILShipped - sil.SOILQuantity ELSE 0 END, 0, 0,
     CASE so.SOTranTypeID WHEN 17 THEN sil.SOILQuantity - sil.SOILShipped ELSE 0 END, 0
   FROM tblSalesOrderItemLoc sil JOIN tblSalesOrder so ON so.SOID = sil.SOILSOID AND so.SOTranTypeID = sil.SOILSOTranTypeID
     JOIN tblSalesOrderItem soi ON soi.SOISOID = sil.SOILSOID AND soi.SOISOTranTypeID = sil.SOILSOTranTypeID
@@ -224,7 +224,7 @@ CREATE VIEW qryItemQuantities AS
     JOIN tblBin b ON b.LocID = so.SOShipFromID AND b.IsDefault
   WHERE so.SOTranTypeID IN (7, 17) AND NOT soi.SOIIsCleared AND sil.SOILQuantity > sil.SOILShipped
   UNION ALL
-  SELECT w.WOItemID, b.BinID, NULL, NULL, NULL, 0, 0, 0, 0, 0, w.WOQtyOrdered - COALESCE(w.WOQtyProduced, 0)
+  SELECT w.WOItemID, b.BinID, NULL, NULL, 0, 0, 0, 0, 0, w.WOQtyOrdered - COALESCE(w.WOQtyProduced, 0)
   FROM tblWorkOrder w JOIN tblBin b ON b.LocID = w.WOLastLocId AND b.IsDefault WHERE COALESCE(w.WOStatus, 0) < 7;
 CREATE VIEW qryItemAvailableSummaryByBin AS
   SELECT ItemID, BinID, LotSer, SUM(Qty) AS Qty, SUM("committed") AS "committed", SUM(Allocated) AS Allocated,
@@ -356,10 +356,13 @@ RETURNS TABLE (SDID integer) LANGUAGE sql AS $$
       AND i.SDISDTranTypeID = 4 AND i.SDISOILSOID = p_SODocNo AND i.SDISOILSOTranTypeID = p_TranType))
   ORDER BY d.SDID DESC LIMIT 1 $$;
 -- What can come back from a ship doc: each line (and lot) with the quantity shipped, less what returns
--- made from it already took (their quantities are stored negative).
+-- made from it already took (their lines are stored negative, their lots as put back into stock).
 CREATE FUNCTION sp_GetShipDocReturnInfo(p_SDID integer, p_TranType integer) RETURNS TABLE (SDIDisplayOrder integer, SDISOILItemID integer,
   ILNoNumber citext, SumLot double precision, SumLine double precision) LANGUAGE sql AS $$
-  SELECT di.SDIDisplayOrder, di.SDISOILItemID, n.ILNoNumber, -SUM(n.ILNoQuantity),
+  SELECT di.SDIDisplayOrder, di.SDISOILItemID, n.ILNoNumber, -SUM(n.ILNoQuantity) - COALESCE((SELECT SUM(rn.ILNoQuantity) FROM tblShipDocItem r
+      JOIN tblItemLot rl ON rl.ItemLotDocNo = r.SDISDID AND rl.ItemLotTranType = 10 AND rl.ItemLotRef3 = r.SDIDisplayOrder
+      JOIN tblItemLotNumbers rn ON rn.ILNoItemLotID = rl.ItemLotID AND rn.ILNoNumber = n.ILNoNumber
+      WHERE r.SDISDTranTypeID = 10 AND r.SDISOILSOID = p_SDID AND r.SDISOILSOTranTypeID = p_TranType AND r.SDISOILDisplayOrder = di.SDIDisplayOrder), 0),
     MAX(di.SDIQuantity) + COALESCE((SELECT SUM(r.SDIQuantity) FROM tblShipDocItem r WHERE r.SDISDTranTypeID = 10 AND r.SDISOILSOID = p_SDID
       AND r.SDISOILSOTranTypeID = p_TranType AND r.SDISOILDisplayOrder = di.SDIDisplayOrder), 0)
   FROM tblShipDocItem di LEFT JOIN tblItemLot l ON l.ItemLotDocNo = di.SDISDID AND l.ItemLotTranType = di.SDISDTranTypeID
@@ -395,7 +398,8 @@ BEGIN
         AND tblSalesOrderItemLoc.SOILSOIDisplayOrder = tblSalesOrderItem.SOIDisplayOrder AND tblSalesOrderItemLoc.SOILSOIDShipDate = tblSalesOrderShipDate.SOIDShipDate
       JOIN ItemInventory ON ItemInventory.NCItemInventoryID = tblSalesOrderItem.SOIItemID
       LEFT JOIN tblLocations ON tblLocations.LocID = tblSalesOrder.SOShipFromID
-      LEFT JOIN tblAddresses ON tblAddresses.AddRefTable = 20 AND tblAddresses.AddSourceID = tblSalesOrder.SOCustomerID AND tblAddresses.AddSeqNo = tblSalesOrderItemLoc.SOILAddSeqNo
+      LEFT JOIN tblAddresses ON tblAddresses.AddRefTable = 20 AND tblAddresses.AddType = 60 AND tblAddresses.AddSourceID = tblSalesOrder.SOCustomerID
+        AND tblAddresses.AddSeqNo = tblSalesOrderItemLoc.SOILAddSeqNo
     WHERE tblSalesOrder.SOTranTypeID = 7 AND NOT tblSalesOrderItem.SOIIsCleared AND tblSalesOrderItemLoc.SOILQuantity > tblSalesOrderItemLoc.SOILShipped
       AND ($1 IS NULL OR tblSalesOrder.SOID = $1) AND ($2 IS NULL OR tblSalesOrder.SOOrderDate >= $2) AND ($3 IS NULL OR tblSalesOrder.SOOrderDate <= $3)
       AND ($4 IS NULL OR tblSalesOrderShipDate.SOIDShipDate >= $4) AND ($5 IS NULL OR tblSalesOrderShipDate.SOIDShipDate <= $5)

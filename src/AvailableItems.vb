@@ -80,19 +80,17 @@ Public Class AvailableItems
     ''' as CheckType (TransformItemQuantity), divided by ConvRate when InDisplayUnits is set and raised
     ''' to 0 when negative with PutToMin. BinID and LotSer other than 0 and "" keep that bin or lot only;
     ''' AvailableOnly keeps bins and locations that are available. tblItemAvailable holds the current
-    ''' stock, which serves every TranDate. FilledOrders (sales-order numbers being filled) takes their
-    ''' own open quantities out of what is committed.
+    ''' stock, which serves every TranDate. FillsOrders (a document that fills sales orders) leaves out
+    ''' what open order lines have committed, which limits what can be sold, not what can be shipped.
     ''' </summary>
     Public Sub Load_CheckQty(ByVal ItemIDs As String, ByVal LocIDs As String, ByVal CheckType As NC_CheckQtyType, ByVal TranDate As Date,
                              ByVal InDisplayUnits As Boolean, ByVal ConvRate As Double, Optional ByVal BinID As Integer = 0,
                              Optional ByVal LotSer As String = "", Optional ByVal AvailableOnly As Boolean = True, Optional ByVal PutToMin As Boolean = False,
-                             Optional ByVal FilledOrders As String = "")
+                             Optional ByVal FillsOrders As Boolean = False)
         Me.AvailableOnly = AvailableOnly
         If Trim(ItemIDs) = "" Then Exit Sub
         Dim params As New List(Of SqlClient.SqlParameter)
-        Dim committed As String = "a.[Committed]"
-        If FilledOrders <> "" Then committed &= " - (SELECT COALESCE(SUM(q.[Committed]), 0) FROM qryItemQuantities q" & _
-            " WHERE q.ItemID = a.ItemID AND q.BinID = a.BinID AND a.LotSer = '' AND q.SOID IN (" & InList("@o", FilledOrders, params) & "))"
+        Dim committed As String = IIf(FillsOrders, "0", "a.[Committed]")
         Dim sql As String = "SELECT a.ItemID, b.LocID, l.LocLocation, l.LocIsAvailable, a.BinID, b.IsAvailable, b.IsDefault, a.LotSer, a.SumQty, " & _
             committed & " AS [Committed], a.Allocated, a.InTransit, a.RMA, a.WIP, s.Expiry, s.Description FROM tblItemAvailable a" & _
             " INNER JOIN tblBin b ON a.BinID = b.BinID INNER JOIN tblLocations l ON b.LocID = l.LocID" & _

@@ -1818,7 +1818,7 @@ Public Class FillLineItem
 
         'Put the Item back in to inventory.
 
-        Call AIs.Load_CheckQty(ItemID, locationID, CheckWhat, TranSensitiveDate, True, ConversionRate, , , , PutToMin, IIf(OrderRef.TranType = NC_TranType.NC_TranType_SalesOrder, CStr(OrderRef.DocNo), ""))
+        Call AIs.Load_CheckQty(ItemID, locationID, CheckWhat, TranSensitiveDate, True, ConversionRate, , , , PutToMin, OrderRef.TranType = NC_TranType.NC_TranType_SalesOrder)
         If AIs.Contains(ItemID) Then
             'get the number of item alloted
             AI = AIs.Item(ItemID)

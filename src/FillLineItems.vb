@@ -418,7 +418,7 @@ NOBother:
         Loc.Load(LocationID)
         Dim AIs As New AvailableItems(TicketField, objflds, objprefs)
         AIs.Load_CheckQty(GetItemString(Me), CStr(LocationID), CheckWhat, GetTranSensitiveDate(App.Sessions.Item(TicketField).ObjShare, objprefs), False, 1,
-                          FilledOrders:=String.Join(",", Me.Cast(Of FillLineItem).Where(Function(l) l.OrderRef.TranType = NC_TranType.NC_TranType_SalesOrder).Select(Function(l) CStr(l.OrderRef.DocNo))))
+                          FillsOrders:=Me.Cast(Of FillLineItem).Any(Function(l) l.OrderRef.TranType = NC_TranType.NC_TranType_SalesOrder))
         Dim sMsg As String = ""
         For Each li As FillLineItem In Me
             If Not AIs.Contains(CStr(li.ItemID)) Then AIs.AddItem(CStr(li.ItemID))

@@ -577,7 +577,7 @@ Public Class OrdersToFillList
                 ' Strips the outer commas, so ",12,40," becomes "12,40".
                 itms = Mid(itms, 2, Len(itms) - 2)
             End If
-            AIS.Load_CheckQty(itms, sLocid, NCDataTypes.NC_CheckQtyType.NC_AvailableToSell, Nothing, False, 1, 0, "", True, True, String.Join(",", mOrders.Cast(Of OrderToFill).Select(Function(o) o.ID)))
+            AIS.Load_CheckQty(itms, sLocid, NCDataTypes.NC_CheckQtyType.NC_AvailableToSell, Nothing, False, 1, 0, "", True, True, True)
             Me.AllocateAll()
         Catch ex As Exception
             Throw ex

@@ -9,17 +9,31 @@ Public Class ShipDocTests
 
     ''' <summary>An approved order for a new customer: 6 of an item that has 10 in stock at bin 10.</summary>
     Private Shared Function StockedOrder(ByVal name As String) As SalesOrder
-        Dim cust As Integer = CustomerWithAddress(name & " Buyer")
+        Return Order(CustomerWithAddress(name & " Buyer"), StockedItem(name, 10), 6)
+    End Function
+
+    Private Shared Function StockedItem(ByVal name As String, ByVal stock As Double) As Integer
         Dim item As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost, SaleFactor) VALUES ('" &
                                           name & "', '" & name & "', 10, 1, 1, 4, 2, 1); SELECT @@IDENTITY"))
-        StockIn(item, 10)
+        StockIn(item, stock)
+        Return item
+    End Function
+
+    ''' <summary>An order saved for the customer at location 10; lines as item and quantity pairs.</summary>
+    Private Shared Function Order(ByVal cust As Integer, ByVal ParamArray lines() As Integer) As SalesOrder
         Dim so As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
         so.AddNew(NC_TranType.NC_TranType_SalesOrder)
         so.Customer = cust
         so.Location = 10
-        so.LineItems.AddLine(item, "", 6)
+        For i As Integer = 0 To lines.Length - 1 Step 2
+            so.LineItems.AddLine(lines(i), "", lines(i + 1))
+        Next
         so.Save()
         Return so
+    End Function
+
+    Private Shared Function Shipped(ByVal so As SalesOrder) As String
+        Return CStr(Scalar("SELECT string_agg(CAST(SOILShipped AS varchar), ',' ORDER BY SOILSOIDisplayOrder) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo))
     End Function
 
     <Fact>
@@ -73,19 +87,39 @@ Public Class ShipDocTests
     Public Sub Return_TakesBackWhatWasShipped_AndHeldOrdersAreRefused()
         Dim so As SalesOrder = StockedOrder("Returned Widget")
         Dim item As Integer = so.LineItems(1).ItemID
+        Dim lotted As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost, HasLotSer) VALUES ('Returned Lotted', 'Returned Lotted', 10, 1, 1, 4, 2, true); SELECT @@IDENTITY"))
+        Dim adj As New Adjustment(Admin(), App.CompanyPrefs, App.CustomFields)
+        adj.AddNew()
+        adj.Account = 5
+        With adj.LineItems.AddLine(lotted).FillBins(1).Lots
+            .AddLot("LA", "", Nothing, 2)
+            .AddLot("LB", "", Nothing, 3)
+        End With
+        adj.Save()
+        so.LineItems.AddLine(lotted, "", 5)
+        so.Save()
         Dim shipDate As Date = so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate
         Dim sd As ShipDoc = so.PrepareShipDoc(shipDate, 1, 10)
         sd.LineItems(1).FillBins.Add(10).Quantity = 5
+        With sd.LineItems(2).FillBins.Add(10).Lots
+            .AddLot("LA", "", Nothing, 2)
+            .AddLot("LB", "", Nothing, 3)
+        End With
         sd.Save()
         sd.IsShipped = True
         Dim ret As ShipDoc = sd.ReturnShipDoc()
         Assert.Equal(NC_TranType.NC_TranType_CustReturn, ret.TranType)
         Assert.Equal(5.0, ret.LineItems(1).Quantity)
         ret.LineItems(1).Quantity = 2
+        ret.LineItems(2).FillBins(1).Lots(1).Quantity = 1
+        ret.LineItems(2).FillBins(1).Lots(2).Quantity = 1
         Assert.True(ret.Save())
         ret.IsShipped = True
         Assert.Equal(7.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
-        Assert.Equal(3.0, sd.ReturnShipDoc().LineItems(1).Quantity)
+        ' The next return offers what is left of each line and lot.
+        Dim again As ShipDoc = sd.ReturnShipDoc()
+        Assert.Equal(3.0, again.LineItems(1).Quantity)
+        Assert.Equal("3 LA:1 LB:2", again.LineItems(2).Quantity & String.Concat(again.LineItems(2).FillBins(1).Lots.Cast(Of Lot).Select(Function(l) " " & l.ItemLot.LotSer & ":" & l.Quantity)))
 
         Dim held As SalesOrder = StockedOrder("Held Widget")
         held.IsCreditHold = True
@@ -110,23 +144,29 @@ Public Class ShipDocTests
         Dim open As FillLineItems = picked.Load(NC_TranType.NC_TranType_Shipping, so.Customer)
         Assert.Equal(1, CInt(open.Count))
         Assert.Equal(6.0, open.colItems(1).QtyOrdered)
+        ' A later order wants 6 more of the 10 and 4 axles: the earlier order's 6 ship, then 4 and the axles.
+        Dim later As SalesOrder = Order(so.Customer, so.LineItems(1).ItemID, 6, StockedItem("Batched Axle", 4), 4)
+        GetDefaultAddress(NC_TableName.NC_Table_Customer, so.Customer, NC_AddressType.NC_AddType_BillTo) ' a bill-to, which is no ship-to
 
         Dim batch As New OrdersToFillList(Admin(), App.CompanyPrefs, App.CustomFields)
         batch.Filter_Renamed = New BatchShipFilter With {.CustomerID = so.Customer, .LocationID = 10}
         batch.AllocationType = BatchShipAllocation.OrderDate
         batch.LoadOrders()
-        Assert.Equal(1, CInt(batch.Count))
+        Assert.Equal(2, CInt(batch.Count))
         batch.AllocateAll()
         Dim log As BatchShipment = Nothing
         batch.ProcessOrders(True, "nightly", log)
         Dim batchNo As Integer = CInt(Scalar("SELECT MAX(BatchCntr) FROM BatchShip WHERE Memo = 'nightly'"))
         Assert.Equal(CInt(BatchLineStatusCode.Success), CInt(Scalar("SELECT BatchStatusID FROM BatchShipDetails WHERE BatchNum = " & batchNo & " AND SOID = " & so.DocNo)))
-        Assert.Equal(6.0, CDbl(Scalar("SELECT SOILShipped FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 7 AND SOILSOID = " & so.DocNo)))
+        Assert.Equal("6", Shipped(so))
+        Assert.Equal("4,4", Shipped(later))
     End Sub
 
     <Fact>
     Public Sub FillLine_AllocatesFromStockAndRefusesMoreThanAvailable()
         Dim so As SalesOrder = StockedOrder("Allocated Widget")
+        ' Another order's open line limits what can be sold, not what can be shipped; other ship docs' picks do.
+        Dim other As SalesOrder = Order(so.Customer, so.LineItems(1).ItemID, 6)
         Dim sd As ShipDoc = so.PrepareShipDoc(so.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
         Dim line As FillLineItem = sd.LineItems(1)
         Dim stock As New AvailableItems(Admin(), App.CustomFields, App.CompanyPrefs)
@@ -138,5 +178,12 @@ Public Class ShipDocTests
         line.FillBins(1).Quantity = 12
         Assert.ThrowsAny(Of Exception)(Function() sd.Save())
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblItemLot WHERE ItemLotTranType = 4 AND ItemLotItemID = " & line.ItemID)))
+        line.FillBins(1).Quantity = 6
+        Assert.True(sd.Save())
+        Dim second As ShipDoc = other.PrepareShipDoc(other.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
+        second.LineItems(1).FillBins.Add(10).Quantity = 5
+        Assert.ThrowsAny(Of Exception)(Function() second.Save())
+        second.LineItems(1).FillBins(1).Quantity = 4
+        Assert.True(second.Save())
     End Sub
 End Class
