@@ -409,18 +409,18 @@ BEGIN
   RETURN NEXT orders;
 END $$;
 -- Open order lines of a customer that a ship doc (its sales orders) or a customer return (its RMAs)
--- may take, or of a vendor that a receipt (2: its purchase orders) may take, for one ship-to when given:
--- the custom-field map from order lines to doc lines (1), and the lines with what is left to ship and
--- what is available (2), at the receipt's location.
+-- may take, or of a vendor that a receipt (2: its purchase orders' open lines) or a vendor return (8: the
+-- lines it has received) may take, for one ship-to when given: the custom-field map from order lines to doc
+-- lines (1), and the lines with what is left to ship and what is available (2), at the receipt's location.
 CREATE FUNCTION sp_LoadOrderLineAddList(p_TranType integer, p_NameID integer, p_ShipTo integer DEFAULT NULL, p_LocID integer DEFAULT NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE map refcursor; lines refcursor;
 BEGIN
   OPEN map FOR SELECT s.NCField AS FromField, t.NCField AS ToField FROM refCustomFields s JOIN refCustomFields t ON t.QBField = s.QBField
-    WHERE s.NCTable = CASE p_TranType WHEN 2 THEN 'tblPOItem' ELSE 'tblSalesOrderItem' END
-      AND t.NCTable = CASE p_TranType WHEN 2 THEN 'tblBillItem' ELSE 'tblShipDocItem' END;
+    WHERE s.NCTable = CASE WHEN p_TranType IN (2, 8) THEN 'tblPOItem' ELSE 'tblSalesOrderItem' END
+      AND t.NCTable = CASE WHEN p_TranType IN (2, 8) THEN 'tblBillItem' ELSE 'tblShipDocItem' END;
   RETURN NEXT map;
-  IF p_TranType = 2 THEN
+  IF p_TranType IN (2, 8) THEN
     OPEN lines FOR SELECT po.POFXRate, poi.*, sil.*, i.NCItemTypeID, i.HasLotSer, i.FullName,
         (SELECT d.BinID FROM sp_GetDefaultBin(i.NCItemInventoryID, COALESCE(p_LocID, 10)) d) AS DefaultBin,
         COALESCE((SELECT a.Quantity - a.Unavail FROM sp_GetItemAvailable(i.NCItemInventoryID::citext, NULL, 0, 1, p_LocID) a), 0) AS Available
@@ -428,8 +428,8 @@ BEGIN
         JOIN tblSalesOrderItemLoc sil ON sil.SOILSOID = po.POID AND sil.SOILSOTranTypeID = po.POTranID
           AND sil.SOILSOIDisplayOrder = poi.POISeqNo AND sil.SOILSOIItemID = poi.POIItemID
         JOIN ItemInventory i ON i.NCItemInventoryID = poi.POIItemID
-      WHERE po.POTranID = 6 AND po.POVendorID = p_NameID AND NOT poi.POIIsCleared
-        AND sil.SOILQuantity > sil.SOILShipped AND (p_ShipTo IS NULL OR sil.SOILAddSeqNo = p_ShipTo)
+      WHERE po.POTranID = 6 AND po.POVendorID = p_NameID AND NOT poi.POIIsCleared AND (p_ShipTo IS NULL OR sil.SOILAddSeqNo = p_ShipTo)
+        AND CASE p_TranType WHEN 2 THEN sil.SOILQuantity > sil.SOILShipped ELSE sil.SOILShipped > 0 END
       ORDER BY po.POID, poi.POISeqNo, sil.SOILSOIDShipDate;
     RETURN NEXT lines;
     RETURN;

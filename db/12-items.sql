@@ -29,8 +29,9 @@ CREATE FUNCTION sp_UpdateKitPrices() RETURNS void LANGUAGE sql AS $$
   UPDATE KitSelection s SET Price = i.Price FROM ItemInventory i WHERE i.NCItemInventoryID = s.KitSelectionItemID AND s.Price <> i.Price $$;
 
 -- An item's status panel: stock by location (1), and its totals (2): on order (open purchase-order lines,
--- ordered less received), available, sales (shipped less returned) and purchases (received less returned)
--- since the start of the fiscal year, the earliest open PO ship date, name, description, unit and price.
+-- ordered less received), available, sales (shipped less returned) and purchases (received less returned;
+-- returns are stored negative) since the start of the fiscal year, the earliest open PO ship date, name,
+-- description, unit and price.
 CREATE FUNCTION sp_LoadItemInfo(p_ItemID integer, p_MEDate citext) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE status refcursor; totals refcursor; since timestamp := p_MEDate::timestamp;
 BEGIN
@@ -40,11 +41,11 @@ BEGIN
   RETURN NEXT status;
   OPEN totals FOR SELECT COALESCE(po.OnOrder, 0) AS OnOrder,
       a.Quantity + a."committed" + a.Allocated - a.InTransit - a.RMA AS Available,
-      (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity * di.SDIPrice) FROM tblShipDocItem di
+      (SELECT SUM(di.SDIQuantity * di.SDIPrice) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSales,
       pur.Amount AS YTDPurchases,
-      (SELECT SUM(CASE WHEN d.SDTranType = 10 THEN -1 ELSE 1 END * di.SDIQuantity) FROM tblShipDocItem di
+      (SELECT SUM(di.SDIQuantity) FROM tblShipDocItem di
         JOIN tblShipDoc d ON d.SDID = di.SDISDID AND d.SDTranType = di.SDISDTranTypeID
         WHERE di.SDISOILItemID = p_ItemID AND d.SDShipped AND d.SDDate >= since) AS YTDSalesUnits,
       pur.Units AS YTDPurchasesunits, po.ETA, i.FullName, i.SalesDesc, u.UOMShort, i.Price
@@ -53,9 +54,8 @@ BEGIN
       LEFT JOIN (SELECT SUM(sil.SOILQuantity - sil.SOILShipped) AS OnOrder, MIN(sil.SOILSOIDShipDate) AS ETA FROM tblSalesOrderItemLoc sil
         JOIN tblPOItem poi ON poi.POIPOID = sil.SOILSOID AND poi.POITranID = sil.SOILSOTranTypeID AND poi.POISeqNo = sil.SOILSOIDisplayOrder
         WHERE sil.SOILSOTranTypeID = 6 AND sil.SOILSOIItemID = p_ItemID AND NOT poi.POIIsCleared AND sil.SOILQuantity > sil.SOILShipped) po ON true
-      LEFT JOIN (SELECT SUM(f * bi.BItemQuantity * bi.BItemCostPer) AS Amount, SUM(f * bi.BItemQuantity) AS Units FROM tblBillItem bi
+      LEFT JOIN (SELECT SUM(bi.BItemQuantity * bi.BItemCostPer) AS Amount, SUM(bi.BItemQuantity) AS Units FROM tblBillItem bi
         JOIN tblBill b ON b.BillID = bi.BItemBillID AND b.BillTranID = bi.BItemBillTranID
-        CROSS JOIN LATERAL (SELECT CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END AS f) s
         WHERE bi.BitemItemID = p_ItemID AND b.BillReceivedDate >= since) pur ON true
     WHERE i.NCItemInventoryID = p_ItemID;
   RETURN NEXT totals;

@@ -32,9 +32,10 @@ BEGIN
   RETURN NEXT lines;
 END $$;
 
--- Received quantities of a PO's ship dates from the lines of the receipts made from it, less vendor returns.
+-- Received quantities of a PO's ship dates from the lines of the receipts made from it, less vendor returns
+-- (their lines are stored negative).
 CREATE FUNCTION sp_UpdatePOShipped(p_DocNo integer, p_TranType integer) RETURNS void LANGUAGE sql AS $$
-  UPDATE tblSalesOrderItemLoc sil SET SOILShipped = COALESCE((SELECT SUM(CASE WHEN bi.BItemBillTranID = 8 THEN -1 ELSE 1 END * bi.BItemQuantity)
+  UPDATE tblSalesOrderItemLoc sil SET SOILShipped = COALESCE((SELECT SUM(bi.BItemQuantity)
       FROM tblBillItem bi WHERE bi.BItemPOID = sil.SOILSOID AND bi.BItemPOTranID = sil.SOILSOTranTypeID AND bi.BItemPOSeqNo = sil.SOILSOIDisplayOrder
         AND bi.BitemItemID = sil.SOILSOIItemID AND bi.BItemShipDate = sil.SOILSOIDShipDate), 0)
   WHERE sil.SOILSOID = p_DocNo AND sil.SOILSOTranTypeID = p_TranType $$;

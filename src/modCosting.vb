@@ -129,8 +129,8 @@ Module modCosting
     End Function
     ''' <summary>
     ''' Backs out the earlier fill, then adds the new one. Example: QOH 10, avgCost 5, OriginalQty
-    ''' 2, QuantityPer 4 gives oldQOH 12 and value 60 - 8 = 52. Then Quantity 3 at Cost 6 gives
-    ''' newQOH 13 and value 52 + 18 = 70, so avgCost is about 5.385.
+    ''' 2, QuantityPer 4 gives oldQOH 8 and value 50 - 8 = 42. Then Quantity 3 at Cost 6 gives
+    ''' newQOH 11 and value 42 + 18 = 60, so avgCost is about 5.455.
     ''' </summary>
     Public Sub UpdateFillLineItemAvgCost(ByVal FI As FillLineItem, ByVal ItemId As Long, ByVal avgCost As Double, ByVal QOH As Double, Optional ByRef Conn As SqlConnection = Nothing, Optional ByRef Tran As SqlTransaction = Nothing)
         Const PROCNAME As String = MODNAME & ":" & "UpdateFillLineItemAvgCost"

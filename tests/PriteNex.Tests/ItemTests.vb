@@ -133,9 +133,20 @@ Public Class ItemTests
         po.Vendor = v.ID
         po.LineItems.AddLine(it.ID, "", 5, 3)
         po.Save()
+        po.Sent = True
+        Dim receipt As ReceiveItems = po.Receive()
+        receipt.LineItems.colItems(1).FillBins(1).Quantity = 4
+        Assert.True(receipt.Save())
+        ' A vendor return of 1 on the PO line it was received on: 3 bought, 2 still on order.
+        Dim back As New ReceiveItems(Admin(), App.CompanyPrefs, App.CustomFields)
+        back.AddNew(NC_TranType.NC_TranType_CreditMemo)
+        back.Vendor = v.ID
+        back.AddDocs(New OrderLineAddList(Admin(), App.CompanyPrefs, App.CustomFields).Load(NC_TranType.NC_TranType_CreditMemo, v.ID))
+        back.LineItems.colItems(1).FillBins(1).Quantity = 1
+        back.IsShipped = 1
+        Assert.True(back.Save())
         Dim info As ItemInfoList = Loaded(it.ID).GetItemInfoList()
-        Assert.Equal(14.0, info.Available)
-        Assert.Equal(5.0, info.OnOrder)
+        Assert.Equal({17.0, 2.0, 9.0, 3.0}, {info.Available, info.OnOrder, info.YTDPurchases, info.PurchasedUnits})
         Assert.Equal(po.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, CDate(info.ETA))
         Assert.Equal("Panel Part", info.FullName)
         Assert.Equal("ea", info.UOM)

@@ -116,6 +116,8 @@ Public Class ShipDocTests
         Assert.True(ret.Save())
         ret.IsShipped = True
         Assert.Equal(7.0, CDbl(Scalar("SELECT QuantityOnHand FROM ItemInventory WHERE NCItemInventoryID = " & item)))
+        Dim sold As ItemInfoList = New Item(Admin(), App.CompanyPrefs, App.CustomFields).Load(item).GetItemInfoList()
+        Assert.Equal({3.0, 12.0}, {sold.SoldUnits, sold.YTDSales})
         ' The next return offers what is left of each line and lot.
         Dim again As ShipDoc = sd.ReturnShipDoc()
         Assert.Equal(3.0, again.LineItems(1).Quantity)
