@@ -29,9 +29,9 @@ CREATE FUNCTION sp_UpdateKitPrices() RETURNS void LANGUAGE sql AS $$
   UPDATE KitSelection s SET Price = i.Price FROM ItemInventory i WHERE i.NCItemInventoryID = s.KitSelectionItemID AND s.Price <> i.Price $$;
 
 -- An item's status panel: stock by location (1), and its totals (2): on order (open purchase-order lines,
--- ordered less received), available, sales (shipped less returned) and purchases (received less returned;
--- returns are stored negative) since the start of the fiscal year, the earliest open PO ship date, name,
--- description, unit and price.
+-- ordered less received), available, sales (shipped less returned) and purchases (received less returned),
+-- whose returns are stored negative, since the start of the fiscal year, the earliest open PO ship date,
+-- name, description, unit and price.
 CREATE FUNCTION sp_LoadItemInfo(p_ItemID integer, p_MEDate citext) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE status refcursor; totals refcursor; since timestamp := p_MEDate::timestamp;
 BEGIN
