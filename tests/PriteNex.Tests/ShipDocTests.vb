@@ -40,8 +40,7 @@ Public Class ShipDocTests
     Public Sub ShipDoc_IsMadeFromAnOrderSavedShippedAndReopened()
         Dim so As SalesOrder = StockedOrder("Shipped Widget")
         Dim item As Integer = so.LineItems(1).ItemID
-        Dim washer As Integer = CInt(Scalar("INSERT INTO ItemInventory (Name, FullName, NCItemTypeID, MakeUseTypeID, NCUnitOfMeasureID, Price, AverageCost) VALUES ('Doc Washer', 'Doc Washer', 10, 1, 1, 1, 1); SELECT @@IDENTITY"))
-        StockIn(washer, 20)
+        Dim washer As Integer = StockedItem("Doc Washer", 20)
         so.LineItems.AddLine(washer, "", 3)
         so.LineItems.MoveLine(True, 2)
         so.Save()
