@@ -113,7 +113,7 @@ Public Class Adjustment
                 m_HasChanged = True
                 ' Lots are removed after the new location has been loaded.
                 RemoveLots(LineItems, Location)
-                If LineItems.Count > 1 Then
+                If LineItems.Count > 0 Then
                     objAvItems = Nothing
                     objAvItems = New AvailableItems(m_Ticket, m_objFlds, m_objPrefs)
                     ' Availability is reloaded for the new location, summed by bin and lot, as of
