@@ -36,6 +36,7 @@ Public Class AlertManager
         Dim trigCondNode As XmlNode
         Dim nRecipient As Integer
 
+        Try
         If _xml IsNot Nothing Then
             nObjects = _xml.SelectSingleNode("Alerts").SelectNodes("Object").Count
             For nObj = 0 To nObjects - 1
@@ -137,7 +138,9 @@ Public Class AlertManager
             Next
         End If
 
-        sql.CloseConnection()
+        Finally
+            sql.CloseConnection()
+        End Try
         ' IsProcessed is set even when no rules are loaded or nothing fired.
         ai.IsProcessed = True
         Return ai
@@ -352,9 +355,14 @@ Public Class AlertManager
                    " FROM aspnet_Users  " + _
                    " WHERE     aspnet_Users.UserName =" & FixField(useremail.ToString, NCDataTypes.NCFieldType.ncString)
 
-        userid = mcsql.ExecScalar(sql).ToString
-
-        mcsql.CloseConnection()
+        Try
+            Dim result As Object = mcsql.ExecScalar(sql)
+            If result IsNot Nothing Then
+                userid = result.ToString
+            End If
+        Finally
+            mcsql.CloseConnection()
+        End Try
         Return userid
     End Function
     Private Shared Sub LetNodeValue(ByVal Obj As Object, ByVal field As String, ByVal value As Object)
