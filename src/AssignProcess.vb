@@ -185,6 +185,10 @@
         If ValidateTime(Value) Then
             ' The entry is first removed under the key it was stored with, so an entry whose
             ' category, name or start has changed is stored again under its new key.
+            If Not String.Equals(Value.KeyString, Value.OldKey, StringComparison.OrdinalIgnoreCase) AndAlso mcolTimes.Contains(Value.KeyString) Then
+                Call modErrorHandler.RaiseError(530, "AssignProcess:Add", "")
+                Exit Sub
+            End If
             If Value.OldKey <> "" Then mcolTimes.Remove(Value.OldKey)
 
             On Error Resume Next
@@ -234,6 +238,8 @@
 
         Dim apt As AssignProcessTime
 
+        If Not mcolTimes.Contains(Key) Then Return False
+
         apt = mcolTimes.Item(Key)
 
         ' Entries with a counter of zero were never saved, so they are simply dropped. Saved ones
@@ -243,6 +249,7 @@
         mcolTimes.Remove(Key)
 
         mbHasChanged = True
+        DeleteTime = True
     End Function
 
 #End Region
@@ -354,7 +361,11 @@
             Try
                 'Delete
                 If Times.Count = 0 Then
-                    Delete()
+                    For Each apt In DeletedTimes
+                        sqlH.ExecNonQuery(" delete from tblAssignProcessTime where APTCounter=" & apt.Counter, Conn, Tran, Nothing)
+                    Next
+                    Delete(StrTranName, Conn, Tran)
+                    mcolDelTimes.Clear()
                     Save = True
                     Exit Function
                 End If
@@ -428,6 +439,8 @@
                         apt.Counter = CInt(sqlH.ExecScalar(xSQL, Conn, Tran, Nothing))
                     End If
                 Next
+                mcolDelTimes.Clear()
+                HasChanged = False
                 Save = True
             Catch ex As Exception
                 Throw (ex)
