@@ -70,9 +70,8 @@ Public Class BatchShipment
         Dim objL As BatchShipmentLine
         Try
             Sql = " INSERT INTO BatchShip (DateCreated, CreatedBy, Memo) VALUES (" & FixField(BatchDate, NCFieldType.ncDate) & "," & cDAL.FixString(CreatedBy, 0) & "," & cDAL.FixString(Memo, -1) & ") "
-            SQL2.ExecNonQuery(Sql)
-            ' This takes the highest BatchCntr right after the insert as this batch's number.
-            Sql = " SELECT TOP 1 BatchCntr From BatchShip ORDER BY BatchCntr DESC "
+            ' This reads back the BatchCntr that the insert just assigned, in the same batch, as this batch's number.
+            Sql = Sql & "; SELECT CAST(SCOPE_IDENTITY() AS INT) AS BatchCntr "
             ds = SQL2.GetDataSet(Sql, Nothing, Nothing, Nothing, True)
             ' With no row returned, BatchNum keeps its earlier value.
             If DsTableHasRows(ds, 0) = True Then
