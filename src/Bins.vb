@@ -104,6 +104,7 @@ Imports System.Runtime.InteropServices
     End If
     mBins.Remove(value)
     lBin = Nothing
+    Delete = True
     mHasChanged = True
   End Function
 
@@ -185,11 +186,18 @@ Imports System.Runtime.InteropServices
     End If
     Dim lBin As Bin
     lBin = Item(OldValue)
+    Dim lOldName As String = lBin.Name
     lBin.Name = CStr(NewValue)
     ' A Collection key cannot be changed in place. The bin is removed and added again, which moves
     ' it to the end of the order.
     mBins.Remove(CStr(OldValue))
-    mBins.Add(lBin, lBin.Name)
+    Try
+      mBins.Add(lBin, lBin.Name)
+    Catch
+      lBin.Name = lOldName
+      mBins.Add(lBin, CStr(OldValue))
+      Throw
+    End Try
     mHasChanged = True
     lBin = Nothing
 
