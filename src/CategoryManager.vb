@@ -142,6 +142,7 @@ Public Class CategoryManager
         Dim mCategoryId As Integer = 0
         Dim db As SQLHelper = Nothing
         db = New SQLHelper
+        Try
 
         ' Names only need to be unique among siblings under the same ParentId.
         If Not CheckIsUnique(db, cat.CategoryId, cat.Name, cat.ParentId) Then
@@ -153,6 +154,9 @@ Public Class CategoryManager
         lst.Add("UserCreated")
 
         mCategoryId = SaveObject(db, cat, "Category", "CategoryId", Nothing, Nothing, lst)
+        Finally
+            db.CloseConnection()
+        End Try
 
         Return mCategoryId
     End Function
@@ -163,7 +167,7 @@ Public Class CategoryManager
         Dim strSql As String = " SELECT count(*) " _
                              & " FROM Category " _
                              & "Where name = @Name" _
-                             & " and parentid=" & parentId _
+                             & " and isnull(parentid,0)=" & parentId _
                              & " and  categoryid <> " & catId
         Try
             ' A null name is sent as DBNull. Under standard SQL comparison, name = NULL matches no
@@ -201,6 +205,7 @@ Public Class CategoryManager
                     End If
                 Next
                 If db.HasTransaction Then transaction.Commit()
+                Return True
             Catch ex As Exception
                 If db.HasTransaction Then transaction.Rollback()
                 Throw ex
@@ -220,7 +225,7 @@ Public Class CategoryManager
             objConn = db.Connection
             transaction = objConn.BeginTransaction
             db.HasTransaction = True
-            DeleteObject(New SQLHelper, categoryId, "Category", "CategoryId", objConn, transaction)
+            DeleteObject(db, categoryId, "Category", "CategoryId", objConn, transaction)
             ' Child categories become top-level in the same transaction as the delete, so either
             ' both changes commit or neither does.
             db.ExecNonQuery("update Category Set ParentId = null where parentId = " & categoryId, objConn, transaction)
@@ -229,10 +234,12 @@ Public Class CategoryManager
             ' False.
             Return True
         Catch ex As Exception
-            If db.HasTransaction Then transaction.Rollback()
+            If db IsNot Nothing AndAlso db.HasTransaction Then transaction.Rollback()
         Finally
-            db.HasTransaction = False
-            HandleCloseConnection(db)
+            If db IsNot Nothing Then
+                db.HasTransaction = False
+                HandleCloseConnection(db)
+            End If
         End Try
 
     End Function
