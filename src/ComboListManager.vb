@@ -369,7 +369,7 @@ Imports System.Web.UI.WebControls
 
             For Each Line In dt.Rows
                 ItemName = _
-                    If(IsDBNull(Line("SalesDesc")), Line("FullName"), Line("FullName")).ToString
+                    If(IsDBNull(Line("SalesDesc")), Line("FullName"), Line("SalesDesc")).ToString
                 ItemName = ItemName.TrimEnd()
                 ListItem = New ListItem(ItemName, Line("NCItemInventoryID").ToString)
                 ' ListItem attributes are not kept in view state, so this title only appears on
@@ -441,6 +441,7 @@ Imports System.Web.UI.WebControls
                 & " WHERE CntICntId = " & CntId & " ) ORDER BY BinName"
 
         Dim dt As DataTable = getDataTable(sql)
+        If (ddl Is Nothing) Then Return dt
 
         If Not dt Is Nothing Then
             ddl.Items.Add(New ListItem("All", "0"))
@@ -927,7 +928,7 @@ Imports System.Web.UI.WebControls
     End Function
 
     Public Shared Function GetNextSeqNO(ByRef type As SeqTypes, ByVal lotser As String, ByVal id As Integer) As String
-        Return NextSeqNo(SeqTypes.Item, lotser, id, 0L)
+        Return NextSeqNo(type, lotser, id, 0L)
     End Function
 
 #End Region
