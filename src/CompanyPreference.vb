@@ -17,6 +17,7 @@ Public Class CompanyPreference
     Public DECIMAL_Amt As String
 
     Private ds As DataSet
+    <NonSerialized()> Private loading As Boolean
 
     ''' <summary>
     ''' Uses a preloaded DataSet, so no query runs until a read finds DsTableHasRows false.
@@ -36,7 +37,12 @@ Public Class CompanyPreference
             .CloseConnection()
         End With
         ' Format strings are rebuilt on every load, so they track the stored decimal settings.
-        UpdateDecimals()
+        loading = True
+        Try
+            UpdateDecimals()
+        Finally
+            loading = False
+        End Try
     End Sub
 
     Default Public ReadOnly Property GetValue(PrefName As String, Optional ByVal IsNullValue As Object = "") As Object
@@ -48,7 +54,7 @@ Public Class CompanyPreference
     Public ReadOnly Property Value(PrefName As String) As Object
         Get
             ' The first read loads the table when ds has no rows.
-            If Not DsTableHasRows(ds) Then Load()
+            If Not loading AndAlso Not DsTableHasRows(ds) Then Load()
             ' If several rows share the name, the first match wins; no match returns
             ' DBNull.Value so the caller's default can apply.
             For Each dr As DataRow In ds.Tables(0).Select("PreferenceName = '" & PrefName & "'")
@@ -119,6 +125,8 @@ Public Class CompanyPreference
 
         If DECIMAL_SOQty = "###0." Then DECIMAL_SOQty = "###0"
         If DECIMAL_KitQty = "###0." Then DECIMAL_KitQty = "###0"
+        If DECIMAL_SOQty = "#,##0." Then DECIMAL_SOQty = "#,##0"
+        If DECIMAL_KitQty = "#,##0." Then DECIMAL_KitQty = "#,##0"
     End Sub
 
 End Class
