@@ -196,9 +196,12 @@ Public Class CountItems
 
     Public Function DeleteAll() As Boolean
         Dim cItem As CountItem
-        For Each cItem In m_Items
-            Me.DeleteLine(cItem.KeyString)
-        Next cItem
+        Do While m_Items.Count > 0
+            cItem = m_Items.Item(1)
+            m_Items.Remove(1)
+            If cItem.Index Then m_DeletedItems.Add(cItem)
+            m_HasChanged = True
+        Loop
         Return True
     End Function
     Public Function Add(ByRef i As CountItem)
