@@ -86,8 +86,7 @@ Public Class Discount
                         " SalesTaxCode ON ItemDiscount.SalesTaxCodeRef = SalesTaxCode.NCSalesTaxCodeID " & _
                         " Where ItemDiscount.NCItemDiscountID = " & Value
 
-                ' Any error while reading the row is swallowed. Fields assigned before the error,
-                ' including mID, keep their new values.
+                ' Any error while reading the row clears all fields and is passed on to the caller.
                 Try
                     myDS = mySQLHelper.GetDataSet(lSQL)
                     If Not DsTableHasRows(myDS, 0) Then Exit Property
@@ -116,10 +115,11 @@ Public Class Discount
                     Else
                         mSalesTaxTypeID = myROW.Item("SalesTaxTypeID")
                     End If
-                    ' HasChanges is True right after a successful load.
-                    mIsDirty = True
+                    ' HasChanges is False right after a successful load.
+                    mIsDirty = False
                 Catch ex As Exception
-
+                    Clear()
+                    Throw
                 Finally
                     myROW = Nothing
                     myDS = Nothing
