@@ -66,7 +66,7 @@ Public Class FillBins
 
                 Dim lCount As Integer
                 For lCount = 1 To Count
-                    itm = Me.Item(lCount)
+                    itm = CType(m_Items.Item(lCount), PriteNex.FillBin)
                     If itm.HasChanged = True Then
                         HasChanged = True
                     End If
@@ -80,7 +80,7 @@ Public Class FillBins
 
             Dim lCount As Integer
             For lCount = 1 To Count
-                itm = Me.Item(lCount)
+                itm = CType(m_Items.Item(lCount), PriteNex.FillBin)
                 itm.HasChanged = Value
             Next
         End Set
@@ -226,7 +226,7 @@ Public Class FillBins
 		
 		Dim r As Integer
         For r = 1 To ItmCount
-            Itm = Me.Item(r)
+            Itm = CType(m_Items.Item(r), PriteNex.FillBin)
             If Itm.Lots.Count > 0 Then
                 ContainsLots = True
                 Exit For
