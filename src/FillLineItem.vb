@@ -183,7 +183,7 @@ Public Class FillLineItem
 
     Public Property SalesTaxCode() As Integer
         Get
-            Return m_Item.SalesTaxCodeID
+            Return mSalesTaxCode.ID
         End Get
         Set(ByVal Value As Integer)
             If objShare.IsLoaded Then
@@ -1353,7 +1353,7 @@ Public Class FillLineItem
                                             QtyToAllocate = 0
                                         Else
                                             Lot.Quantity = Lot.Quantity + AvailLotQty
-                                            ALLot.Qty = 0
+                                            ALLot.Qty = ALLot.Qty - GetSaveQty(ConversionRate, AvailLotQty)
                                             QtyToAllocate = QtyToAllocate - AvailLotQty
                                         End If
                                     End If
@@ -1365,7 +1365,7 @@ Public Class FillLineItem
                         Else
                             AvailBinQty = GetDisplayQty(ConversionRate, ALBin.Qty)
                             If ForceByItem Then
-                                AvailBinQty = GetDisplayQty(ConversionRate, ValidateDep(DepBin, AvailBinQty, LineFactor * (Bin.Quantity - Bin.OriginalQty), HasDeps, ""))
+                                AvailBinQty = ValidateDep(DepBin, AvailBinQty, LineFactor * (Bin.Quantity - Bin.OriginalQty), HasDeps, "")
                             End If
                             If AvailBinQty >= QtyToAllocate Then
                                 Bin.Quantity = Bin.Quantity + QtyToAllocate
@@ -1403,6 +1403,7 @@ Public Class FillLineItem
                 End If
 
             Next
+            Allocate = (QtyToAllocate <= 0)
         Else
             ' Items that are not counted have no bins. The allocation goes straight into Quantity,
             ' which runs all of the Quantity setter's checks.
@@ -1415,11 +1416,14 @@ Public Class FillLineItem
                 AvailBinQty = GetDepNonInv()
                 If AvailBinQty > QtyToAllocate Then
                     Quantity = Quantity + QtyToAllocate
+                    Allocate = True
                 ElseIf AvailBinQty > 0 Then
                     Quantity = Quantity + AvailBinQty
+                    Allocate = (AvailBinQty = QtyToAllocate)
                 End If
             Else
                 Quantity = Quantity + QtyToAllocate
+                Allocate = True
             End If
         End If
 
