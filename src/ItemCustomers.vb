@@ -249,7 +249,7 @@ Public Class ItemCustomers
         Dim obj As ItemCustomer
         For Each dtRow As DataRow In dsTable.Rows
             With dtRow
-                obj = Add(.Item("CustomerID"), .Item("CustomerNo"), .Item("ICID"))
+                obj = Add(.Item("CustomerID"), If(IsDBNull(.Item("CustomerNo")), Nothing, CStr(.Item("CustomerNo"))), .Item("ICID"))
             End With
         Next
         ' Loaded entries start unchanged, whatever flags the property setters left.
