@@ -143,9 +143,9 @@ System.Runtime.InteropServices.ProgID("ItemInfoList_NET.ItemInfoList")> Public C
             MEDate = DateAdd(DateInterval.Year, Year(Now) - Year(MEDate) - 1, MEDate)
         End If
 
-        ' The date is turned into text in the current culture's date format before it is sent as
+        ' The date is turned into text in the culture-independent yyyyMMdd format before it is sent as
         ' @MEDate.
-        strDate = MEDate
+        strDate = MEDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         'get the enumerations into the object
         dsEnum = conn.GetDataSet("exec sp_LoadItemInfo @ItemID, @MEDate", Nothing, Nothing, _
