@@ -314,7 +314,7 @@ Public Class ItemRelations
             'remove the deleted ones:
             For i = DeletedItems.Count To 1 Step -1
                 ir = DeletedItems.Item(i)
-                sqlText = "DELETE FROM ItemRelation " & "WHERE PrimaryItemID = " & Parent.ID & " AND RelatedItemID = " & ir.ItemID
+                sqlText = "DELETE FROM ItemRelation " & "WHERE PrimaryItemID = " & Parent.ID & " AND RelatedItemID = " & ir.OrigItemID
                 cn.ExecNonQuery(sqlText, Conn, Tran)
                 DeletedItems.Remove(i)
             Next i
