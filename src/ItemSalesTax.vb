@@ -88,6 +88,7 @@ Dim objSQL As New SQLHelper
             SQL = " SELECT ListID, Name, IsActive, EditSequence, ItemDesc, TaxRate, TaxVendorRef, NCItemTypeID " & _
                   " FROM ItemSalesTax" & _
                   " WHERE NCItemSalesTaxID = " & Value & "; exec sp_GetTaxRate " & Value
+            Try
             objRS = objSQL.GetDataSet(SQL, , , , True)
             ' No such row: mID stays 0 from Clear.
             If objRS.Tables(0).Rows.Count = 0 Then Exit Property
@@ -107,7 +108,9 @@ Dim objSQL As New SQLHelper
             ' value.
             If objRS.Tables.Count = 2 Then mRate = Nlz(objRS.Tables(1).Rows(0)(0), 0)
 
+            Finally
             objSQL.CloseConnection()
+            End Try
         End Set
     End Property
 
