@@ -7,6 +7,7 @@ Public Class ItemShipDates
     Private Const MODNAME As String = "ItemShipDates"
     Private m_Dates As Collection
     Private m_DeletedItems As Collection
+    <NonSerialized()> Private m_MovingDate As Boolean
     Private m_HasChanged As Boolean
 
     Private mParent As OrderLineItem
@@ -124,6 +125,8 @@ Public Class ItemShipDates
 
     Public Function DeleteLine(ByRef ShipDate As Date) As Boolean
         Dim objSD As ItemShipDate
+        Dim bMoving As Boolean = m_MovingDate
+        m_MovingDate = False
         Dim lErrNumer As Integer
         Dim strErrSource As String
 
@@ -144,10 +147,10 @@ Public Class ItemShipDates
             ' Only entries with a nonzero Index are queued in DeletedItems. Entries with Index 0
             ' are simply dropped.
             If objSD.Index <> 0 Then m_DeletedItems.Add(objSD)
-            ' When removing this date leaves the line's total below MinOrder, the first remaining
+            ' When removing this date (other than to move it) leaves the line's total below MinOrder, the first remaining
             ' date is raised to MinOrder. For example, with MinOrder 10 and 6 left, the first
             ' date's QtyOrdered becomes 10. Nothing is raised when no dates remain.
-            If Me.Parent.QtyOrdered < Me.Parent.SDItemInfo.MinOrder And Me.m_Dates.Count > 0 Then
+            If Not bMoving And Me.Parent.QtyOrdered < Me.Parent.SDItemInfo.MinOrder And Me.m_Dates.Count > 0 Then
                 Me.m_Dates.Item(1).QtyOrdered = Me.Parent.SDItemInfo.MinOrder
             End If
             m_HasChanged = True
@@ -246,6 +249,7 @@ Public Class ItemShipDates
         objSD = New ItemShipDate(TicketField, m_objPrefs, m_objFlds)
 
         'This step doesn't reset index and sets hasChange to True
+        m_MovingDate = True
         Me.DeleteLine(OldShipDate.ShipDate)
 
         objSD.Parent = Me
@@ -342,6 +346,7 @@ Public Class ItemShipDates
 
         ' The same object is moved rather than copied. This relies on DeleteLine only removing it
         ' and possibly queueing it in DeletedItems.
+        m_MovingDate = True
         Me.DeleteLine(objSD.ShipDate)
 
         objSD.ShipDate = NewDate
@@ -527,10 +532,10 @@ Public Class ItemShipTo
                                     ' Passes the item, the new quantity, the customer, the
                                     ' currency ID and the exchange rate. Quotes in the text values
                                     ' are doubled so they stay inside the SQL literals.
-                                    oDS = oSH.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & Value & "," & _
+                                    oDS = oSH.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & _
                                         "'" & Replace(CStr(Parent.Parent.Parent.Parent.Parent.Parent.Customer), "'", "''") & "'," & _
                                         "'" & Replace(CStr(Parent.Parent.Parent.Parent.Parent.Parent.FX.ID), "'", "''") & "'," & _
-                                        Parent.Parent.Parent.Parent.Parent.Parent.FX.ExchangeRate)
+                                        Convert.ToString(Parent.Parent.Parent.Parent.Parent.Parent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture))
                                     With Parent.Parent.Parent.Parent
 
                                         ' Only the first row of the first table is read.
