@@ -87,6 +87,7 @@ Option Explicit On
                             lErrNum = 548
                             sMod = MODNAME & ":ID_Let"
                             sMsg = "An Item Type cannot be changed on groups already in use. Please refer to the help for more information."
+                            db.CloseConnection()
                             RaiseError(lErrNum, sMod, sMsg)
                         End If
                         ds = Nothing
@@ -99,6 +100,7 @@ Option Explicit On
             Me.Clear()
             If Value = 0 Then
                 'Clear.
+                db.CloseConnection()
                 Exit Property
             End If
 
@@ -109,6 +111,7 @@ Option Explicit On
             ds = db.GetDataSet(sSql, Nothing, Nothing, Nothing, True)
             If ds.Tables(0).Rows.Count = 0 Then
                 'Invalid Item Type.
+                db.CloseConnection()
                 Exit Property
             End If
 
