@@ -161,6 +161,7 @@ Imports System.Data.SqlClient
             mDeletedItems.Add(Vendor)
         End If
 
+        DeleteLine = True
     End Function
     Private Sub Class_Initialize_Renamed()
 
@@ -184,6 +185,7 @@ Imports System.Data.SqlClient
     Public Function Add(ByRef Vendor As Integer, Optional ByRef PartNo As String = "", Optional ByRef Cost As Double = 0, Optional ByRef MinOrder As Integer = 1, Optional ByRef OrderInc As Integer = 1, Optional ByRef Leadtime As Double = 0, Optional ByRef IsDefault As Boolean = False, Optional ByRef IVCntr As Integer = 0, Optional ByRef Name As String = "") As ItemVendor
 
         Dim n As New ItemVendor
+        If Exists(Vendor) Then RaiseError(530, "ItemVendors:Add", "")
         With n
             .Parent = Me
             .IVCntr = IVCntr
@@ -291,8 +293,8 @@ Imports System.Data.SqlClient
 
                 Else
                     If iv.HasChanged Then
-                        ' The update matches on item and vendor, not on IVCntr.
-                        sSQL = " Update ItemVendor  Set VendorPartNO = " & FixValue((iv.PartNo), "String", 0) & ", Cost = " & FixFX((iv.Cost), NCDataTypes.NC_FX.NC_ConvertToUS) & ", MinOrder = " & FixFX((iv.MinOrder), NCDataTypes.NC_FX.NC_ConvertToUS) & ", OrderIncrement = " & FixFX((iv.OrderIncrement), NCDataTypes.NC_FX.NC_ConvertToUS) & ", LeadTime = " & iv.Leadtime & ", IsDefault = " & Math.Abs(CInt(iv.Default_Renamed)) & " Where NCItemInventoryID = " & ItemID & " and NCVendorID=" & iv.Vendor
+                        ' The update matches on IVCntr, so a changed vendor is written too.
+                        sSQL = " Update ItemVendor  Set NCVendorID = " & CStr(iv.Vendor) & ", VendorPartNO = " & FixValue((iv.PartNo), "String", 0) & ", Cost = " & FixFX((iv.Cost), NCDataTypes.NC_FX.NC_ConvertToUS) & ", MinOrder = " & FixFX((iv.MinOrder), NCDataTypes.NC_FX.NC_ConvertToUS) & ", OrderIncrement = " & FixFX((iv.OrderIncrement), NCDataTypes.NC_FX.NC_ConvertToUS) & ", LeadTime = " & iv.Leadtime & ", IsDefault = " & Math.Abs(CInt(iv.Default_Renamed)) & " Where IVCntr = " & CStr(iv.IVCntr)
                         helper.ExecNonQuery(sSQL, Conn, Tran, Nothing)
 
                     End If
