@@ -71,6 +71,7 @@ Option Explicit On
     Public Function Delete(ByRef Disp As String) As Boolean
         ' Raises when Disp is not a key.
         mItems.Remove(Disp)
+        Delete = True
     End Function
 
 End Class
