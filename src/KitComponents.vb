@@ -28,8 +28,9 @@ ProgId("KitComponents_NET.KitComponents")> Public Class KitComponents
             RaiseError(521, "KitComponents.GetKitComponent", "You must save the item before assigning rules.")
         Else
             For Each MyComp In colComponents
-                If MyComp.ComponentID = KitCompID Then Exit For
+                If MyComp.ComponentID = KitCompID Then Return MyComp
             Next
+            MyComp = Nothing
         End If
         Return MyComp
     End Function
