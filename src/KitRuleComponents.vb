@@ -297,6 +297,7 @@ Public Class KitRuleComponents
 		' Key is "PreItemID-KitItemID", e.g. pre item 12 with kit item 40 gives "12-40", so one
 		' pair can be added only once; Collection.Add raises on a duplicate key. Item, Delete and
 		' Remove find rules by this key.
+		On Error Resume Next
 		colRuleComponents.Add(cr, CStr(cr.PreComponentItemID) & "-" & CStr(cr.KitComponentItemID))
 		
 		If Err.Number <> 0 Then
