@@ -320,6 +320,7 @@ Public Class KitSelection
                 mHasChanged = True
                 ' The quantity is stored before the price lookup because the @QtyPerUnit parameter
                 ' reads the property back.
+                Dim dblOldQty As Double = mQtyPerUnit
                 mQtyPerUnit = Value
                 If Parent.Parent.Parent.Parent.ForSO Then
                     ' Without a share object from CurrentObj, a quantity change keeps the old
@@ -338,13 +339,19 @@ Public Class KitSelection
                                 New SqlParameter("@ExchangeRate", objShare.FX.ExchangeRate), _
                                 New SqlParameter("@KitSelectionID", KitSelectionID)}
 
-                            dsTmp = SQLHelper.GetDataSet(strSQLstmt, Nothing, Nothing, Params)
-                            ' Rows(0) requires sp_GetPrice to return at least one row. The result
-                            ' goes through the Price setter, so the UpdateKitPrice preference
-                            ' check still applies.
-                            Price = dsTmp.Tables(0).Rows(0).Item("Price")
+                            Try
+                                dsTmp = SQLHelper.GetDataSet(strSQLstmt, Nothing, Nothing, Params)
+                                ' Rows(0) requires sp_GetPrice to return at least one row. The result
+                                ' goes through the Price setter, so the UpdateKitPrice preference
+                                ' check still applies.
+                                Price = dsTmp.Tables(0).Rows(0).Item("Price")
+                            Catch
+                                mQtyPerUnit = dblOldQty
+                                Throw
+                            Finally
+                                SQLHelper.CloseConnection()
+                            End Try
                             dsTmp = Nothing
-                            SQLHelper.CloseConnection()
                         End If
                     Else
                         'can not get to share object at this point
@@ -412,7 +419,7 @@ Public Class KitSelection
                     End If
                     ' This clears the previous default through SetNotDefault rather than the
                     ' property, so the checks and side effects above do not run again for it.
-                    If Parent.Count > 0 Then Parent.DefaultSelection.SetNotDefault(False)
+                    If Parent.Count > 0 AndAlso Parent.DefaultSelection IsNot Nothing Then Parent.DefaultSelection.SetNotDefault(False)
                     ' Group items recompute their kit price on the quote side when the new default
                     ' is included.
                     If Parent.Parent.Parent.Parent.Parent.IsLoaded And Parent.Parent.Parent.Parent.Parent.ItemType = NCDataTypes.NC_ItemType.NC_ItemType_Group And IsIncluded Then
@@ -467,7 +474,7 @@ Public Class KitSelection
                 Else
                     intBOMCompID = CInt(Split(Value, ",")(0))
                     intkcItemID = CInt(Split(Value, ",")(1))
-                    If intkcItemID <> ItemID And CDbl(Value) <> 0 And Parent.Parent.Parent.Parent.ForSO = False Then
+                    If Parent.Parent.Parent.Parent.Parent.ItemBOM.Processes(intBOMCompID).Components(intkcItemID).CompItemID <> ItemID And CDbl(Value) <> 0 And Parent.Parent.Parent.Parent.ForSO = False Then
                         RaiseError(548, "KitSelection:Let_BOMComponentID", _
                             "The linked Kit Item and BOM Item must be the same item.")
                     ElseIf Parent.Parent.ComponentType = NCDataTypes.KitType.variable And IsDefault = False And Parent.Parent.Parent.Parent.ForSO = False Then
