@@ -304,7 +304,7 @@ Public Class KitSelections
 
         'Add this selection to the Selections collection, at the
         'position specified (if applicable)
-        If Before > 0 And Before < colSelections.Count Then
+        If Before > 0 And Before <= colSelections.Count Then
             colSelections.Add(oNewSelection, CStr(oNewSelection.ItemID), Before)
         Else
             colSelections.Add(oNewSelection, CStr(oNewSelection.ItemID))
