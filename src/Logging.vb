@@ -26,6 +26,8 @@ Public Module Logging
             Return True
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 
