@@ -173,7 +173,7 @@ Imports PriteNex.modErrorHandler
 
     Public Property Price() As Double
         Get
-            Price = m_Item.Price
+            Price = Round(m_Item.Price * m_Item.ConvRate, 8, False)
         End Get
         Set(ByVal Value As Double)
             m_Item.Price = ChangeVal(Parent.Parent.IsLoaded, m_Item.Price, Round(Value / m_Item.ConvRate, 8, False), _

@@ -31,6 +31,10 @@ Public Class ManufacturingTests
         Assert.Equal(cust, again.Customer)
         Assert.Equal(2.0, again.LineItems(1).QtyOrdered)
         again.LineItems(1).Comment = "rush"
+        ' Sold by the case of 12 at 180, the line reads back 180.
+        again.LineItems(1).ConversionRate = 12
+        again.LineItems(1).Price = 180
+        Assert.Equal(180.0, again.LineItems(1).Price)
         Assert.True(again.Save())
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblMROItem WHERE MROIMROID = " & mro.DocNo)))
         again.IsApproved = True
