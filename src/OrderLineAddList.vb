@@ -86,6 +86,7 @@ Public Class OrderLineAddList
         Dim SQL As String = GetSQL(TranType, NameID, ShiptoID, LocID)
         Dim oSQL As New SQLHelper
         Dim dr As SqlDataReader = oSQL.GetDataReader(SQL)
+        Try
 
         Dim lineitem As FillLineItem
         Dim di As DependencyInfo
@@ -159,6 +160,10 @@ Public Class OrderLineAddList
                 lineitem.CustomField(colTo.Item(inialization)) = sValue
             Next
         End While
+        Finally
+            dr.Close()
+            oSQL.CloseConnection()
+        End Try
         dr = Nothing
 
         colFrom = Nothing
