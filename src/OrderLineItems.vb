@@ -53,7 +53,12 @@ Public Class OrderLineItems
         '  implemented for kit maintenance updating
         li.HasChanged = True
 
-        m_Items.Add(li, , LineNo)
+        If LineNo < 1 Then LineNo = 1
+        If LineNo > m_Items.Count Then
+            m_Items.Add(li)
+        Else
+            m_Items.Add(li, , LineNo)
+        End If
     End Sub
 
     Friend ReadOnly Property AddingConfigBOM() As Boolean
@@ -509,7 +514,7 @@ Public Class OrderLineItems
             m_AddingConfigBOM = False
             ' CInt rounds the quantity with banker's rounding, so 2.5 reaches AddKit as 2. The BOM
             ' line's group ID is passed in so the kit lines join the same group.
-            Me.AddKit(pKit, CInt(Qty), Before, oline.KitGroupID)
+            Me.AddKit(pKit, CInt(Qty), If(Before > 0, Before + 1, 0), oline.KitGroupID)
             myli = oline
         Catch ex As Exception
             Throw ex
@@ -548,7 +553,7 @@ Public Class OrderLineItems
         'this code same as in add kit, except for getting price, get the price
         'to use for a bom component
         For Each KitComp In pKit.Components
-            If KitComp.ComponentType = NCDataTypes.KitType.variable Then UpdConfigBOM = (KitComp.Selections.DefaultSelection.BOMComponentID <> 0)
+            UpdConfigBOM = (KitComp.ComponentType = NCDataTypes.KitType.variable AndAlso KitComp.Selections.DefaultSelection.BOMComponentID <> 0)
             For Each KitSel In KitComp.Selections
                 If KitSel.BOMComponentID <> 0 Or UpdConfigBOM Then
                     'if the kit selection is a configurable bom
@@ -624,11 +629,11 @@ Public Class OrderLineItems
                                 Line.StandardPrice += (KitSel.StandardPrice * KitSel.QtyPerUnit)
                                 Line.StandardCost += (KitSel.StandardCost * KitSel.QtyPerUnit)
                             End If
-                        End If
 
-                        ' A line price is never left below zero after contributions are backed
-                        ' out.
-                        If Line.Price < 0 Then Line.Price = 0
+                            ' A line price is never left below zero after contributions are backed
+                            ' out.
+                            If Line.Price < 0 Then Line.Price = 0
+                        End If
                     Next
                     'reset selected component for reloading if need further below
                     KitComp.Selections.SelectionsCollection.Remove(CStr(KitSel.ItemID))
@@ -1415,7 +1420,7 @@ E_Handle:
             'these should not produce an error so ignore
         Finally
             ' A connection supplied by the caller is left open.
-            If Conn Is Nothing Then
+            If Conn Is Nothing AndAlso oSQL IsNot Nothing Then
                 oSQL.CloseConnection()
             End If
 

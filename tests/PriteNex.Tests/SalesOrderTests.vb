@@ -105,6 +105,9 @@ Public Class SalesOrderTests
         so.LineItems.AddLine(NewItem("Cog", 1), "", 1)
         so.LineItems.MoveLine(True, 3)
         Assert.Equal({"Bulk Bolt", "Cog", "Axle"}, so.LineItems.Cast(Of OrderLineItem).Select(Function(l) l.NameNumber).ToArray())
+        ' The first line moved up stays first.
+        so.LineItems.MoveLine(True, 1)
+        Assert.Equal({"Bulk Bolt", "Cog", "Axle"}, so.LineItems.Cast(Of OrderLineItem).Select(Function(l) l.NameNumber).ToArray())
         so.LineItems.SortAlpa()
         Assert.Equal({"Axle", "Bulk Bolt", "Cog"}, so.LineItems.Cast(Of OrderLineItem).Select(Function(l) l.NameNumber).ToArray())
         so.Save()
