@@ -311,7 +311,7 @@ Imports System.Xml
             If m_CustomerID <> OldID Then
                 m_Cust = New Customer(TicketField, mobjPrefs, mobjFlds)
                 m_Cust.Load(m_CustomerID, False)
-                If (Not m_Cust.PaymentMethod Or Not Me.PaymentMethodID) Then
+                If (m_Cust.PaymentMethod <> 0 Or Me.PaymentMethodID = 0) Then
                     Me.PaymentMethodID = m_Cust.PaymentMethod
                 End If
             End If
