@@ -116,7 +116,7 @@ Public Class PaymentMethod
                     mOrigName = mName
                     mListID = Nlz(lRow("ListID"), "")
                     mPaymentTypeID = Nlz(lRow("PaymentTypeID"), 0)
-                    mIsDirty = True
+                    mIsDirty = False
                     mIsActive = lRS.Tables(0).Rows(0)("IsActive")
 
                     ' A null TimeModified leaves mDateLastModified unchanged, and Clear does not
