@@ -91,6 +91,7 @@ Public Class PriceLevel
             If lRootDs Is Nothing Then
 
             Else
+                Try
                 If lRootDs.Tables(0).Rows.Count > 0 Then
                     mID = Value
                     ' Name and IsActive are assigned without a null check, so a DBNull in either
@@ -103,11 +104,13 @@ Public Class PriceLevel
                     mRate = Nlz(lRootDs.Tables(0).Rows(0)("Rate"), 0)
                     mCurrency.ID = Nlz(lRootDs.Tables(0).Rows(0)("NCCurrencyID"), 0)
                     mDateLastModified = Nlz(lRootDs.Tables(0).Rows(0)("ModifiedDateTime"), Now)
-                    lSQLHelper.CloseConnection()
                     ' Clears both this flag and the details flag, so a freshly loaded record does
                     ' not report unsaved changes.
                     HasChanged = False
                 End If
+                Finally
+                    lSQLHelper.CloseConnection()
+                End Try
             End If
 
         End Set
