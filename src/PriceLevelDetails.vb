@@ -102,7 +102,7 @@ Public Class PriceLevelDetails
         End If
         mCol.Remove(IndexKey)
         mHasChanged = True
-        Delete = IndexKey
+        Delete = True
         pld = Nothing
     End Function
     Private Sub Class_Initialize_Renamed()
