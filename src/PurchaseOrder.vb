@@ -45,8 +45,8 @@ Imports System.Data.SqlClient
     Private mRecInfo As RecordInfo
     Private Nav As New Scroll
 
-    Private Shared SaveConn As SqlConnection
-    Private Shared SaveTran As SqlTransaction
+    <ThreadStatic()> Private Shared SaveConn As SqlConnection
+    <ThreadStatic()> Private Shared SaveTran As SqlTransaction
 
     Public ReadOnly Property RecordInfo() As RecordInfo
         Get
@@ -839,8 +839,8 @@ Imports System.Data.SqlClient
         oTran = objSQL.BeginTrans("SAVE_PO", oConn)
         bSaveTried = True
 
-        ' These are Shared, so they hold the connection and transaction of the most recent Save on
-        ' any instance. OnRowUpdatedSaveItem reads them to fetch the new POICntr inside the same
+        ' These are Shared per thread, so they hold the connection and transaction of the most
+        ' recent Save on this thread. OnRowUpdatedSaveItem reads them to fetch the new POICntr inside the same
         ' transaction.
         SaveConn = oConn
         SaveTran = oTran
@@ -1497,6 +1497,7 @@ Imports System.Data.SqlClient
         Save()
         m_POFromRFPID = 0
         m_IsNew = True
+        CloneHelper(m_Items)
 
         GetPOFromRFP = Me
 
@@ -1558,8 +1559,11 @@ Imports System.Data.SqlClient
 
     Public Sub UpdateReceived()
         Dim objSQL As New SQLHelper
-        objSQL.ExecNonQuery("exec sp_UpdatePOShipped " & Me.DocNo & "," & Me.TranType)
-        objSQL.CloseConnection()
+        Try
+            objSQL.ExecNonQuery("exec sp_UpdatePOShipped " & Me.DocNo & "," & Me.TranType)
+        Finally
+            objSQL.CloseConnection()
+        End Try
     End Sub
 
     Public Function WarnCascadeShipDate(ByRef NewDate As Date) As Boolean
@@ -1582,11 +1586,11 @@ Imports System.Data.SqlClient
             objSQL = New SQLHelper(True)
         End If
 
-        ' SCOPE_IDENTITY must run on the same connection, and inside the same transaction, that
+        ' @@IDENTITY must run on the same connection, and inside the same transaction, that
         ' performed the insert to return that row's key.
         If args.StatementType = StatementType.Insert Then
             If Not IsNothing(SaveConn) And Not IsNothing(SaveTran) Then
-                oDS = objSQL.GetDataSet("SELECT scope_Identity()", SaveConn, SaveTran)
+                oDS = objSQL.GetDataSet("SELECT @@IDENTITY", SaveConn, SaveTran)
             Else
                 oDS = objSQL.GetDataSet("SELECT scope_Identity()")
             End If
@@ -1666,6 +1670,7 @@ Imports System.Data.SqlClient
               " RIGHT OUTER JOIN  ItemInventory I ON I.NCItemInventoryID=V.NCItemInventoryID " & _
               " WHERE  (I.NCItemInventoryID IN (" & strItems & "))"
 
+            Try
             oRS = objHelper.GetDataSet(sSQL)
 
             If DsTableHasRows(oRS) Then
@@ -1689,7 +1694,9 @@ Imports System.Data.SqlClient
                 Next
             End If
 
-            objHelper.CloseConnection()
+            Finally
+                objHelper.CloseConnection()
+            End Try
         End If
 
         oRS = Nothing

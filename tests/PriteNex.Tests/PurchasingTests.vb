@@ -132,6 +132,7 @@ Public Class PurchasingTests
         Assert.True(po.Save())
         Assert.Equal(po.DocNo, CInt(Scalar("SELECT POFromRFPID FROM tblPO WHERE POTranID = 12 AND POID = " & rfpNo)))
         Assert.Equal(4.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOID = " & po.DocNo)))
+        Assert.Equal(4.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 12 AND SOILSOID = " & rfpNo)))
 
         Scalar("INSERT INTO CompanyPreference (PreferenceName, PreferenceValue) VALUES ('PORequireApproval', '1')")
         Try
