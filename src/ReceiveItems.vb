@@ -700,11 +700,6 @@ Public Class ReceiveItems
                     m_NCOnly = CShort(Math.Abs(CInt(Nlz(dr.Item("BillSyncQB"), 0))))
                     m_IsShipped = CShort(Math.Abs(CInt(Nlz(dr.Item("BillIsShipped"), 1))))
 
-                    m_OtherShipping = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherShipping"), 0), mFX.ExchangeRate), 2)
-                    m_OtherInsurance = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherInsurance"), 0), mFX.ExchangeRate), 2)
-                    m_OtherDuty = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherDuty"), 0), mFX.ExchangeRate), 2)
-                    m_OtherOther = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherOther"), 0), mFX.ExchangeRate), 2)
-
                     ' The currency must be loaded before Amount and Charges are converted with its
                     ' rate.
                     If Not IsDBNull(dr.Item("BillCurrencyID")) Then
@@ -712,6 +707,10 @@ Public Class ReceiveItems
                                          Nlz(dr.Item("Symbol"), ""), Nlz(dr.Item("Code"), ""))
                     End If
                     mFX.Parent = Me
+                    m_OtherShipping = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherShipping"), 0), mFX.ExchangeRate), 2)
+                    m_OtherInsurance = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherInsurance"), 0), mFX.ExchangeRate), 2)
+                    m_OtherDuty = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherDuty"), 0), mFX.ExchangeRate), 2)
+                    m_OtherOther = Math.Round(GetDisplayFX(Nlz(dr.Item("BillOtherOther"), 0), mFX.ExchangeRate), 2)
                     m_Amount = Math.Round(GetDisplayFX(Nlz(dr.Item("BillAmount"), 0), mFX.ExchangeRate), 2)
                     m_Charges = Math.Round(GetDisplayFX(Nlz(dr.Item("BillCharges"), 0), mFX.ExchangeRate), 2)
 
@@ -1274,7 +1273,7 @@ Public Class ReceiveItems
                     Catch exAvail As Exception
                         Logging.WriteToEventLog(exAvail.Message, "aoweb", EventLogEntryType.Information, "Application")
                     Finally
-                        oAvail.CloseConnection()
+                        If Not IsNothing(oAvail) Then oAvail.CloseConnection()
                         oAvail = Nothing
                     End Try
 
