@@ -157,10 +157,11 @@ Public Class SQLHelper
                 .Parameters.AddRange(Parameters)
             End If
 
-            ' Without a passed connection, Tran is ignored. If the shared connection has a pending
+            ' Tran is applied with either connection. If the shared connection has a pending
             ' transaction, SqlClient rejects a command that does not carry it.
             If IsNothing(Conn) Then
                 .Connection = Connection
+                .Transaction = Tran
             Else
                 .Connection = Conn
                 .Transaction = Tran
@@ -190,6 +191,9 @@ Public Class SQLHelper
 
             If IsNothing(Conn) Then
                 .Connection = Connection
+                If Tran IsNot Nothing Then
+                    .Transaction = Tran
+                End If
             Else
                 .Connection = Conn
                 If Tran IsNot Nothing Then
@@ -398,8 +402,8 @@ Public Class SQLHelper
         If IsNothing(Tran) Then
             If True Then
                 ' With no transaction passed, the stored Trans is committed only when TransCount
-                ' is 1.
-                If TransCount = 1 Then
+                ' is at most 1.
+                If TransCount <= 1 Then
                     'end the transaction if we are about to close the last connection
                     Trans.Commit()
 
@@ -447,6 +451,9 @@ Public Class SQLHelper
 
         If IsNothing(Conn) Then
             cmd.Connection = Connection
+            If Tran IsNot Nothing Then
+                cmd.Transaction = Tran
+            End If
         Else
             cmd.Connection = Conn
             cmd.Transaction = Tran
