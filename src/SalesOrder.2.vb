@@ -84,11 +84,13 @@ Partial Public Class SalesOrder
 				If Value = 0 Then
 					mCustomer = New Customer(TicketField, mobjPrefs, mobjFlds)
 				Else
-					mCustomer.Load(Value, False)
+					Dim newCustomer As New Customer(TicketField, mobjPrefs, mobjFlds)
+					newCustomer.Load(Value, False)
 					If Nlz(objUser("SalesRepID"), 0) <> 0 _
-						And Nlz(objUser("SalesRepID"), 0) <> mCustomer.SalesRepRef Then
+						And Nlz(objUser("SalesRepID"), 0) <> newCustomer.SalesRepRef Then
 						RaiseError(553, "Customer_Let", "Sales reps can only select their own customers. Please set the default Sales Rep in the Customer List.")
 					End If
+					mCustomer = newCustomer
 					mFX.Parent = Nothing 'reset
 					mFX.LoadByNameID(NCDataTypes.NC_AddressType.NC_AddType_Customer, mCustomer.ID)
 					mFX.Parent = Me
