@@ -105,6 +105,7 @@ Partial Public Class SalesOrder
         End If
 
 
+        Try
         If Not dbSQL.Update_Adapter(apdSOI, dsSOI.Tables(0), Nothing, Nothing) Then
             Throw New Exception("Error in SalesOrder:SaveItem2")
         Else
@@ -191,9 +192,11 @@ Partial Public Class SalesOrder
             i.PrevLineNo = i.DisplayOrder
         End If
 
+        Finally
         ' The connection is closed only when no outside connection and transaction were passed
         ' in.
         If IsNothing(Conn) And IsNothing(Tran) Then dbSQL.CloseConnection()
+        End Try
     End Sub
 
     Private Shared Sub OnRowUpdatedSaveItem(ByVal sender As Object, ByVal args As SqlRowUpdatedEventArgs)
@@ -212,7 +215,7 @@ Partial Public Class SalesOrder
                 dbSQL.CloseConnection()
             End If
 
-            If Not IsNothing(ds) And ds.Tables.Count > 0 And ds.Tables(0).Rows.Count > 0 Then
+            If Not IsNothing(ds) AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 If Integer.TryParse(ds.Tables(0).Rows(0).Item(0).ToString(), Int_Ident) = False Then
                     Int_Ident = 0
                 End If
@@ -227,7 +230,7 @@ Partial Public Class SalesOrder
         If args.StatementType = StatementType.Insert Then
             dbSQL = New SQLHelper(False)
             ds = dbSQL.GetDataSet("SELECT scope_Identity()", Nothing, Nothing, Nothing, True)
-            If Not IsNothing(ds) And ds.Tables.Count > 0 And ds.Tables(0).Rows.Count > 0 Then
+            If Not IsNothing(ds) AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 Try
 
                     Int_Ident = CType(ds.Tables(0).Rows(0).Item(0).ToString(), Integer)
