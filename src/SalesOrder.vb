@@ -239,7 +239,7 @@ Partial Public Class SalesOrder
                     ' Deactivating clears every line.
                     For iRet = 1 To LineItems.Count
                         Obj = LineItems.Item(iRet)
-                        Obj.IsCleared = True
+                        Obj.IsCleared = Not value
                     Next
                 End If
             End If

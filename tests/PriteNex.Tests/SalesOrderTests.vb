@@ -178,6 +178,10 @@ Public Class SalesOrderTests
         quote.Save()
         Dim quoteNo As Integer = quote.DocNo
         Assert.True(quote.QuoteIsActive)
+        quote.QuoteIsActive = False
+        Assert.False(quote.QuoteIsActive)
+        quote.QuoteIsActive = True
+        Assert.True(quote.QuoteIsActive)
 
         quote.ConvertQuoteToSalesOrder()
         Assert.Equal(NC_TranType.NC_TranType_SalesOrder, quote.TranType)
