@@ -53,10 +53,31 @@ Public Class SalesTaxCode
     End Property
 
     Public Property FedIsExempt As Boolean
+        Get
+            Return mFedIsExempt
+        End Get
+        Set(ByVal Value As Boolean)
+            mFedIsExempt = Value
+        End Set
+    End Property
 
     Public Property StateIsExempt As Boolean
+        Get
+            Return mStateIsExempt
+        End Get
+        Set(ByVal Value As Boolean)
+            mStateIsExempt = Value
+        End Set
+    End Property
 
     Public Property IsPiggyback As Boolean
+        Get
+            Return mIsPiggyback
+        End Get
+        Set(ByVal Value As Boolean)
+            mIsPiggyback = Value
+        End Set
+    End Property
 #End Region 'Scripting Interface
 
     Public Property IsTaxable() As Boolean
@@ -153,9 +174,9 @@ Public Class SalesTaxCode
                             ' values.
                             Me.mFedTaxRate = Nlz(lds.Tables(0).Rows(0)("Tax1Rate"), 0)
                             Me.mStateTaxRate = Nlz(lds.Tables(0).Rows(0)("Tax2Rate"), 0)
-                            Me.FedIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax1Exempt"), False)
-                            Me.StateIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax2Exempt"), False)
-                            Me.IsPiggyback = Nlz(lds.Tables(0).Rows(0)("IsPiggybackRate"), False)
+                            Me.mFedIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax1Exempt"), False)
+                            Me.mStateIsExempt = Nlz(lds.Tables(0).Rows(0)("IsTax2Exempt"), False)
+                            Me.mIsPiggyback = Nlz(lds.Tables(0).Rows(0)("IsPiggybackRate"), False)
 
                             ' A fresh load counts as a change even though the values match the
                             ' database.
@@ -219,9 +240,9 @@ Public Class SalesTaxCode
         mEditSequence = ""
         Me.mFedTaxRate = 0
         Me.mStateTaxRate = 0
-        Me.FedIsExempt = False
-        Me.StateIsExempt = False
-        Me.IsPiggyback = False
+        Me.mFedIsExempt = False
+        Me.mStateIsExempt = False
+        Me.mIsPiggyback = False
     End Sub
 
     ''' <summary>
