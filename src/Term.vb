@@ -105,8 +105,8 @@ Public Class Term
                     mType = CType(Nlz(dsTerm.Tables(0).Rows(0).Item("TermType"), NCDataTypes.TermType.NC_TermTypeAR), NCDataTypes.TermType)
                     mListID = CStr(Nlz(dsTerm.Tables(0).Rows(0).Item("ListID"), ""))
                     mIsActive = CType(dsTerm.Tables(0).Rows(0).Item("IsActive"), Boolean)
-                    ' A freshly loaded term reports HasChanges as True.
-                    mIsDirty = True
+                    ' A freshly loaded term reports HasChanges as False.
+                    mIsDirty = False
 
                     ' TimeModified may be NULL. m_DateLastModified then keeps its earlier value,
                     ' since Clear does not reset it.
