@@ -280,6 +280,7 @@ Public Class Transfer
             Dim bStartedTrans As Boolean
             Dim adoconn As SqlClient.SqlConnection
             Dim cn As New SQLHelper
+            Dim cn2 As SQLHelper = Nothing
             Dim lError As Integer
             Dim Description As String
             Dim sSQL As String
@@ -301,7 +302,7 @@ Public Class Transfer
                     cn.ExecNonQuery(sSQL, adoconn, trans)
                     cn.CommitTrans(trans)
                     bStartedTrans = False
-                    Dim cn2 As New SQLHelper
+                    cn2 = New SQLHelper
                     ' The recalculation runs on its own connection after the flag update has
                     ' committed. m_IsShipped is only updated once both steps have succeeded.
                     sSQL = Me.UpdateItemAvailSQL(Value)
@@ -332,6 +333,7 @@ HandleError:
                 bStartedTrans = False
             End If
             cn.CloseConnection()
+            If cn2 IsNot Nothing Then cn2.CloseConnection()
 
             On Error GoTo 0
             RaiseError(lError, "Transfer:IsShipped", Description)
@@ -358,7 +360,7 @@ HandleError:
         UpdateHeaderInfo()
     End Sub
     Function Save() As Boolean
-        Dim bActive As Boolean
+        Dim bActive As Boolean = m_ToIsActive
         Dim bHasStartedTrans As Boolean
         Dim adoconn As SqlClient.SqlConnection
         Dim cnSave As New SQLHelper
@@ -519,6 +521,7 @@ HandleError:
                     cn2 = Nothing
                 End Try
                 m_IsNew = False
+                Save = True
             End If
             Dim i2 As Short
             ' This runs even when nothing was saved. UpdatePrevQty is called once for the 'From'
@@ -528,7 +531,7 @@ HandleError:
                 Call LineItems.UpdatePrevQty()
             Next i2
             m_ToIsActive = bActive
-            ResetHasChanged(False)
+            If Save Then ResetHasChanged(False)
 
         Catch ex As Exception
             If bHasStartedTrans Then
@@ -542,7 +545,7 @@ HandleError:
             adoconn = Nothing
             currentTrans = Nothing
         End Try
-        Return True
+        Return Save
     End Function
     Friend Sub Clear()
         m_Date = Today
