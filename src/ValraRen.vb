@@ -238,6 +238,7 @@ Public Class ValraRen
                 Case NCDataTypes.NC_TranType.NC_TranType_Count : fld = "CountAccess"
                 Case NCDataTypes.NC_TranType.NC_TranType_Consignment : fld = "ConsignmentAccess"
             End Select
+            If fld = "" Then Return False
             ' A null access column counts as AccessLevel.none.
             Dim permission As Object = Nlz(Value(fld), NCDataTypes.AccessLevel.none)
             ' Late-bound comparison under Option Strict Off. Any stored level at or above lvl
