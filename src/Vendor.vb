@@ -36,12 +36,12 @@ Public Class Vendor
     Private objUser As ValraRen
 
     ''' <summary>
-    ''' Shared so that the Shared OnRowUpdated handler can run SCOPE_IDENTITY on the same connection
-    ''' and transaction as the insert. SCOPE_IDENTITY only sees identities from its own session and
-    ''' scope.
+    ''' Shared per thread so that the Shared OnRowUpdated handler can run @@IDENTITY on the same
+    ''' connection and transaction as the insert. @@IDENTITY only sees identities from its own
+    ''' session.
     ''' </summary>
-    Private Shared saveCon As SqlConnection
-    Private Shared saveTran As SqlTransaction
+    <ThreadStatic()> Private Shared saveCon As SqlConnection
+    <ThreadStatic()> Private Shared saveTran As SqlTransaction
 
     Private mQB As NCDataTypes.QBRef
 
@@ -424,8 +424,9 @@ Public Class Vendor
                 Return True
             Else
                 Dim objAddr As Address = Nothing
-                For Each objAddr In mBillAddresses
-                    If objAddr.IsDefault Then
+                For Each objItem As Address In mBillAddresses
+                    If objItem.IsDefault Then
+                        objAddr = objItem
                         Exit For
                     End If
                 Next
@@ -719,7 +720,7 @@ Public Class Vendor
         Catch ex As Exception
             cn.RollBack("SAVE_VENDOR", saveTran)
             Save = False
-            Return Save
+            Throw
         Finally
             cn.CloseConnection()
         End Try
@@ -764,7 +765,7 @@ Public Class Vendor
     End Function
 
     ''' <summary>
-    ''' Only inserts are handled. If SCOPE_IDENTITY yields no row, the new row's NCVendorID is set
+    ''' Only inserts are handled. If @@IDENTITY yields no row, the new row's NCVendorID is set
     ''' to 0.
     ''' </summary>
     Private Shared Sub OnRowUpdated(ByVal sender As Object, ByVal args As SqlRowUpdatedEventArgs)
@@ -778,12 +779,12 @@ Public Class Vendor
         If args.StatementType = StatementType.Insert Then
             Dim ds As DataSet
             If IsNothing(saveCon) Or IsNothing(saveTran) Then
-                ds = cn.GetDataSet("SELECT SCOPE_IDENTITY()", , , , True)
+                ds = cn.GetDataSet("SELECT @@IDENTITY", , , , True)
             Else
-                ds = cn.GetDataSet("SELECT SCOPE_IDENTITY()", saveCon, saveTran, , True)
+                ds = cn.GetDataSet("SELECT @@IDENTITY", saveCon, saveTran, , True)
             End If
             If Not ds Is Nothing AndAlso DsTableHasRows(ds, 0) Then
-                ' SCOPE_IDENTITY returns numeric(38,0), read here as a decimal and converted
+                ' @@IDENTITY returns numeric(38,0), read here as a decimal and converted
                 ' through text to Integer.
                 lID = CInt(ds.Tables(0).Rows(0).Item(0).ToString())
             End If

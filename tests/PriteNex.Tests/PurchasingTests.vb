@@ -34,11 +34,11 @@ Public Class PurchasingTests
         again.Load(v.ID)
         Assert.Equal("Mill Supplies", again.Name)
         Assert.Equal("4 Mill Lane", again.BillingAddresses(1).Addr1)
-        ' After a committed save, a duplicate name is refused by the save itself.
+        ' After a committed save, a duplicate name is refused by the save itself, with its reason.
         Dim twin As New Vendor(Admin(), App.CompanyPrefs, App.CustomFields)
         twin.AddNew()
         twin.Name = "Mill Supplies"
-        Assert.False(twin.Save())
+        Assert.Equal("The vendor's name must be unique.", Assert.ThrowsAny(Of Exception)(Function() twin.Save()).Message)
     End Sub
 
     <Fact>
