@@ -444,6 +444,7 @@ Imports System.Runtime.InteropServices
                 End If
             Next
         End If
+        Pick = True
         GoTo CleanUp
 ErrHandler:
         Dim sDetail As String = Err.Description
