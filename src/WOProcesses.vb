@@ -74,7 +74,7 @@ Imports System.Web.SessionState
             Dim p As WOProcess
             Dim i As Integer
             For i = 1 To Me.Count
-                p = Me.Item(i)
+                p = m_WOProcesses(i)
                 p.HasChanged = Value
             Next i
 
@@ -124,7 +124,7 @@ Imports System.Web.SessionState
             ' is the last step, and an empty list gives Nothing.
             For i = 1 To Count
 
-                p = Me.Item(i)
+                p = m_WOProcesses(i)
                 intStepNumber = intStepNumber + 1
                 If IsDBNull(p.DateEnded) Then
                     ' Found where the item is located
@@ -245,6 +245,7 @@ Imports System.Web.SessionState
                                 " FROM         tblProcess INNER JOIN " & _
                                 " tblBin ON tblProcess.LocationID = tblBin.LocID WHERE     tblBin.IsDefault <> 0 and ProcessID = " & ProcessID
         With objSQL
+            Try
             mrsProcess = .GetDataSet(strSQL, Nothing, Nothing, Nothing, True).Tables(0)
             If mrsProcess.Rows.Count = 0 Then
                 Call modErrorHandler.RaiseError(532, "WOProcesses:Add", "")
@@ -258,8 +259,10 @@ Imports System.Web.SessionState
                     mobjProcess.HasChanged = True
                 End With
             End If
+            Finally
+                objSQL.CloseConnection()
+            End Try
             mrsProcess = Nothing
-            objSQL.CloseConnection()
             Add = mobjProcess
             mobjProcess = Nothing
         End With
