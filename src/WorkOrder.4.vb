@@ -144,7 +144,7 @@ Partial Public Class WorkOrder
                             If IsItemCounted((newComponent.ItemType)) Then
                                 ' This builds a comma-led list of counted item IDs, for example
                                 ' ",12,40".
-                                If InStr(sComps, Str$(newComponent.ItemID)) = 0 Then sComps = sComps & "," & newComponent.ItemID
+                                If InStr(sComps & ",", "," & newComponent.ItemID & ",") = 0 Then sComps = sComps & "," & newComponent.ItemID
                             End If
 
                             prevComp = CInt(ds.Tables(0).Rows(counter)("WOCItemID"))
@@ -220,7 +220,7 @@ Partial Public Class WorkOrder
                 ' The finished good joins the counted-item list, and its bin default and parent
                 ' are set, only when the third table has rows.
                 If IsItemCounted((m_FI.ItemType)) Then
-                    If InStr(sComps, m_ItemID) = 0 Then sComps = sComps & "," & m_ItemID
+                    If InStr(sComps & ",", "," & m_ItemID & ",") = 0 Then sComps = sComps & "," & m_ItemID
 
                 End If
                 m_FI.FillBins.DefaultBin = DefaultBin
