@@ -267,7 +267,7 @@ Partial Public Class WorkOrder
 	''' the previous quantity.
 	''' </summary>
 	Private Function UpdatePrevDepQty() As Boolean
-		For i As Integer = 1 To m_FI.Dependency.Count
+		For i As Integer = m_FI.Dependency.Count To 1 Step -1
 			Dim d As Dep = m_FI.Dependency.Item(i)
 			If d.Quantity = 0 Then
 				m_FI.Dependency.Coltn.Remove(d.Key)
