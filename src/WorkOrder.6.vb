@@ -144,6 +144,7 @@ Partial Public Class WorkOrder
                     If bSuccess Then
                         oTran.Commit()
                         bSuccess = False
+                        ChangeStatus = True
                     End If
                     ' Item availability is updated on its own connection after the commit. Errors
                     ' here are only written to the event log, so the status change stands even if
