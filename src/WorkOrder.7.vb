@@ -138,6 +138,7 @@ Partial Public Class WorkOrder
         Dim oreqItem As ReqItem
         Req = New Req(TicketField, mobjPrefs, mobjFlds)
         With Req
+            .DeficientOnlyRequired = DeficientOnly
             RaiseEvent ActivityMessage("Checking components...")
             .LoadFromWorkOrder(ParentWO, NCDataTypes.NC_TranType.NC_TranType_WO)
             If .Items.Count > 0 Then
@@ -157,7 +158,7 @@ Partial Public Class WorkOrder
                             Next
                             oWO.Save()
                         End If
-                        DrillDownRecursive(oWO, False)
+                        DrillDownRecursive(oWO, DeficientOnly)
                     End If
                 Next oreqItem
             End If
@@ -220,9 +221,15 @@ Partial Public Class WorkOrder
         Dim strItems As String = ""
 
         For Each oProc In Processes
-            strItems = strItems & "," & GetItemString(oProc.Components, False)
+            If oProc.Components.Count > 0 Then
+                strItems = strItems & "," & GetItemString(oProc.Components, False)
+            End If
         Next oProc
         strItems = Mid(strItems, 2)
+        If strItems = "" Then
+            SH.CloseConnection()
+            Exit Function
+        End If
         ' Items with a BOM row take the BOM's summed cost; all others take their purchase cost.
         Sql = " SELECT ItemInventory.NCItemInventoryID, ISNULL(tblBOM.SumOfCosts, ItemInventory.PurchaseCost) AS NewCost, ISNULL(ItemInventory.UseFactor, 1) AS ConvRate " & _
                 " FROM ItemInventory " & _
