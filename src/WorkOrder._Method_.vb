@@ -92,7 +92,7 @@ Partial Public Class WorkOrder
                             For Each fb In fli1.FillBins
                                 If fb.Quantity <= lQtyNeeded Then
                                     qw = fb.Quantity
-                                    FillInfo.FillBins.Delete(fb.BinID)
+                                    fli1.FillBins.Delete(fb.BinID)
                                 Else
                                     'Only take the quantity we need
                                     qw = lQtyNeeded
@@ -118,7 +118,7 @@ Partial Public Class WorkOrder
                                 End If
                             Next
                             If lQtyNeeded <= 0 Then
-                                Exit For
+                                Continue For
                             End If
                         Else
                             'Just reset the non-lot quantities
@@ -137,6 +137,7 @@ Partial Public Class WorkOrder
         End If
         ' This order is saved before the new order is built and saved.
         If Not Save() Then
+            InSplit = False
             GoTo funcReturn
         End If
         iDoc.IsLoaded = False
@@ -219,7 +220,10 @@ Partial Public Class WorkOrder
         Next
         'Double Save 
         iDoc.IsLoaded = True
-        iDoc.Save()
+        If Not iDoc.Save() Then
+            InSplit = False
+            GoTo funcReturn
+        End If
         ' Load is called with the new order's TranType and DocNo.
         Load(iDoc.TranType, iDoc.DocNo, True)
         InSplit = False
