@@ -172,8 +172,8 @@ Imports PriteNex.NCDataTypes
     Public ReadOnly Property Location() As Integer 'Moved to WOProcess class
         Get
             Dim WOP As WOProcess
-            ' Location fails with error 534 when there are no processes, but DefaultBin has no
-            ' such check. Both read the current process.
+            ' Location fails with error 534 when there are no processes, but DefaultBin returns 0
+            ' when there is no current process. Both read the current process.
             If Processes.Count = 0 Then
                 RaiseError(534, "WorkOrder:Location_Get", "You must have at least one process.")
             End If
@@ -186,7 +186,7 @@ Imports PriteNex.NCDataTypes
         Get
             Dim WOP As WOProcess
             WOP = Processes.CurrentProcess
-            DefaultBin = WOP.DefaultBin
+            If Not WOP Is Nothing Then DefaultBin = WOP.DefaultBin
         End Get
     End Property
 
