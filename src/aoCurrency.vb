@@ -89,8 +89,8 @@ Public Class aoCurrency
 
                     '#####ASSIGN TABLE VALUES TO MEMORY VARIABLES############################
                     mListID = (Nlz(DT.Tables(0).Rows(0)("ListID"), ""))
-                    ' A NULL TimeCreated falls back to 0 rather than the time Clear set.
-                    mDateCreated = (Nlz(DT.Tables(0).Rows(0)("TimeCreated"), 0))
+                    ' A NULL TimeCreated keeps the time Clear set.
+                    mDateCreated = CDate(Nlz(DT.Tables(0).Rows(0)("TimeCreated"), mDateCreated))
 
                     If Not IsDBNull(DT.Tables(0).Rows(0)("TimeModified")) Then
                         mDateLastModified = CType(DT.Tables(0).Rows(0)("TimeModified"), Date)
