@@ -42,7 +42,7 @@ Public Class aoReportFields
         ' A Nothing title is sent as an empty string.
         dtFields = oSQL.GetDataSet(sDetails, Nothing, Nothing, New SqlParameter() {New SqlParameter("@ReportTitle", If(ReportTitle, ""))}, True).Tables(0)
         If dtFields.Rows.Count = 0 Then
-            GetFields = "no records"
+            Return "no records"
         Else
             iFldCtr = 0 'array array ptr
             i = 0
