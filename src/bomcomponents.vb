@@ -168,6 +168,7 @@ Imports System.Runtime.InteropServices
       .QuantityPer = GetDisplayQty(ConvRate, QtyPerSave, ProducedConvRate)
       .ProducedUOM = ProducedUOM
       .ProducedConvRate = ProducedConvRate
+      .IsOneTime = IsOneTime
     End With
 
     On Error Resume Next
