@@ -103,7 +103,7 @@ Imports System.Runtime.InteropServices
 
   Public Function Delete(ByRef Index As Object) As Boolean
     ' A BOMProcessID of 0 means the process was never saved, so nothing is queued for deletion.
-    If Me.Item(Index).BOMProcessID <> 0 Then
+    If Me.Item(CStr(Index)).BOMProcessID <> 0 Then
       m_DeletedItems.Add(Me.Item(CStr(Index)))
       m_HasChanged = True
     End If
