@@ -71,7 +71,7 @@ Public Class cDAL
 
         Dim sReturn As String
 
-        If IsDBNull(str_Renamed) Or str_Renamed = "" Then
+        If IsDBNull(str_Renamed) OrElse str_Renamed = "" Then
             If ConverNullToString Then
                 FixString = "NULL"
             Else
@@ -136,9 +136,11 @@ L0:
 
         DAL = New SQLHelper
 
-        ds = DAL.GetDataSet("select * from Company")
-
-        DAL.CloseConnection()
+        Try
+            ds = DAL.GetDataSet("select * from Company")
+        Finally
+            DAL.CloseConnection()
+        End Try
 
         Return ds.Tables(0)
     End Function
@@ -204,15 +206,17 @@ L0:
             sSQL = sSQL & " WHERE " & sWhereField & " = " & ItemID
         End If
 
-        ds = dal.GetDataSet(sSQL)
+        Try
+            ds = dal.GetDataSet(sSQL)
 
-        If ds.Tables(0).Rows.Count > 0 Then
-            GetItemFullName = ds.Tables(0).Rows(0).Item(0)
-        Else
-            GetItemFullName = ""
-        End If
-
-        dal.CloseConnection()
+            If ds.Tables(0).Rows.Count > 0 Then
+                GetItemFullName = Convert.ToString(ds.Tables(0).Rows(0).Item(0))
+            Else
+                GetItemFullName = ""
+            End If
+        Finally
+            dal.CloseConnection()
+        End Try
 
     End Function
 
