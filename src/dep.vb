@@ -127,13 +127,13 @@ Public Class Dep
     End Property
 
     ''' <summary>
-    ''' Joins the parts with no separator, with TranType as its number. For example, DocNo 15,
-    ''' TranType 3, LineNo 2 and ItemID 40 give "1532", then the date text, then "40". Deps uses
+    ''' Joins the parts with "|" between each, with TranType as its number. For example, DocNo 15,
+    ''' TranType 3, LineNo 2 and ItemID 40 give "15|3|2|", then the date text, then "|40". Deps uses
     ''' this as the unique key.
     ''' </summary>
     Public ReadOnly Property Key() As String
         Get
-            Key = m_DocNo & m_TranType & m_LineNo & m_ShipDate & m_ItemID
+            Key = m_DocNo & "|" & m_TranType & "|" & m_LineNo & "|" & m_ShipDate & "|" & m_ItemID
         End Get
     End Property
     Friend Property HasChanged() As Boolean
