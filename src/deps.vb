@@ -162,6 +162,7 @@ Public Class Deps
         m_Col.Add(value, value.Key)
 
         If Err.Number Then
+            On Error GoTo 0
             RaiseError(530, "Deps:Add")
         Else
             On Error GoTo 0
