@@ -59,7 +59,7 @@ Module modCosting
                                 If (oWork.DocNo <> CLng(oDRLoc("LotSerCust5"))) Then
                                     oWork.Processes(oDRLoc("TargetLineNo")).Components.Item(oDRLoc("DepItemID")).FillBins.Item(oDRLoc("ItemLotBinID")).Lots.Remove(oDRLoc("ILNoNumber"))
                                 Else
-                                    If (oWork.DocNo = oDRLot("LotSerCust5")) Then
+                                    If (oWork.DocNo = oDRLoc("LotSerCust5")) Then
                                         ' The quantity is added as a positive number whatever its
                                         ' sign in the row.
                                         oWork.Processes(oDRLoc("TargetLineNo")).Components.Item(oDRLoc("DepItemID")).FillBins.Item(oDRLoc("ItemLotBinID")).Lots.AddLot(oDRLoc("ILNoNumber"), "", #12:00:00 AM#, Math.Abs(oDRLoc("ILNoQuantity")), oDRLoc("ILNoPartOf"))
@@ -112,6 +112,7 @@ Module modCosting
                 oWork.Save() 'this will automatically allocate out of the bin with the lot 
             End If
 
+            AllocatePartOf = True
         Catch ex As Exception
             AllocatePartOf = False
             Throw ex
@@ -125,6 +126,7 @@ Module modCosting
                 oPref.SetValue("AllowNegInv", bDontAllowNegInv, "")
                 oPref.SetValue("ShowLotSerPartOf", bShowLotSerPartOf, "")
             End If
+            Helper.CloseConnection()
         End Try
     End Function
     ''' <summary>
