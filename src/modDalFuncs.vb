@@ -29,7 +29,7 @@ Module modDalFuncs
                 If IsDBNull(oldVal) And Not (IsDBNull(NewVal)) Then
                     HasChanged = True
                 ElseIf IsDBNull(NewVal) Then
-                    HasChanged = True
+                    If Not IsDBNull(oldVal) Then HasChanged = True
                 ElseIf oldVal <> NewVal Then
                     HasChanged = True
                 End If
@@ -101,7 +101,7 @@ Module modDalFuncs
         Dim sXMLFmt As String
 
         ' An empty string skips escaping but can still get an empty tag below.
-        If Not (szXML = "") Then
+        If IsDBNull(szXML) OrElse Not (szXML = "") Then
             If IsDBNull(szXML) Then
                 szXML = ""
             Else
@@ -188,7 +188,7 @@ Module modDalFuncs
         On Error GoTo ErrHandler
 
 
-        If IsDBNull(str_Renamed) Or str_Renamed = "" Then
+        If IsDBNull(str_Renamed) OrElse str_Renamed = "" Then
             If ConverNullToString <> 0 Then
                 FixString = "NULL"
             Else
@@ -619,8 +619,8 @@ ExitFix:
                     New SqlClient.SqlParameter("@PreferenceValue", System.Convert.ToString(Default_Renamed))})
                 GetCompanyProperty = Default_Renamed
                 Exit Function
-            ElseIf DL.Tables(0).Rows.Count = 0 And IsDBNull(Default_Renamed) Then
-                GetCompanyProperty = System.DBNull.Value
+            ElseIf DL.Tables(0).Rows.Count = 0 Then
+                GetCompanyProperty = Default_Renamed
                 Exit Function
             Else
                 If IsNumeric(DL.Tables(0).Rows(0).Item("PreferenceValue")) Then
