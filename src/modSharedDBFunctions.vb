@@ -37,9 +37,12 @@ Public Module modSharedDBFunctions
             ret = FixDBNullValue(dr(fldname), Nothing)
         ElseIf fldtype Is GetType(Integer) Then
             ret = FixDBNullValue(dr(fldname), Nothing)
+        ElseIf fldtype Is GetType(Guid) Then
+            Dim guidVal As Object = FixDBNullValue(dr(fldname), Nothing)
+            ret = If(guidVal Is Nothing, Guid.Empty, New Guid(guidVal.ToString()))
         ElseIf fldtype Is GetType(Boolean) Then
             Dim wasInDb As Boolean
-            If Boolean.TryParse(dr(fldname), wasInDb) Then
+            If Boolean.TryParse(Convert.ToString(dr(fldname)), wasInDb) Then
                 ret = wasInDb
             Else
                 ret = CBool(FixDBNullValue(dr(fldname), Nothing) = "1")
@@ -128,7 +131,7 @@ Public Module modSharedDBFunctions
                             " P.fatherid," & _
                             " P.sublevel+1," & _
                             " P.lineage  +" & lookupField & "  + '/', " & _
-                            IIf(isactiveFilter.Length = 0, " 1 ", "cast (case when T." & isactiveFilter & " AND P." & isactiveFilter & " then 1 else 0 end as bit)") & _
+                            IIf(isactiveFilter.Length = 0, " 1 ", "cast (case when " & isactiveFilter.Replace("IsActive=", "T.IsActive=").Replace("RecycleBinId", "T.RecycleBinId") & " AND P.IsActive=1 then 1 else 0 end as bit)") & _
                             " as IsActive " & _
                             " from " & tablename & " T" & _
                             " inner join parent P on P.id=T.ParentId" & _
@@ -158,14 +161,14 @@ Public Module modSharedDBFunctions
                 Dim SqlExec As String = BuildInsertStatement(obj, tablename, IdCol, minIdColValue, excludeColumns)
 
                 If minIdColValue <> 0 Then
-                    SqlExec &= vbCrLf & " SELECT TOP 1 " & IdCol & " FROM " & tablename & " WHERE "
+                    SqlExec &= vbCrLf & " SELECT TOP 1 " & IdCol & " FROM " & tablename
 
                     Dim sqlUpdate As String = ""
 
-                    For Each propertyName As String In uniqueIndexColumns
+                    For Each propertyName As String In If(uniqueIndexColumns, New System.Collections.Generic.List(Of String))
                         Dim p As PropertyInfo = obj.GetType().GetProperty(propertyName)
 
-                        sqlUpdate += IIf(sqlUpdate.Length > 0, " AND ", " ") & propertyName & "=" & GetFixedValue(p, p.GetValue(obj, Nothing))
+                        sqlUpdate += IIf(sqlUpdate.Length > 0, " AND ", " WHERE ") & propertyName & "=" & GetFixedValue(p, p.GetValue(obj, Nothing))
                     Next
 
                     SqlExec &= sqlUpdate & " ORDER BY " & IdCol & " DESC "
@@ -246,7 +249,7 @@ Public Module modSharedDBFunctions
             Return FixString(Convert.ToString(value), 0)
         End If
 
-        If p.Name.ToLower.Substring(p.Name.Length - 2, 2) = "id" AndAlso (p.PropertyType Is GetType(Integer) OrElse p.PropertyType Is GetType(Short) OrElse p.PropertyType Is GetType(Byte)) Then
+        If p.Name.ToLower.EndsWith("id") AndAlso (p.PropertyType Is GetType(Integer) OrElse p.PropertyType Is GetType(Short) OrElse p.PropertyType Is GetType(Byte)) Then
             Dim returnsDB As Boolean = False
             Dim wasDB As Object = Nothing
             Dim tempznt As Object = mZTN(value, returnsDB, wasDB)
@@ -270,6 +273,8 @@ Public Module modSharedDBFunctions
             Return FixField(wasdb, NCDataTypes.NCFieldType.ncYesNo)
         End If
 
+
+        If TypeOf value Is Guid OrElse TypeOf value Is Char Then Return FixString(value.ToString, 0)
 
         Return value.ToString
     End Function
