@@ -67,9 +67,7 @@ Module modTxnFunctions
             SQL = SQL & " and ItemID =  " & ItemID
         End If
         SQL &= ";"
-        If Conn Is Nothing Then
-            DB.ExecNonQuery(SQL, Conn, Tran, Nothing)
-        End If
+        DB.ExecNonQuery(SQL, Conn, Tran, Nothing)
         Return True
     End Function
 
