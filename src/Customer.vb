@@ -1310,11 +1310,11 @@ Public Class Customer
     End Function
 
     ''' <summary>
-    ''' Shared so the Shared OnRowUpdated handler can reach the connection and transaction of the
+    ''' Shared per thread so the Shared OnRowUpdated handler can reach the connection and transaction of the
     ''' save in progress.
     ''' </summary>
-    Private Shared saveCon As SqlConnection
-    Private Shared saveTran As SqlTransaction
+    <ThreadStatic()> Private Shared saveCon As SqlConnection
+    <ThreadStatic()> Private Shared saveTran As SqlTransaction
     Private Shared Sub OnRowUpdated(ByVal sender As Object, ByVal args As SqlRowUpdatedEventArgs)
         Dim newID As Integer = 0
         If args.StatementType = StatementType.Insert Then

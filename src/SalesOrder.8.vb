@@ -209,7 +209,7 @@ Partial Public Class SalesOrder
                 dbSQL = New SQLHelper(True)
             End If
             If Not SaveConn Is Nothing And Not SaveTran Is Nothing Then
-                ds = dbSQL.GetDataSet("SELECT scope_Identity()", SaveConn, SaveTran, Nothing, True)
+                ds = dbSQL.GetDataSet("SELECT @@IDENTITY", SaveConn, SaveTran, Nothing, True)
             Else
                 ds = dbSQL.GetDataSet("SELECT scope_Identity()", Nothing, Nothing, Nothing, True)
                 dbSQL.CloseConnection()

@@ -68,10 +68,10 @@ Partial Public Class SalesOrder
     Public SuppressAvailable As Boolean
     Private mIsEDIOrder As Boolean
     ''' <summary>
-    ''' Shared fields, so every instance in the process uses the same connection and transaction.
+    ''' Shared per thread, so every instance saving on a thread uses the same connection and transaction.
     ''' </summary>
-    Private Shared SaveConn As SqlConnection
-    Private Shared SaveTran As SqlTransaction
+    <ThreadStatic()> Private Shared SaveConn As SqlConnection
+    <ThreadStatic()> Private Shared SaveTran As SqlTransaction
 
     Friend Function PaymentIsValid() As String
         ' Without terms there is nothing to check, and the empty string means the payment is

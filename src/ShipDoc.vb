@@ -923,9 +923,9 @@ Imports PriteNex.NCDataTypes
         Return True
     End Function
 
-    Private Shared SaveConn As SqlConnection = Nothing
+    <ThreadStatic()> Private Shared SaveConn As SqlConnection = Nothing
 
-    Private Shared SaveTran As SqlTransaction = Nothing
+    <ThreadStatic()> Private Shared SaveTran As SqlTransaction = Nothing
 
     Public Function Save(Optional ByRef QuantitiesAlreadyVerified As Boolean = False) As Boolean
 
@@ -1302,7 +1302,7 @@ Imports PriteNex.NCDataTypes
         If args.StatementType = StatementType.Insert Then
             Dim sql As New SQLHelper(False)
 
-            Dim id As DataSet = sql.GetDataSet("SELECT scope_Identity()", SaveConn, SaveTran, Nothing, True)
+            Dim id As DataSet = sql.GetDataSet("SELECT @@IDENTITY", SaveConn, SaveTran, Nothing, True)
             If Not id Is Nothing And DsTableHasRows(id, 0) Then
                 Try
                     iID = id.Tables(0).Rows(0)(0).ToString
