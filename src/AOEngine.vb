@@ -953,7 +953,7 @@ End Class
     Optional IsSalesRep As Boolean = False) As NCField
         Dim newField As NCField
         Dim CostPriceFields As Boolean
-        Dim usr As ValraRen
+        Dim usr As User
         ' The session user is looked up through TicketField, which only the New(Ticket)
         ' constructor sets. Fields added through an instance made with the Friend constructor have
         ' no ticket to look up.

@@ -634,7 +634,7 @@ Public Class Adjustment
     Dim m_Ticket As String
     Private m_objPrefs As CompanyPreference
     Private m_objFlds As CustomFields
-    Dim objUser As PriteNex.ValraRen
+    Dim objUser As PriteNex.User
     Dim objShare As Object
 
     Public ReadOnly Property objFlds() As CustomFields

@@ -135,7 +135,7 @@ Public Class App
         Else
             Dim constraint As New SessionObjects
             constraint.email = email
-            Dim au As New ValraRen
+            Dim au As New User
             Dim NCUserID As Integer
             Dim sql As String = ""
             Dim productCode As LicenseManager.NC_ProductCode
@@ -368,7 +368,7 @@ Public Class App
             Try
                 ' GetTicket may sign the user in here. If it returns an empty ticket, the lookup
                 ' fails and the Catch returns 0.
-                Dim stUser As ValraRen = GetUserObject(GetTicket(UserName))
+                Dim stUser As User = GetUserObject(GetTicket(UserName))
                 Dim dsUser As DataSet = stUser.UserDataSet
                 If DsTableHasRows(dsUser, 0) Then
                     Dim drUser As DataRow = dsUser.Tables(0).Rows(0)
@@ -393,7 +393,7 @@ Public Class App
     ''' <summary>
     ''' The ticket must already be in Sessions. Collection.Item throws on an unknown key.
     ''' </summary>
-    Public Shared Function GetUserObject(ByVal Ticket As String) As ValraRen
+    Public Shared Function GetUserObject(ByVal Ticket As String) As User
         Dim userSession As SessionObjects = CType(Sessions.Item(Ticket), SessionObjects)
         Return userSession.objUser
     End Function
@@ -431,14 +431,14 @@ Public Class App
     ''' A company-linked user is loaded fresh on every call. Anyone else must already have a
     ''' session, otherwise Collection.Item throws before the Invalid Ticket check.
     ''' </summary>
-    Public Shared Function GetValraRen(ByVal Ticket As String) As ValraRen
-        Dim userId As ValraRen = New ValraRen
+    Public Shared Function GetUser(ByVal Ticket As String) As User
+        Dim userId As User = New User
         Dim NCUserID As Integer = GetUserIDByEmail(Ticket)
         If NCUserID <> 0 Then
             userId.Load(NCUserID)
             Return userId
         Else
-            userId = CType(Sessions.Item(Ticket).objUser, ValraRen)
+            userId = CType(Sessions.Item(Ticket).objUser, User)
             If userId IsNot Nothing Then
                 Return userId
             Else
@@ -672,7 +672,7 @@ Public Class App
     ''' When the check fails and ThrowError is True, the error is written to the event log and
     ''' RaiseError is called. Otherwise it just returns False.
     ''' </summary>
-    Public Shared Function UserHasRights(ByVal objUser As ValraRen, ByVal TranType As NC_TranType, ByVal Level As AccessLevel, Optional ByVal ThrowError As Boolean = True) As Boolean
+    Public Shared Function UserHasRights(ByVal objUser As User, ByVal TranType As NC_TranType, ByVal Level As AccessLevel, Optional ByVal ThrowError As Boolean = True) As Boolean
         If objUser.HasPermission(TranType, Level) = False Then
             If ThrowError Then
                 Logging.WriteToEventLog("App:UserHasRights", "aoweb", System.Diagnostics.EventLogEntryType.Error)

@@ -9,7 +9,7 @@
     Private m_RecInfo As NCDataTypes.RecordInfo
     Private mbHasChanged As Boolean
     Private m_IsLoaded As Boolean
-    Private objuser As ValraRen
+    Private objuser As User
     Public Ticketfield As String
 #Region "Properties"
 

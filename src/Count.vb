@@ -33,10 +33,10 @@ Public Class Count
   Public SuppressNewOnHand As Boolean
 
 
-  Private mTicket As String, mObjPrefs As CompanyPreference, mObjFlds As CustomFields, mObjUser As ValraRen
+  Private mTicket As String, mObjPrefs As CompanyPreference, mObjFlds As CustomFields, mObjUser As User
   Private mObjShare As Object
 
-  Public ReadOnly Property objUser() As ValraRen
+  Public ReadOnly Property objUser() As User
     Get
       Return mObjUser
     End Get

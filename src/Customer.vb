@@ -351,7 +351,7 @@ Public Class Customer
         Set(ByVal Value As Boolean)
             If TicketField IsNot Nothing Then
                 Dim oSess As SessionObjects = CType(App.Sessions(TicketField), SessionObjects)
-                Dim objSessionUser As ValraRen = oSess.objUser
+                Dim objSessionUser As User = oSess.objUser
                 ' Users without ManageHolds may only assign the current value. Any real change is
                 ' logged and raises 524.
                 If Nlz(objSessionUser("ManageHolds"), False) Then

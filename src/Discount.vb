@@ -24,7 +24,7 @@ Public Class Discount
     Dim m_DateLastModified As DateTime
     Dim mIsActive As Boolean
     Public Event ActivityMessage(ByRef Message As String)
-    Private U As ValraRen
+    Private U As User
 
     Public Function AddNew() As Discount
         Clear()

@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices
     Private m_Ticket As String
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 #Region " Public Properties "
     Public ReadOnly Property TicketField() As String
         Get

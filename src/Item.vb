@@ -24,7 +24,7 @@ Imports PriteNex.cDAL
     Private mMftgPartNum As String
     Private mUPC As String
     Private mReorderPoint, mReorderAmount As Double
-    Private objUser As ValraRen
+    Private objUser As User
     Friend objPrefs As CompanyPreference
     Friend objFlds As CustomFields
     Friend TicketField As String

@@ -18,7 +18,7 @@ Private mDEP As Deps
 Public TicketField As String
 Private m_objPrefs As CompanyPreference
 Private m_objFlds As CustomFields
-Private objUser As ValraRen
+Private objUser As User
 Private objShare As Object
 
     Friend WriteOnly Property CurrentObj() As Object

@@ -18,7 +18,7 @@ Public Class ItemShipDates
     Private m_objPrefs As CompanyPreference
     ' CustomField Class  
     Private m_objFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Private objShare As Object
 #End Region

@@ -41,7 +41,7 @@ Private Nav As New Scroll
 
 Private m_Vendor As Integer
 
-Private objUser As PriteNex.ValraRen
+Private objUser As PriteNex.User
 
 Private mTicketField As String
 Private mobjPrefs As CompanyPreference

@@ -12,7 +12,7 @@ Public Class OrderLineAddList
     Private m_Ticket As String
     Private m_objPrefs As CompanyPreference
     Private m_objFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Public Sub New()
     End Sub

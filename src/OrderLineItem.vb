@@ -42,7 +42,7 @@ Imports NCDataTypes
     Friend TicketField As String
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Public Property Class_Renamed() As Long
         Get

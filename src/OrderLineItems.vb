@@ -23,7 +23,7 @@ Public Class OrderLineItems
     Friend TicketField As String
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     ''' <summary>
     ''' Removing first shifts later lines up by one, so inserting at LineNo + 1 puts the line after

@@ -19,7 +19,7 @@ Public Class OrdersToFillList
     Private m_Ticket As String
     Private m_objPrefs As CompanyPreference
     Private m_objFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
     Private Sub Class_Initialize()
         Clear()
         AIS = New AvailableItems(TicketField, m_objFlds, m_objPrefs)

@@ -510,7 +510,7 @@ Imports System.Xml
     Friend TicketField As String
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Friend Sub SetStatus()
         Dim keyString As String

@@ -30,7 +30,7 @@ Imports System.Data.SqlClient
     Friend TicketField As String
     Private m_objPrefs As CompanyPreference
     Private m_objFlds As CustomFields
-    Private m_objUser As ValraRen
+    Private m_objUser As User
 
     Private m_QB As QBRef
     Private m_SyncQB As Boolean

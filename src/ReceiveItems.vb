@@ -54,7 +54,7 @@ Public Class ReceiveItems
     Private m_Ticket As String
     Private m_objPrefs As PriteNex.CompanyPreference
     Private m_objFlds As PriteNex.CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Public Event AutoAllocated()
 

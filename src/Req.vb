@@ -32,7 +32,7 @@ Public Class Req
     Friend TicketField As String
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
     Public Property IsLoaded() As Boolean
         Get
             IsLoaded = m_IsLoaded

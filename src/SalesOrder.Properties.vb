@@ -173,7 +173,7 @@ Partial Public Class SalesOrder
 			Return mItemSalesTax.ID
 		End Get
 		Set(ByVal Value As Integer)
-			Dim usr As ValraRen
+			Dim usr As User
 			' The user is read from the session for this TicketField rather than from objUser.
 			Dim cn As SessionObjects = App.Sessions(TicketField)
 			usr = cn.objUser

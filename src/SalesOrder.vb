@@ -62,7 +62,7 @@ Partial Public Class SalesOrder
 	Private mStateTaxAmount As Double
 	Private mShipIsTaxable As Boolean
 	Private mDiscountIsTaxable As Boolean
-    Private objUser As ValraRen
+    Private objUser As User
     Public TicketField As String
     Private iTry As Short
     Public SuppressAvailable As Boolean
@@ -80,11 +80,11 @@ Partial Public Class SalesOrder
         Return CheckPaymentIsValid(mTerms.TermPayment, TranType, TotalAmount, mPayment.TotalPaid)
     End Function
 
-    Public Property User() As ValraRen
+    Public Property User() As User
         Get
             Return Me.objUser
         End Get
-        Set(ByVal value As ValraRen)
+        Set(ByVal value As User)
             Me.objUser = value
         End Set
     End Property

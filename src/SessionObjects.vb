@@ -13,17 +13,17 @@ Public Class SessionObjects
         End Set
     End Property
 
-    Public Property objUser As ValraRen
+    Public Property objUser As User
         Get
             Return mobjUser
         End Get
-        Friend Set(value As ValraRen)
+        Friend Set(value As User)
             mobjUser = value
         End Set
     End Property
 
     Private mobjShare As Object
-    Private mobjUser As ValraRen
+    Private mobjUser As User
 
     Friend TimeCreated As Date
     Friend ID As String

@@ -83,7 +83,7 @@ Imports PriteNex.NCDataTypes
     Private Nav As New Scroll
     Private mVerifyQty As Boolean
 
-    Private objUser As ValraRen
+    Private objUser As User
     Public ForceValidateQty As Boolean
     Private mIgnoreZeroQuantity As Boolean
     Public SuppressAvailable As Boolean

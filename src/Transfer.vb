@@ -27,7 +27,7 @@ Public Class Transfer
     Private m_RecInfo As RecordInfo
     Private colCF As Collection
     Private Nav As Scroll
-    Private objUser As ValraRen
+    Private objUser As User
     Private objShare As Object
     Private m_Ticket As String
     Private m_objPrefs As CompanyPreference

@@ -33,7 +33,7 @@ Public Class Vendor
     Friend TicketField As String
     Private mobjPrefs As CompanyPreference
     Public mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     ''' <summary>
     ''' Shared per thread so that the Shared OnRowUpdated handler can run @@IDENTITY on the same

@@ -28,7 +28,7 @@ Imports System.Runtime.InteropServices
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
     'local variable(s) to hold property value(s)
-    Private objUser As ValraRen
+    Private objUser As User
     Private mTranType As NCDataTypes.NC_TranType
 
     Private mIsLoaded As Boolean

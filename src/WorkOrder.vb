@@ -64,7 +64,7 @@ Imports PriteNex.NCDataTypes
 
     Private mobjPrefs As CompanyPreference
     Private mobjFlds As CustomFields
-    Private objUser As ValraRen
+    Private objUser As User
 
     Public ReadOnly Property IsNewRecord() As Boolean
         Get

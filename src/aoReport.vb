@@ -26,7 +26,7 @@ Public Class aoReport
     Public Fields As aoReportFields
     Friend TicketField As String
     Public StartRepeating As Boolean
-    Private objUser As ValraRen
+    Private objUser As User
     Private mobjPrefs As CompanyPreference
     Public ColumnDirection As Int16
     Private mRPXFile As String
@@ -131,7 +131,7 @@ L2:
         GetReport = LastError
 
     End Function
-    Public Sub New(ByVal user As ValraRen, ByVal CoPrefs As CompanyPreference)
+    Public Sub New(ByVal user As User, ByVal CoPrefs As CompanyPreference)
         objUser = user
         mobjPrefs = CoPrefs
         Fields = New aoReportFields
@@ -886,7 +886,7 @@ L1:
                                 colBuildImage.Add(ocont.Name)
                             ElseIf sCtrlType = "Label" Then
                                 If ocont.Tag <> "" Then
-                                    oSubReport = New aoReport(CType(App.Sessions(TicketField), ValraRen), mobjPrefs)
+                                    oSubReport = New aoReport(CType(App.Sessions(TicketField), User), mobjPrefs)
                                     If oSubReport.GetReport(ocont.Tag) = "" Then
                                         bHasSubReport = True
                                         oButton = oSection.Controls.Add("DDActiveReports2.Subreport")

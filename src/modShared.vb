@@ -1179,7 +1179,7 @@ Public Module modShared
         End If
     End Function
 
-    Public Function WorkOrderAdd(ByVal TranType As NCDataTypes.NC_TranType, ByVal objUser As ValraRen, ByVal Ticket As String,
+    Public Function WorkOrderAdd(ByVal TranType As NCDataTypes.NC_TranType, ByVal objUser As User, ByVal Ticket As String,
                                  ByRef CoPrefs As CompanyPreference, ByRef CustFlds As CustomFields, Optional ByVal DocNo As Long = 0) As WorkOrder
         Dim objWO As WorkOrder = New WorkOrder(Ticket, CoPrefs, CustFlds)
         If Not objUser.HasPermission(NCDataTypes.NC_TranType.NC_TranType_WO, NCDataTypes.AccessLevel.FULL) Then
@@ -1190,7 +1190,7 @@ Public Module modShared
 
     End Function
 
-    Public Function WorkOrderEdit(ByVal TranType As NCDataTypes.NC_TranType, ByVal DocNo As Long, ByVal objUser As ValraRen, ByVal Ticket As String) As WorkOrder
+    Public Function WorkOrderEdit(ByVal TranType As NCDataTypes.NC_TranType, ByVal DocNo As Long, ByVal objUser As User, ByVal Ticket As String) As WorkOrder
         Dim objWO As WorkOrder = New WorkOrder(Ticket, App.CompanyPrefs, App.CustomFields)
         If Not objUser.HasPermission(NCDataTypes.NC_TranType.NC_TranType_WO, NCDataTypes.AccessLevel.View) Then
             Logging.WriteToEventLog(MODNAME & ":WorkOrderEdit", "aoweb", EventLogEntryType.Error, "Application")
@@ -1342,7 +1342,7 @@ Public Module modShared
 
     End Function
 
-    Public Function SalesOrderEdit(ByVal TranType As NCDataTypes.NC_TranType, ByVal DocNo As Long, ByVal objUser As ValraRen, ByVal Ticket As String,
+    Public Function SalesOrderEdit(ByVal TranType As NCDataTypes.NC_TranType, ByVal DocNo As Long, ByVal objUser As User, ByVal Ticket As String,
                                    ByRef CoPrefs As CompanyPreference, ByRef CustFlds As CustomFields) As SalesOrder
         Dim objSO As New SalesOrder(Ticket, CoPrefs, CustFlds)
 
@@ -1389,7 +1389,7 @@ Public Module modShared
     '   While deleting the Customer it should be added to the SyncQ so that it gets deleted from QB.
     '   ----------------------------------------------------------------------------------------------
 
-    Public Function DeleteNCEntity(ByVal TranType As NCDataTypes.NC_TranType, ByVal ID As Long, ByVal objUser As ValraRen, ByVal Ticket As String, _
+    Public Function DeleteNCEntity(ByVal TranType As NCDataTypes.NC_TranType, ByVal ID As Long, ByVal objUser As User, ByVal Ticket As String, _
                                     ByRef CoPrefs As CompanyPreference, ByRef CustFlds As CustomFields, Optional ByVal DeleteFromQB As Boolean = True) As String
         Dim IsTransaction As Boolean
         Dim sh As SQLHelper

@@ -41,7 +41,7 @@ Friend Module Host
     Public Function SignIn(ByVal email As String, ByVal NCUserID As Integer) As String
         Start()
         If Not App.Sessions.Contains(email) Then
-            Dim user As New ValraRen
+            Dim user As New User
             user.Load(NCUserID)
             Dim session As New SessionObjects With {.email = email, .objUser = user}
             App.Sessions.Add(session, email)

@@ -42,7 +42,7 @@ Public Class ReportTests
         End Try
     End Function
 
-    Private Shared Function Admin() As ValraRen
+    Private Shared Function Admin() As User
         Return App.GetUserObject(Host.SignIn("admin@example.com", 1))
     End Function
 

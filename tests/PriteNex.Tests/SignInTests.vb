@@ -33,7 +33,7 @@ Public Class SignInTests
     <Fact>
     Public Sub SignedInUser_HasItsRightsUntilSignedOut()
         Dim ticket As String = Host.SignIn("admin@example.com", 1)
-        Dim user As ValraRen = App.GetUserObject(ticket)
+        Dim user As User = App.GetUserObject(ticket)
         Assert.Equal("Admin", user("UserName"))
         Assert.Equal(10, user.LocationID)
         Assert.Equal(0, user.SalesRepID)
@@ -50,7 +50,7 @@ Public Class SignInTests
         Using db As New SQLHelper
             db.ExecNonQuery("INSERT INTO [User] (UserName, SOAccess) VALUES ('Viewer', 1)")
             Dim id As Integer = CInt(db.ExecScalar("SELECT NCUserID FROM [User] WHERE UserName = 'Viewer'"))
-            Dim user As ValraRen = App.GetUserObject(Host.SignIn("viewer@example.com", id))
+            Dim user As User = App.GetUserObject(Host.SignIn("viewer@example.com", id))
             Assert.True(App.UserHasRights(user, NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.AccessLevel.View))
             Assert.False(App.UserHasRights(user, NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.AccessLevel.FULL, False))
             Dim ex = Assert.ThrowsAny(Of Exception)(Sub() App.UserHasRights(user, NCDataTypes.NC_TranType.NC_TranType_SalesOrder, NCDataTypes.AccessLevel.FULL))
@@ -59,15 +59,15 @@ Public Class SignInTests
     End Sub
 
     <Fact>
-    Public Sub GetValraRen_ReloadsALinkedUser()
+    Public Sub GetUser_ReloadsALinkedUser()
         NewWebUser("relinked@example.com")
         App.AddWebUserID(1, "relinked@example.com", "user")
-        Assert.Equal(1, App.GetValraRen("relinked@example.com").UserID)
+        Assert.Equal(1, App.GetUser("relinked@example.com").UserID)
     End Sub
 
     <Fact>
     Public Sub UserLocations_AreReplacedAsAWhole()
-        Dim user As ValraRen = App.GetUserObject(Host.SignIn("admin@example.com", 1))
+        Dim user As User = App.GetUserObject(Host.SignIn("admin@example.com", 1))
         user.SaveUserLocations(New List(Of UserLocation) From {New UserLocation(1, 10), New UserLocation(1, 11)})
         Assert.Equal(2, user.GetUserLocations().Count)
         user.SaveUserLocations(New List(Of UserLocation) From {New UserLocation(1, 11)})

@@ -10,11 +10,11 @@ Imports System.Security.Cryptography
 
 
 <Serializable(), _
-    System.Runtime.InteropServices.ProgId("ValraRen_NET.ValraRen")> _
-Public Class ValraRen
+    System.Runtime.InteropServices.ProgId("User_NET.User")> _
+Public Class User
 
 #Region "Private fields"
-    Private Const MODNAME As String = "ValraRen"
+    Private Const MODNAME As String = "User"
     Private ds_User As DataSet
     Private mUserID As Integer
     Private mAssociatedCustomerId As Integer
