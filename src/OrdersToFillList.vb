@@ -33,7 +33,7 @@ Public Class OrdersToFillList
     ''' Throws "Session expired." when the ticket is not in App.Sessions. The user is taken from
     ''' that session.
     ''' </summary>
-    Public Sub New(ByVal Ticket As String, ByVal CoPrefs As CompanyPreference, ByVal CustFlds As CustomFields)  'SONAR 3647
+    Public Sub New(ByVal Ticket As String, ByVal CoPrefs As CompanyPreference, ByVal CustFlds As CustomFields)
         If Not App.Sessions.Contains(Ticket) Then Throw New Exception("Session expired.")
         m_Ticket = Ticket
         'New session object----------------------
@@ -141,43 +141,36 @@ Public Class OrdersToFillList
         Dim lSONum As Integer
         Dim strMsg, sErrSource As String
         Dim DisplayID As Boolean
-        Dim strFlexDesc As String 'SONAR 3647
+        Dim strFlexDesc As String
         Dim oDep As NCDataTypes.DependencyInfo
-        Dim bIsBlankLine As Boolean  'SONAR 30945
-        Dim obatch As BatchShipment 'SONAR 150272
-        Dim so As New SalesOrder(Me.TicketField, m_objPrefs, m_objFlds)  'SONAR 150272
-        Dim ship As ShipDoc = Nothing  'SONAR 150272
-        Dim strTempSource As String 'sonar 324959
-        Dim eli As OrderLineItem 'sonar 324959
-        Dim orderLoc As Location 'sonar 324959
-        Dim cLineItem As OrderLineItem 'sonar 324959
-        Dim cSoftAllocItemLCMList As Collection 'SONAR 339757
-        Dim prevOrd, currOrd As OrderToFill 'SONAR 339757
-        Dim hasSoftAllocate As Boolean 'SONAR 339757
+        Dim bIsBlankLine As Boolean
+        Dim obatch As BatchShipment
+        Dim so As New SalesOrder(Me.TicketField, m_objPrefs, m_objFlds)
+        Dim ship As ShipDoc = Nothing
+        Dim strTempSource As String
+        Dim eli As OrderLineItem
+        Dim orderLoc As Location
+        Dim cLineItem As OrderLineItem
+        Dim cSoftAllocItemLCMList As Collection
+        Dim prevOrd, currOrd As OrderToFill
+        Dim hasSoftAllocate As Boolean
 
-        ' 326535 - Add the SONAR Batch Ship stuff from 80B
-        ' SONAR# 150272
-        'ticket#82604
-        'SONAR 150272
         obatch = Nothing
 
         Dim SQ As New SQLHelper
         Dim strExistingDoc As String = ""
 
 
-        'sonar 324959 start
         '<- IF :  set comment for multiple ship doc but one customer - then in batch error will occur because of generating DIFFERENT comment for seperating the invoices. (ticket 76262)
         If CreateBatchEntry = True Then
             'ticket: 81467
-            'SONAR 150272
             obatch = New BatchShipment()
             obatch.BatchDate = Now
             obatch.Memo = BatchMemo
             obatch.CreatedBy = CStr(objUser("UserName"))
         End If
-        'sonar 324959 end
 
-        orderLoc = New Location(Me.TicketField, m_objPrefs, m_objFlds) 'sonar 324959
+        orderLoc = New Location(Me.TicketField, m_objPrefs, m_objFlds)
         ' Fails before any batch or document work when the list is empty.
         If (Count = 0) Then
             Throw New Exception("All items have already been shipped or they are out of stock.")
@@ -185,7 +178,7 @@ Public Class OrdersToFillList
 
         For Each currOrd In Me
 
-            If (Not currOrd.Include) Then 'sonar 324959
+            If (Not currOrd.Include) Then
                 Continue For
             Else
                 ' Unapproved orders become a FailureOther line with a resource message in batch
@@ -197,7 +190,7 @@ Public Class OrdersToFillList
                         Throw New Exception("This Salesorder is not approved")
                     End If
                 Else
-                    strZ = currOrd.Status 'sonar 324959
+                    strZ = currOrd.Status
                     colItemLoc = currOrd.ItemLocations
                     ' Without items to ship from any location, the order fails unless negative
                     ' inventory is allowed. In that case one pass still runs, using GetLocID.
@@ -217,14 +210,14 @@ Public Class OrdersToFillList
                         End If
                         For i = 1 To lnCnt
                             With so
-                                .Load(NC_TranType.NC_TranType_SalesOrder, CInt(currOrd.ID), True) 'sonar 324959
+                                .Load(NC_TranType.NC_TranType_SalesOrder, CInt(currOrd.ID), True)
                             End With
                             If colItemLoc.Count <> 0 Then
                                 lLocID = CInt(colItemLoc.Item(i))
                             Else
                                 lLocID = GetLocID(so.Location)
                             End If
-                            orderLoc.Load(lLocID, False, False) 'sonar 324959 - use orderloc not loc and don't call GetLocationCalenders
+                            orderLoc.Load(lLocID, False, False) 'use orderloc not loc and don't call GetLocationCalenders
 
 
                             For Each oFill In currOrd.OrderItemsToFill
@@ -252,10 +245,10 @@ Public Class OrdersToFillList
                                     rs = Nothing
 
                                     SQ.CloseConnection()
-                                    cLineItem = so.LineItems(oDep.LineNo) 'sonar 324959
-                                    QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
-                                    eli = so.LineItems(oDep.LineNo) 'sonar 324959
-                                    myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate) 'sonar 324959
+                                    cLineItem = so.LineItems(oDep.LineNo)
+                                    QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID)
+                                    eli = so.LineItems(oDep.LineNo)
+                                    myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate)
                                     If lExistingDoc Then
                                         ' A ship doc is reopened only when the number differs from
                                         ' the last doc touched (lPrevDoc). Consecutive lines for
@@ -270,7 +263,7 @@ Public Class OrdersToFillList
                                             mDontFireShipGreaterThanOrdered = True
                                             ' The line is added with quantity 0. The quantity is
                                             ' set afterwards, either directly or through Allocate.
-                                            ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)    'SONAR 30945
+                                            ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)
                                             ItemLine.HasDeps = myShipDate.Dependency.Count > 0
                                             'vbls 2209 - copy over the custom fields from the order to the item in the shipdoc
                                             m_objFlds.CopyCustomFields(eli.CustomFieldTable, eli, ItemLine.CustomFieldTable, ItemLine)
@@ -282,12 +275,12 @@ Public Class OrdersToFillList
                                             ItemLine.OrderRef = oDep
                                         End If
                                     Else
-                                        If strTempSource = strExistingDoc Then 'sonar 324959
+                                        If strTempSource = strExistingDoc Then
                                             ship.Activate()
                                             ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
                                             If ItemLine Is Nothing Then
                                                 mDontFireShipGreaterThanOrdered = True
-                                                ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)       'SONAR 30945
+                                                ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)
                                                 ItemLine.HasDeps = myShipDate.Dependency.Count > 0
                                                 'vbls 2209 - copy over the custom fields from the order to the item in the shipdoc
                                                 m_objFlds.CopyCustomFields(eli.CustomFieldTable, eli, ItemLine.CustomFieldTable, ItemLine)
@@ -298,12 +291,12 @@ Public Class OrdersToFillList
                                         Else
                                             'make sure to reset the cached ship doc and start from scratch
                                             ship = Nothing
-                                            ship = so.PrepareShipDoc(myShipDate.ShipDate, QShipTo.ShipToAddr, lLocID) 'sonar 324959
+                                            ship = so.PrepareShipDoc(myShipDate.ShipDate, QShipTo.ShipToAddr, lLocID)
                                             ' Remembers the key of the doc just prepared, so later
                                             ' items with the same order, date, ship-to, customer
                                             ' and location are added to it instead of starting
                                             ' another doc.
-                                            strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
+                                            strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID)
                                             ship.Activate()
                                             ' When a doc has just been prepared, no line is added
                                             ' if none matches. ItemLine can then be Nothing and
@@ -332,7 +325,7 @@ Public Class OrdersToFillList
                                     ' change during the loop, every item in a pass takes the same
                                     ' branch, and Save below receives False.
                                     hasSoftAllocate = True
-                                    For Each x In oFill.ItemLocations   'SONAR 339757
+                                    For Each x In oFill.ItemLocations
                                         If x.LocationID = lLocID Then
                                             oDep.DocNo = CInt(currOrd.ID)
                                             oDep.TranType = NCDataTypes.NC_TranType.NC_TranType_SalesOrder
@@ -351,10 +344,10 @@ Public Class OrdersToFillList
                                             rs = Nothing
 
                                             SQ.CloseConnection()
-                                            cLineItem = so.LineItems(oDep.LineNo) 'sonar 324959
-                                            QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID) 'sonar 324959
-                                            eli = so.LineItems(oDep.LineNo) 'sonar 324959
-                                            myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate) 'sonar 324959
+                                            cLineItem = so.LineItems(oDep.LineNo)
+                                            QShipTo = cLineItem.ShipDates.Item(oDep.ShipDate).ShipToAddr(oDep.ShiptoID)
+                                            eli = so.LineItems(oDep.LineNo)
+                                            myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate)
                                             If lExistingDoc Then
                                                 If lPrevDoc <> lExistingDoc Then
                                                     ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
@@ -363,7 +356,7 @@ Public Class OrdersToFillList
                                                 ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
                                                 If ItemLine Is Nothing Then
                                                     mDontFireShipGreaterThanOrdered = True
-                                                    ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0) 'SONAR 30945
+                                                    ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)
                                                     ItemLine.HasDeps = myShipDate.Dependency.Count > 0
                                                     'vbls 2209 - copy over the custom fields from the order to the item in the shipdoc
                                                     m_objFlds.CopyCustomFields(eli.CustomFieldTable, eli, ItemLine.CustomFieldTable, ItemLine)
@@ -372,12 +365,12 @@ Public Class OrdersToFillList
                                                     ItemLine.OrderRef = oDep
                                                 End If
                                             Else
-                                                If strTempSource = strExistingDoc Then 'sonar 324959
+                                                If strTempSource = strExistingDoc Then
                                                     ship.Activate()
                                                     ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
                                                     If ItemLine Is Nothing Then
                                                         mDontFireShipGreaterThanOrdered = True
-                                                        ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0) 'SONAR 30945
+                                                        ItemLine = ship.LineItems.AddLine(eli.ItemID, eli.Description, 0, eli.Price, 0, 0, True, 0)
                                                         ItemLine.HasDeps = myShipDate.Dependency.Count > 0
                                                         'vbls 2209 - copy over the custom fields from the order to the item in the shipdoc
                                                         m_objFlds.CopyCustomFields(eli.CustomFieldTable, eli, ItemLine.CustomFieldTable, ItemLine)
@@ -388,8 +381,8 @@ Public Class OrdersToFillList
                                                 Else
                                                     'make sure to reset the cached ship doc and start from scratch
                                                     ship = Nothing
-                                                    ship = so.PrepareShipDoc(myShipDate.ShipDate, QShipTo.ShipToAddr, lLocID) 'sonar 324959
-                                                    strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID) 'sonar 324959
+                                                    ship = so.PrepareShipDoc(myShipDate.ShipDate, QShipTo.ShipToAddr, lLocID)
+                                                    strExistingDoc = CStr(currOrd.ID) & "-" & CLng(NC_TranType.NC_TranType_Shipping) & "-" & currOrd.ShipDate & "-" & currOrd.ShiptoID & "-" & CStr(so.Customer) & "-" & CStr(lLocID)
                                                     ship.Activate()
                                                     ItemLine = ship.LineItems.GetLineItemByOrder(oDep)
 
@@ -442,7 +435,6 @@ Public Class OrdersToFillList
                                     If lnErr - vbObjectError = 575 Then
                                         RaiseError(lnErr - vbObjectError, sErrSource, "There was an error with the payment. If you are using 'Partial Cash' terms the 'Auto Fill' preference must be turned off so that the payment can be made in full on the Ship Doc before it is saved.")
                                     Else
-                                        'SONAR 150272
                                         RaiseError(lnErr - vbObjectError, sErrSource, "")
                                     End If
                                 End If
@@ -454,7 +446,7 @@ Public Class OrdersToFillList
                                     obatch.BatchLines.AddNewBatchLine(CInt(currOrd.ID), currOrd.ShipDate, currOrd.ShiptoID, lLocID, CType(IIf(strZ = "All", _
                                         NCDataTypes.BatchLineStatusCode.Success, NCDataTypes.BatchLineStatusCode.SuccessBackOrder), NCDataTypes.BatchLineStatusCode), ship.DocNo, "")
                                 Else
-                                    ProcessOrders = ship.DocNo 'SONAR 150272
+                                    ProcessOrders = ship.DocNo
                                 End If
                             End If
 
@@ -469,8 +461,8 @@ Public Class OrdersToFillList
             If obatch.BatchLines.LineCount > 0 Then
                 obatch.Save()
             End If
-            Btch = obatch 'SONAR 150272
-            ProcessOrders = obatch.BatchNum 'SONAR 150272
+            Btch = obatch
+            ProcessOrders = obatch.BatchNum
         End If
         SQ.CloseConnection()
         Clear()
@@ -520,7 +512,7 @@ Public Class OrdersToFillList
                     ' after it and in AllocateAll's Remove. Rows that share order, ship date and
                     ' ship-to fall into one OrderToFill. For example, SOID 1001 with ship-to 2
                     ' gives "1001" & date text & "2".
-                    vk = CStr(dr.Item("SOID")) & CStr(dr.Item("SOILSOIDShipDate")) & CStr(dr.Item("SOILAddSeqNo")) 'sonar 252990 - straighten dept orders before independent orders
+                    vk = CStr(dr.Item("SOID")) & CStr(dr.Item("SOILSOIDShipDate")) & CStr(dr.Item("SOILAddSeqNo")) 'straighten dept orders before independent orders
                     'Jira-12698:after item selection, total qty  auto fills but unit price doesn't (where two order are added as have same order id)
                     'Now in solution- two order has different order id but  same ship date and ship to is handled , if two order has same ship date and same ship to then it only considered as single orders.
                     If Not Contains(vk) Then
@@ -537,10 +529,9 @@ Public Class OrdersToFillList
                         [OF].AllowBackOrder = CType(dr.Item("SOAllowBackOrder"), Boolean)
                         [OF].ShipTo = CType(dr.Item("ItemAddr"), String)
                         [OF].ShiptoID = CType(dr.Item("SOILAddSeqNo"), Integer)
-                        'sonar 252990 - begin straighten independent orders by default
+                        'straighten independent orders by default
                         [OF].Include = True
-                        'sonar 252990 - end natural
-                        mOrders.Add([OF], [OF].ID & [OF].ShipDate & [OF].ShiptoID) 'sonar 252990 - straighten dept orders before independent orders
+                        mOrders.Add([OF], [OF].ID & [OF].ShipDate & [OF].ShiptoID) 'straighten dept orders before independent orders
                     End If
 
                     [OF] = CType(mOrders.Item(CStr(dr.Item("SOID")) & CStr(dr.Item("SOILSOIDShipDate")) & CStr(dr.Item("SOILAddSeqNo"))), OrderToFill)
@@ -678,7 +669,7 @@ Public Class OrdersToFillList
                 If o.HasOpenQty Then
                     o.Include = False
                     AllocateOrder(o, o.Include)
-                    mOrders.Remove(o.ID & o.ShipDate & o.ShiptoID) 'sonar 252990 - straightened out orders for individual ship docs
+                    mOrders.Remove(o.ID & o.ShipDate & o.ShiptoID) 'straightened out orders for individual ship docs
                 End If
             End If
         Next

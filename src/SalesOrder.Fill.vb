@@ -138,7 +138,7 @@ Partial Public Class SalesOrder
                     Return AddOrderReturn
                 End If
 
-                '25108 114289 Save the object if there is a PO that is unposted on this object and it creates a weird lock
+                'Save the object if there is a PO that is unposted on this object and it creates a weird lock
                 If .Save Then
                     'have to load object to get properties we need.  - or this could come from a recordset
 
@@ -161,7 +161,6 @@ Partial Public Class SalesOrder
                             AddOrderReturn.AddMessage(0, NCDataTypes.NC_TranType.NC_TranType_PO, "Item " & objLine.NameNumber & " cannot be purchased through direct ship." & vbCrLf, False, -1)
 
                         ElseIf objItem.Vendors.Count < 1 Then
-                            '23031
                             AddOrderReturn.AddMessage(0, NCDataTypes.NC_TranType.NC_TranType_PO, "Item " & objLine.NameNumber & " does not have any preferred vendors." & vbCrLf, False, -1)
 
                         Else

@@ -71,14 +71,14 @@ Partial Public Class SalesOrder
 			Return mCustomer.ID
 		End Get
 		Set(ByVal Value As Integer)
-			Dim oldPriceID As Integer ' CR 3977
+			Dim oldPriceID As Integer
 
 			' Customer changes are applied only after the order is loaded.
 			If Not Value = mCustomer.ID And IsLoaded Then
 				' Raised before anything is changed, so an order with lines at several locations
 				' keeps its customer.
 				If LineItems.HasMultipleLocations() Then RaiseError(544, "Customer_Let", "")
-				'temporarily store the current customer price level ' CR 3977
+				'temporarily store the current customer price level
 				oldPriceID = mCustomer.PriceID
 
 				If Value = 0 Then
@@ -256,7 +256,7 @@ Partial Public Class SalesOrder
 			End If
 
 			If reload And LineItems.Count > 0 Then
-				'15809 - if the FS version and the Sales Order shipfrom
+				'if the FS version and the Sales Order shipfrom
 				'transactions setting are to be applied to the WOLoc, make sure this item gets a WOLoc setting too
 				If CBool(mobjPrefs("WOLocIsSOShipFrom", False)) And Not Value = 0 Then
 					For Each item As OrderLineItem In LineItems

@@ -129,7 +129,6 @@ Partial Public Class WorkOrder
     ''' </summary>
     Private Function DrillDownRecursive(ByRef ParentWO As WorkOrder, Optional ByVal DeficientOnly As Boolean = False) As Boolean
 
-        'Issue 31903
         'the qtyreq value in the req matrix calculation is wrong. 
         'will touch the matrix logic in future release. For now, 
         'add the calculation for a work order needed, recursively, for each work order so the qty adds up. 

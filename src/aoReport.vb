@@ -114,12 +114,10 @@ Public Class aoReport
                 bmReportSpOp = Nlz(.Item("ReportSPFieldOP"), NCDataTypes.NCFilterOp.ncEqualTo)
                 fld = New aoReportFields
                 LastError = fld.GetFields(CStr(.Item("ReportText")))
-                'Ticket #5922 - Start
                 If LastError = "" Then
                     Fields = fld
                     SetPrefs()
                 End If
-                'Ticket #5922 - end
             End If
         End With
 L2:

@@ -503,7 +503,6 @@ Public Module modShared
 
     End Function
     '   ---------------------------------------------------------------------------------------------
-    '   20060308 : 5265
     '   Added parameter to accept a transaction object, to make it compatible with transaction
     '   class.
     '   ---------------------------------------------------------------------------------------------
@@ -559,7 +558,7 @@ Public Module modShared
                     iYear = Year(vValue)
                     If iYear >= 2078 Then
                         iYear = 2077
-                    ElseIf iYear <= 1899 Then ' Bug #25867 SQL doesnt like the year 1899
+                    ElseIf iYear <= 1899 Then ' SQL doesnt like the year 1899
                         iYear = 1900
                     End If
 
@@ -583,7 +582,7 @@ Public Module modShared
                     iYear = Year(vValue)
                     If iYear >= 2078 Then
                         iYear = 2077
-                    ElseIf iYear <= 1899 Then ' Bug #25867 SQL doesnt like the year 1899
+                    ElseIf iYear <= 1899 Then ' SQL doesnt like the year 1899
                         iYear = 1900
                     End If
 
@@ -1005,7 +1004,6 @@ Public Module modShared
     End Function
 
     '  ---------------------------------------------------------------------------------------------
-    '  20060816 : PROC#5171
     '  Added DeductUnavail parameter which allows the caller to determine if qty unavailable will be 
     '  deducured from the results returned by the stored procedure.
     '  ---------------------------------------------------------------------------------------------
@@ -1130,7 +1128,6 @@ Public Module modShared
     End Function
 
     '  ---------------------------------------------------------------------------------------------
-    '  20060817 : PROC#5171
     '  Added function which simplifies the common data checking and handling function in routines
     '  that use data sets.
     '  ---------------------------------------------------------------------------------------------
@@ -1270,7 +1267,7 @@ Public Module modShared
             dr = ds.Tables(0).Rows(0)
             If dr("StyleType") = NCDataTypes.NC_StyleType.SingleItem Then
 
-                '26798 ,27849 - Do not set cost from style matrix for Quote or sales order 
+                'Do not set cost from style matrix for Quote or sales order 
                 If Not IsCustomerTranType(TranType) Then
                     If Not IsDBNull(dr("SICost")) Then li.Cost = GetDisplayAmount(li.ConversionRate, dr("SICost"), ExRt)
                 Else
@@ -1366,7 +1363,6 @@ Public Module modShared
 
     End Function
     '  ---------------------------------------------------------------------------------------------
-    '  20060816 : PROC#5171
     '  Added function which returns the amount displayed matching rounding preference.
     '  ---------------------------------------------------------------------------------------------
     Public Function RoundDownAmount(ByVal dblValue As Double, CoPref As CompanyPreference) As Double
@@ -1494,7 +1490,7 @@ Public Module modShared
     End Function
 
     '   ----------------------------------------------------------------------------------------------
-    '   20060621 : 5045 : Function is used to provide the means of checking how many lines there are
+    '   20060621 : Function is used to provide the means of checking how many lines there are
     '   based on the fact there may be tranaction mix. This is a linefactor based on transaction format.
     '   ----------------------------------------------------------------------------------------------
     Public Function LineFactor(ByVal objShare As Object, Optional ByVal IsWOComponent As Boolean = True) As Integer
@@ -1521,7 +1517,7 @@ Public Module modShared
     End Function
 
     '   ----------------------------------------------------------------------------------------------
-    '   20060718 : 5235 : Updates the background fill screens can access the AV & CM avenues using 
+    '   20060718 : Updates the background fill screens can access the AV & CM avenues using 
     '   the same code.
     '   ----------------------------------------------------------------------------------------------
     Public Function ActiveLocation(ByRef objShare As Object, Optional ByVal objFI As FillLineItems = Nothing) _
@@ -1618,7 +1614,6 @@ Public Module modShared
     End Function
 
     Public Function GetQBState() As String
-        'Fix for Bug # 5714
         If App.CompanyPrefs("QBSDKVer", 6) > 4 Then
             Return "State"
         ElseIf App.CompanyPrefs("QBVer", "US") = "US" Then
