@@ -285,7 +285,11 @@ Public Class ManufacturingTests
         Dim group As Integer = so.LineItems(1).KitGroupID
         Dim onOrder As Kit = so.LineItems.Kit(group, desk)
         onOrder.Components(1).Selections(CStr(oak)).IsDefault = True
+        ' A credit line outside the kit keeps its negative price.
+        Dim credit As OrderLineItem = so.LineItems.AddLine(NewItem("Desk Credit", 0), "", 1)
+        credit.Price = -5
         so.LineItems.UpdateConfigureableBOM(onOrder, group, 2)
+        Assert.Equal(-5.0, credit.Price)
         Assert.True(so.Save())
 
         Dim again As New SalesOrder(Admin(), App.CompanyPrefs, App.CustomFields, NC_TranType.NC_TranType_SalesOrder)
