@@ -214,6 +214,11 @@ Public Class SalesOrderTests
         Assert.Equal("Sales Order # " & so.DocNo, again.Payment.Memo)
         Assert.Equal("4111111111111111", again.CustomerObject.CreditCardNo)
         Assert.False(again.Payment.ProcessCreditCard())
+        ' A method chosen on the order stays when the order goes to a customer with no default method.
+        Dim visa As Integer = CInt(Scalar("SELECT NCPaymentMethodID FROM PaymentMethod WHERE Name = 'Visa'"))
+        again.Payment.PaymentMethodID = visa
+        again.Customer = NewCustomer("Second Payer")
+        Assert.Equal(visa, again.Payment.PaymentMethodID)
     End Sub
 
     <Fact>
