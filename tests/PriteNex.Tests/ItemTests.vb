@@ -71,6 +71,12 @@ Public Class ItemTests
         vendorOnly.Vendors(vendor).Cost = 4.5
         Assert.True(vendorOnly.Save())
         Assert.Equal(4.5, Loaded(it.ID).Vendors(vendor).Cost)
+        ' A saved line moved to another vendor is stored under that vendor.
+        Dim moved As Item = Loaded(it.ID)
+        Dim second As Vendor = NewVendor("Second Bracket Works")
+        moved.Vendors(vendor).Vendor = second.ID
+        Assert.True(moved.Save())
+        Assert.Equal(4.5, Loaded(it.ID).Vendors(second.ID).Cost)
     End Sub
 
     <Fact>
