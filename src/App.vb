@@ -432,15 +432,15 @@ Public Class App
     ''' session, otherwise Collection.Item throws before the Invalid Ticket check.
     ''' </summary>
     Public Shared Function GetUser(ByVal Ticket As String) As User
-        Dim userId As User = New User
+        Dim objUser As User = New User
         Dim NCUserID As Integer = GetUserIDByEmail(Ticket)
         If NCUserID <> 0 Then
-            userId.Load(NCUserID)
-            Return userId
+            objUser.Load(NCUserID)
+            Return objUser
         Else
-            userId = CType(Sessions.Item(Ticket).objUser, User)
-            If userId IsNot Nothing Then
-                Return userId
+            objUser = CType(Sessions.Item(Ticket).objUser, User)
+            If objUser IsNot Nothing Then
+                Return objUser
             Else
                 Throw New Exception("Invalid Ticket")
             End If

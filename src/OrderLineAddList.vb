@@ -152,12 +152,12 @@ Public Class OrderLineAddList
             lineitem.ShippedPrev = GetDisplayQty(lineitem.ConversionRate, dr("SOILShipped"))
             lineitem.Available = GetDisplayQty(lineitem.ConversionRate, dr("Available"))
 
-            Dim inialization As Integer
+            Dim iField As Integer
             ' colFrom and colTo are 1-based and were filled row by row together, so index i pairs
             ' a source column with its target field. A null value becomes an empty string.
-            For inialization = 1 To colFrom.Count
-                Dim sValue As String = Nlz(dr.Item(colFrom.Item(inialization)), "")
-                lineitem.CustomField(colTo.Item(inialization)) = sValue
+            For iField = 1 To colFrom.Count
+                Dim sValue As String = Nlz(dr.Item(colFrom.Item(iField)), "")
+                lineitem.CustomField(colTo.Item(iField)) = sValue
             Next
         End While
         Finally
