@@ -140,10 +140,10 @@ Public Class FillBin
                                     Dim cmd As SQLHelper = New SQLHelper
                                     Try
                                         Params = cmd.GetDataSet("exec sp_GetPrice " & Parent.Parent.ItemID & "," _
-                                                         & Convert.ToString(Me.Quantity, System.Globalization.CultureInfo.InvariantCulture) _
+                                                         & FixFX(Me.Quantity, NCDataTypes.NC_FX.NC_ConvertToUS) _
                                                          & "," & .Customer _
                                                          & "," & .FX.ID _
-                                                         & "," & Convert.ToString(.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture))
+                                                         & "," & FixFX(.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS))
                                         ' An empty result from sp_GetPrice raises from Rows(0);
                                         ' the connection is closed in Finally either way.
                                         Parent.Parent.Price = GetDisplayAmount(Parent.Parent.ConversionRate, Params.Tables(0).Rows(0).Item("Price"), 1, 1)

@@ -749,7 +749,7 @@ Public Class FillLineItem
                             If OrderRef.DocNo = 0 And SOItemInfo.HasVolumePrice Then
                                 Dim db As New SQLHelper
                                 Dim ds As DataSet
-                                ds = db.GetDataSet("exec sp_GetPrice " & ItemID & "," & Convert.ToString(Quantity, System.Globalization.CultureInfo.InvariantCulture) & "," & objShare.Customer & "," & objShare.FX.ID & "," & Convert.ToString(objShare.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture))
+                                ds = db.GetDataSet("exec sp_GetPrice " & ItemID & "," & FixFX(Quantity, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & objShare.Customer & "," & objShare.FX.ID & "," & FixFX(objShare.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS))
                                 Me.Price = GetDisplayAmount(ConversionRate, ds.Tables(0).Rows(0)("Price"))
                                 db.CloseConnection()
                                 ds = Nothing

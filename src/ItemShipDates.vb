@@ -532,10 +532,10 @@ Public Class ItemShipTo
                                     ' Passes the item, the new quantity, the customer, the
                                     ' currency ID and the exchange rate. Quotes in the text values
                                     ' are doubled so they stay inside the SQL literals.
-                                    oDS = oSH.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & _
+                                    oDS = oSH.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & FixFX(Value, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & _
                                         "'" & Replace(CStr(Parent.Parent.Parent.Parent.Parent.Parent.Customer), "'", "''") & "'," & _
                                         "'" & Replace(CStr(Parent.Parent.Parent.Parent.Parent.Parent.FX.ID), "'", "''") & "'," & _
-                                        Convert.ToString(Parent.Parent.Parent.Parent.Parent.Parent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture))
+                                        FixFX(Parent.Parent.Parent.Parent.Parent.Parent.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS))
                                     With Parent.Parent.Parent.Parent
 
                                         ' Only the first row of the first table is read.

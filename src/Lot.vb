@@ -96,7 +96,7 @@ Public Class Lot
                             ' Quantity here is the new value just stored. Only the Price column of
                             ' the first returned row is used, converted with the line's
                             ' ConversionRate.
-                            rs = objHelper.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & Convert.ToString(Quantity, System.Globalization.CultureInfo.InvariantCulture) & "," & objParent.Customer & "," & objParent.FX.ID & "," & Convert.ToString(objParent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture))
+                            rs = objHelper.GetDataSet("exec sp_GetPrice " & Parent.Parent.Parent.Parent.ItemID & "," & FixFX(Quantity, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & objParent.Customer & "," & objParent.FX.ID & "," & FixFX(objParent.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS))
                             Parent.Parent.Parent.Parent.Price = GetDisplayAmount(Parent.Parent.Parent.Parent.ConversionRate, rs.Tables(0).Rows(0).Item("Price"), 1, 1)
                             rs = Nothing
                         End If

@@ -233,7 +233,7 @@ Imports PriteNex.NCDataTypes
                             If currency Is Nothing Then
                                 currency = objShare.FX
                             End If
-                            DS = SQLHelper.GetDataSet("exec sp_GetPrice " & objInfo.ItemID & ",1," & CustomerOrVendorID & "," & currency.ID & "," & Convert.ToString(currency.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture), Nothing, Nothing, Nothing, True)
+                            DS = SQLHelper.GetDataSet("exec sp_GetPrice " & objInfo.ItemID & ",1," & CustomerOrVendorID & "," & currency.ID & "," & FixFX(currency.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS), Nothing, Nothing, Nothing, True)
                             objInfo.Price = GetDisplayAmount(objInfo.ConvRate, DS.Tables(0).Rows(0)("Price"), FX, 1)
                         End If
 

@@ -219,7 +219,7 @@ Public Class OrderLineItems
                             For Each ks In kc.Selections
                                 If Not ks.IsIncluded Then
                                     'get the price to use for this item
-                                    dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & ks.ItemID & "," & Convert.ToString(ks.QtyPerUnit, System.Globalization.CultureInfo.InvariantCulture) & "," & Parent.Customer & "," & Parent.FX.ID & "," & Convert.ToString(Parent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture) & ",NULL," & ks.KitSelectionID)
+                                    dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & ks.ItemID & "," & FixFX(ks.QtyPerUnit, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & Parent.Customer & "," & Parent.FX.ID & "," & FixFX(Parent.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS) & ",NULL," & ks.KitSelectionID)
 
                                     'at least some records exists, return the first one
                                     If DsTableHasRows(dsTmp, 0) Then
@@ -239,7 +239,7 @@ Public Class OrderLineItems
                             For p = 1 To KitObject.Components.Item(n).Selections.Count
                                 ks = KitObject.Components.Item(n).Selections.Item(p)
                                 'get the price to use for this item
-                                dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & ks.ItemID & "," & Convert.ToString(ks.QtyPerUnit, System.Globalization.CultureInfo.InvariantCulture) & "," & Parent.Customer & "," & Parent.FX.ID & "," & Convert.ToString(Parent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture) & ",NULL," & ks.KitSelectionID)
+                                dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & ks.ItemID & "," & FixFX(ks.QtyPerUnit, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & Parent.Customer & "," & Parent.FX.ID & "," & FixFX(Parent.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS) & ",NULL," & ks.KitSelectionID)
 
                                 'at least some records exists, return the first one
                                 If DsTableHasRows(dsTmp, 0) Then
@@ -448,7 +448,7 @@ Public Class OrderLineItems
                             'gets the original price to be used with calculating price variance for kits
                             KitSel = KitComp.Selections.OriginalDefaultSelection
                             'same query as ndoelineprice reset
-                            dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & KitSel.ItemID & "," & Convert.ToString(KitSel.QtyPerUnit, System.Globalization.CultureInfo.InvariantCulture) & "," & Parent.Customer & "," & Parent.FX.ID & "," & Convert.ToString(Parent.FX.ExchangeRate, System.Globalization.CultureInfo.InvariantCulture) & ",NULL," & KitSel.KitSelectionID)
+                            dsTmp = sqlH.GetDataSet("exec sp_GetPrice " & KitSel.ItemID & "," & FixFX(KitSel.QtyPerUnit, NCDataTypes.NC_FX.NC_ConvertToUS) & "," & Parent.Customer & "," & Parent.FX.ID & "," & FixFX(Parent.FX.ExchangeRate, NCDataTypes.NC_FX.NC_ConvertToUS) & ",NULL," & KitSel.KitSelectionID)
 
                             'at least some records exists, return the first one
                             If DsTableHasRows(dsTmp, 0) Then KitPriceToUse = dsTmp.Tables(0).Rows(0).Item("Price")
