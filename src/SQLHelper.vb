@@ -161,11 +161,10 @@ Public Class SQLHelper
             ' transaction, SqlClient rejects a command that does not carry it.
             If IsNothing(Conn) Then
                 .Connection = Connection
-                .Transaction = Tran
             Else
                 .Connection = Conn
-                .Transaction = Tran
             End If
+            .Transaction = Tran
 
             Try
                 Return .ExecuteScalar
@@ -191,14 +190,11 @@ Public Class SQLHelper
 
             If IsNothing(Conn) Then
                 .Connection = Connection
-                If Tran IsNot Nothing Then
-                    .Transaction = Tran
-                End If
             Else
                 .Connection = Conn
-                If Tran IsNot Nothing Then
-                    .Transaction = Tran
-                End If
+            End If
+            If Tran IsNot Nothing Then
+                .Transaction = Tran
             End If
 
             ' Success always returns True; a failure surfaces as an exception, never as False.
