@@ -117,9 +117,6 @@ Partial Public Class WorkOrder
                                     Exit For
                                 End If
                             Next
-                            If lQtyNeeded <= 0 Then
-                                Continue For
-                            End If
                         Else
                             'Just reset the non-lot quantities
                             fli1.Quantity = QtyProduced * fli1.QuantityPer
