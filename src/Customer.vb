@@ -928,18 +928,18 @@ Public Class Customer
                     mSalesTaxCodeRef.ID = Nlz(rs("SalesTaxCodeRef"), 0)
                     mItemSalesTaxRef = Nlz(rs("ItemSalesTaxRef"), 0)
 
-                    ' These go through the setters. IsCreditHold changes only with a session
-                    ' ticket whose user may manage holds; otherwise the False from Clear remains.
+                    ' IsActive and IsPrivate go through their setters. The stored credit hold is
+                    ' read as it is, whatever the user's right to manage holds.
                     IsActive = rs(IsActiveString)
                     IsPrivate = rs("IsPrivate")
-                    IsCreditHold = rs("IsCreditHold")
+                    mIsCreditHold = rs("IsCreditHold")
 
                     mCreditCardNo = DecryptString(Nlz(rs("CreditCardNo"), ""))
                     mExpYear = Nlz(rs("ExpYear"), 0)
                     mExpMonth = Nlz(rs("ExpMonth"), 0)
                     mPaymentMethod = Nlz(rs("PaymentMethod"), 0)
                     mCreditCardAddr = Nlz(rs("CreditCardAddress"), "")
-                    mCID = Nlz(rs("CID"), "")
+                    mCID = DecryptString(Nlz(rs("CID"), ""))
                     mCreditCardName = Nlz(rs("CreditCardName"), "")
                     mCreditCardZip = Nlz(rs("CreditCardZip"), "")
                     mSalesTaxCertificate = Nlz(rs("SalesTaxCertificate"), "")
@@ -1173,7 +1173,7 @@ Public Class Customer
                     rs.Item("ExpMonth") = cDAL.Ztn(mExpMonth)
                     rs.Item("PaymentMethod") = cDAL.Ztn(mPaymentMethod)
                     rs.Item("CreditCardAddress") = cDAL.Ztn(mCreditCardAddr)
-                    rs.Item("CID") = cDAL.Ztn(mCID)
+                    rs.Item("CID") = cDAL.Ztn(EncryptString(mCID))
                     rs.Item("CreditCardName") = cDAL.Ztn(mCreditCardName)
                     rs.Item("CreditCardZip") = cDAL.Ztn(mCreditCardZip)
                     rs.Item("SalesTaxCertificate") = cDAL.Ztn(mSalesTaxCertificate)

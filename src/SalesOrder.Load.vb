@@ -126,7 +126,7 @@ Partial Public Class SalesOrder
                         mCustomer.CreditCardName = CType(FixNode("PaymentInfo/CreditCardName", xmlPayInfo, ""), String)
                         mCustomer.CreditCardNo = Mid(DecryptString(CType(FixNode("PaymentInfo/CreditCardNo", xmlPayInfo, ""), String)), 1, 25)   'isolate first 25 chars for upgrade purpose.
                         mCustomer.CreditCardZip = CType(FixNode("PaymentInfo/CreditCardZip", xmlPayInfo, ""), String)
-                        mCustomer.CID = CType(FixNode("PaymentInfo/CID", xmlPayInfo, ""), String)
+                        mCustomer.CID = DecryptString(CType(FixNode("PaymentInfo/CID", xmlPayInfo, ""), String))
                         mCustomer.ExpMonth = CType(FixNode("PaymentInfo/ExpMonth", xmlPayInfo, 0), Short)
                         mCustomer.ExpYear = CType(FixNode("PaymentInfo/ExpYear", xmlPayInfo, 0), Short)
                         mPayment.Memo = CType(FixNode("PaymentInfo/Memo", xmlPayInfo, ""), String)

@@ -163,7 +163,7 @@ Partial Public Class SalesOrder
                 .Item("SOQBPmtTxnID") = mPayment.QBTxnID
                 .Item("PaymentTranType") = Ztn(mPayment.PaymentTranType)
                 If mPayment.PaymentTypeID = NC_PaymentType.NC_PaymentTypeCC Then
-                    If objPrefs.GetValue("CCXXXX", "0") = "0" Then
+                    If objPrefs.GetValue("CCXXXX", "1") = "0" Then
                         .Item("SOPaymentRef") = Me.mPayment.Customer.CreditCardNo
                     Else
                         .Item("SOPaymentRef") = "xxxxxxxxxxxx" & Right(Me.mPayment.Customer.CreditCardNo, 4)
@@ -244,7 +244,7 @@ Partial Public Class SalesOrder
                                   "<ExpMonth>" & CStr(mPayment.Customer.ExpMonth) & "</ExpMonth>" & vbCrLf & _
                                   "<ExpYear>" & CStr(mPayment.Customer.ExpYear) & "</ExpYear>" & vbCrLf & _
                                   "<CreditCardName>" & mPayment.Customer.CreditCardName & "</CreditCardName>" & vbCrLf & _
-                                  "<CID>" & mPayment.Customer.CID & "</CID>" & vbCrLf & _
+                                  "<CID>" & EncryptString(mPayment.Customer.CID) & "</CID>" & vbCrLf & _
                                   "<CreditCardAddress>" & mPayment.Customer.CreditCardAddr & "</CreditCardAddress>" & vbCrLf & _
                                   "<CreditCardZip>" & mPayment.Customer.CreditCardZip & "</CreditCardZip>" & vbCrLf & _
                                   "<Memo>" & mPayment.Memo & "</Memo>" & vbCrLf & _

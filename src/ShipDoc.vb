@@ -1032,7 +1032,7 @@ Imports PriteNex.NCDataTypes
                 row("SDSOIDPmtRef") = cDAL.Ztn(mPayment.SalesOrderRef, False, Nothing)
                 row("PaymentTranType") = cDAL.Ztn(mPayment.PaymentTranType, False, Nothing)
                 If mPayment.PaymentTypeID = NC_PaymentType.NC_PaymentTypeCC Then
-                    If objPrefs("CCXXXX", "0") = "0" Then
+                    If objPrefs("CCXXXX", "1") = "0" Then
                         row("SDPaymentRef") = mPayment.Customer.CreditCardNo
                     Else
                         row("SDPaymentRef") = "xxxxxxxxxxxx" & Right(mPayment.Customer.CreditCardNo, 4)

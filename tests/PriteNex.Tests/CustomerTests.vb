@@ -27,6 +27,7 @@ Public Class CustomerTests
         cust.Name = "Harbor Supply"
         cust.CreditLimit = 5000
         cust.CreditCardNo = "4111111111111111"
+        cust.CID = "737"
         cust.BillingAddress.Addr1 = "9 Quay Road"
         cust("CustomerRegion") = "South"
         With cust.ShippingAddresses.Add(2)
@@ -37,11 +38,13 @@ Public Class CustomerTests
         Assert.True(cust.Save())
         Dim id As Integer = cust.ID
         Assert.NotEqual("4111111111111111", Scalar("SELECT CreditCardNo FROM Customer WHERE NCCustomerID = " & id))
+        Assert.NotEqual("737", Scalar("SELECT CID FROM Customer WHERE NCCustomerID = " & id))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM SyncQ WHERE TxnTypeID = 120 AND UniqueID = " & id)))
 
         Dim again As Customer = Loaded(id)
         Assert.Equal("Harbor Supply", again.Name)
         Assert.Equal("4111111111111111", again.CreditCardNo)
+        Assert.Equal("737", again.CID)
         Assert.Equal("9 Quay Road", again.BillingAddress.Addr1)
         Assert.Equal("South", again("CustomerRegion"))
         Assert.Equal(3, again.ShippingAddresses.Count)
@@ -70,6 +73,10 @@ Public Class CustomerTests
         so.Customer = id
         withBill.ShippingAddresses.SaveDefault("2")
         Assert.Equal("Default", billTo())
+        ' A new address after the middle one of three is deleted takes the next free number.
+        withBill.ShippingAddresses.Add(3).Title = "Yard"
+        withBill.ShippingAddresses.Delete("2")
+        Assert.Equal(4, withBill.ShippingAddresses.Add(New Address).SeqNum)
         Assert.Equal("", withBill.LoadCustomerAddress(1).Addr1)
     End Sub
 
@@ -96,11 +103,16 @@ Public Class CustomerTests
         cust.IsCreditHold = True
         cust.Save()
         Assert.Equal("True,False", holds())
+        ' The stored hold loads for a user who may not manage holds, and for a customer with no session.
+        Dim clerk As Integer = CInt(Scalar("INSERT INTO [User] (UserName) VALUES ('Clerk'); SELECT @@IDENTITY"))
+        Assert.True(Loaded(id, Host.SignIn("clerk@example.com", clerk)).IsCreditHold)
+        Dim plain As New Customer()
+        plain.Load(id)
+        Assert.True(plain.IsCreditHold)
         cust.IsCreditHold = False
         cust.Save()
         Assert.Equal("False,False", holds())
 
-        Dim clerk As Integer = CInt(Scalar("INSERT INTO [User] (UserName) VALUES ('Clerk'); SELECT @@IDENTITY"))
         Dim byClerk As Customer = Loaded(id, Host.SignIn("clerk@example.com", clerk))
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() byClerk.IsCreditHold = True)
         Assert.Equal(GetErrorTextFromResource(524), ex.Message)

@@ -58,6 +58,9 @@ Public Class SalesOrderTests
         Assert.Equal(3.0, again.LineItems(2).ShipDates.Item(#2/1/2030#).ShipToAddr(2).QtyOrdered)
         Assert.Equal(8.0, again.LineItems(2).QtyOrdered)
         Assert.Equal(70.0, CDbl(again.Amount(False)))
+        ' Another item on the line with two ship dates drops both; the line starts again with one.
+        again.LineItems(2).ItemID = widget
+        Assert.Equal(1, CInt(again.LineItems(2).ShipDates.Count))
 
         Dim quote As SalesOrder = NewOrder(NC_TranType.NC_TranType_Quote)
         quote.Customer = cust
@@ -207,12 +210,17 @@ Public Class SalesOrderTests
         Assert.Equal(25.0, so.Payment.PaymentAmount)
         Assert.Equal("", so.PaymentIsValid())
         so.Payment.Customer.CreditCardNo = "4111111111111111"
+        so.Payment.Customer.CID = "737"
         so.Save()
-        Assert.DoesNotContain("4111111111111111", CStr(Scalar("SELECT SOPaymentInfo FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)))
+        ' The stored order holds neither the card number nor its security code in plain text.
+        Dim stored As String = CStr(Scalar("SELECT SOPaymentInfo || COALESCE(SOPaymentRef, '') FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo))
+        Assert.DoesNotContain("4111111111111111", stored)
+        Assert.DoesNotContain("<CID>737</CID>", stored)
         Dim again As SalesOrder = Loaded(NC_TranType.NC_TranType_SalesOrder, so.DocNo)
         Assert.Equal(25.0, again.Payment.PaymentAmount)
         Assert.Equal("Sales Order # " & so.DocNo, again.Payment.Memo)
         Assert.Equal("4111111111111111", again.CustomerObject.CreditCardNo)
+        Assert.Equal("737", again.CustomerObject.CID)
         Assert.False(again.Payment.ProcessCreditCard())
         ' A method chosen on the order stays when the order goes to a customer with no default method.
         Dim visa As Integer = CInt(Scalar("SELECT NCPaymentMethodID FROM PaymentMethod WHERE Name = 'Visa'"))
@@ -252,6 +260,9 @@ Public Class SalesOrderTests
         Assert.Equal(so.TotalAmount, again.TotalAmount, 6)
         Assert.Equal(so.TotalAmount, CDbl(Scalar("SELECT SOAmount FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo)), 6)
         Assert.Equal(so.StateTaxAmount(), again.StateTaxAmount(), 6)
+        again.LineItems(2).SalesTaxCode = taxable
+        Assert.True(again.LineItems(2).IsTaxable)
+        Assert.Equal("Taxable goods", again.LineItems(2).SalesTaxCodeName)
     End Sub
 
     <Fact>
