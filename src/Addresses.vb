@@ -236,10 +236,12 @@ Public Class Addresses
         ' Parent is set before the address is stored, so the address can reach this collection.
         address.Parent = Me
 
-        ' The key is the new SeqNum as a string. With 3 addresses held, the new one gets SeqNum 4
-        ' and key "4". If an address already uses that key, for example after a delete,
-        ' Collection.Add raises an error, because this overload has no error trap.
-        address.SeqNum = Me.Count() + 1
+        ' The key is the new SeqNum as a string: one past the highest held, so with 1 and 3 held
+        ' (2 deleted) the new one gets SeqNum 4 and key "4".
+        address.SeqNum = 1
+        For Each objAddress As Address In m_Addresses
+            If objAddress.SeqNum >= address.SeqNum Then address.SeqNum = objAddress.SeqNum + 1
+        Next
 
         '+--------------------------------------------------------------+
         '|   ADD OBJECT TO COLLECTION

@@ -287,7 +287,9 @@ Public Class App
                         constraint.objUser = au
                         ' The session key is the e-mail, which is also the ticket returned, so
                         ' later lookups by ticket use the e-mail.
-                        sessionCol.Add(constraint, email.ToString, Nothing, Nothing)
+                        SyncLock sessionCol
+                            If Not sessionCol.Contains(email) Then sessionCol.Add(constraint, email.ToString, Nothing, Nothing)
+                        End SyncLock
                         Return email.ToString()
                     Else
                         au.UserDataSet = Nothing

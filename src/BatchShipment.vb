@@ -62,17 +62,20 @@ Public Class BatchShipment
     End Property
     Public Sub Save()
         ' This runs only while the batch is new, so a successful Save is never repeated. If a line
-        ' insert fails, mIsNew stays True and a later Save inserts another header.
+        ' insert fails, the header and lines are rolled back, mIsNew stays True and a later Save
+        ' starts again.
         If mIsNew = False Then Exit Sub
         Dim Sql As String
         Dim SQL2 As New SQLHelper
         Dim ds As DataSet
         Dim objL As BatchShipmentLine
+        Dim tn As SqlClient.SqlTransaction = Nothing
         Try
+            tn = SQL2.Connection.BeginTransaction
             Sql = " INSERT INTO BatchShip (DateCreated, CreatedBy, Memo) VALUES (" & FixField(BatchDate, NCFieldType.ncDate) & "," & cDAL.FixString(CreatedBy, 0) & "," & cDAL.FixString(Memo, -1) & ") "
             ' This reads back the BatchCntr that the insert just assigned, in the same batch, as this batch's number.
             Sql = Sql & "; SELECT CAST(SCOPE_IDENTITY() AS INT) AS BatchCntr "
-            ds = SQL2.GetDataSet(Sql, Nothing, Nothing, Nothing, True)
+            ds = SQL2.GetDataSet(Sql, Nothing, tn, Nothing, True)
             ' With no row returned, BatchNum keeps its earlier value.
             If DsTableHasRows(ds, 0) = True Then
                 BatchNum = ds.Tables(0).Rows(0)("BatchCntr")
@@ -82,11 +85,13 @@ Public Class BatchShipment
                 ' status code and its error message.
                 Sql = " INSERT INTO BatchShipDetails  (BatchNum, SOID, SOTranType, SOShipDate, SOShipTo, SOShipFrom, SDID, SDTranType, BatchStatusID, ErrorMsg) " & _
                  " VALUES (" & BatchNum & "," & objL.SOID & "," & NC_TranType.NC_TranType_SalesOrder & "," & FixField(objL.ShipDate, NCFieldType.ncDate) & "," & objL.ShiptoID & "," & objL.ShipFromID & "," & cDAL.Ztn(objL.SDID, True, Nothing) & "," & NC_TranType.NC_TranType_Shipping & "," & objL.StatusCode & "," & cDAL.FixString(objL.ErrorMessage, -1) & ") "
-                SQL2.ExecNonQuery(Sql)
+                SQL2.ExecNonQuery(Sql, Nothing, tn)
             Next
             ' This is reached only when the header and every line have been inserted.
+            tn.Commit()
             mIsNew = False
         Catch ex As Exception
+            If tn IsNot Nothing Then tn.Rollback()
             Throw ex
         Finally
             ' The connection is closed whether or not the save succeeded.

@@ -769,7 +769,7 @@ Public Class Count
     ' With no differences no adjustment is saved and AdjID stays 0.
     If objAdjustment.LineItems.Count > 0 Then
       Dim RetVal As Boolean = objAdjustment.Save()
-      If Not RetVal Then ItemAdjustment = False
+      If Not RetVal Then Return False
       m_AdjID = objAdjustment.DocNo
     End If
     ItemAdjustment = True

@@ -18,6 +18,7 @@ Public Class CustomField
     Private mSelections As CustomFieldSelections
     Private mCopyFrom As CFCopyFromType
     Private mParent As CustomFields
+    Private mIsSourceTable As Boolean
     Private mOriginalRequired As Boolean        'By default False.  This is for SST0405.
     Private mFieldSize As Integer               ' Instead of depending upon the value of IsRequired being
                                                 ' changed and lost, the value is "saved" before the parent
@@ -26,8 +27,7 @@ Public Class CustomField
 
     Public Property IsRequired() As Boolean
         Get
-            ' The value is held in mFld.IsFilter, the same flag that IsSourceTable reads and
-            ' writes.
+            ' The value is held in mFld.IsFilter.
             Return mFld.IsFilter
         End Get
         Set(ByVal value As Boolean)
@@ -89,11 +89,11 @@ Public Class CustomField
 
     Friend Property IsSourceTable() As Boolean
         Get
-            Return mFld.IsFilter
+            Return mIsSourceTable
         End Get
         Set(ByVal value As Boolean)
-            ' This write bypasses change tracking, and it also changes IsRequired.
-            mFld.IsFilter = value
+            ' This write bypasses change tracking.
+            mIsSourceTable = value
         End Set
     End Property
 

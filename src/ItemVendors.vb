@@ -182,7 +182,7 @@ Imports System.Data.SqlClient
     ''' <summary>
     ''' Parent is set first so that the default setter can reach sibling lines.
     ''' </summary>
-    Public Function Add(ByRef Vendor As Integer, Optional ByRef PartNo As String = "", Optional ByRef Cost As Double = 0, Optional ByRef MinOrder As Integer = 1, Optional ByRef OrderInc As Integer = 1, Optional ByRef Leadtime As Double = 0, Optional ByRef IsDefault As Boolean = False, Optional ByRef IVCntr As Integer = 0, Optional ByRef Name As String = "") As ItemVendor
+    Public Function Add(ByRef Vendor As Integer, Optional ByRef PartNo As String = "", Optional ByRef Cost As Double = 0, Optional ByRef MinOrder As Double = 1, Optional ByRef OrderInc As Double = 1, Optional ByRef Leadtime As Double = 0, Optional ByRef IsDefault As Boolean = False, Optional ByRef IVCntr As Integer = 0, Optional ByRef Name As String = "") As ItemVendor
 
         Dim n As New ItemVendor
         If Exists(Vendor) Then RaiseError(530, "ItemVendors:Add", "")

@@ -305,6 +305,7 @@ Public Class Lots
         Else
             ' An unknown old value gives a fresh lot with quantity 1 under the new value.
             L = New Lot
+            L.Parent = Me
             L.Quantity = 1
         End If
         L.ItemLot.LotSer = NewValue

@@ -279,7 +279,7 @@ Public Property Customer() As Integer
 
         ' A user with a SalesRepID may pick only customers whose default sales rep matches that
         ' ID.
-        If cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> 0 And cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> cDAL.Nlz(ds.Tables(0).Rows(0)("SalesRep"), 0) Then
+        If ErrDescr <> "EOF" AndAlso cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> 0 AndAlso cDAL.Nlz(Me.objUser.Value("SalesRepID"), 0) <> cDAL.Nlz(ds.Tables(0).Rows(0)("SalesRep"), 0) Then
             RaiseError(AOErrors.AO_INVALID_CUST_FOR_SALESREP, "Customer_Let", "Sales reps can only select their own customers. Please set the default Sales Rep in the Customer List.")
         End If
 
@@ -295,7 +295,7 @@ Public Property Customer() As Integer
         End If
 
         'Set the ship to address
-        Dim lDefShipTo As Integer
+        Dim lDefShipTo As String
         lDefShipTo = GetDefaultAddress(NC_TableName.NC_Table_Customer, Value, NC_AddressType.NC_AddType_ShipTo, "AddSeqNo")
         If Not IsNumeric(lDefShipTo) Then
             RaiseError(AOErrors.AO_InvalidCustomer, "MRO:Customer_Let", lDefShipTo)

@@ -154,7 +154,8 @@ Imports NCDataTypes
             If Me.Parent.Parent.IsLoaded Then
                 If Not Value = Me.m_Item.SalesTaxCodeID Then
                     Me.m_Item.SalesTaxCodeID = CInt(ChangeVal(Me.Parent.Parent.IsLoaded, Me.m_Item.SalesTaxCodeID, Value, Me.m_HasChanged))
-                    ' IsTaxable is taken from the tax code object, not from the ID just set.
+                    ' IsTaxable is taken from the tax code object, loaded here for the ID just set.
+                    Me.mSalesTaxCode.ID = Value
                     Me.IsTaxable = (Me.mSalesTaxCode.IsTaxable)
                     Me.m_HasChanged = True
                 End If
@@ -295,7 +296,7 @@ Imports NCDataTypes
                 If Not Me.m_Item.ItemID = value Then
                     'Don't delete the dependencies if this is a new item
                     If Not Me.m_Item.ItemID = 0 Then
-                        For i = 1 To Me.ShipDates.Count
+                        For i = Me.ShipDates.Count To 1 Step -1
                             idShipDate = Me.ShipDates.ItemByIndex(i)
                             Me.ShipDates.DeleteLine(idShipDate.ShipDate)
                         Next

@@ -255,6 +255,9 @@ Public Class OrdersToFillList
                                         ' the same doc then keep working on the already open
                                         ' object.
                                         If lPrevDoc <> lExistingDoc Then
+                                            ' A doc prepared earlier in this pass is saved before
+                                            ' another doc is opened in its place.
+                                            If strTempSource = strExistingDoc Then ship.Save(Not hasSoftAllocate)
                                             ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
                                         End If
                                         ship.Activate()
@@ -350,6 +353,7 @@ Public Class OrdersToFillList
                                             myShipDate = so.LineItems(oDep.LineNo).ShipDates.Item(oDep.ShipDate)
                                             If lExistingDoc Then
                                                 If lPrevDoc <> lExistingDoc Then
+                                                    If strTempSource = strExistingDoc Then ship.Save(Not hasSoftAllocate)
                                                     ship = ShipDocEdit(NC_TranType.NC_TranType_Shipping, lExistingDoc, Me.TicketField, m_objPrefs, m_objFlds)
                                                 End If
                                                 ship.Activate()

@@ -88,7 +88,7 @@ Partial Public Class WorkOrder
 				Dim dtSQLTime As Date = SQLHelperException.ExecScalar(sql, sc, sqlT, CType(Nothing, SqlClient.SqlParameter()))
 
 				'---- Get current time stamp from sql server..
-				If DateDiff("s", Convert.ToDateTime(m_RecInfo.ModifiedDate), Convert.ToDateTime(dtSQLTime)) < 0 Then
+				If DateDiff("s", Convert.ToDateTime(m_RecInfo.ModifiedDate), Convert.ToDateTime(dtSQLTime)) > 0 Then
 					errCode = 546
 					errMsg = ""
 					Throw New Exception("This record has been updated at the same time by another user. This save has aborted.")

@@ -470,7 +470,7 @@ L0:
 
                 If SalesRepFilter <> 0 And Fields.Exists("SalesRepID") Then
                     If where = "" Then
-                        where = " WHERE SalesRepID = " & SalesRepFilter & " "
+                        where = " SalesRepID = " & SalesRepFilter & " "
                     Else
                         where = where & " AND SalesRepID = " & SalesRepFilter & " "
                     End If

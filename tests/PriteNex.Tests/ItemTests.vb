@@ -32,7 +32,7 @@ Public Class ItemTests
         it.Price = 12.5
         it.SalesDesc = "Steel bracket"
         it.HasLotSer = True
-        it.Vendors.Add(vendor, "BW-1", 4, 1, 1, 0, True)
+        it.Vendors.Add(vendor, "BW-1", 4, 2.5, 0.5, 0, True)
         it.ItemCustomers.Add(cust, "CUST-9")
         it.ItemRelations.Add(other.ID, other.Name, ItemRelationTypes.Replacement, "newer").CascadeRelated = True
         it.ItemImages.Add("front", "/images/bracket.png")
@@ -47,6 +47,7 @@ Public Class ItemTests
         Assert.Equal(12.5, again.Price)
         Assert.True(again.HasLotSer)
         Assert.Equal("BW-1", again.Vendors(vendor).PartNo)
+        Assert.Equal({2.5, 0.5}, {again.Vendors(vendor).MinOrder, again.Vendors(vendor).OrderIncrement})
         Assert.Equal("CUST-9", again.ItemCustomers(cust).PartNo)
         Assert.Equal("newer", again.ItemRelations(CStr(other.ID)).Description)
         Assert.Equal("/images/bracket.png", again.ItemImages("front").Path)

@@ -39,6 +39,12 @@ Public Class ManufacturingTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblMROItem WHERE MROIMROID = " & mro.DocNo)))
         again.IsApproved = True
         Assert.True(CBool(Scalar("SELECT MROIsApproved FROM tblMRO WHERE MROID = " & mro.DocNo)))
+        ' A sales rep's pick of a customer with no data takes the fallback, no price level.
+        Dim rep As Integer = CInt(Scalar("INSERT INTO [User] (UserName, SalesRepID, SOAccess) VALUES ('MRO rep', 1, 2); SELECT @@IDENTITY"))
+        Dim byRep As New MRO(Host.SignIn("mro.rep@example.com", rep), App.CompanyPrefs, App.CustomFields)
+        byRep.AddNew(NC_TranType.NC_TranType_MRO)
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() byRep.Customer = cust + 1000)
+        Assert.StartsWith("Error : Error: Could not get customer", ex.Message)
     End Sub
 
     <Fact>
@@ -133,6 +139,13 @@ Public Class ManufacturingTests
         Dim labour As AssignProcessTime = loadedStep.AssignedTime.Times(1)
         Assert.Equal("Admin", labour.AssigneeName)
         Assert.Equal(#1/5/2026 12:00#, labour.EndDt)
+        ' A copy loaded before another user's save may not overwrite it.
+        Dim stale As WorkOrder = New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields).Load(NC_TranType.NC_TranType_WO, wo.DocNo)
+        Threading.Thread.Sleep(1100)
+        again.Memo = "first"
+        Assert.True(again.Save())
+        stale.Memo = "second"
+        Assert.ThrowsAny(Of Exception)(Function() stale.Save())
     End Sub
 
     <Fact>

@@ -96,6 +96,12 @@ Public Class PlatformTests
         ds.Tables(0).Rows(0)("CustomerRegion") = "North"
         cf.LoadValues(ds, "Customer", customer)
         Assert.Equal("North", customer("CustomerRegion"))
+        ' A table others copy from keeps that mark beside a field that is not required.
+        Scalar("INSERT INTO refCustomFieldTables (TableName, CanCopyFrom) VALUES ('tblCopySource', 1); INSERT INTO refCustomFields (NCTable, NCField, NCFieldTypeID) VALUES ('tblCopySource', 'CopyNote', 1)")
+        Dim source As New CustomFields
+        source.Load("tblCopySource")
+        Assert.True(source.IsSourceTable("tblCopySource"))
+        Assert.False(source("CopyNote").IsRequired)
     End Sub
 
     <Fact>

@@ -97,6 +97,11 @@ Public Class ReportTests
         Assert.StartsWith("SELECT  TOP 20 ", sql)
         Assert.Contains("AND SalesRepID = " & rep, sql)
         Assert.Equal({orders(1), orders(3), orders(4)}, Rows(sql).Cast(Of DataRow).Select(Function(r) CInt(r("SOID"))).OrderBy(Function(i) i).ToArray())
+        ' With no other filter, the rep's filter alone makes the WHERE clause.
+        forRep.Fields("OrderDate").Operator_Renamed = ""
+        forRep.Fields("Amount").Operator_Renamed = ""
+        sql = forRep.BuildQueryString(False)
+        Assert.Equal(3, Rows(sql).Count)
     End Sub
 
     <Fact>

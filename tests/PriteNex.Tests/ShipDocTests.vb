@@ -148,6 +148,11 @@ Public Class ShipDocTests
         ' A later order wants 6 more of the 10 and 4 axles: the earlier order's 6 ship, then 4 and the axles.
         Dim later As SalesOrder = Order(so.Customer, so.LineItems(1).ItemID, 6, StockedItem("Batched Axle", 4), 4)
         GetDefaultAddress(NC_TableName.NC_Table_Customer, so.Customer, NC_AddressType.NC_AddType_BillTo) ' a bill-to, which is no ship-to
+        ' The later order's axles are already on an open ship doc, its widgets not.
+        Dim axles As ShipDoc = later.PrepareShipDoc(later.LineItems(1).ShipDates.ItemByIndex(1).ShipDate, 1, 10)
+        axles.LineItems.DeleteLine(1)
+        axles.LineItems(1).FillBins.Add(10).Quantity = 1
+        axles.Save()
 
         Dim batch As New OrdersToFillList(Admin(), App.CompanyPrefs, App.CustomFields)
         batch.Filter_Renamed = New BatchShipFilter With {.CustomerID = so.Customer, .LocationID = 10}

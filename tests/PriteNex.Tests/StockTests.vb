@@ -142,6 +142,10 @@ Public Class StockTests
         lots.ReplaceItem("P-2", "P-9")
         Assert.True(lots.Exists("P-9"))
         Assert.Throws(Of Exception)(Sub() lots.ReplaceItem("P-1", "P-9"))
+        ' An old number not held gives a new lot of 1 under the new number.
+        lots.ReplaceItem("P-0", "P-4")
+        Assert.Equal(9.0, lots.Quantity)
+        lots.Remove("P-4")
         lots.AddLot("P-3", "", Nothing, 1)
         lots.Remove("P-3")
         Assert.Equal(8.0, lots.Quantity)
