@@ -39,7 +39,7 @@ Public Class ManufacturingTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblMROItem WHERE MROIMROID = " & mro.DocNo)))
         again.IsApproved = True
         Assert.True(CBool(Scalar("SELECT MROIsApproved FROM tblMRO WHERE MROID = " & mro.DocNo)))
-        ' A sales rep's pick of a customer with no data takes the fallback, no price level.
+        ' A sales rep's pick of a customer with no data passes the rep check and ends in the invalid-customer error.
         Dim rep As Integer = CInt(Scalar("INSERT INTO [User] (UserName, SalesRepID, SOAccess) VALUES ('MRO rep', 1, 2); SELECT @@IDENTITY"))
         Dim byRep As New MRO(Host.SignIn("mro.rep@example.com", rep), App.CompanyPrefs, App.CustomFields)
         byRep.AddNew(NC_TranType.NC_TranType_MRO)

@@ -211,6 +211,8 @@ Public Class SalesOrderTests
         Assert.Equal("", so.PaymentIsValid())
         so.Payment.Customer.CreditCardNo = "4111111111111111"
         so.Payment.Customer.CID = "737"
+        Dim visa As Integer = CInt(Scalar("SELECT NCPaymentMethodID FROM PaymentMethod WHERE Name = 'Visa'"))
+        so.Payment.PaymentMethodID = visa
         so.Save()
         ' The stored order holds neither the card number nor its security code in plain text.
         Dim stored As String = CStr(Scalar("SELECT SOPaymentInfo || COALESCE(SOPaymentRef, '') FROM tblSalesOrder WHERE SOTranTypeID = 7 AND SOID = " & so.DocNo))
@@ -223,7 +225,6 @@ Public Class SalesOrderTests
         Assert.Equal("737", again.CustomerObject.CID)
         Assert.False(again.Payment.ProcessCreditCard())
         ' A method chosen on the order stays when the order goes to a customer with no default method.
-        Dim visa As Integer = CInt(Scalar("SELECT NCPaymentMethodID FROM PaymentMethod WHERE Name = 'Visa'"))
         again.Payment.PaymentMethodID = visa
         again.Customer = NewCustomer("Second Payer")
         Assert.Equal(visa, again.Payment.PaymentMethodID)
