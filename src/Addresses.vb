@@ -283,8 +283,8 @@ Public Class Addresses
         '+--------------------------------------------------------------+
         On Error Resume Next
         ' On Error Resume Next is in force here, so a failed Add, such as a key already used by
-        ' another address, does not stop the method. The property assignments below still run and
-        ' the object is still returned.
+        ' another address, does not stop the method. The property assignments below still run, and
+        ' the error return then gives Nothing and leaves the collection unchanged.
         m_Addresses.Add(objAddress, CStr(AddSeqNo))
 
         '+--------------------------------------------------------------+
@@ -298,12 +298,11 @@ Public Class Addresses
         objAddress.Parent = Me
 
         'ERROR RETURN
-        If Err.Number <> 0 Then GoTo Cleanup
+        If Err.Number <> 0 Then Return Nothing
 
 Cleanup:
         On Error GoTo 0
 
-        ' Every call marks the collection as changed, even when the Add above failed.
         m_HasChanged = True
 
         Return objAddress

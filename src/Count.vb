@@ -600,8 +600,7 @@ Public Class Count
           m_Rows("CntBy") = Ztn(m_CreatedBy, False, Nothing)
 
           m_RecInfo.ModifiedDate = Now
-          ' The session ticket is recorded as the modifier.
-          m_RecInfo.ModifiedBy = TicketField
+          m_RecInfo.ModifiedBy = Nlz(objUser("UserName"), "")
           m_Rows("CntModifiedBy") = m_RecInfo.ModifiedBy
           m_Rows("CntLastModified") = m_RecInfo.ModifiedDate
           If m_IsNew Then
@@ -683,7 +682,7 @@ Public Class Count
       End If
     Catch ex As Exception
       ' Restores the record stamps so a failed save does not look saved.
-      If Not IsNothing(bOriginal) Then m_RecInfo = bOriginal
+      If Not IsNothing(m_Trans) Then m_RecInfo = bOriginal
       If bStartedNewTrx Then ' control variable to see if trans has not been committed yet
         m_Trans.Rollback() 'since the trans has not been committed yet, rolling back the save action.
         bStartedNewTrx = False

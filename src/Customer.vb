@@ -905,7 +905,7 @@ Public Class Customer
                     ' the name. The next line overwrites it with the stored full name.
                     Name = rs("Name")
                     FullName = rs(FullNameString)
-                    Proxy = Nlz(rs("Proxy"), 0)
+                    mProxyID = Nlz(rs("Proxy"), 0)
 
                     ' CBool assigned to a Short stores -1 for true. Save writes Math.Abs, so 1
                     ' reaches the column.
@@ -928,9 +928,9 @@ Public Class Customer
                     mSalesTaxCodeRef.ID = Nlz(rs("SalesTaxCodeRef"), 0)
                     mItemSalesTaxRef = Nlz(rs("ItemSalesTaxRef"), 0)
 
-                    ' IsActive and IsPrivate go through their setters. The stored credit hold is
-                    ' read as it is, whatever the user's right to manage holds.
-                    IsActive = rs(IsActiveString)
+                    ' IsPrivate goes through its setter. The stored active flag and credit hold are
+                    ' read as they are, whatever the sync lock or the user's right to manage holds.
+                    mIsActive = Math.Abs(CInt(rs(IsActiveString)))
                     IsPrivate = rs("IsPrivate")
                     mIsCreditHold = rs("IsCreditHold")
 
@@ -1139,7 +1139,6 @@ Public Class Customer
                     rs.Item("EditSequence") = cDAL.Ztn(mQB.EditSeq)
                     rs.Item("Name") = mName
                     If InStr(1, mFullName, ":") = 1 Then
-                        Stop
                         mFullName = Right(mFullName, Len(mFullName) - 1)
                     End If
 

@@ -1388,8 +1388,8 @@ E_Handle:
         ' Deletes every tblDependency row where this document is the target (IsTargetTranType) or
         ' the source, matched on DocNo and TranType. The caller's connection and transaction are
         ' used only when both are given. Afterwards every dependency on every line has Index set
-        ' to 0. Any exception is swallowed, and if the delete fails the Index values stay as they
-        ' were.
+        ' to 0. If the delete fails, the Index values stay as they were and the error goes to the
+        ' caller.
         Dim SQL As String, oline As OrderLineItem, ShipDt As ItemShipDate, Dep As Dep
         Dim oSQL As SQLHelper = Nothing
         Try
@@ -1417,7 +1417,7 @@ E_Handle:
                 Next
             Next
         Catch ex As Exception
-            'these should not produce an error so ignore
+            Throw
         Finally
             ' A connection supplied by the caller is left open.
             If Conn Is Nothing AndAlso oSQL IsNot Nothing Then

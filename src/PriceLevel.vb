@@ -101,6 +101,8 @@ Public Class PriceLevel
                     ' this type, so the type has to be loaded before a rate is assigned.
                     mType.Load(lRootDs.Tables(0).Rows(0)("PriceLevelTypeID"))
                     mIsActive = lRootDs.Tables(0).Rows(0)("IsActive")
+                    mQB.ID = Nlz(lRootDs.Tables(0).Rows(0)("ListID"), "")
+                    mQB.EditSeq = Nlz(lRootDs.Tables(0).Rows(0)("EditSequence"), "")
                     mRate = Nlz(lRootDs.Tables(0).Rows(0)("Rate"), 0)
                     mCurrency.ID = Nlz(lRootDs.Tables(0).Rows(0)("NCCurrencyID"), 0)
                     mDateLastModified = Nlz(lRootDs.Tables(0).Rows(0)("ModifiedDateTime"), Now)
@@ -263,8 +265,8 @@ Public Class PriceLevel
         Dim lRs As System.Data.DataSet
         Dim lDal As cDAL
 
-        ' This only checks that the row exists. Name, rate, type and details stay at their cleared
-        ' values, unlike the ID setter, which loads every field.
+        ' This only checks that the row exists and reads its ListID. Name, rate, type and details
+        ' stay at their cleared values, unlike the ID setter, which loads every field.
         lsql = " SELECT tblPriceLevel.ListID FROM tblPriceLevel Where tblPriceLevel.PriceLevelID = " & value
         lRs = lSQLHelper.GetDataSet(lsql, Nothing, Nothing, Nothing, True)
         lDal = New cDAL
@@ -273,6 +275,7 @@ Public Class PriceLevel
         Else
             If lRs.Tables(0).Rows.Count > 0 Then
                 mID = value
+                mQB.ID = Nlz(lRs.Tables(0).Rows(0)("ListID"), "")
                 HasChanged = False
             End If
             lSQLHelper.CloseConnection()

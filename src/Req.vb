@@ -255,7 +255,7 @@ Public Class Req
                     ElseIf ReorderAmount = NCDataTypes.NC_ReorderAmountType.NC_DeficiencyPlusReorderAmount Then
                         ' Example: Required 50, Available 10, OnOrder 5, ReorderAmount 20 gives
                         ' 55. With MaxQty 60, the room is 60 - 10 - 5 = 45, and the smaller value,
-                        ' 45, is used.
+                        ' 45, is used. When the room is not above 0, Quantity is not set here.
                         dblOH = Itm.Required - Itm.Available - Itm.OnOrder + Itm.ReorderAmount
                         If dblOH > 0 And Itm.MaxQty = 0 Then
                             Itm.Quantity = dblOH
@@ -264,7 +264,7 @@ Public Class Req
                             dblBuy = Itm.MaxQty - Itm.Available - Itm.OnOrder
                             If dblBuy > dblOH Then
                                 Itm.Quantity = dblOH
-                            Else
+                            ElseIf dblBuy > 0 Then
                                 Itm.Quantity = dblBuy
                             End If
                         End If

@@ -263,13 +263,17 @@ Partial Public Class SalesOrder
 
                                         objWO = WorkOrderEdit(objDep.TranType, objDep.DocNo, objUser, Me.TicketField)
 
-                                        Call objWO.FinishAll()
-
-                                        If Err.Number <> 0 Then
+                                        lErrCode = 0
+                                        Try
+                                            Call objWO.FinishAll()
+                                        Catch exFinish As Exception
                                             ' The error code is reported relative to
                                             ' vbObjectError.
                                             lErrCode = Err.Number - vbObjectError
                                             sDesc = Err.Description
+                                        End Try
+
+                                        If lErrCode <> 0 Then
                                             objMsg.Code = lErrCode
                                             objMsg.Completed = False
                                             objMsg.Description = "Line: " & CShort(Items(lCntr)) & " Item: " & objLine.NameNumber & " an error has been generated finishing work order #" & objDep.DocNo & ": " & sDesc & "."
@@ -438,12 +442,13 @@ Partial Public Class SalesOrder
                             ' A failure in PickAll is swallowed, so that line keeps its status and
                             ' the loop moves on. The status is copied from the work order only
                             ' when PickAll returns True.
-                            On Error Resume Next
-                            If objWO.PickAll Then
-                                blnUpdated = True
-                                objLine.WOStatus = objWO.status
-                            End If
-                            On Error GoTo 0
+                            Try
+                                If objWO.PickAll Then
+                                    blnUpdated = True
+                                    objLine.WOStatus = objWO.status
+                                End If
+                            Catch exPick As Exception
+                            End Try
                         End If
                         Exit For
                     Next

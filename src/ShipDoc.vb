@@ -1956,7 +1956,6 @@ Imports PriteNex.NCDataTypes
 
                                 Next
                                 If Not bItemFound Then
-                                    iLastLine = row("SDIDisplayOrder")
                                     Continue For
                                 End If
                             End If

@@ -296,14 +296,11 @@ Partial Public Class WorkOrder
 				findRowIndex = -1
 				'---- Get a new row or find the existing one in the table
 				If proc.Index <> 0 Then
-					dsProc.Tables(0).Select("WOPID=" & proc.Index)
+					rowProcess = dsProc.Tables(0).Select("WOPID=" & proc.Index)(0)
 				Else
 					rowProcess = dsProc.Tables(0).NewRow
 					rowProcess.Table.Rows.Add(rowProcess)
 				End If
-				' The row is taken by position j - 1, so the process rows loaded in
-				' WOPDisplayOrder order must line up with the order of the Processes collection.
-				rowProcess = dsProc.Tables(0).Rows(j - 1)
 
 				With rowProcess
 					.Item("WOID") = m_WOID

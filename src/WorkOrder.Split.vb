@@ -105,14 +105,15 @@ Partial Public Class WorkOrder
                             For Each fb In fli1.FillBins
                                 For Each l1 In fb.Lots
                                     If l1.Quantity <= lQtyNeeded Then
-                                        qw = fb.Quantity
+                                        qw = l1.Quantity
                                         fb.Lots.Remove(l1.ItemLot.LotSer)
                                     Else
                                         l1.Quantity = l1.Quantity - lQtyNeeded
                                         qw = lQtyNeeded
                                     End If
+                                    lQtyNeeded = lQtyNeeded - qw
+                                    If lQtyNeeded <= 0 Then Exit For
                                 Next
-                                lQtyNeeded = lQtyNeeded - qw
                                 If lQtyNeeded <= 0 Then
                                     Exit For
                                 End If

@@ -121,7 +121,7 @@ Public Class aoReport
             End If
         End With
 L2:
-        If LastError = " " Then
+        If Err.Number <> 0 Then
             LastError = "Error " & Err.Number & ": " & ErrorToString()
         End If
         ohelper.CloseConnection()
@@ -594,7 +594,7 @@ L0:
     Private Function GetDays() As String
         Select Case bmReportSpOp
             Case NCDataTypes.NCFilterOp.ncMonthToDate ' get the days to filter on.
-                Return CStr(DateTime.FromOADate(CDate(Fields(bmReportSpField).Criteria2).ToOADate() - CDate(Fields(bmReportSpField).Criteria1).ToOADate()))
+                Return CStr(CDate(Fields(bmReportSpField).Criteria2).ToOADate() - CDate(Fields(bmReportSpField).Criteria1).ToOADate())
             Case NCDataTypes.NCFilterOp.ncYesterdayTo
                 Dim dt As String = FixField(DateTime.FromOADate(CDate(Fields(bmReportSpField).Criteria1).ToOADate() - 1), NCDataTypes.NCFieldType.ncDate)
                 Return Left(dt, Len(dt) - 1) & " 11:59:00 PM'"
@@ -1305,14 +1305,19 @@ L1:
         On Error GoTo L1
 
         sScript = "rpt.sections(""" & sSection & """).Controls(""" & MyRpt.Text & """).Object.Sections(""Detail"").Controls(""DataCtl"").Source="
-        sScript = sScript & """" & MyRpt.BuildQueryString(True)
+        ' The group conditions go before the query's ORDER BY, joined to its WHERE when it has one.
+        Dim sQuery As String = MyRpt.BuildQueryString(True)
+        Dim iOrder As Integer = InStr(sQuery, " ORDER BY ")
+        If iOrder = 0 Then iOrder = Len(sQuery) + 1
+        sScript = sScript & """" & Left(sQuery, iOrder - 1)
         For i = 1 To lCount
             GrpField = ThisRpt.Sections(CStr(GrpName(0))).Controls(CStr(GrpName(i))).DataField
-            sScript = sScript & IIf(i = 1, " Where ", " and ")
+            sScript = sScript & IIf(i = 1 And InStr(sQuery, " WHERE ") = 0, " Where ", " and ")
             sScript = sScript & "[" & GrpField & "] = """ & " & "
-            sScript = sScript & " rpt.sections(""" & CStr(GrpName(0)) & """).Controls(""" & CStr(GrpName(i)) & """).Text" & vbCrLf
+            sScript = sScript & " rpt.sections(""" & CStr(GrpName(0)) & """).Controls(""" & CStr(GrpName(i)) & """).Text & """
 
         Next
+        sScript = sScript & Mid(sQuery, iOrder) & """" & vbCrLf
         sScript = "option explicit " & vbCrLf & "Sub OnFormat()  " & vbCrLf & sScript & "End Sub"
         BuildSubReportScript = sScript
 

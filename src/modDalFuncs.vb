@@ -626,7 +626,7 @@ ExitFix:
                 If IsNumeric(DL.Tables(0).Rows(0).Item("PreferenceValue")) Then
                     GetCompanyProperty = CDbl(DL.Tables(0).Rows(0).Item("PreferenceValue"))
                 Else
-                    GetCompanyProperty = ""
+                    GetCompanyProperty = Nlz(DL.Tables(0).Rows(0).Item("PreferenceValue"))
                     Exit Function
                 End If
             End If

@@ -75,6 +75,7 @@ Public Class CustomerTests
         Assert.Equal("Default", billTo())
         ' A new address after the middle one of three is deleted takes the next free number.
         withBill.ShippingAddresses.Add(3).Title = "Yard"
+        Assert.Null(withBill.ShippingAddresses.Add(3))
         withBill.ShippingAddresses.Delete("2")
         Assert.Equal(4, withBill.ShippingAddresses.Add(New Address).SeqNum)
         Assert.Equal("", withBill.LoadCustomerAddress(1).Addr1)
@@ -109,6 +110,9 @@ Public Class CustomerTests
         Dim plain As New Customer()
         plain.Load(id)
         Assert.True(plain.IsCreditHold)
+        ' A synced customer's stored proxy and inactive flag load as stored.
+        Assert.Equal(id, Loaded(NewCustomer("Synced Proxy", ", EditSequence, Proxy", ", '7', " & id)).Proxy)
+        Assert.False(Loaded(NewCustomer("Synced Inactive", ", EditSequence, IsActive", ", '8', false")).IsActive)
         cust.IsCreditHold = False
         cust.Save()
         Assert.Equal("False,False", holds())
@@ -116,6 +120,14 @@ Public Class CustomerTests
         Dim byClerk As Customer = Loaded(id, Host.SignIn("clerk@example.com", clerk))
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() byClerk.IsCreditHold = True)
         Assert.Equal(GetErrorTextFromResource(524), ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub PriceLevel_LoadsWithItsSyncReference()
+        Dim id As Integer = CInt(Scalar("INSERT INTO tblPriceLevel (ListID, EditSequence, Name, PriceLevelTypeID, Rate) VALUES ('PL-1', '3', 'Synced level', 10, 0.1); SELECT @@IDENTITY"))
+        Dim level As New PriceLevel
+        level.ID = id
+        Assert.Equal("Synced level PL-1 True", level.Name & " " & level.ListID & " " & level.IsInQB)
     End Sub
 
     <Fact>

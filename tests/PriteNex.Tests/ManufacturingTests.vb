@@ -139,6 +139,13 @@ Public Class ManufacturingTests
         Dim labour As AssignProcessTime = loadedStep.AssignedTime.Times(1)
         Assert.Equal("Admin", labour.AssigneeName)
         Assert.Equal(#1/5/2026 12:00#, labour.EndDt)
+        ' A step inserted before the loaded one gets its own row; the loaded step keeps its row and components.
+        Dim polish As Integer = CInt(Scalar("INSERT INTO tblProcess (ProcessName, LocationID) VALUES ('Polish desk', 10); SELECT @@IDENTITY"))
+        again.Processes.Add(polish, loadedStep.ProcessID)
+        Assert.True(again.Save())
+        Assert.Equal(loadedStep.ProcessID, CInt(Scalar("SELECT p.WOProcessID FROM tblWOComponent c JOIN tblWOProcess p ON p.WOPID = c.WOPID JOIN tblWorkOrder w ON w.WOID = p.WOID " &
+                                                        "WHERE w.WOTranType = 3 AND w.WODocNo = " & wo.DocNo & " AND c.WOCItemID = " & ItemNamed("Desk Leg"))))
+        Assert.Equal(1, CInt(Scalar("SELECT p.WOPDisplayOrder FROM tblWOProcess p JOIN tblWorkOrder w ON w.WOID = p.WOID WHERE w.WOTranType = 3 AND w.WODocNo = " & wo.DocNo & " AND p.WOProcessID = " & polish)))
         ' A copy loaded before another user's save may not overwrite it.
         Dim stale As WorkOrder = New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields).Load(NC_TranType.NC_TranType_WO, wo.DocNo)
         Threading.Thread.Sleep(1100)
@@ -263,6 +270,9 @@ Public Class ManufacturingTests
         Assert.Equal(NC_Status.NC_Status_Waiting, again.LineItems(1).WOStatus)
         Assert.True(again.UpdateWOStaus(New Object() {1}))
         Assert.Equal(NC_Status.NC_Status_Ready, again.LineItems(1).WOStatus)
+        ' A finish that fails is reported in the line's message.
+        Dim refused As Message = again.FinishedSelectedWorkOrders(New Object() {1}).Messages.Cast(Of Message).Single()
+        Assert.Contains("an error has been generated finishing work order", refused.Description)
         App.CompanyPrefs.SetValue("SkipStatus", "1")
         Try
             Assert.True(again.FinishedSelectedWorkOrders(New Object() {1}).Messages.Cast(Of Message).Single().Completed)

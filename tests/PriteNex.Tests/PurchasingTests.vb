@@ -164,6 +164,16 @@ Public Class PurchasingTests
         req.Process()
         Assert.Equal(50.0, CDbl(Scalar("SELECT SUM(SOILQuantity) FROM tblSalesOrderItemLoc WHERE SOILSOTranTypeID = 6 AND SOILSOIItemID = " & low)))
         Assert.Equal(v.ID, CInt(Scalar("SELECT POVendorID FROM tblPO WHERE POTranID = 6 AND POID = " & rivet.OrderNo)))
+        ' Short of its reorder point but over its maximum, an item is given no negative quantity to buy.
+        Dim full As Integer = NewItem("Overfull Rivet")
+        StockIn(full, 10)
+        Scalar("UPDATE ItemInventory SET ReorderPoint = 20, ReorderAmount = 50, MaxQty = 8 WHERE NCItemInventoryID = " & full)
+        Dim deficiency As New Req(Admin(), App.CompanyPrefs, App.CustomFields)
+        deficiency.TranType = NC_TranType.NC_TranType_PO
+        deficiency.ReorderType = NC_ReorderType.NC_ReorderPoint
+        deficiency.ReorderAmount = NC_ReorderAmountType.NC_DeficiencyPlusReorderAmount
+        deficiency.Load()
+        Assert.Equal(0.0, deficiency.Items.Cast(Of ReqItem).Single(Function(r) r.ItemID = full).Quantity)
     End Sub
 
     <Fact>

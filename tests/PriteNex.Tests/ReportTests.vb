@@ -72,6 +72,9 @@ Public Class ReportTests
         Assert.Equal("Sales Orders", rpt.GetDefaultReport("Sales Orders To Date"))
         Assert.Equal("Unknown", rpt.GetDefaultReport("Unknown"))
         Assert.Equal("No report called Unknown exists.", New aoReport(Admin(), App.CompanyPrefs).GetReport("Unknown"))
+        ' A definition that fails to read, here with no display order, reports the error.
+        Scalar("INSERT INTO refReports (ReportText, ReportSource, ReportType) VALUES ('Half Report', 'qryRptSalesOrders', 'Report')")
+        Assert.StartsWith("Error ", New aoReport(Admin(), App.CompanyPrefs).GetReport("Half Report"))
         Assert.Equal(Text.Encoding.ASCII.GetBytes("<ActiveReportsLayout/>"), rpt.ByteArray)
     End Sub
 
@@ -185,6 +188,7 @@ Public Class ReportTests
         Assert.Contains(".Caption = RO.ProcessNumber(rpt.Sections(""Detail"").Controls(""Amount"").DataValue)", layout.Sections("Detail").Script)
         Dim script As String = rpt.BuildSubReportScript(layout, "Detail", rpt)
         Assert.StartsWith("option explicit " & vbCrLf & "Sub OnFormat()  " & vbCrLf & "rpt.sections(""Detail"").Controls(""Sales Orders"").Object", script)
-        Assert.Contains(" Where [Customer] = "" &  rpt.sections(""GroupHeader"").Controls(""CustomerHeader"").Text", script)
+        ' The group value joins the query's own WHERE before its ORDER BY, and the literal is closed.
+        Assert.EndsWith(" and [Customer] = "" &  rpt.sections(""GroupHeader"").Controls(""CustomerHeader"").Text & "" ORDER BY [OrderDate]""" & vbCrLf & "End Sub", script)
     End Sub
 End Class

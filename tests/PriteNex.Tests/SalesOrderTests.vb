@@ -211,6 +211,7 @@ Public Class SalesOrderTests
         Assert.Equal("", so.PaymentIsValid())
         so.Payment.Customer.CreditCardNo = "4111111111111111"
         so.Payment.Customer.CID = "737"
+        so.Payment.Customer.CreditCardName = "Smith & Sons <Ltd>"
         Dim visa As Integer = CInt(Scalar("SELECT NCPaymentMethodID FROM PaymentMethod WHERE Name = 'Visa'"))
         so.Payment.PaymentMethodID = visa
         so.Save()
@@ -223,6 +224,7 @@ Public Class SalesOrderTests
         Assert.Equal("Sales Order # " & so.DocNo, again.Payment.Memo)
         Assert.Equal("4111111111111111", again.CustomerObject.CreditCardNo)
         Assert.Equal("737", again.CustomerObject.CID)
+        Assert.Equal("Smith & Sons <Ltd>", again.CustomerObject.CreditCardName)
         Assert.False(again.Payment.ProcessCreditCard())
         ' A method chosen on the order stays when the order goes to a customer with no default method.
         again.Payment.PaymentMethodID = visa

@@ -121,6 +121,9 @@ Public Class ShipDocTests
         Dim again As ShipDoc = sd.ReturnShipDoc()
         Assert.Equal(3.0, again.LineItems(1).Quantity)
         Assert.Equal("3 LA:1 LB:2", again.LineItems(2).Quantity & String.Concat(again.LineItems(2).FillBins(1).Lots.Cast(Of Lot).Select(Function(l) " " & l.ItemLot.LotSer & ":" & l.Quantity)))
+        ' A return of the widgets alone takes nothing of the lotted line's lots.
+        Dim widgets As ShipDoc = sd.ReturnShipDoc({item})
+        Assert.Equal("1 3", widgets.LineItems.Count & " " & widgets.LineItems(1).Quantity)
 
         Dim held As SalesOrder = StockedOrder("Held Widget")
         held.IsCreditHold = True

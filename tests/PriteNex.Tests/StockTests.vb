@@ -120,6 +120,13 @@ Public Class StockTests
         Dim again As New Count(Admin(), App.CompanyPrefs, App.CustomFields)
         again.Load(docNo)
         Assert.Equal(6.0, again.LineItems.Cast(Of CountItem).Single(Function(c) c.ItemID = gear).NewQty)
+        Assert.Equal("Admin", again.RecordInfo.ModifiedBy)
+        ' A save refused by its checks keeps the record stamps, so the next save goes through.
+        again.Memo = "recounted"
+        again.Account = 0
+        Assert.ThrowsAny(Of Exception)(Function() again.Save())
+        again.Account = 5
+        Assert.True(again.Save())
         Assert.True(again.Finalize_Renamed())
         Assert.Equal(6.0, OnHand(gear))
         Assert.Equal(4.0, OnHand(rivet))
