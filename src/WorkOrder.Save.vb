@@ -139,7 +139,7 @@ Partial Public Class WorkOrder
 				' WOLastModified is written from the client clock, and the next save's concurrency
 				' check compares against that value.
 				m_RecInfo.ModifiedDate = Now()
-				m_RecInfo.ModifiedBy = Me.TicketField
+				m_RecInfo.ModifiedBy = Nlz(objUser("UserName"), "")
 				.Item("WOModifiedBy") = m_RecInfo.ModifiedBy
 				.Item("WOLastModified") = m_RecInfo.ModifiedDate
 

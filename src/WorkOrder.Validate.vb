@@ -43,7 +43,7 @@ Partial Public Class WorkOrder
 		colCF = New Collection
 
 		m_QtyOrdered = 1
-		m_RecInfo.ModifiedBy = TicketField
+		m_RecInfo.ModifiedBy = Nlz(objUser("UserName"), "")
 		m_RecInfo.CreatedBy = m_RecInfo.ModifiedBy
 		m_RecInfo.ModifiedDate = Now
 		m_RecInfo.CreatedDate = Now

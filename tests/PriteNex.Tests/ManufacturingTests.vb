@@ -133,7 +133,7 @@ Public Class ManufacturingTests
         Assert.True(wo.Save())
         Dim again As New WorkOrder(Admin(), App.CompanyPrefs, App.CustomFields)
         again.Load(NC_TranType.NC_TranType_WO, wo.DocNo)
-        Assert.Equal(3.0, again.QtyOrdered)
+        Assert.Equal("3 Admin", again.QtyOrdered & " " & again.RecordInfo.ModifiedBy)
         Dim loadedStep As WOProcess = again.Processes.Cast(Of WOProcess).Single()
         Assert.Equal(12.0, loadedStep.Components.colItems(1).QtyOrdered)
         Dim labour As AssignProcessTime = loadedStep.AssignedTime.Times(1)
