@@ -243,12 +243,12 @@ Partial Public Class SalesOrder
                     SQL = "<PaymentInfo><CreditCardNo>" & EncryptString(mPayment.Customer.CreditCardNo) & "</CreditCardNo>" & vbCrLf & _
                                   "<ExpMonth>" & CStr(mPayment.Customer.ExpMonth) & "</ExpMonth>" & vbCrLf & _
                                   "<ExpYear>" & CStr(mPayment.Customer.ExpYear) & "</ExpYear>" & vbCrLf & _
-                                  "<CreditCardName>" & System.Security.SecurityElement.Escape(mPayment.Customer.CreditCardName) & "</CreditCardName>" & vbCrLf & _
+                                  "<CreditCardName>" & FixXML(mPayment.Customer.CreditCardName) & "</CreditCardName>" & vbCrLf & _
                                   "<CID>" & EncryptString(mPayment.Customer.CID) & "</CID>" & vbCrLf & _
-                                  "<CreditCardAddress>" & System.Security.SecurityElement.Escape(mPayment.Customer.CreditCardAddr) & "</CreditCardAddress>" & vbCrLf & _
-                                  "<CreditCardZip>" & System.Security.SecurityElement.Escape(mPayment.Customer.CreditCardZip) & "</CreditCardZip>" & vbCrLf & _
-                                  "<Memo>" & System.Security.SecurityElement.Escape(mPayment.Memo) & "</Memo>" & vbCrLf & _
-                                  "<RefNumber>" & System.Security.SecurityElement.Escape(mPayment.CheckNo) & "</RefNumber>" & vbCrLf & _
+                                  "<CreditCardAddress>" & FixXML(mPayment.Customer.CreditCardAddr) & "</CreditCardAddress>" & vbCrLf & _
+                                  "<CreditCardZip>" & FixXML(mPayment.Customer.CreditCardZip) & "</CreditCardZip>" & vbCrLf & _
+                                  "<Memo>" & FixXML(mPayment.Memo) & "</Memo>" & vbCrLf & _
+                                  "<RefNumber>" & FixXML(mPayment.CheckNo) & "</RefNumber>" & vbCrLf & _
                                   "<AuthCode>" & mPayment.PaymentAuthCode & "</AuthCode>" & vbCrLf & _
                                   "<TransID>" & mPayment.PaymentTranID & "</TransID>" & vbCrLf & _
                                   "<ClientTransID>" & mPayment.ClientTransID & "</ClientTransID>" & vbCrLf & _
